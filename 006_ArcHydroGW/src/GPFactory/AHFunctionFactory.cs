@@ -1,0 +1,652 @@
+using System;
+using System.Runtime.InteropServices;
+using ESRI.ArcGIS.ADF.CATIDs;
+using ESRI.ArcGIS.Geodatabase;
+using ESRI.ArcGIS.Geoprocessing;
+using ESRI.ArcGIS.esriSystem;
+using ESRI.ArcGIS.DataSourcesFile;
+using ArcHydroGW.GPFactory;
+using ArcHydroGW.ArcHydro.GPtoolkit;
+using ArcHydroGW.ModflowAnalyst.GPtoolkit.Features;
+using ArcHydroGW.ModflowAnalyst.GPtoolkit.Views;
+using ArcHydroGW.ModflowAnalyst.GPtoolkit.Import;
+using ArcHydroGW.ModflowAnalyst.GPtoolkit.StressPeriods;
+using ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables;
+using ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D;
+using ArcHydroGW.SubsurfaceAnalyst.GPtoolkit;
+
+
+namespace ArcHydroGW.GPFactory
+{
+    /// <summary>
+    /// COM factory that the geoprocessing framework queries for the tools it offers. A tool is
+    /// looked up by its Name string, so each name must be spelled identically in
+    /// CreateGPFunctionNames, GetFunction and GetFunctionName. The switches compare
+    /// case-sensitively, so "ImportMODFLOWTables" and "ImportModflowTables" would be different
+    /// tools.
+    /// </summary>
+    [ProgId("ArcHydroGW.GPFactory.AHFunctionFactory")]
+    [Guid("72e0ea85-c601-4a7f-91ea-508e093d63b8")]
+    [ClassInterface(ClassInterfaceType.None)]
+    public class AHFunctionFactory : ESRI.ArcGIS.Geoprocessing.IGPFunctionFactory
+	{
+
+        #region Category Labels
+        /// <summary>
+        /// Category strings set where each tool appears in the tool listing. Tools that share a
+        /// string are grouped together.
+        /// </summary>
+        private const string m_GaCategory = "Groundwater Analyst";
+        private const string m_SubsurfaceCategory = "Subsurface Analyst";
+        /// <summary>
+        /// The backslash separates nested category levels. This yields "Subsurface Analyst\3D
+        /// Import", a sub-level beneath the plain Subsurface Analyst category.
+        /// </summary>
+        private const string m_SubsurfaceImportCategory = m_SubsurfaceCategory + @"\3D Import";
+        private const string m_SetupCategory = "Setup";
+        /// <summary>
+        /// The MODFLOW Analyst categories share the same first level, so their tools appear under
+        /// one parent with five sub-levels.
+        /// </summary>
+        private const string m_MaFeaturesCategory = @"MODFLOW Analyst\Features";
+        private const string m_MaImportCategory = @"MODFLOW Analyst\Import";
+        private const string m_MaStressPeriodsCategory = @"MODFLOW Analyst\Stress Periods";
+        private const string m_MaTablesCategory = @"MODFLOW Analyst\Tables";
+        private const string m_MaViewsCategory = @"MODFLOW Analyst\Views";
+        #endregion
+
+        #region ArcGIS Component Category Registrar generated code
+        /// <summary>
+        /// Required method for ArcGIS Component Category registration - 
+        /// Do not modify the contents of this method with the code editor.
+        /// </summary>
+        [ComVisible(false), ComRegisterFunction]
+        private static void RegisterFunction(Type registerType)
+        {
+            // Required for ArcGIS Component Category Registrar support
+            ArcGISCategoryRegistration(registerType);
+        }
+
+        /// <summary>
+        /// Required method for ArcGIS Component Category unregistration -
+        /// Do not modify the contents of this method with the code editor.
+        /// </summary>
+        [ComUnregisterFunction, ComVisible(false)]
+        private static void UnregisterFunction(Type registerType)
+        {
+            // Required for ArcGIS Component Category Registrar support
+            ArcGISCategoryUnregistration(registerType);
+        }
+        /// <summary>
+        /// Registers the factory under its CLSID key so the geoprocessing framework can discover
+        /// it. This runs from the COM registration hook when the assembly is registered.
+        /// </summary>
+        private static void ArcGISCategoryRegistration(Type registerType)
+        {
+            // The doubled braces in the format string emit literal braces around the GUID, as the
+            // registry CLSID key requires. For example, a GUID of 72e0ea85-... gives
+            // "HKEY_CLASSES_ROOT\CLSID\{72e0ea85-...}".
+            string regKey = string.Format("HKEY_CLASSES_ROOT\\CLSID\\{{{0}}}", registerType.GUID);
+            GPFunctionFactories.Register(regKey);
+        }
+        private static void ArcGISCategoryUnregistration(Type registerType)
+        {
+            // This must build exactly the same key string as registration, or the unregister call
+            // would target a different key.
+            string regKey = string.Format("HKEY_CLASSES_ROOT\\CLSID\\{{{0}}}", registerType.GUID);
+            GPFunctionFactories.Unregister(regKey);
+        }
+        #endregion
+
+        /// <summary>
+        /// Builds the name object for one tool from its numeric index. The indices are not
+        /// contiguous (0–18, 20, 22, 25, 31–33), and only these values set any properties. Any
+        /// other index returns a GPFunctionNameClass with no name, category or factory set.
+        /// </summary>
+        private IGPFunctionName CreateGPFunctionNames(long index)
+        {
+            // The object is created before the switch, so every path returns a non-null object,
+            // including the default path.
+            IGPFunctionName gpFunctionName = new GPFunctionNameClass();
+            IGPName gpName;
+            switch (index)
+            {
+                case 0: // MakeTimeSeriesStatistics
+                    // The IGPName view of the same object is what carries the category, labels and
+                    // owning factory.
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_GaCategory;
+                    gpName.Description = "Make Time Series Statistics";
+                    gpName.DisplayName = "Make Time Series Statistics";
+                    // Name is the key that GetFunction and GetFunctionName switch on. Description
+                    // and DisplayName are only labels and may differ from it.
+                    gpName.Name = "MakeTimeSeriesStatistics";
+                    // Setting Factory to this instance lets the framework route a later
+                    // GetFunction call for this name back to this factory.
+                    gpName.Factory = this;
+                    break;
+                case 1: // AddToRasterSeries
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_GaCategory;
+                    gpName.Description = "Add to Raster Series";
+                    gpName.DisplayName = "Add to Raster Series";
+                    gpName.Name = "AddToRasterSeries";
+                    gpName.Factory = this;
+                    break;
+                case 2: // CreateGroundwaterConfig
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_SetupCategory;
+                    gpName.Description = "Create Arc Hydro GW Configuration";
+                    gpName.DisplayName = "Create Arc Hydro GW Configuration";
+                    gpName.Name = "CreateGroundwaterConfig";
+                    gpName.Factory = this;
+                    break;
+                case 3: // OpenGroundwaterConfig
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_SetupCategory;
+                    gpName.Description = "Open Arc Hydro GW Configuration";
+                    gpName.DisplayName = "Open Arc Hydro GW Configuration";
+                    gpName.Name = "OpenGroundwaterConfig";
+                    gpName.Factory = this;
+                    break;
+                case 4: // CreateBoreLines
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_SubsurfaceCategory;
+                    gpName.Description = "Create Borelines";
+                    gpName.DisplayName = "Create Borelines";
+                    gpName.Name = "CreateBoreLines";
+                    gpName.Factory = this;
+                    break;
+                case 5: // ImportGeoVolumeFromXML
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_SubsurfaceImportCategory;
+                    gpName.Description = "Import GeoVolume From XML";
+                    gpName.DisplayName = "Import GeoVolume From XML";
+                    gpName.Name = "ImportGeoVolumeFromXML";
+                    gpName.Factory = this;
+                    break;
+                case 6: // ImportGeoSectionFromXML
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_SubsurfaceImportCategory;
+                    gpName.Description = "Import GeoSection From XML";
+                    gpName.DisplayName = "Import GeoSection From XML";
+                    gpName.Name = "ImportGeoSectionFromXML";
+                    gpName.Factory = this;
+                    break;
+                case 7: // AddSPStartEnd
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaStressPeriodsCategory;
+                    gpName.Description = "Add SP Start and End";
+                    gpName.DisplayName = "Add SP Start and End";
+                    // The Name here is "AddSPStartAndEnd", not the case label "AddSPStartEnd". The
+                    // other two switches match on this longer string.
+                    gpName.Name = "AddSPStartAndEnd";
+                    gpName.Factory = this;
+                    break;
+                case 8: // CreateModflowNode2D
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaFeaturesCategory;
+                    gpName.Description = "Create MODFLOW Node2D";
+                    gpName.DisplayName = "Create MODFLOW Node2D";
+                    gpName.Name = "CreateModflowNode2D";
+                    gpName.Factory = this;
+                    break;
+                case 9: // BuildBoundaryRectangle
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaFeaturesCategory;
+                    gpName.Description = "Build Boundary Rectangle";
+                    gpName.DisplayName = "Build Boundary Rectangle";
+                    gpName.Name = "BuildBoundaryRectangle";
+                    gpName.Factory = this;
+                    break;
+                case 10: // AddOutputFile
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaImportCategory;
+                    gpName.Description = "Add Output File";
+                    gpName.DisplayName = "Add Output File";
+                    gpName.Name = "AddOutputFile";
+                    gpName.Factory = this;
+                    break;
+                case 11: // FillOutputArrays
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaImportCategory;
+                    gpName.Description = "Fill Output Arrays";
+                    gpName.DisplayName = "Fill Output Arrays";
+                    gpName.Name = "FillOutputArrays";
+                    gpName.Factory = this;
+                    break;
+                case 12: // IBOUNDToPolygon
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaViewsCategory;
+                    gpName.Description = "IBOUND to Polygon";
+                    gpName.DisplayName = "IBOUND to Polygon";
+                    gpName.Name = "IBOUNDToPolygon";
+                    gpName.Factory = this; 
+                    break;
+                case 13: // ImportModflowTables
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaImportCategory;
+                    gpName.Description = "Import MODFLOW Tables";
+                    gpName.DisplayName = "Import MODFLOW Tables";
+                    // The Name uses "MODFLOW" in capitals, unlike the case label. GetFunction and
+                    // GetFunctionName match on this capitalised form.
+                    gpName.Name = "ImportMODFLOWTables";
+                    gpName.Factory = this; 
+                    break;
+                case 14: // ImportMODFLOWModel
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaImportCategory;
+                    gpName.Description = "Import MODFLOW Model";
+                    gpName.DisplayName = "Import MODFLOW Model";
+                    gpName.Name = "ImportMODFLOWModel";
+                    gpName.Factory = this; 
+                    break;
+                case 15: // DISToBoundary
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaFeaturesCategory;
+                    gpName.Description = "DIS to Boundary";
+                    gpName.DisplayName = "DIS to Boundary";
+                    gpName.Name = "DISToBoundary";
+                    gpName.Factory = this; 
+                    break;
+                case 16: // MakeMODFLOWFeatureLayer
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaViewsCategory;
+                    gpName.Description = "Make MODFLOW Feature Layer";
+                    gpName.DisplayName = "Make MODFLOW Feature Layer";
+                    gpName.Name = "MakeMODFLOWFeatureLayer";
+                    gpName.Factory = this; 
+                    break;
+                case 17: // BoundaryToDIS
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaFeaturesCategory;
+                    gpName.Description = "Boundary to DIS";
+                    gpName.DisplayName = "Boundary to DIS";
+                    gpName.Name = "BoundaryToDIS";
+                    gpName.Factory = this; 
+                    break;
+                case 18: // BoundaryToDISRefinePoints
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaFeaturesCategory;
+                    gpName.Description = "Boundary to DIS Refine Points";
+                    gpName.DisplayName = "Boundary to DIS Refine Points";
+                    gpName.Name = "BoundaryToDISRefinePoints";
+                    gpName.Factory = this; 
+                    break;
+                case 20: // CreateMODFLOWCell2D
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaFeaturesCategory;
+                    gpName.Description = "Create MODFLOW Cell2D";
+                    gpName.DisplayName = "Create MODFLOW Cell2D";
+                    gpName.Name = "CreateMODFLOWCell2D";
+                    gpName.Factory = this;
+                    break;
+                case 22: // CreateMODFLOWCell3D
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaFeaturesCategory;
+                    gpName.Description = "Create MODFLOW Cell3D";
+                    gpName.DisplayName = "Create MODFLOW Cell3D";
+                    gpName.Name = "CreateMODFLOWCell3D";
+                    gpName.Factory = this;
+                    break;
+                case 25: // ImportMODFLOWOutput
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaImportCategory;
+                    gpName.Description = "Import MODFLOW Output";
+                    gpName.DisplayName = "Import MODFLOW Output";
+                    // The Name uses mixed-case "Modflow", and the other two switches use the same
+                    // spelling.
+                    gpName.Name = "ImportModflowOutput";
+                    gpName.Factory = this; 
+                    break;
+                case 31: // CreateCellIndexTable
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaTablesCategory;
+                    gpName.Description = "Create Cell Index Table";
+                    gpName.DisplayName = "Create Cell Index Table";
+                    gpName.Name = "CreateCellIndexTable";
+                    gpName.Factory = this;
+                    break;
+                case 32: // DeleteMODFLOWTables
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaTablesCategory;
+                    gpName.Description = "Delete MODFLOW Tables";
+                    gpName.DisplayName = "Delete MODFLOW Tables";
+                    gpName.Name = "DeleteMODFLOWTables";
+                    gpName.Factory = this;
+                    break;
+                case 33: // CreateMODFLOWNode3D
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaFeaturesCategory;
+                    gpName.Description = "Create MODFLOW Node3D";
+                    gpName.DisplayName = "Create MODFLOW Node3D";
+                    gpName.Name = "CreateMODFLOWNode3D";
+                    gpName.Factory = this;
+                    break;
+                default:
+                    break;
+            }
+            return gpFunctionName;
+        }
+
+        #region IGPFunctionFactory Members
+
+        /// <summary>
+        /// Toolbox alias under which these tools are grouped for the framework.
+        /// </summary>
+        public string Alias
+        {
+            get
+            {
+                return "Groundwater";
+            }
+        }
+
+        /// <summary>
+        /// Identifies the factory by the string given in the ProgId attribute. The two strings must
+        /// stay identical for the framework to resolve this class.
+        /// </summary>
+        public ESRI.ArcGIS.esriSystem.UID CLSID
+        {
+            get
+            {
+                UID uid = new UIDClass();
+                // Must equal the ProgId attribute on this class.
+                uid.Value = "ArcHydroGW.GPFactory.AHFunctionFactory";
+                return uid;
+            }
+        }
+
+        /// <summary>
+        /// Creates a new tool instance for the given name, with a fresh object on every call. An
+        /// unrecognised name returns null.
+        /// </summary>
+        public ESRI.ArcGIS.Geoprocessing.IGPFunction GetFunction(string Name)
+        {
+            switch (Name)
+            {
+                case "MakeTimeSeriesStatistics":
+                    IGPFunction gpFunction = new TimeSeriesStatsFunction();
+                    return gpFunction;
+                case "AddToRasterSeries":
+                    IGPFunction gpFunction1 = new AddToRasterSeriesFunction();
+                    return gpFunction1;
+                case "CreateGroundwaterConfig":
+                    IGPFunction gpFunction2 = new ArcHydroGW.ArcHydro.GPtoolkit.Setup.CreateGWConfigFunction();
+                    return gpFunction2;
+                case "OpenGroundwaterConfig":
+                    IGPFunction gpFunction3 = new ArcHydroGW.ArcHydro.GPtoolkit.Setup.OpenGWConfigFunction();
+                    return gpFunction3;
+                case "CreateBoreLines":
+                    IGPFunction gpFunction4 = new CreateBoreLinesFunction();
+                    return gpFunction4;
+                case "ImportGeoVolumeFromXML":
+                    IGPFunction gpFunction5 = new ImportGeoVolumeFromXMLFunction();
+                    return gpFunction5;
+                case "ImportGeoSectionFromXML":
+                    IGPFunction gpFunction6 = new ImportGeoSectionFromXMLFunction();
+                    return gpFunction6;
+                case "AddSPStartAndEnd":
+                    IGPFunction gpFunction7 = new AddSPStartEndFunction();
+                    return gpFunction7;
+                case "CreateModflowNode2D":
+                    IGPFunction gpFunction8 = new CreateModflowNode2DFunction();
+                    return gpFunction8;
+                case "BuildBoundaryRectangle":
+                    IGPFunction gpFunction9 = new BuildBoundaryRectangleFunction();
+                    return gpFunction9;
+                case "AddOutputFile":
+                    IGPFunction gpFunction10 = new AddOutputFileFunction();
+                    return gpFunction10;
+                case "FillOutputArrays":
+                    IGPFunction gpFunction11 = new FillOutputArraysFunction();
+                    return gpFunction11;
+                case "IBOUNDToPolygon":
+                    IGPFunction gpFunction12 = new IBOUNDToPolygonFunction();
+                    return gpFunction12;
+                case "ImportMODFLOWTables":
+                    IGPFunction gpFunction13 = new ImportModflowTablesFunction();
+                    return gpFunction13;
+                case "ImportMODFLOWModel":
+                    IGPFunction gpFunction14 = new ImportMODFLOWModelFunction();
+                    return gpFunction14;
+                case "DISToBoundary":
+                    IGPFunction gpFunction15 = new DISToBoundaryFunction();
+                    return gpFunction15;
+                case "MakeMODFLOWFeatureLayer":
+                    // This class name lacks the "Function" suffix the others use, but it is still
+                    // the implementation for "MakeMODFLOWFeatureLayer".
+                    IGPFunction gpFunction16 = new MakeModflowFeatureLayer();
+                    return gpFunction16;
+                case "BoundaryToDIS":
+                    IGPFunction gpFunction17 = new BoundaryToDISFunction();
+                    return gpFunction17;
+                case "BoundaryToDISRefinePoints":
+                    IGPFunction gpFunction18 = new BoundaryToDISRefineFunction();
+                    return gpFunction18;
+                case "CreateMODFLOWCell2D":
+                    IGPFunction gpFunction20 = new CreateModflowCell2DFunction();
+                    return gpFunction20;
+                case "CreateMODFLOWCell3D":
+                    IGPFunction gpFunction22 = new CreateModflowCell3DFunction();
+                    return gpFunction22;
+                case "ImportModflowOutput":
+                    IGPFunction gpFunction25 = new ImportModflowOutputFunction();
+                    return gpFunction25;
+                case "CreateCellIndexTable":
+                    IGPFunction gpFunction31 = new CreateCellIndexFunction();
+                    return gpFunction31;
+                case "DeleteMODFLOWTables":
+                    IGPFunction gpFunction32 = new DeleteModflowTablesFunction();
+                    return gpFunction32;
+                case "CreateMODFLOWNode3D":
+                    IGPFunction gpFunction33 = new CreateModflowNode3DFunction();
+                    return gpFunction33;
+                default:
+                    return null;
+            }
+        }
+
+        /// <summary>
+        /// Supplies two environment settings: a default document path and a project name. Any
+        /// exception during setup makes the method return null instead of a list.
+        /// </summary>
+        public ESRI.ArcGIS.Geoprocessing.IEnumGPEnvironment GetFunctionEnvironments()
+        {
+            try
+            {
+                ESRI.ArcGIS.Geoprocessing.IEnumGPEnvironment enumEnv;
+                //create a new array for the enumerated list of geoprocessing environment
+                ESRI.ArcGIS.esriSystem.IArray array = new ESRI.ArcGIS.Geoprocessing.EnumGPEnvironmentClass();
+
+                //create the constraining object of workspace domain with file system workspaces for the input environment
+                ESRI.ArcGIS.Geoprocessing.IGPWorkspaceDomain WS_domain = new ESRI.ArcGIS.Geoprocessing.GPWorkspaceDomainClass();
+                // The workspace domain is restricted to file system workspaces.
+                WS_domain.AddType(ESRI.ArcGIS.Geodatabase.esriWorkspaceType.esriFileSystemWorkspace);
+
+                // Copy the GW Configuration to the new GW configuration
+                ESRI.ArcGIS.Geoprocessing.IGPFileDomain FileDomain;            
+                //Create a concrete implementation of the GP environment interface to create a GP environment 
+                ESRI.ArcGIS.Geoprocessing.IGPEnvironment ah_environment;
+
+                // GetTempPath returns a path ending in a directory separator, so plain
+                // concatenation with "UntitledGW.ahd" forms a valid file path.
+                string sTemp = System.IO.Path.GetTempPath();
+
+                // Path of the configuration template that seeds the default document.
+                string sGW = ArcHydroGW.GWConfig.GWConfig.GWXMlFile();
+                System.IO.FileInfo pFI = new System.IO.FileInfo(sGW);
+                // When the template is missing, no copy is made, yet the environment below still
+                // points at the temp path. That path exists only if an earlier call copied it.
+                if (pFI.Exists)
+                {
+                    System.IO.FileInfo pFI2 = new System.IO.FileInfo(sTemp + "UntitledGW.ahd");
+                    // The copy is made only when the temp file is absent. An existing
+                    // UntitledGW.ahd, including any edits to it, is left as is rather than
+                    // overwritten on every call. CopyTo without overwrite would throw if the file
+                    // already existed.
+                    if (!pFI2.Exists)
+                    {
+                        pFI.CopyTo(sTemp + "UntitledGW.ahd");
+                    }
+                }
+                //Create a file domain and add possibleTypes    
+                FileDomain = new ESRI.ArcGIS.Geoprocessing.GPFileDomainClass();
+                // The document setting accepts only files with the "ahd" or "xml" extension.
+                FileDomain.AddType("ahd");
+                FileDomain.AddType("xml");
+                 // create a default ArcHydro GW Document
+                ah_environment = new ESRI.ArcGIS.Geoprocessing.GPEnvironmentClass();
+                // Both environments share this category, so they are listed together.
+                ah_environment.Category = "Arc Hydro GW Settings";
+                // The internal environment name, by which the setting is looked up. Renaming it
+                // detaches any code that reads "ahgwdocument".
+                ah_environment.Name = "ahgwdocument";
+                ah_environment.DisplayName = "Arc Hydro GW Document";
+                ah_environment.DataType = (IGPDataType)new ESRI.ArcGIS.DataSourcesFile.DEFileTypeClass();
+                // The default value is the temp copy made above. It is the same path on every
+                // call, so all sessions share one untitled document.
+                ah_environment.Value = ah_environment.DataType.CreateValue(sTemp + "UntitledGW.ahd" ); ;
+                // DisplayOrder places the document setting before the project name (1, then 2).
+                ah_environment.DisplayOrder = 1;
+                ah_environment.Domain = (IGPDomain)FileDomain;
+                array.Add(ah_environment);
+                // A fresh environment object is needed here. Reusing the first one would change
+                // the entry already added to the array.
+                ah_environment = new ESRI.ArcGIS.Geoprocessing.GPEnvironmentClass();
+                ah_environment.Category = "Arc Hydro GW Settings";
+                ah_environment.Name = "ahgwprojectname";
+                ah_environment.DisplayName = "GW Project Name";
+                ah_environment.DataType = (IGPDataType)new ESRI.ArcGIS.Geoprocessing.GPStringTypeClass();
+                // The project name defaults to "Layers". No domain is set, so any string is
+                // accepted.
+                ah_environment.Value = ah_environment.DataType.CreateValue("Layers");
+                ah_environment.DisplayOrder = 2;
+                array.Add(ah_environment);
+
+                // EnumGPEnvironmentClass serves as both the array being filled and the enumeration
+                // that is returned.
+                enumEnv = (ESRI.ArcGIS.Geoprocessing.IEnumGPEnvironment)array;
+                return enumEnv;
+            }
+            catch (Exception ex)
+            {
+                return null;
+            }
+        }
+
+        /// <summary>
+        /// Maps a tool name to its numeric index and returns a newly built name object. An unknown
+        /// name returns null. The index given for each name must match the one
+        /// CreateGPFunctionNames uses for it.
+        /// </summary>
+        public ESRI.ArcGIS.Geodatabase.IGPName GetFunctionName(string Name)
+        {
+            IGPFunctionName gpFunctionName = new GPFunctionNameClass();
+            switch (Name)
+            {
+                case "MakeTimeSeriesStatistics":
+                    return (IGPName)this.CreateGPFunctionNames(0);
+                case "AddToRasterSeries":
+                    return (IGPName)this.CreateGPFunctionNames(1);
+                case "CreateGroundwaterConfig":
+                    return (IGPName)this.CreateGPFunctionNames(2);
+                case "OpenGroundwaterConfig":
+                    return (IGPName)this.CreateGPFunctionNames(3);
+                case "CreateBoreLines":
+                    return (IGPName)this.CreateGPFunctionNames(4);
+                case "ImportGeoVolumeFromXML":
+                    return (IGPName)this.CreateGPFunctionNames(5);
+                case "ImportGeoSectionFromXML":
+                    return (IGPName)this.CreateGPFunctionNames(6);
+                case "AddSPStartAndEnd":
+                    return (IGPName)this.CreateGPFunctionNames(7);
+                case "CreateModflowNode2D":
+                    return (IGPName)this.CreateGPFunctionNames(8);
+                case "BuildBoundaryRectangle":
+                    return (IGPName)this.CreateGPFunctionNames(9);
+                case "AddOutputFile":
+                    return (IGPName)this.CreateGPFunctionNames(10);
+                case "FillOutputArrays":
+                    return (IGPName)this.CreateGPFunctionNames(11);
+                case "IBOUNDToPolygon":
+                    return (IGPName)this.CreateGPFunctionNames(12);
+                case "ImportMODFLOWTables":
+                    return (IGPName)this.CreateGPFunctionNames(13);
+                case "ImportMODFLOWModel":
+                    return (IGPName)this.CreateGPFunctionNames(14);
+                case "DISToBoundary":
+                    return (IGPName)this.CreateGPFunctionNames(15);
+                case "MakeMODFLOWFeatureLayer":
+                    return (IGPName)this.CreateGPFunctionNames(16);
+                case "BoundaryToDIS":
+                    return (IGPName)this.CreateGPFunctionNames(17);
+                case "BoundaryToDISRefinePoints":
+                    return (IGPName)this.CreateGPFunctionNames(18);
+                case "CreateMODFLOWCell2D":
+                    return (IGPName)this.CreateGPFunctionNames(20);
+                case "CreateMODFLOWCell3D":
+                    return (IGPName)this.CreateGPFunctionNames(22);
+                case "ImportModflowOutput":
+                    return (IGPName)this.CreateGPFunctionNames(25);
+                case "CreateCellIndexTable":
+                    return (IGPName)this.CreateGPFunctionNames(31);
+                case "DeleteMODFLOWTables":
+                    return (IGPName)this.CreateGPFunctionNames(32);
+                case "CreateMODFLOWNode3D":
+                    return (IGPName)this.CreateGPFunctionNames(33);
+                default:
+                    return null;
+            }
+        }
+
+        /// <summary>
+        /// Lists every tool the factory exposes. An index left out here hides that tool from the
+        /// listing, even though GetFunction can still create it.
+        /// </summary>
+        public ESRI.ArcGIS.Geodatabase.IEnumGPName GetFunctionNames()
+        {
+            IArray array = new EnumGPNameClass();
+            array.Add((object)this.CreateGPFunctionNames(0));
+            array.Add((object)this.CreateGPFunctionNames(1));
+            array.Add((object)this.CreateGPFunctionNames(2));
+            array.Add((object)this.CreateGPFunctionNames(3));
+            array.Add((object)this.CreateGPFunctionNames(4));
+            array.Add((object)this.CreateGPFunctionNames(5));
+            array.Add((object)this.CreateGPFunctionNames(6));
+            array.Add((object)this.CreateGPFunctionNames(7));
+            array.Add((object)this.CreateGPFunctionNames(8));
+            array.Add((object)this.CreateGPFunctionNames(9));
+            array.Add((object)this.CreateGPFunctionNames(10));
+            array.Add((object)this.CreateGPFunctionNames(11));
+            array.Add((object)this.CreateGPFunctionNames(12));
+            array.Add((object)this.CreateGPFunctionNames(13));
+            array.Add((object)this.CreateGPFunctionNames(14));
+            array.Add((object)this.CreateGPFunctionNames(15));
+            array.Add((object)this.CreateGPFunctionNames(16));
+            array.Add((object)this.CreateGPFunctionNames(17));
+            array.Add((object)this.CreateGPFunctionNames(18));
+            // The index list skips the numbers that CreateGPFunctionNames has no case for. Adding
+            // an index without a case would add an empty name object to the list.
+            array.Add((object)this.CreateGPFunctionNames(20));
+            array.Add((object)this.CreateGPFunctionNames(22));
+            array.Add((object)this.CreateGPFunctionNames(25));
+            array.Add((object)this.CreateGPFunctionNames(31));
+            array.Add((object)this.CreateGPFunctionNames(32));
+            array.Add((object)this.CreateGPFunctionNames(33));
+            return (IEnumGPName)array;
+        }
+
+        /// <summary>
+        /// Display name of the factory as a whole.
+        /// </summary>
+        public string Name
+        {
+            get
+            {
+                return "Arc Hydro Groundwater Tools";
+            }
+        }
+        #endregion
+    }
+}
