@@ -1,0 +1,141 @@
+// Stand-in for the desktop host program: it loads the project's assemblies, registers their
+// classes as the real registration would, and calls the classes the real host would call.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Reflection;
+using System.Runtime.InteropServices;
+using ESRI.ArcGIS.ADF;
+using ESRI.ArcGIS.ADF.CATIDs;
+using ESRI.ArcGIS.ArcMapUI;
+using ESRI.ArcGIS.Framework;
+using ESRI.ArcGIS.SystemUI;
+
+namespace ArcMapHost
+{
+    public partial class Host
+    {
+        /// <summary>The project's assemblies, loaded from the host's own folder.</summary>
+        public static readonly string[] Parts = { "ApUtilsNet9", "ApUniqueIDMgrExt" };
+
+        static bool s_registered;
+        public readonly MxApplicationClass Application = new MxApplicationClass();
+
+        public Host()
+        {
+            lock (typeof(Host))
+            {
+                if (!s_registered) { Register(); s_registered = true; }
+            }
+        }
+
+        /// <summary>Loads each part, adds its classes to the class registry and calls each
+        /// class's COM registration function with its CLSID key.</summary>
+        static void Register()
+        {
+            foreach (string part in Parts)
+            {
+                Assembly asm = Assembly.Load(part);
+                Type[] types;
+                try { types = asm.GetTypes(); }
+                catch (ReflectionTypeLoadException e) { types = e.Types.Where(t => t != null).ToArray(); }
+                foreach (Type t in types.Where(t => t.IsClass && !t.IsAbstract))
+                    ComClasses.Add(t);
+                foreach (Type t in types)
+                {
+                    foreach (MethodInfo m in t.GetMethods(BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic))
+                    {
+                        if (!m.IsDefined(typeof(ComRegisterFunctionAttribute), false)) continue;
+                        string key = string.Format("HKEY_CLASSES_ROOT\\CLSID\\{{{0}}}", t.GUID.ToString().ToUpperInvariant());
+                        object arg = m.GetParameters()[0].ParameterType == typeof(Type) ? (object)t : key;
+                        m.Invoke(null, new[] { arg });
+                    }
+                }
+            }
+        }
+
+        class ItemDef : IItemDef
+        {
+            public string ID { get; set; }
+            public bool Group { get; set; }
+            public int SubType { get; set; }
+        }
+
+        /// <summary>Lists the registered toolbars and menus of a command bar category, each item
+        /// resolved to its class or shown missing.</summary>
+        public List<string> Bars(string category = "MxCommandBars")
+        {
+            var lines = new List<string>();
+            foreach (Guid id in ComponentCategories.Members(category))
+            {
+                Type t = ComClasses.Resolve(id);
+                object bar = Activator.CreateInstance(t);
+                if (bar is IToolBarDef tb)
+                {
+                    lines.Add(string.Format("toolbar \"{0}\" ({1})", tb.Caption, t.FullName));
+                    ListItems(lines, 1, tb.ItemCount, tb.GetItemInfo);
+                }
+                else if (bar is IMenuDef menu)
+                {
+                    lines.Add(string.Format("menu \"{0}\" ({1})", menu.Caption, t.FullName));
+                    ListItems(lines, 1, menu.ItemCount, menu.GetItemInfo);
+                }
+            }
+            return lines;
+        }
+
+        void ListItems(List<string> lines, int depth, int count, Action<int, IItemDef> getItem)
+        {
+            string indent = new string(' ', 2 * depth);
+            for (int pos = 0; pos < count; pos++)
+            {
+                var def = new ItemDef();
+                getItem(pos, def);
+                string sep = def.Group ? "| " : "";
+                Type t = ComClasses.Resolve(def.ID);
+                if (t == null)
+                {
+                    lines.Add(string.Format("{0}{1}{2}: MISSING", indent, sep, def.ID));
+                    continue;
+                }
+                object item = Activator.CreateInstance(t);
+                if (item is IMenuDef menu)
+                {
+                    lines.Add(string.Format("{0}{1}menu \"{2}\" ({3})", indent, sep, menu.Caption, t.FullName));
+                    ListItems(lines, depth + 1, menu.ItemCount, menu.GetItemInfo);
+                }
+                else
+                {
+                    string caption = item is ICommand cmd ? cmd.Caption : "";
+                    string kind = item is ITool ? "tool" : item is IToolControl ? "control" : "command";
+                    lines.Add(string.Format("{0}{1}{2} \"{3}\" ({4})", indent, sep, kind, caption, t.FullName));
+                }
+            }
+        }
+
+        /// <summary>Creates the command of a ProgID through the host's command bars (OnCreate with
+        /// the application) and clicks it; a tool then gets a mouse click at the given map
+        /// coordinates.</summary>
+        public ICommand Run(string progId, double[] click = null)
+        {
+            ICommandItem item = Application.Document.CommandBars.Find(progId);
+            if (item == null) throw new ArgumentException("no command for ProgID " + progId);
+            ICommand cmd = ((CommandItemClass)item).Command;
+            item.Execute();
+            if (cmd is ITool tool && click != null)
+            {
+                Application.CurrentTool = item;
+                int x = (int)Math.Round(click[0]), y = (int)Math.Round(click[1]);
+                tool.OnMouseDown(1, 0, x, y);
+                tool.OnMouseUp(1, 0, x, y);
+            }
+            return cmd;
+        }
+
+        /// <summary>The classes registered in a component category.</summary>
+        public static List<Type> Registered(string category)
+        {
+            return ComponentCategories.Members(category).Select(ComClasses.Resolve).ToList();
+        }
+    }
+}

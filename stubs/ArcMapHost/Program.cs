@@ -1,0 +1,51 @@
+// The start of the project: the stand-in desktop host program's command line.
+using System;
+using System.Linq;
+
+namespace ArcMapHost
+{
+    static class Program
+    {
+        const string Usage =
+@"usage: ArcMapHost.exe <verb> [arguments]
+  bars                     list the registered toolbars and menus, every item resolved
+  run <ProgID> [x y]       create a command (OnCreate with the application) and click it;
+                           a tool then gets a mouse click at map coordinates x y
+  categories <category>    list the classes registered in a component category";
+
+        [STAThread]
+        static int Main(string[] args)
+        {
+            if (args.Length == 0) { Console.WriteLine(Usage); return 2; }
+            try
+            {
+                var host = new Host();
+                switch (args[0])
+                {
+                    case "bars":
+                        foreach (string line in host.Bars("MxCommandBars")) Console.WriteLine(line);
+                        return 0;
+                    case "run":
+                        double[] click = args.Length >= 4 ? new[] { double.Parse(args[2]), double.Parse(args[3]) } : null;
+                        var cmd = host.Run(args[1], click);
+                        Console.WriteLine("ran {0} \"{1}\"", args[1], cmd.Caption);
+                        return 0;
+                    case "categories":
+                        foreach (Type t in Host.Registered(args[1])) Console.WriteLine(t == null ? "(unresolved)" : t.FullName);
+                        return 0;
+                    default:
+                        Console.WriteLine(Usage);
+                        return 2;
+                }
+            }
+            catch (Exception e)
+            {
+                Console.Error.WriteLine(e);
+                return 1;
+            }
+            finally
+            {
+            }
+        }
+    }
+}
