@@ -7,11 +7,13 @@ using ESRI.ArcGIS.esriSystem;
 using ESRI.ArcGIS.DataSourcesFile;
 using ArcHydroGW.GPFactory;
 using ArcHydroGW.ArcHydro.GPtoolkit;
+#if MODFLOW_GPTOOLKIT
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Features;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Views;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Import;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.StressPeriods;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables;
+#endif
 using ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D;
 using ArcHydroGW.SubsurfaceAnalyst.GPtoolkit;
 
@@ -100,7 +102,7 @@ namespace ArcHydroGW.GPFactory
 
         /// <summary>
         /// Builds the name object for one tool from its numeric index. The indices are not
-        /// contiguous (0–18, 20, 22, 25, 31–33), and only these values set any properties. Any
+        /// contiguous (0–18, 20, 22, 25, 31–35), and only these values set any properties. Any
         /// other index returns a GPFunctionNameClass with no name, category or factory set.
         /// </summary>
         private IGPFunctionName CreateGPFunctionNames(long index)
@@ -323,6 +325,22 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "CreateMODFLOWNode3D";
                     gpName.Factory = this;
                     break;
+                case 34: // RastersToGeoVolumes
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_SubsurfaceCategory;
+                    gpName.Description = "Rasters to GeoVolumes";
+                    gpName.DisplayName = "Rasters to GeoVolumes";
+                    gpName.Name = "RastersToGeoVolumes";
+                    gpName.Factory = this;
+                    break;
+                case 35: // DummyCommand
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_GaCategory;
+                    gpName.Description = "Dummy Command";
+                    gpName.DisplayName = "Dummy Command";
+                    gpName.Name = "DummyCommand";
+                    gpName.Factory = this;
+                    break;
                 default:
                     break;
             }
@@ -386,6 +404,7 @@ namespace ArcHydroGW.GPFactory
                 case "ImportGeoSectionFromXML":
                     IGPFunction gpFunction6 = new ImportGeoSectionFromXMLFunction();
                     return gpFunction6;
+#if MODFLOW_GPTOOLKIT
                 case "AddSPStartAndEnd":
                     IGPFunction gpFunction7 = new AddSPStartEndFunction();
                     return gpFunction7;
@@ -442,6 +461,13 @@ namespace ArcHydroGW.GPFactory
                 case "CreateMODFLOWNode3D":
                     IGPFunction gpFunction33 = new CreateModflowNode3DFunction();
                     return gpFunction33;
+#endif
+                case "RastersToGeoVolumes":
+                    IGPFunction gpFunction34 = new RastersToGeoVolumes();
+                    return gpFunction34;
+                case "DummyCommand":
+                    IGPFunction gpFunction35 = new DummyCommand();
+                    return gpFunction35;
                 default:
                     return null;
             }
@@ -474,7 +500,7 @@ namespace ArcHydroGW.GPFactory
                 string sTemp = System.IO.Path.GetTempPath();
 
                 // Path of the configuration template that seeds the default document.
-                string sGW = ArcHydroGW.GWConfig.GWConfig.GWXMlFile();
+                string sGW = GWConfig.GWConfig.GWXMlFile();
                 System.IO.FileInfo pFI = new System.IO.FileInfo(sGW);
                 // When the template is missing, no copy is made, yet the environment below still
                 // points at the temp path. That path exists only if an earlier call copied it.
@@ -595,6 +621,10 @@ namespace ArcHydroGW.GPFactory
                     return (IGPName)this.CreateGPFunctionNames(32);
                 case "CreateMODFLOWNode3D":
                     return (IGPName)this.CreateGPFunctionNames(33);
+                case "RastersToGeoVolumes":
+                    return (IGPName)this.CreateGPFunctionNames(34);
+                case "DummyCommand":
+                    return (IGPName)this.CreateGPFunctionNames(35);
                 default:
                     return null;
             }
@@ -634,6 +664,8 @@ namespace ArcHydroGW.GPFactory
             array.Add((object)this.CreateGPFunctionNames(31));
             array.Add((object)this.CreateGPFunctionNames(32));
             array.Add((object)this.CreateGPFunctionNames(33));
+            array.Add((object)this.CreateGPFunctionNames(34));
+            array.Add((object)this.CreateGPFunctionNames(35));
             return (IEnumGPName)array;
         }
 

@@ -669,6 +669,102 @@ namespace ArcHydroGW.Utilities
         }
 
         /// <summary>
+        /// As GetParamTable, also handing back the unpacked value of the parameter.
+        /// </summary>
+        public static ITable GetParamTableAndGPValue(IArray a_paramvalues, int a_idx, out IGPValue a_value)
+        {
+            IGPParameter gpParam = (IGPParameter)a_paramvalues.get_Element(a_idx);
+            a_value = m_GPUtilities.UnpackGPValue(gpParam);
+
+            IDataset pDataset = m_GPUtilities.OpenDataset(a_value);
+            ITable pTable = (ITable)pDataset;
+            if (pTable == null)
+            {
+                throw new Exception("Could not open the table.");
+            }
+
+            return pTable;
+        }
+
+        /// <summary>
+        /// As GetParamFeatureClass, also handing back the unpacked value of the parameter.
+        /// </summary>
+        public static IFeatureClass GetParamFeatureClassAndGPValue(IArray a_paramvalues, int a_idx, out IGPValue a_value)
+        {
+            IGPParameter gpParam = (IGPParameter)a_paramvalues.get_Element(a_idx);
+            a_value = m_GPUtilities.UnpackGPValue(gpParam);
+
+            IFeatureClass pFC;
+            IQueryFilter pFilter;
+            m_GPUtilities.DecodeFeatureLayer(a_value, out pFC, out pFilter);
+            if (pFC == null)
+            {
+                throw new Exception("Could not open dataset.");
+            }
+
+            return pFC;
+        }
+
+        /// <summary>
+        /// Opens the TIN of a TIN layer parameter and hands back the unpacked value.
+        /// </summary>
+        public static ITin GetParamTinAndGPValue(IArray a_paramvalues, int a_idx, out IGPValue a_value)
+        {
+            IGPParameter gpParam = (IGPParameter)a_paramvalues.get_Element(a_idx);
+            a_value = m_GPUtilities.UnpackGPValue(gpParam);
+
+            ITin pTin = m_GPUtilities.OpenDataset(a_value) as ITin;
+            if (pTin == null)
+            {
+                throw new Exception("Could not open the TIN.");
+            }
+
+            return pTin;
+        }
+
+        /// <summary>
+        /// Convert.ToInt32 of the parameter's text; text that is no integer throws FormatException.
+        /// </summary>
+        public static int GetParamInt(IArray a_paramvalues, int a_idx)
+        {
+            return Convert.ToInt32(GetParamString(a_paramvalues, a_idx));
+        }
+
+        /// <summary>
+        /// Convert.ToDouble of the parameter's text; text that is no number throws FormatException.
+        /// </summary>
+        public static double GetParamDouble(IArray a_paramvalues, int a_idx)
+        {
+            return Convert.ToDouble(GetParamString(a_paramvalues, a_idx));
+        }
+
+        /// <summary>
+        /// True when both spatial references are missing, or both are given and equal.
+        /// </summary>
+        public static bool CompareSpatialRefs(ISpatialReference a_first, ISpatialReference a_second)
+        {
+            if (a_first == null || a_second == null)
+            {
+                return a_first == a_second;
+            }
+            IClone pClone = a_first as IClone;
+            if (pClone == null)
+            {
+                return a_first == a_second;
+            }
+            return pClone.IsEqual((IClone)a_second);
+        }
+
+        /// <summary>
+        /// Whether the 3D Analyst extension is checked out for this session.
+        /// </summary>
+        public static bool Is3DAnalystCheckedOut()
+        {
+            IAoInitialize pAoInit = new AoInitializeClass();
+            return pAoInit.IsExtensionCheckedOut(esriLicenseExtensionCode.esriLicenseExtensionCode3DAnalyst);
+        }
+
+        /// <summary>
         /// The field name is read straight from the parameter's value, while the table value is
         /// unpacked. a_tableIdx must point to the parameter that holds the fields. Throws if the
         /// field is not found.
@@ -1128,7 +1224,7 @@ namespace ArcHydroGW.Utilities
                 }
                 // The spatial reference is set before the extent, so the extent goes onto a
                 // dataset that already has its coordinate system.
-                pOutDataset.SpatialReference_2 = outSR;
+                pOutDataset.SpatialReference = outSR;
 
                 pGPEnvironment = pEnvMgr.FindEnvironment("extent");
                 if (pGPEnvironment.Value.IsEmpty())

@@ -1,5 +1,6 @@
 ' Stand-in for the host's ESRI.ArcGIS.esriSystem UID coclass: a class identifier given as a
-' GUID in braces or as a ProgID.
+' GUID in braces or as a ProgID. UIDClass is UID under its coclass name, so a UIDClass may
+' stand wherever a UID is asked for.
 Namespace ESRI.ArcGIS.esriSystem
 
     Public Interface IUID
@@ -9,7 +10,7 @@ Namespace ESRI.ArcGIS.esriSystem
         Function Compare(ByVal otherID As IUID) As Boolean
     End Interface
 
-    Public Class UIDClass
+    Public Class UID
         Implements IUID
 
         Public Property Value As Object Implements IUID.Value
@@ -29,8 +30,8 @@ Namespace ESRI.ArcGIS.esriSystem
         End Function
     End Class
 
-    Public Class UID
-        Inherits UIDClass
+    Public Class UIDClass
+        Inherits UID
     End Class
 
 End Namespace

@@ -53,7 +53,7 @@ namespace ArcHydroGW.ArcHydro.FlowDirection
             // The finalizer releases the application's runtime callable wrapper, which ends this
             // instance's use of that COM reference.
             if (m_application != null)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_application);
+                Marshal.ReleaseComObject(m_application);
         }
 
         /// <summary>
@@ -137,7 +137,7 @@ namespace ArcHydroGW.ArcHydro.FlowDirection
 				return;
 			}
             pActiveView.Refresh();
-			System.Runtime.InteropServices.Marshal.ReleaseComObject(md);
+			Marshal.ReleaseComObject(md);
         }
         
         /// <summary>
@@ -245,7 +245,7 @@ namespace ArcHydroGW.ArcHydro.FlowDirection
                 Math.Pow(pEndPoint.X - pStartPoint.X, 2) + 
                 Math.Pow(pEndPoint.Y - pStartPoint.Y, 2));
 
-			System.Runtime.InteropServices.Marshal.ReleaseComObject(md);
+			Marshal.ReleaseComObject(md);
 
             return dAveCellSize;
         }
@@ -534,7 +534,7 @@ namespace ArcHydroGW.ArcHydro.FlowDirection
             if (pMapSpatialRef != null)
                 pPt.Project(pMapSpatialRef);
 
-			System.Runtime.InteropServices.Marshal.ReleaseComObject(md);
+			Marshal.ReleaseComObject(md);
             return pPt;
         }
 
@@ -580,7 +580,7 @@ namespace ArcHydroGW.ArcHydro.FlowDirection
             pGrap.AddElement(pEle, 0);
 
             a_pLocation = ptOut;
-			System.Runtime.InteropServices.Marshal.ReleaseComObject(md);
+			Marshal.ReleaseComObject(md);
 
         }
 
@@ -615,7 +615,7 @@ namespace ArcHydroGW.ArcHydro.FlowDirection
             IGraphicsContainer pGrap = m_glay as IGraphicsContainer;
             pGrap.AddElement(pElement, 0);
 
-			System.Runtime.InteropServices.Marshal.ReleaseComObject(md);
+			Marshal.ReleaseComObject(md);
         }
 
         /// <summary>
@@ -635,7 +635,7 @@ namespace ArcHydroGW.ArcHydro.FlowDirection
 				return;
 			}
 			m_rlay = pLayer as IRasterLayer;
-			System.Runtime.InteropServices.Marshal.ReleaseComObject(md);
+			Marshal.ReleaseComObject(md);
         }
 
         /// <summary>
@@ -681,7 +681,7 @@ namespace ArcHydroGW.ArcHydro.FlowDirection
             // relative to the scale at which they were drawn.
             pGraphScale.ReferenceScale = pMap.MapScale;
 
-			System.Runtime.InteropServices.Marshal.ReleaseComObject(md);
+			Marshal.ReleaseComObject(md);
         }
     }
 }

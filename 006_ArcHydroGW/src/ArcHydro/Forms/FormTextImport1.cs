@@ -98,7 +98,7 @@ namespace ArcHydroGW.ArcHydro.Forms
         {
             if ( m_application != null )
             {
-                System.Runtime.InteropServices.Marshal.ReleaseComObject( m_application );
+                Marshal.ReleaseComObject( m_application );
             }
             if ( m_fp != null )
             {
@@ -1305,6 +1305,61 @@ namespace ArcHydroGW.ArcHydro.Forms
         }
         return bfound;
      }
+    /// <summary>
+    /// Lays the delimited preview rows out in aligned columns: each row's fields, read with the
+    /// current options, are padded to the widest field of their column plus one space, and
+    /// m_delimcols gets the character offset of the space that separates each pair of columns.
+    /// Fixed-width text is left as read.
+    /// </summary>
+    private void FormatPreviewDelimText()
+    {
+        m_delimcols = new ArrayList();
+        if (m_textopts.delimtype != (int)DelimitType.DELIMIT)
+            return;
+
+        ArrayList rows = new ArrayList();
+        ArrayList widths = new ArrayList();
+        for (int i = 0; i < m_textlines.Length; i++)
+        {
+            ArrayList fields = new ArrayList();
+            string curstring = m_textlines[i] == null ? "" : m_textlines[i];
+            string returnstr = "";
+            for (int col = 0; m_textopts.ReadColumn("", ref curstring, ref returnstr, col); col++)
+            {
+                if (m_textopts.qualifier != 0)
+                    m_textopts.RemoveTextQualifier(ref returnstr, m_textopts.qualifier);
+                fields.Add(returnstr);
+                if (widths.Count <= col)
+                    widths.Add(0);
+                widths[col] = System.Math.Max((int)widths[col], returnstr.Length);
+            }
+            rows.Add(fields);
+        }
+
+        for (int i = 0; i < rows.Count; i++)
+        {
+            ArrayList fields = (ArrayList)rows[i];
+            if (fields.Count == 0)
+                continue;
+            string line = "";
+            for (int col = 0; col < fields.Count; col++)
+                line += ((string)fields[col]).PadRight((int)widths[col] + 1);
+            m_textlines[i] = line.TrimEnd();
+        }
+
+        int offset = 0;
+        for (int col = 0; col < widths.Count - 1; col++)
+        {
+            offset += (int)widths[col];
+            m_delimcols.Add(offset);
+            offset++;
+        }
+        // The painters draw one break per column counted in the file, which may hold more
+        // columns than these preview rows.
+        int needed = m_textopts.NumberOfImportColumns(ref m_fp) - 1;
+        while (m_delimcols.Count < needed)
+            m_delimcols.Add(offset);
+    }
     /// <summary>
     /// Every repaint rereads the visible lines and rederives the columns, so option handlers only
     /// need to invalidate.

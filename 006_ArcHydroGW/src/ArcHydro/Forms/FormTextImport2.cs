@@ -17,7 +17,6 @@ using ESRI.ArcGIS.esriSystem;
 
 using ArcHydroGW;
 using ArcHydroGW.ArcHydro.Import;
-using ArcHydroGW.ArcHydro.Import.XmlImport;
 using ArcHydroGW.Controls;
 using ArcHydroGW.DataClasses;
 

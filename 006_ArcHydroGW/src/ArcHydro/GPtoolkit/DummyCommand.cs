@@ -29,14 +29,12 @@ namespace ArcHydroGW.ArcHydro.GPtoolkit
         #region  Protection Routine
 
         /// <summary>
-        /// Both checks live in a native worker library that must be found at load time; a missing
-        /// DLL surfaces as an exception inside Execute's try block.
+        /// Both checks live in the worker library; a failure there
+        /// surfaces as an exception inside Execute's try block.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", CharSet = CharSet.Ansi)]
-        private static extern bool fnCopyProtectionCheck(int nEnumValue);
+        private static bool fnCopyProtectionCheck(int nEnumValue) => AHGW_Worker.Worker.fnCopyProtectionCheck(nEnumValue);
         
-        [DllImport("AHGW_Worker.dll")]
-        private static extern int CheckLicense();
+        private static int CheckLicense() => AHGW_Worker.Worker.CheckLicense();
         #endregion  Protection Routine
 
         /// <summary>

@@ -88,6 +88,105 @@ namespace ArcHydroGW.ArcHydro.GPtoolkit
             get { return m_ToolName; }
         }
 
+        /// <summary>
+        /// Summarises the time series of each feature: the time series rows of the chosen type (and
+        /// date range) are joined to their features, the chosen statistics of the values field are
+        /// computed per feature, and the features are copied to the output with one field per
+        /// statistic. Parameter indexes follow the order of ParameterInfo.
+        /// </summary>
+        public void Execute(IArray paramvalues, ITrackCancel trackcancel, IGPEnvironmentManager envMgr, IGPMessages message)
+        {
+            if (m_Parameters == null)
+                m_Parameters = ParameterInfo;
+            IGPMessages gpmsg = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, false, true, envMgr);
+            if (((IGPMessage)gpmsg).IsError())
+            {
+                message.AddError(2, "Invalid parameters.");
+                return;
+            }
+
+            try
+            {
+                IFeatureClass pFeatureClass = GPUtils.GetParamFeatureClass(paramvalues, 0);
+                IDataset pFeatureDS = (IDataset)pFeatureClass;
+                IField pUniqueIDField = GPUtils.GetParamField(paramvalues, 1, 0);
+                ITable pTimeSeriesTable = GPUtils.GetParamTable(paramvalues, 2);
+                IDataset pTimeSeriesDS = (IDataset)pTimeSeriesTable;
+                IField pRelatedIDField = GPUtils.GetParamField(paramvalues, 3, 2);
+                IField pDateField = GPUtils.GetParamField(paramvalues, 4, 2);
+                IField pValueField = GPUtils.GetParamField(paramvalues, 5, 2);
+                IField pTypeField = GPUtils.GetParamField(paramvalues, 6, 2);
+                int tsType = GPUtils.GetParamInt(paramvalues, 7);
+                string szOutFeatures = GPUtils.GetParamString(paramvalues, 8);
+                string[] stats = GetStatisticsArray(GPUtils.GetParamString(paramvalues, 9));
+                string szStartDate = GPUtils.GetParamString(paramvalues, 10);
+                string szEndDate = GPUtils.GetParamString(paramvalues, 11);
+
+                string szFeatures = GPUtils.GetPathFromFeatures(pFeatureClass);
+                string szTimeSeries = GPUtils.GetPathOfTable(pTimeSeriesTable);
+                string szWorkspace = pTimeSeriesDS.Workspace.PathName;
+
+                // Join the time series rows of the type and date range to their features.
+                string query = GetQueryDefWhereClause(pFeatureDS, pUniqueIDField, pTimeSeriesDS, pRelatedIDField);
+                query += " AND " + GetTimeSeriesWhereClause(pTimeSeriesDS, pTypeField, tsType, pDateField, szStartDate, szEndDate);
+                string szQueryTable = pTimeSeriesDS.Name + "_QueryTable";
+                IGeoProcessor gp = new GeoProcessorClass();
+                IVariantArray args = new VarArrayClass();
+                args.Add(szFeatures + ";" + szTimeSeries);
+                args.Add(szQueryTable);
+                args.Add("NO_KEY_FIELD");
+                args.Add("");
+                args.Add(query);
+                gp.Execute("MakeQueryTable_management", args, null);
+                message.AddMessage("Joined the time series to the features: " + query);
+
+                // One row of statistics per feature.
+                ESRI.ArcGIS.Geoprocessor.Geoprocessor gpTools = new ESRI.ArcGIS.Geoprocessor.Geoprocessor();
+                string szStatsTable = szWorkspace + "\\" + GPUtils.GetUniqueFeaturesName(gpTools, szWorkspace + "\\" + pFeatureDS.Name, "TSStats").Substring(szWorkspace.Length + 1);
+                string szCaseField = pFeatureDS.Name + "." + pUniqueIDField.Name;
+                args = new VarArrayClass();
+                args.Add(szQueryTable);
+                args.Add(szStatsTable);
+                args.Add(GetStatisticsFields(pTimeSeriesDS.Name + "." + pValueField.Name, stats));
+                args.Add(szCaseField);
+                gp.Execute("Statistics_analysis", args, null);
+
+                // The output features carry the statistics fields of their own identifier.
+                args = new VarArrayClass();
+                args.Add(szFeatures);
+                args.Add(szOutFeatures);
+                gp.Execute("CopyFeatures_management", args, null);
+
+                ITable pStatsTable = ((IFeatureWorkspace)pTimeSeriesDS.Workspace).OpenTable(szStatsTable.Substring(szWorkspace.Length + 1));
+                string szStatsCaseField = "";
+                string szStatsFields = "";
+                for (int i = 0; i < pStatsTable.Fields.FieldCount; i++)
+                {
+                    string szName = pStatsTable.Fields.get_Field(i).Name;
+                    if (StripTableFromFieldName(szName) == pUniqueIDField.Name || szName == szCaseField)
+                        szStatsCaseField = szName;
+                    else if (FieldNameContainsStatisticAndValueField(szName, stats, pValueField.Name))
+                        szStatsFields += (szStatsFields.Length > 0 ? ";" : "") + szName;
+                }
+                args = new VarArrayClass();
+                args.Add(szOutFeatures);
+                args.Add(pUniqueIDField.Name);
+                args.Add(szStatsTable);
+                args.Add(szStatsCaseField);
+                args.Add(szStatsFields);
+                gp.Execute("JoinField_management", args, null);
+
+                args = new VarArrayClass();
+                args.Add(szStatsTable);
+                gp.Execute("Delete_management", args, null);
+                message.AddMessage("Statistics " + szStatsFields + " written to " + szOutFeatures);
+            }
+            catch (Exception ex)
+            {
+                message.AddError(2, ex.Message);
+            }
+        }
+
         public ESRI.ArcGIS.esriSystem.IArray ParameterInfo
         {
             get

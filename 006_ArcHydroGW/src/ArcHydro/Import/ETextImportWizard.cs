@@ -57,7 +57,7 @@ namespace ArcHydroGW.ArcHydro.Import
         ~ETextImportWizard()
         {
             if (m_application != null)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_application);
+                Marshal.ReleaseComObject(m_application);
         }
 
         /// <summary>

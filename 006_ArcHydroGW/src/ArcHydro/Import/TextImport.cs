@@ -55,7 +55,7 @@ namespace ArcHydroGW.ArcHydro.Import
         ~TextImportCommand()
         {
             if (m_application != null)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_application);
+                Marshal.ReleaseComObject(m_application);
         }
         #endregion
 
@@ -483,13 +483,13 @@ namespace ArcHydroGW.ArcHydro.Import
             {
                 IMxDocument mxdoc = (IMxDocument)m_application.Document;
                 mxdoc.ActiveView.Refresh();
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(mxdoc);
+                Marshal.ReleaseComObject(mxdoc);
             }
             else if (m_application is ISxApplication)
             {
                 ISxDocument sxdoc = (ISxDocument)m_application.Document;
                 sxdoc.Scene.SceneGraph.RefreshViewers();
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(sxdoc);
+                Marshal.ReleaseComObject(sxdoc);
             }
         }
 
@@ -653,7 +653,7 @@ namespace ArcHydroGW.ArcHydro.Import
                         if (pSTC.StandaloneTableCount > 0)
                             this.m_enabled = true;
 
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc);
+                        Marshal.ReleaseComObject(pMxDoc);
                     }
                     else if (m_application is ISxApplication)
                     {
@@ -668,7 +668,7 @@ namespace ArcHydroGW.ArcHydro.Import
                         if (pSTC.StandaloneTableCount > 0)
                             this.m_enabled = true;
 
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pSxDoc);
+                        Marshal.ReleaseComObject(pSxDoc);
                     }
                 }
                 return this.m_enabled;
@@ -853,7 +853,7 @@ namespace ArcHydroGW.ArcHydro.Import
                 if (pLayer != null)
                     pFeatLayer = (IFeatureLayer)pLayer;
 
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc);
+                Marshal.ReleaseComObject(pMxDoc);
             }
             else
             {
@@ -887,13 +887,13 @@ namespace ArcHydroGW.ArcHydro.Import
             {
                 LayersAndTables layerTables = new LayersAndTables();
                 theDataset = layerTables.GetTableFromName(a_name, (pMxDoc));
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc);
+                Marshal.ReleaseComObject(pMxDoc);
             }
             else
             {
                 LayersAndTables layerTables = new LayersAndTables();
                 theDataset = layerTables.GetTableFromName(a_name, (pSxDoc));
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pSxDoc);
+                Marshal.ReleaseComObject(pSxDoc);
             }
             return theDataset;
         }
@@ -948,7 +948,7 @@ namespace ArcHydroGW.ArcHydro.Import
                         input.Add(datasetrec);
                     }
                 }
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc);
+                Marshal.ReleaseComObject(pMxDoc);
             }
             else if ((m_application is ISxApplication))
             {
@@ -985,7 +985,7 @@ namespace ArcHydroGW.ArcHydro.Import
                         input.Add(datasetrec);
                     }
                 }
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pSxDoc);
+                Marshal.ReleaseComObject(pSxDoc);
             }
             else
                 return false;

@@ -2,8 +2,6 @@ using System;
 using System.Windows.Forms;
 using System.Runtime.InteropServices;
 using System.Configuration.Install;
-using CppCode;
-using DevAge.Drawing;
 using ArcHydroGW.Controls;
 using SourceGrid;
 using SourceGrid.Cells;
@@ -29,19 +27,10 @@ using ESRI.ArcGIS.Geoprocessor;
 using ESRI.ArcGIS.DataManagementTools;
 using ESRI.ArcGIS.GeoprocessingUI;
 
-using ESRI.APWR.GeoDatabase ;
 using ESRI.APWR.ArcHydroGPTools;
-using ESRI.APWR.CatchmentDelineation;
 
 using ArcHydroGW.ArcHydro;
 using ArcHydroGW.ArcHydro.Forms;
-using ArcHydroGW.ArcHydro.Topology;
-using ArcHydroGW.ArcHydro.Dialog;
-using ArcHydroGW.ArcHydro.CatchmentProcessing;
-using ArcHydroGW.ArcHydro.HydroClasses;
-using ArcHydroGW.ArcHydro.Editing.FeatureClasses;
-using ArcHydroGW.ArcHydro.SubTools;
-using ArcHydroGW.ArcHydro.NHDClasses;
 
 namespace ArcHydroGW.ArcHydro.TimeSeries
 {

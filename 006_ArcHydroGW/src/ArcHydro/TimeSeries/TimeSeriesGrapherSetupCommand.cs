@@ -150,7 +150,7 @@ namespace ArcHydroGW.ArcHydro.TimeSeries
                             m_enabled = true;
                         // Only the document reference is released; the map and table collection
                         // obtained through it are not.
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc);
+                        Marshal.ReleaseComObject(pMxDoc);
                     }
                     else if (m_application is ESRI.ArcGIS.ArcScene.ISxApplication)
                     {
@@ -160,7 +160,7 @@ namespace ArcHydroGW.ArcHydro.TimeSeries
                         IStandaloneTableCollection pSTabColl = (IStandaloneTableCollection)pScDoc.Scene;
                         if (pScDoc.Scene.LayerCount > 0 && pSTabColl.StandaloneTableCount > 0)
                             m_enabled = true;
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pScDoc);
+                        Marshal.ReleaseComObject(pScDoc);
                     }
 
                 }

@@ -31,7 +31,7 @@ namespace ArcHydroGW.ArcHydro.Toolbar
         ~DefinitionQueryCB()
         {
             if (m_app!=null)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_app);
+                Marshal.ReleaseComObject(m_app);
         }
 
         #endregion

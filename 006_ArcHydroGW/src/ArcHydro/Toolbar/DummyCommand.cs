@@ -41,7 +41,7 @@ namespace ArcHydroGW.ArcHydro.Toolbar
         ~DummyCommand()
         {
             if (m_application != null)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_application);
+                Marshal.ReleaseComObject(m_application);
         }
 
 

@@ -103,7 +103,7 @@ namespace ArcHydroGW.ModflowAnalyst.RefPoint
                 }
                 // The cursor is a COM object and is released here rather than left for the garbage
                 // collector.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor);
+                Marshal.ReleaseComObject(pCursor);
             }
             return numrefpoints;
         }

@@ -36,7 +36,7 @@ namespace ArcHydroGW.ModflowAnalyst.Toolbar
         {
             if (m_app != null)
             {
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_app);
+                Marshal.ReleaseComObject(m_app);
             }
         }
         public void OnClick()

@@ -58,7 +58,7 @@ namespace ArcHydroGW.SubsurfaceAnalyst.Forms
 		~FormBoreLinesFromWells()
 		{
 			if (m_application != null)
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(m_application);
+				Marshal.ReleaseComObject(m_application);
 		}
 
 		/// <summary>
@@ -318,7 +318,7 @@ namespace ArcHydroGW.SubsurfaceAnalyst.Forms
 
 				// This uses the Application property, so m_application must already be set by the
 				// constructor before the form loads.
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc);
+				Marshal.ReleaseComObject(pMxDoc);
 			}
 			else if (Application.Document is ESRI.ArcGIS.ArcScene.ISxDocument)
 			{
@@ -361,7 +361,7 @@ namespace ArcHydroGW.SubsurfaceAnalyst.Forms
 					cbxMeasurementTable.Text = "";
 				}
 
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(pSxDoc);
+				Marshal.ReleaseComObject(pSxDoc);
 			}
 
 		}

@@ -13,7 +13,6 @@ using ESRI.ArcGIS.ArcScene;
 
 using SourceGrid;
 using SourceGrid.Cells;
-using SourceGrid.Cells.Editors;
 using SourceGrid.Cells.Views;
 using SourceGrid.Cells.Controllers;
 

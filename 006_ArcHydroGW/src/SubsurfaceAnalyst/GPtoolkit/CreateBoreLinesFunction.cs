@@ -341,19 +341,19 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit
                 // across many wells.
                 if (ipCursor != null)
                 {
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(ipCursor);
+                    Marshal.ReleaseComObject(ipCursor);
                     ipCursor = null;
                 }
 
                 if (ipRow != null)
                 {
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(ipRow);
+                    Marshal.ReleaseComObject(ipRow);
                     ipRow = null;
                 }
 
                 if (ipQFilterBL != null)
                 {
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(ipQFilterBL);
+                    Marshal.ReleaseComObject(ipQFilterBL);
                     ipQFilterBL = null;
                 }
 

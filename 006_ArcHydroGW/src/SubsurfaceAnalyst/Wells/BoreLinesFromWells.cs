@@ -41,7 +41,7 @@ namespace ArcHydroGW.SubsurfaceAnalyst.Wells
         {
             if (m_application != null)
             {
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(
+                Marshal.ReleaseComObject(
                        m_application); 
             }
         }

@@ -19,10 +19,8 @@ using ESRI.ArcGIS.Geoprocessor ;
 using ESRI.ArcGIS.esriSystem;
 using ESRI.ArcGIS.SystemUI;
 
-using DevAge.ComponentModel;
 using SourceGrid;
 using MSXML2;
-using CppCode;
 
 using System.IO;
 

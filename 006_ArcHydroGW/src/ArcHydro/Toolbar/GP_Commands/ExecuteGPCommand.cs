@@ -28,7 +28,7 @@ namespace ArcHydroGW.ArcHydro.Toolbar.GP_Commands
     ~ExecuteGPCommand()
     {
       if (m_application != null)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(m_application);
+        Marshal.ReleaseComObject(m_application);
     }
 
     public void ExecuteNoParams()

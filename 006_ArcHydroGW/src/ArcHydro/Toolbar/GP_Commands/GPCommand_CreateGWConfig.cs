@@ -5,6 +5,8 @@ using ESRI.ArcGIS.Framework;
 using ESRI.ArcGIS.SystemUI;
 using System.Runtime.InteropServices;
 using ESRI.ArcGIS.ADF.CATIDs;
+using ESRI.ArcGIS.ArcMapUI;
+using ESRI.ArcGIS.ArcScene;
 
 namespace ArcHydroGW.ArcHydro.Toolbar.GP_Commands
 {
@@ -104,7 +106,7 @@ namespace ArcHydroGW.ArcHydro.Toolbar.GP_Commands
         ~GPCommand_CreateGWConfig()
         {
             if (m_application != null)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_application);
+                Marshal.ReleaseComObject(m_application);
         }
 
         #region ICommand Members

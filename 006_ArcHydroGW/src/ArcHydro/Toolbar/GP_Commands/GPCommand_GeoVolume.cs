@@ -40,7 +40,7 @@ namespace ArcHydroGW.ArcHydro.Toolbar.GP_Commands
         ~GPCommand_GeoVolume()
         {
             if (m_application != null)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_application);
+                Marshal.ReleaseComObject(m_application);
         }
 
         #region Overriden Class Methods

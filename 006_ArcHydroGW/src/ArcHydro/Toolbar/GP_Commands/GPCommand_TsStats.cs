@@ -12,11 +12,8 @@ using ESRI.ArcGIS.Geoprocessing;
 using ESRI.ArcGIS.Geodatabase;
 
 using SourceGrid;
-using DevAge.Drawing;
 
 using ArcHydroGW;
-using ArcHydroGW.ModflowAnalyst.GPtoolkit;
-using ArcHydroGW.ModflowAnalyst.GPtoolkit.Import;
 
 namespace ArcHydroGW.ArcHydro.Toolbar.GP_Commands
 {
@@ -48,7 +45,7 @@ namespace ArcHydroGW.ArcHydro.Toolbar.GP_Commands
         {
             if (m_application != null)
             {
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_application);
+                Marshal.ReleaseComObject(m_application);
             }
         }
         #endregion

@@ -11,7 +11,7 @@ using ESRI.ArcGIS.Geoprocessing;
 using ESRI.ArcGIS.Geoprocessor;
 using ESRI.ArcGIS.DataSourcesFile;
 
-using ArcHydroGW.GWConfig;
+using GWConfig;
 using ArcHydroGW.Utilities;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Features;
 using ESRI.APWR.ArcHydroGPTools;

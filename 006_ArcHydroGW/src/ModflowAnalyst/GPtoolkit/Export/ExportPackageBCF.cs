@@ -938,7 +938,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 					// With no document set in the environment, the default configuration file from
 					// GWConfig is used.
 					if(m_ahdName == null || m_ahdName.Length == 0)
-						m_ahdName = ArcHydroGW.GWConfig.GWConfig.GWXMlFile();
+						m_ahdName = GWConfig.GWConfig.GWXMlFile();
 
 					// An empty string, never null, is kept so later configuration lookups always
 					// get a string.

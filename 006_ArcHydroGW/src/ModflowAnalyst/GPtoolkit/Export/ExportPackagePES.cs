@@ -468,7 +468,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                     m_ahProjName = (string)m_gp.GetEnvironmentValue("ahgwprojectname");
                     if ((m_ahdName == null) || (m_ahdName.Length == 0))
                     {
-                        m_ahdName = ArcHydroGW.GWConfig.GWConfig.GWXMlFile();
+                        m_ahdName = GWConfig.GWConfig.GWXMlFile();
                     }
                     if ((m_ahProjName == null) || (m_ahProjName.Length == 0))
                     {

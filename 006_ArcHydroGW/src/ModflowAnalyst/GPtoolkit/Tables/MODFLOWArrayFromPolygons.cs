@@ -5,7 +5,7 @@ using ESRI.ArcGIS.esriSystem;
 using ESRI.ArcGIS.Geometry;
 using ESRI.APWR.ArcHydroGPTools;
 using System.Runtime.InteropServices;
-using ArcHydroGW.GWConfig;
+using GWConfig;
 
 namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
 {

@@ -615,7 +615,7 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
                     inXML.DisplayName = "GeoSections XML File";
                     inXML.Name = "xml_gs";
                     inXML.ParameterType = esriGPParameterType.esriGPParameterTypeRequired;
-                    inXML.Domain = pDomain;
+                    inXML.Domain = (IGPDomain)pDomain;
                     parameters.Add(inXML);
 
 

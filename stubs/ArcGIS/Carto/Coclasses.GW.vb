@@ -1,0 +1,218 @@
+' Stand-in for the host's map coclasses that the groundwater part creates (ESRI.ArcGIS.Carto,
+' CartoUI, Controls, Analyst3D, Geoprocessing): elements, renderers, data graphs and their
+' windows, the hook helper, the tool command helper; plain state, nothing is drawn.
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Display
+Imports ESRI.ArcGIS.Geometry
+
+Namespace ESRI.ArcGIS.Carto
+
+    Public Class LineElementClass
+        Implements ILineElement, IElement
+        Public Property Symbol As ILineSymbol Implements ILineElement.Symbol
+        Public Property Geometry As IGeometry Implements IElement.Geometry
+    End Class
+
+    Public Class MarkerElementClass
+        Implements IMarkerElement, IElement
+        Public Property Symbol As IMarkerSymbol Implements IMarkerElement.Symbol
+        Public Property Geometry As IGeometry Implements IElement.Geometry
+    End Class
+
+    ''' <summary>A renderer by unique values: the field, and a label and symbol per value.</summary>
+    Public Class UniqueValueRendererClass
+        Implements IUniqueValueRenderer, IFeatureRenderer
+
+        Private ReadOnly m_fields As New Dictionary(Of Integer, String)
+        Private ReadOnly m_fieldTypes As New Dictionary(Of Integer, Boolean)
+        Private ReadOnly m_values As New List(Of String)
+        Private ReadOnly m_symbols As New Dictionary(Of String, ISymbol)
+        Private ReadOnly m_labels As New Dictionary(Of String, String)
+
+        Public Property FieldCount As Integer Implements IUniqueValueRenderer.FieldCount
+        Public Property DefaultSymbol As ISymbol Implements IUniqueValueRenderer.DefaultSymbol
+        Public Property UseDefaultSymbol As Boolean Implements IUniqueValueRenderer.UseDefaultSymbol
+        Public Property ColorScheme As String = "" Implements IUniqueValueRenderer.ColorScheme
+
+        Public Property Field(ByVal index As Integer) As String Implements IUniqueValueRenderer.Field
+            Get
+                Return If(m_fields.ContainsKey(index), m_fields(index), "")
+            End Get
+            Set(ByVal v As String)
+                m_fields(index) = v
+            End Set
+        End Property
+
+        Public Property FieldType(ByVal index As Integer) As Boolean Implements IUniqueValueRenderer.FieldType
+            Get
+                Return m_fieldTypes.ContainsKey(index) AndAlso m_fieldTypes(index)
+            End Get
+            Set(ByVal v As Boolean)
+                m_fieldTypes(index) = v
+            End Set
+        End Property
+
+        Public ReadOnly Property ValueCount As Integer Implements IUniqueValueRenderer.ValueCount
+            Get
+                Return m_values.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property Value(ByVal index As Integer) As String Implements IUniqueValueRenderer.Value
+            Get
+                Return m_values(index)
+            End Get
+        End Property
+
+        Public Property Symbol(ByVal uniqueValue As String) As ISymbol Implements IUniqueValueRenderer.Symbol
+            Get
+                Return If(m_symbols.ContainsKey(uniqueValue), m_symbols(uniqueValue), Nothing)
+            End Get
+            Set(ByVal v As ISymbol)
+                m_symbols(uniqueValue) = v
+            End Set
+        End Property
+
+        Public Property Label(ByVal uniqueValue As String) As String Implements IUniqueValueRenderer.Label
+            Get
+                Return If(m_labels.ContainsKey(uniqueValue), m_labels(uniqueValue), uniqueValue)
+            End Get
+            Set(ByVal v As String)
+                m_labels(uniqueValue) = v
+            End Set
+        End Property
+
+        Public Sub AddValue(ByVal value As String, ByVal heading As String, ByVal symbol As ISymbol) Implements IUniqueValueRenderer.AddValue
+            If Not m_values.Contains(value) Then m_values.Add(value)
+            m_symbols(value) = symbol
+        End Sub
+    End Class
+
+    Public Class DataGraphTClass
+        Implements IDataGraphT
+        Public Property Name As String = "" Implements IDataGraphBase.Name
+        Public Property UseSelectedSet As Boolean Implements IDataGraphBase.UseSelectedSet
+        Public ReadOnly Property GeneralProperties As IDataGraphTGeneralProperties Implements IDataGraphT.GeneralProperties
+            Get
+                Throw New NotImplementedException()
+            End Get
+        End Property
+        Public ReadOnly Property LegendProperties As IDataGraphTLegendProperties Implements IDataGraphT.LegendProperties
+            Get
+                Throw New NotImplementedException()
+            End Get
+        End Property
+        Public ReadOnly Property AxisProperties(ByVal index As Integer) As IDataGraphTAxisProperties Implements IDataGraphT.AxisProperties
+            Get
+                Throw New NotImplementedException()
+            End Get
+        End Property
+        Public Sub LoadTemplate(ByVal fileName As String) Implements IDataGraphT.LoadTemplate
+            Throw New NotImplementedException()
+        End Sub
+        Public Function AddSeries(ByVal seriesType As String) As ISeriesProperties Implements IDataGraphT.AddSeries
+            Throw New NotImplementedException()
+        End Function
+        Public Sub Update(ByVal trackCancel As ITrackCancel) Implements IDataGraphT.Update
+            Throw New NotImplementedException()
+        End Sub
+    End Class
+
+    Public Class DataGraphWindowClass
+        Implements IDataGraphWindow2
+        Public Property DataGraphBase As IDataGraphBase Implements IDataGraphWindow2.DataGraphBase
+        Public Property Application As Object Implements IDataGraphWindow2.Application
+        Public Property Visible As Boolean
+        Public Sub Show(ByVal visible As Boolean) Implements IDataGraphWindow2.Show
+            Me.Visible = visible
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace ESRI.ArcGIS.CartoUI
+
+    Public Class UniqueValuePropertyPageClass
+        Implements ESRI.ArcGIS.Carto.IRendererPropertyPage
+        Public ReadOnly Property ClassID As UID Implements ESRI.ArcGIS.Carto.IRendererPropertyPage.ClassID
+            Get
+                Return New UIDClass() With {.Value = "esriCartoUI.UniqueValuePropertyPage"}
+            End Get
+        End Property
+    End Class
+
+End Namespace
+
+Namespace ESRI.ArcGIS.Controls
+
+    ''' <summary>Finds the active view and focus map of the hook it is given.</summary>
+    Public Class HookHelperClass
+        Implements IHookHelper
+        Public Property Hook As Object Implements IHookHelper.Hook
+        Public ReadOnly Property ActiveView As ESRI.ArcGIS.Carto.IActiveView Implements IHookHelper.ActiveView
+            Get
+                Dim app As ESRI.ArcGIS.Framework.IApplication = TryCast(Hook, ESRI.ArcGIS.Framework.IApplication)
+                If app IsNot Nothing AndAlso TypeOf app.Document Is ESRI.ArcGIS.ArcMapUI.IMxDocument Then Return CType(app.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument).ActiveView
+                Return Nothing
+            End Get
+        End Property
+        Public ReadOnly Property FocusMap As ESRI.ArcGIS.Carto.IMap Implements IHookHelper.FocusMap
+            Get
+                Dim app As ESRI.ArcGIS.Framework.IApplication = TryCast(Hook, ESRI.ArcGIS.Framework.IApplication)
+                If app IsNot Nothing AndAlso TypeOf app.Document Is ESRI.ArcGIS.ArcMapUI.IMxDocument Then Return CType(app.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument).FocusMap
+                Return Nothing
+            End Get
+        End Property
+    End Class
+
+End Namespace
+
+Namespace ESRI.ArcGIS.Analyst3D
+
+    Public Class GeneralMultiPatchCreatorClass
+        Implements IGeneralMultiPatchCreator
+        Public Sub Init(ByVal numPoints As Integer, ByVal numParts As Integer, ByVal hasZs As Boolean, ByVal hasMs As Boolean, ByVal hasIDs As Boolean, ByVal numTextureCoordinates As Integer, ByVal textureMappingStrategy As Object) Implements IGeneralMultiPatchCreator.Init
+            Throw New NotImplementedException()
+        End Sub
+        Public Sub SetPatchType(ByVal patchIndex As Integer, ByVal patchType As esriPatchType) Implements IGeneralMultiPatchCreator.SetPatchType
+            Throw New NotImplementedException()
+        End Sub
+        Public Sub SetWKSPointZ(ByVal pointIndex As Integer, ByRef point As WKSPointZ) Implements IGeneralMultiPatchCreator.SetWKSPointZ
+            Throw New NotImplementedException()
+        End Sub
+        Public Sub SetID(ByVal pointIndex As Integer, ByVal id As Integer) Implements IGeneralMultiPatchCreator.SetID
+            Throw New NotImplementedException()
+        End Sub
+        Public Function CreateMultiPatch() As IGeometry Implements IGeneralMultiPatchCreator.CreateMultiPatch
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+End Namespace
+
+Namespace ESRI.ArcGIS.Geoprocessing
+
+    ''' <summary>Opens a tool's dialog: the host shows the tool it was given.</summary>
+    Public Class GPToolCommandHelperClass
+        Implements IGPToolCommandHelper
+        Public Property Tool As IGPTool
+        Public Sub SetTool(ByVal tool As IGPTool) Implements IGPToolCommandHelper.SetTool
+            Me.Tool = tool
+        End Sub
+        Public Sub Invoke(ByVal parameters As IArray) Implements IGPToolCommandHelper.Invoke
+            Throw New NotImplementedException()
+        End Sub
+    End Class
+
+    ''' <summary>The geoprocessing dispatch object: its environment manager.</summary>
+    Public Class GpDispatchClass
+        Implements IGPComHelper
+        Private Shared ReadOnly s_environments As New GPEnvironmentManagerClass()
+        Public ReadOnly Property EnvironmentManager As IGPEnvironmentManager Implements IGPComHelper.EnvironmentManager
+            Get
+                Return s_environments
+            End Get
+        End Property
+    End Class
+
+End Namespace

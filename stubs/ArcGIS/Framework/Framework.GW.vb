@@ -1,0 +1,30 @@
+' Stand-in for the desktop host's framework contracts (ESRI.ArcGIS.Framework) that the groundwater
+' part calls: command bars it creates, mouse cursors, progress in the status bar, data windows.
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.SystemUI
+
+Namespace ESRI.ArcGIS.Framework
+
+    Partial Public Interface ICommandBar
+        Function Add(ByVal identifier As UID, Optional ByRef index As Object = Nothing) As ICommandItem
+        Function Popup(ByVal x As Integer, ByVal y As Integer) As ICommandItem
+    End Interface
+
+    Partial Public Interface IMouseCursor
+        Sub SetCursor(ByVal cursor As Object)
+    End Interface
+
+    ''' <summary>The mouse cursor: the one set is kept as plain state.</summary>
+    Public Class MouseCursorClass
+        Implements IMouseCursor
+        Public Property Cursor As Object
+        Public Sub SetCursor(ByVal cursor As Object) Implements IMouseCursor.SetCursor
+            Me.Cursor = cursor
+        End Sub
+    End Class
+
+    Partial Public Interface IApplicationWindows
+        ReadOnly Property DataWindows As ISet
+    End Interface
+
+End Namespace

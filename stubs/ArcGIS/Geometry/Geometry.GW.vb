@@ -1,0 +1,271 @@
+' Stand-in for the host's geometry contracts (ESRI.ArcGIS.Geometry) as the groundwater part calls
+' them, and the plain coclasses it creates: points, envelopes, point collections, multipatches.
+Imports ESRI.ArcGIS.esriSystem
+
+Namespace ESRI.ArcGIS.Geometry
+
+    Public Structure WKSPointZ
+        Public X As Double
+        Public Y As Double
+        Public Z As Double
+    End Structure
+
+    Partial Public Interface IGeometry
+        ReadOnly Property GeometryType As esriGeometryType
+        ReadOnly Property Envelope As IEnvelope
+        ReadOnly Property IsEmpty As Boolean
+        Property SpatialReference As ISpatialReference
+        Sub Project(ByVal newReferenceSystem As ISpatialReference)
+    End Interface
+
+    Partial Public Interface IPoint
+        Inherits IGeometry
+        Property X As Double
+        Property Y As Double
+        Property Z As Double
+        Sub PutCoords(ByVal X As Double, ByVal Y As Double)
+    End Interface
+
+    Partial Public Interface IEnvelope
+        Inherits IGeometry
+        Property XMin As Double
+        Property YMin As Double
+        Property XMax As Double
+        Property YMax As Double
+        ReadOnly Property Width As Double
+        ReadOnly Property Height As Double
+        Sub Expand(ByVal dx As Double, ByVal dy As Double, ByVal asRatio As Boolean)
+    End Interface
+
+    Partial Public Interface IPointCollection
+        ReadOnly Property PointCount As Integer
+        ReadOnly Property Point(ByVal i As Integer) As IPoint
+        Sub AddPoint(ByVal inPoint As IPoint, ByRef before As Object, ByRef after As Object)
+    End Interface
+
+    Partial Public Interface IGeometryCollection
+        ReadOnly Property GeometryCount As Integer
+        Sub AddGeometry(ByVal inGeometry As IGeometry, ByRef before As Object, ByRef after As Object)
+    End Interface
+
+    Partial Public Interface IZAware
+        Property ZAware As Boolean
+    End Interface
+
+    Partial Public Interface ISpatialReference
+        ReadOnly Property Name As String
+        Sub GetDomain(<Runtime.InteropServices.Out> ByRef XMin As Double, <Runtime.InteropServices.Out> ByRef XMax As Double, <Runtime.InteropServices.Out> ByRef YMin As Double, <Runtime.InteropServices.Out> ByRef YMax As Double)
+    End Interface
+
+    Partial Public Interface IPnt
+        Property X As Double
+        Property Y As Double
+    End Interface
+
+    ''' <summary>A pair of numbers (a cell size, a corner) as plain state.</summary>
+    Public Class PntClass
+        Implements IPnt
+        Public Property X As Double Implements IPnt.X
+        Public Property Y As Double Implements IPnt.Y
+    End Class
+
+End Namespace
+
+Namespace ESRI.ArcGIS.Geometry
+
+    Partial Public Interface ICurve
+        Inherits IGeometry
+    End Interface
+
+    Partial Public Interface IPolycurve
+        Inherits ICurve
+    End Interface
+
+    Partial Public Interface IPolyline
+        Inherits IPolycurve
+    End Interface
+
+    Partial Public Interface IMultiPatch
+        Inherits IGeometry
+    End Interface
+
+    ''' <summary>A point: its coordinates and spatial reference as plain state.</summary>
+    Partial Public Class PointClass
+        Implements IPoint, IZAware
+
+        Public Property X As Double Implements IPoint.X
+        Public Property Y As Double Implements IPoint.Y
+        Public Property Z As Double Implements IPoint.Z
+        Public Property ZAware As Boolean Implements IZAware.ZAware
+        Public Property SpatialReference As ISpatialReference Implements IGeometry.SpatialReference
+
+        Public ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
+            Get
+                Return esriGeometryType.esriGeometryPoint
+            End Get
+        End Property
+
+        Public ReadOnly Property Envelope As IEnvelope Implements IGeometry.Envelope
+            Get
+                Return New EnvelopeClass() With {.XMin = X, .XMax = X, .YMin = Y, .YMax = Y, .SpatialReference = SpatialReference}
+            End Get
+        End Property
+
+        Public ReadOnly Property IsEmpty As Boolean Implements IGeometry.IsEmpty
+            Get
+                Return Double.IsNaN(X) OrElse Double.IsNaN(Y)
+            End Get
+        End Property
+
+        ''' <summary>Spatial references are plain names here: projecting keeps the coordinates.</summary>
+        Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
+            SpatialReference = newReferenceSystem
+        End Sub
+
+        Public Sub PutCoords(ByVal X As Double, ByVal Y As Double) Implements IPoint.PutCoords
+            Me.X = X
+            Me.Y = Y
+        End Sub
+    End Class
+
+    ''' <summary>An envelope: its bounds as plain state.</summary>
+    Partial Public Class EnvelopeClass
+        Implements IEnvelope
+
+        Public Property XMin As Double Implements IEnvelope.XMin
+        Public Property YMin As Double Implements IEnvelope.YMin
+        Public Property XMax As Double Implements IEnvelope.XMax
+        Public Property YMax As Double Implements IEnvelope.YMax
+        Public Property SpatialReference As ISpatialReference Implements IGeometry.SpatialReference
+
+        Public ReadOnly Property Width As Double Implements IEnvelope.Width
+            Get
+                Return XMax - XMin
+            End Get
+        End Property
+
+        Public ReadOnly Property Height As Double Implements IEnvelope.Height
+            Get
+                Return YMax - YMin
+            End Get
+        End Property
+
+        Public ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
+            Get
+                Return esriGeometryType.esriGeometryEnvelope
+            End Get
+        End Property
+
+        Public ReadOnly Property Envelope As IEnvelope Implements IGeometry.Envelope
+            Get
+                Return Me
+            End Get
+        End Property
+
+        Public ReadOnly Property IsEmpty As Boolean Implements IGeometry.IsEmpty
+            Get
+                Return XMax < XMin OrElse YMax < YMin
+            End Get
+        End Property
+
+        Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
+            SpatialReference = newReferenceSystem
+        End Sub
+
+        ''' <summary>Grows each side by dx and dy, or scales about the centre when asRatio.</summary>
+        Public Sub Expand(ByVal dx As Double, ByVal dy As Double, ByVal asRatio As Boolean) Implements IEnvelope.Expand
+            If asRatio Then
+                Dim w As Double = Width * (dx - 1) / 2, h As Double = Height * (dy - 1) / 2
+                XMin -= w : XMax += w : YMin -= h : YMax += h
+            Else
+                XMin -= dx : XMax += dx : YMin -= dy : YMax += dy
+            End If
+        End Sub
+    End Class
+
+    ''' <summary>What the point-list geometries share: their points, parts and Z awareness.</summary>
+    Public MustInherit Class PointListGeometry
+        Implements IGeometry, IPointCollection, IGeometryCollection, IZAware
+
+        Protected ReadOnly Points As New List(Of IPoint)
+        Protected ReadOnly Parts As New List(Of IGeometry)
+
+        Protected MustOverride ReadOnly Property Kind As esriGeometryType
+
+        Public Property ZAware As Boolean Implements IZAware.ZAware
+        Public Property SpatialReference As ISpatialReference Implements IGeometry.SpatialReference
+
+        Public ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
+            Get
+                Return Kind
+            End Get
+        End Property
+
+        Public ReadOnly Property Envelope As IEnvelope Implements IGeometry.Envelope
+            Get
+                Dim all As List(Of IPoint) = Points.Concat(Parts.OfType(Of PointListGeometry)().SelectMany(Function(p) p.Points)).ToList()
+                If all.Count = 0 Then Return New EnvelopeClass() With {.XMin = 0, .XMax = -1, .YMin = 0, .YMax = -1}
+                Return New EnvelopeClass() With {.XMin = all.Min(Function(p) p.X), .XMax = all.Max(Function(p) p.X), .YMin = all.Min(Function(p) p.Y), .YMax = all.Max(Function(p) p.Y), .SpatialReference = SpatialReference}
+            End Get
+        End Property
+
+        Public ReadOnly Property IsEmpty As Boolean Implements IGeometry.IsEmpty
+            Get
+                Return Points.Count = 0 AndAlso Parts.Count = 0
+            End Get
+        End Property
+
+        Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
+            SpatialReference = newReferenceSystem
+        End Sub
+
+        Public ReadOnly Property PointCount As Integer Implements IPointCollection.PointCount
+            Get
+                Return Points.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property Point(ByVal i As Integer) As IPoint Implements IPointCollection.Point
+            Get
+                Return Points(i)
+            End Get
+        End Property
+
+        Public Sub AddPoint(ByVal inPoint As IPoint, ByRef before As Object, ByRef after As Object) Implements IPointCollection.AddPoint
+            Points.Add(inPoint)
+        End Sub
+
+        Public ReadOnly Property GeometryCount As Integer Implements IGeometryCollection.GeometryCount
+            Get
+                Return Parts.Count
+            End Get
+        End Property
+
+        Public Sub AddGeometry(ByVal inGeometry As IGeometry, ByRef before As Object, ByRef after As Object) Implements IGeometryCollection.AddGeometry
+            Parts.Add(inGeometry)
+        End Sub
+    End Class
+
+    Partial Public Class PolylineClass
+        Inherits PointListGeometry
+        Implements IPolyline
+        Protected Overrides ReadOnly Property Kind As esriGeometryType = esriGeometryType.esriGeometryPolyline
+    End Class
+
+    Partial Public Class MultipointClass
+        Inherits PointListGeometry
+        Protected Overrides ReadOnly Property Kind As esriGeometryType = esriGeometryType.esriGeometryMultipoint
+    End Class
+
+    Partial Public Class TriangleStripClass
+        Inherits PointListGeometry
+        Protected Overrides ReadOnly Property Kind As esriGeometryType = esriGeometryType.esriGeometryTriangleStrip
+    End Class
+
+    Partial Public Class MultiPatchClass
+        Inherits PointListGeometry
+        Implements IMultiPatch
+        Protected Overrides ReadOnly Property Kind As esriGeometryType = esriGeometryType.esriGeometryMultiPatch
+    End Class
+
+End Namespace

@@ -1,0 +1,110 @@
+' Stand-in for the host's geoprocessing parameters (ESRI.ArcGIS.Geoprocessing): a tool's
+' parameter with its name, data type, value, domain, direction and dependencies.
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Geodatabase
+
+Namespace ESRI.ArcGIS.Geoprocessing
+
+    Public Enum esriGPParameterDirection
+        esriGPParameterDirectionInput = 1
+        esriGPParameterDirectionOutput = 2
+    End Enum
+
+    Public Enum esriGPParameterType
+        esriGPParameterTypeRequired = 0
+        esriGPParameterTypeOptional = 1
+        esriGPParameterTypeDerived = 2
+    End Enum
+
+    Partial Public Interface IGPParameter
+        Property Name As String
+        Property DisplayName As String
+        Property DataType As IGPDataType
+        Property Value As IGPValue
+        Property Domain As IGPDomain
+        Property Direction As esriGPParameterDirection
+        Property ParameterType As esriGPParameterType
+        Property Category As String
+        Property DisplayOrder As Integer
+        Property Enabled As Boolean
+        Property Altered As Boolean
+        Property HasBeenValidated As Boolean
+        Property ControlCLSID As UID
+        ReadOnly Property Dependencies As IArray
+        Property SchemaOverride As Object
+    End Interface
+
+    Partial Public Interface IGPParameterEdit
+        Inherits IGPParameter
+        Sub AddDependency(ByVal dependencyName As String)
+        Sub RemoveDependency(ByVal dependencyName As String)
+    End Interface
+
+    Partial Public Interface IGPParameterEdit3
+        Inherits IGPParameterEdit
+    End Interface
+
+    ''' <summary>A tool parameter: plain state, set by the tool's ParameterInfo and read by the
+    ''' host and by the tool's Validate and Execute.</summary>
+    Public Class GPParameterClass
+        Implements IGPParameterEdit3, IClone
+
+        Private ReadOnly m_dependencies As New ArrayClass()
+
+        Public Property Name As String = "" Implements IGPParameter.Name
+        Public Property DisplayName As String = "" Implements IGPParameter.DisplayName
+        Public Property DataType As IGPDataType Implements IGPParameter.DataType
+        Public Property Value As IGPValue Implements IGPParameter.Value
+        Public Property Domain As IGPDomain Implements IGPParameter.Domain
+        Public Property Direction As esriGPParameterDirection = esriGPParameterDirection.esriGPParameterDirectionInput Implements IGPParameter.Direction
+        Public Property ParameterType As esriGPParameterType Implements IGPParameter.ParameterType
+        Public Property Category As String = "" Implements IGPParameter.Category
+        Public Property DisplayOrder As Integer Implements IGPParameter.DisplayOrder
+        Public Property Enabled As Boolean = True Implements IGPParameter.Enabled
+        Public Property Altered As Boolean Implements IGPParameter.Altered
+        Public Property HasBeenValidated As Boolean Implements IGPParameter.HasBeenValidated
+        Public Property ControlCLSID As UID Implements IGPParameter.ControlCLSID
+        Public Property SchemaOverride As Object Implements IGPParameter.SchemaOverride
+
+        Public ReadOnly Property Dependencies As IArray Implements IGPParameter.Dependencies
+            Get
+                Return m_dependencies
+            End Get
+        End Property
+
+        Public Sub AddDependency(ByVal dependencyName As String) Implements IGPParameterEdit.AddDependency
+            m_dependencies.Add(dependencyName)
+        End Sub
+
+        Public Sub RemoveDependency(ByVal dependencyName As String) Implements IGPParameterEdit.RemoveDependency
+            For i As Integer = m_dependencies.Count - 1 To 0 Step -1
+                If CStr(m_dependencies.Element(i)) = dependencyName Then m_dependencies.Remove(i)
+            Next
+        End Sub
+
+        Public Function Clone() As IClone Implements IClone.Clone
+            Dim p As GPParameterClass = CType(MemberwiseClone(), GPParameterClass)
+            If TypeOf Value Is IClone Then p.Value = CType(CType(Value, IClone).Clone(), IGPValue)
+            Return p
+        End Function
+
+        Public Sub Assign(ByVal src As IClone) Implements IClone.Assign
+            Dim p As GPParameterClass = CType(src, GPParameterClass)
+            Name = p.Name : DisplayName = p.DisplayName : DataType = p.DataType : Value = p.Value
+            Domain = p.Domain : Direction = p.Direction : ParameterType = p.ParameterType
+        End Sub
+
+        Public Function IsEqual(ByVal other As IClone) As Boolean Implements IClone.IsEqual
+            Return other Is Me
+        End Function
+
+        Public Function IsIdentical(ByVal other As IClone) As Boolean Implements IClone.IsIdentical
+            Return other Is Me
+        End Function
+    End Class
+
+    Public Class GPParameter
+        Inherits GPParameterClass
+    End Class
+
+End Namespace

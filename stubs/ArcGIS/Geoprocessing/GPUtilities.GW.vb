@@ -1,0 +1,93 @@
+' Stand-in for the host's geoprocessing utilities (ESRI.ArcGIS.Geoprocessing.GPUtilities): the
+' helpers a tool uses to check its parameter values and to unpack and pack them.
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Geodatabase
+
+Namespace ESRI.ArcGIS.Geoprocessing
+
+    Partial Public Interface IGPUtilities
+        Function InternalValidate(ByVal paramInfo As IArray, ByVal paramValues As IArray, ByVal updateValues As Boolean, ByVal checkExistence As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+        Function UnpackGPValue(ByVal param As Object) As IGPValue
+        Sub PackGPValue(ByVal value As IGPValue, ByVal param As IGPParameter)
+        Function CreateParameterValue(ByVal text As String, ByVal dataType As IGPDataType, ByVal direction As esriGPParameterDirection) As IGPValue
+        Sub DecodeFeatureLayer(ByVal value As IGPValue, <Runtime.InteropServices.Out> ByRef featureClass As IFeatureClass, <Runtime.InteropServices.Out> ByRef queryFilter As IQueryFilter)
+        Function DecodeDETable(ByVal value As IGPValue) As IDETable
+        Function FindField(ByVal value As IGPValue, ByVal fieldName As String) As IField
+        Function OpenDataset(ByVal value As IGPValue) As IDataset
+        Function Exists(ByVal value As IGPValue) As Boolean
+        Sub Delete(ByVal value As IGPValue)
+    End Interface
+
+    ''' <summary>The geoprocessing utilities: parameter checks against data types and domains,
+    ''' and the unpacking and packing of parameter values.</summary>
+    Public Class GPUtilitiesClass
+        Implements IGPUtilities
+
+        ''' <summary>Checks each value against its parameter: a required input must have a value,
+        ''' and a value must belong to the parameter's domain. One message per parameter.</summary>
+        Public Function InternalValidate(ByVal paramInfo As IArray, ByVal paramValues As IArray, ByVal updateValues As Boolean, ByVal checkExistence As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPUtilities.InternalValidate
+            Dim messages As New GPMessagesClass()
+            For i As Integer = 0 To paramInfo.Count - 1
+                Dim info As IGPParameter = CType(paramInfo.Element(i), IGPParameter)
+                Dim value As IGPValue = If(i < paramValues.Count, UnpackGPValue(paramValues.Element(i)), Nothing)
+                Dim msg As New GPMessageClass()
+                If info.ParameterType = esriGPParameterType.esriGPParameterTypeRequired AndAlso info.Direction = esriGPParameterDirection.esriGPParameterDirectionInput AndAlso (value Is Nothing OrElse value.IsEmpty()) Then
+                    msg.Type = esriGPMessageType.esriGPMessageTypeError
+                    msg.ErrorCode = 735
+                    msg.Description = "Value is required for " & info.Name
+                ElseIf value IsNot Nothing AndAlso Not value.IsEmpty() AndAlso info.Domain IsNot Nothing Then
+                    Dim m As IGPMessage = info.Domain.MemberOf(value)
+                    If m IsNot Nothing AndAlso m.IsError() Then msg.Type = m.Type : msg.ErrorCode = m.ErrorCode : msg.Description = m.Description
+                End If
+                messages.Add(msg)
+            Next
+            Return messages
+        End Function
+
+        ''' <summary>The value of a parameter, or the value itself when given one.</summary>
+        Public Function UnpackGPValue(ByVal param As Object) As IGPValue Implements IGPUtilities.UnpackGPValue
+            If TypeOf param Is IGPParameter Then Return CType(param, IGPParameter).Value
+            Return TryCast(param, IGPValue)
+        End Function
+
+        Public Sub PackGPValue(ByVal value As IGPValue, ByVal param As IGPParameter) Implements IGPUtilities.PackGPValue
+            param.Value = value
+        End Sub
+
+        Public Function CreateParameterValue(ByVal text As String, ByVal dataType As IGPDataType, ByVal direction As esriGPParameterDirection) As IGPValue Implements IGPUtilities.CreateParameterValue
+            Return dataType.CreateValue(text)
+        End Function
+
+        Public Sub DecodeFeatureLayer(ByVal value As IGPValue, <Runtime.InteropServices.Out> ByRef featureClass As IFeatureClass, <Runtime.InteropServices.Out> ByRef queryFilter As IQueryFilter) Implements IGPUtilities.DecodeFeatureLayer
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Function DecodeDETable(ByVal value As IGPValue) As IDETable Implements IGPUtilities.DecodeDETable
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function FindField(ByVal value As IGPValue, ByVal fieldName As String) As IField Implements IGPUtilities.FindField
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function OpenDataset(ByVal value As IGPValue) As IDataset Implements IGPUtilities.OpenDataset
+            Throw New NotImplementedException()
+        End Function
+
+        ''' <summary>Whether the file or folder a value names exists.</summary>
+        Public Function Exists(ByVal value As IGPValue) As Boolean Implements IGPUtilities.Exists
+            Dim path As String = value.GetAsText()
+            Return IO.File.Exists(path) OrElse IO.Directory.Exists(path)
+        End Function
+
+        Public Sub Delete(ByVal value As IGPValue) Implements IGPUtilities.Delete
+            Dim path As String = value.GetAsText()
+            If IO.File.Exists(path) Then IO.File.Delete(path) Else If IO.Directory.Exists(path) Then IO.Directory.Delete(path, True)
+        End Sub
+    End Class
+
+    Public Class GPUtilities
+        Inherits GPUtilitiesClass
+    End Class
+
+End Namespace

@@ -1,0 +1,568 @@
+' Stand-in for the host's geoprocessing data types and values (ESRI.ArcGIS.Geoprocessing): each
+' value holds its text and the data type that made it; a data type creates values from text.
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Geodatabase
+
+Namespace ESRI.ArcGIS.Geoprocessing
+
+    ''' <summary>What every value does: hold its text, give its data type, clone itself.</summary>
+    Public MustInherit Class GPValueBase
+        Implements IGPValue, IClone
+
+        Protected m_text As String = ""
+
+        Protected MustOverride Function NewDataType() As IGPDataType
+
+        Public ReadOnly Property DataType As IGPDataType Implements IGPValue.DataType
+            Get
+                Return NewDataType()
+            End Get
+        End Property
+
+        Public Overridable Function GetAsText() As String Implements IGPValue.GetAsText
+            Return m_text
+        End Function
+
+        Public Overridable Function SetAsText(ByVal text As String) As IGPMessage Implements IGPValue.SetAsText
+            m_text = If(text, "")
+            Return New GPMessageClass()
+        End Function
+
+        Public Overridable Function IsEmpty() As Boolean Implements IGPValue.IsEmpty
+            Return String.IsNullOrEmpty(GetAsText())
+        End Function
+
+        Public Overridable Sub Empty() Implements IGPValue.Empty
+            SetAsText("")
+        End Sub
+
+        Public Overridable Function Clone() As IClone Implements IClone.Clone
+            Return CType(MemberwiseClone(), IClone)
+        End Function
+
+        Public Sub Assign(ByVal src As IClone) Implements IClone.Assign
+            SetAsText(CType(src, IGPValue).GetAsText())
+        End Sub
+
+        Public Function IsEqual(ByVal other As IClone) As Boolean Implements IClone.IsEqual
+            Return TypeOf other Is IGPValue AndAlso CType(other, IGPValue).GetAsText() = GetAsText()
+        End Function
+
+        Public Function IsIdentical(ByVal other As IClone) As Boolean Implements IClone.IsIdentical
+            Return other Is Me
+        End Function
+
+        Public Overrides Function ToString() As String
+            Return GetAsText()
+        End Function
+    End Class
+
+    ''' <summary>What every data type does: give its names and create its values from text.</summary>
+    Public MustInherit Class GPDataTypeBase
+        Implements IGPDataType
+
+        Private ReadOnly m_name As String
+        Private ReadOnly m_displayName As String
+
+        Protected Sub New(ByVal name As String, ByVal displayName As String)
+            m_name = name
+            m_displayName = displayName
+        End Sub
+
+        Protected MustOverride Function NewValue() As IGPValue
+
+        Public ReadOnly Property Name As String Implements IGPDataType.Name
+            Get
+                Return m_name
+            End Get
+        End Property
+
+        Public ReadOnly Property DisplayName As String Implements IGPDataType.DisplayName
+            Get
+                Return m_displayName
+            End Get
+        End Property
+
+        Public Overridable ReadOnly Property ControlCLSID As UID Implements IGPDataType.ControlCLSID
+            Get
+                Return Nothing
+            End Get
+        End Property
+
+        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
+            Dim v As IGPValue = NewValue()
+            If text IsNot Nothing Then v.SetAsText(text)
+            Return v
+        End Function
+    End Class
+
+    ' ---- scalar values ----
+
+    Partial Public Interface IGPString
+        Property Value As String
+    End Interface
+
+    Public Class GPStringClass
+        Inherits GPValueBase
+        Implements IGPString
+
+        Protected Overrides Function NewDataType() As IGPDataType
+            Return New GPStringTypeClass()
+        End Function
+
+        Public Property Value As String Implements IGPString.Value
+            Get
+                Return m_text
+            End Get
+            Set(ByVal v As String)
+                m_text = If(v, "")
+            End Set
+        End Property
+    End Class
+
+    Public Class GPString
+        Inherits GPStringClass
+    End Class
+
+    Public Class GPStringTypeClass
+        Inherits GPDataTypeBase
+        Public Sub New()
+            MyBase.New("GPString", "String")
+        End Sub
+        Protected Overrides Function NewValue() As IGPValue
+            Return New GPStringClass()
+        End Function
+    End Class
+
+    Public Class GPStringType
+        Inherits GPStringTypeClass
+    End Class
+
+    Partial Public Interface IGPLong
+        Property Value As Integer
+    End Interface
+
+    Public Class GPLongClass
+        Inherits GPValueBase
+        Implements IGPLong
+
+        Protected Overrides Function NewDataType() As IGPDataType
+            Return New GPLongTypeClass()
+        End Function
+
+        Public Property Value As Integer Implements IGPLong.Value
+            Get
+                Dim i As Integer
+                Integer.TryParse(m_text, i)
+                Return i
+            End Get
+            Set(ByVal v As Integer)
+                m_text = v.ToString(Globalization.CultureInfo.InvariantCulture)
+            End Set
+        End Property
+    End Class
+
+    Public Class GPLongTypeClass
+        Inherits GPDataTypeBase
+        Public Sub New()
+            MyBase.New("GPLong", "Long")
+        End Sub
+        Protected Overrides Function NewValue() As IGPValue
+            Return New GPLongClass()
+        End Function
+    End Class
+
+    Partial Public Interface IGPDouble
+        Property Value As Double
+    End Interface
+
+    Public Class GPDoubleClass
+        Inherits GPValueBase
+        Implements IGPDouble
+
+        Protected Overrides Function NewDataType() As IGPDataType
+            Return New GPDoubleTypeClass()
+        End Function
+
+        Public Property Value As Double Implements IGPDouble.Value
+            Get
+                Dim d As Double
+                Double.TryParse(m_text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d)
+                Return d
+            End Get
+            Set(ByVal v As Double)
+                m_text = v.ToString("R", Globalization.CultureInfo.InvariantCulture)
+            End Set
+        End Property
+    End Class
+
+    Public Class GPDoubleTypeClass
+        Inherits GPDataTypeBase
+        Public Sub New()
+            MyBase.New("GPDouble", "Double")
+        End Sub
+        Protected Overrides Function NewValue() As IGPValue
+            Return New GPDoubleClass()
+        End Function
+    End Class
+
+    Partial Public Interface IGPBoolean
+        Property Value As Boolean
+    End Interface
+
+    Public Class GPBooleanClass
+        Inherits GPValueBase
+        Implements IGPBoolean
+
+        Protected Overrides Function NewDataType() As IGPDataType
+            Return New GPBooleanTypeClass()
+        End Function
+
+        Public Property Value As Boolean Implements IGPBoolean.Value
+            Get
+                Return String.Equals(m_text, "true", StringComparison.OrdinalIgnoreCase)
+            End Get
+            Set(ByVal v As Boolean)
+                m_text = If(v, "true", "false")
+            End Set
+        End Property
+    End Class
+
+    Public Class GPBooleanTypeClass
+        Inherits GPDataTypeBase
+        Public Sub New()
+            MyBase.New("GPBoolean", "Boolean")
+        End Sub
+        Protected Overrides Function NewValue() As IGPValue
+            Return New GPBooleanClass()
+        End Function
+    End Class
+
+    Partial Public Interface IGPDate
+        Property Value As Date
+    End Interface
+
+    Public Class GPDateClass
+        Inherits GPValueBase
+        Implements IGPDate
+
+        Protected Overrides Function NewDataType() As IGPDataType
+            Return New GPDateTypeClass()
+        End Function
+
+        Public Property Value As Date Implements IGPDate.Value
+            Get
+                Dim d As Date
+                Date.TryParse(m_text, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d)
+                Return d
+            End Get
+            Set(ByVal v As Date)
+                m_text = v.ToString(Globalization.CultureInfo.InvariantCulture)
+            End Set
+        End Property
+    End Class
+
+    Public Class GPDateTypeClass
+        Inherits GPDataTypeBase
+        Public Sub New()
+            MyBase.New("GPDate", "Date")
+        End Sub
+        Protected Overrides Function NewValue() As IGPValue
+            Return New GPDateClass()
+        End Function
+    End Class
+
+    ' ---- layers and table views: the value is the catalog path or layer name as text ----
+
+    Public Class GPFeatureLayerClass
+        Inherits GPValueBase
+        Protected Overrides Function NewDataType() As IGPDataType
+            Return New GPFeatureLayerTypeClass()
+        End Function
+    End Class
+
+    Public Class GPFeatureLayerTypeClass
+        Inherits GPDataTypeBase
+        Public Sub New()
+            MyBase.New("GPFeatureLayer", "Feature Layer")
+        End Sub
+        Protected Overrides Function NewValue() As IGPValue
+            Return New GPFeatureLayerClass()
+        End Function
+    End Class
+
+    Public Class GPTableViewClass
+        Inherits GPValueBase
+        Protected Overrides Function NewDataType() As IGPDataType
+            Return New GPTableViewTypeClass()
+        End Function
+    End Class
+
+    Public Class GPTableViewTypeClass
+        Inherits GPDataTypeBase
+        Public Sub New()
+            MyBase.New("GPTableView", "Table View")
+        End Sub
+        Protected Overrides Function NewValue() As IGPValue
+            Return New GPTableViewClass()
+        End Function
+    End Class
+
+    Public Class GPRasterLayerClass
+        Inherits GPValueBase
+        Protected Overrides Function NewDataType() As IGPDataType
+            Return New GPRasterLayerTypeClass()
+        End Function
+    End Class
+
+    Public Class GPRasterLayerTypeClass
+        Inherits GPDataTypeBase
+        Public Sub New()
+            MyBase.New("GPRasterLayer", "Raster Layer")
+        End Sub
+        Protected Overrides Function NewValue() As IGPValue
+            Return New GPRasterLayerClass()
+        End Function
+    End Class
+
+    Public Class GPRasterCatalogLayerClass
+        Inherits GPValueBase
+        Protected Overrides Function NewDataType() As IGPDataType
+            Return New GPRasterCatalogLayerTypeClass()
+        End Function
+    End Class
+
+    Public Class GPRasterCatalogLayerTypeClass
+        Inherits GPDataTypeBase
+        Public Sub New()
+            MyBase.New("GPRasterCatalogLayer", "Raster Catalog Layer")
+        End Sub
+        Protected Overrides Function NewValue() As IGPValue
+            Return New GPRasterCatalogLayerClass()
+        End Function
+    End Class
+
+    Public Class GPTinLayerClass
+        Inherits GPValueBase
+        Protected Overrides Function NewDataType() As IGPDataType
+            Return New GPTinLayerTypeClass()
+        End Function
+    End Class
+
+    Public Class GPTinLayerTypeClass
+        Inherits GPDataTypeBase
+        Public Sub New()
+            MyBase.New("GPTinLayer", "TIN Layer")
+        End Sub
+        Protected Overrides Function NewValue() As IGPValue
+            Return New GPTinLayerClass()
+        End Function
+    End Class
+
+    ' ---- multi-values and value tables ----
+
+    Partial Public Interface IGPMultiValueType
+        Property MemberDataType As IGPDataType
+    End Interface
+
+    Partial Public Interface IGPMultiValue
+        Property MemberDataType As IGPDataType
+        ReadOnly Property Count As Integer
+        ReadOnly Property Value(ByVal index As Integer) As IGPValue
+        Sub AddValue(ByVal value As IGPValue)
+        Sub Clear()
+    End Interface
+
+    ''' <summary>A list of values of one member type; as text they are joined by semicolons.</summary>
+    Public Class GPMultiValueClass
+        Inherits GPValueBase
+        Implements IGPMultiValue
+
+        Private m_values As New List(Of IGPValue)
+
+        Protected Overrides Function NewDataType() As IGPDataType
+            Return New GPMultiValueTypeClass() With {.MemberDataType = MemberDataType}
+        End Function
+
+        Public Property MemberDataType As IGPDataType Implements IGPMultiValue.MemberDataType
+
+        Public ReadOnly Property Count As Integer Implements IGPMultiValue.Count
+            Get
+                Return m_values.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property Value(ByVal index As Integer) As IGPValue Implements IGPMultiValue.Value
+            Get
+                Return m_values(index)
+            End Get
+        End Property
+
+        Public Sub AddValue(ByVal value As IGPValue) Implements IGPMultiValue.AddValue
+            m_values.Add(value)
+        End Sub
+
+        Public Sub Clear() Implements IGPMultiValue.Clear
+            m_values.Clear()
+        End Sub
+
+        Public Overrides Function GetAsText() As String
+            Return String.Join(";", m_values.Select(Function(v) v.GetAsText()))
+        End Function
+
+        Public Overrides Function SetAsText(ByVal text As String) As IGPMessage
+            m_values.Clear()
+            For Each part As String In If(text, "").Split(";"c)
+                If part.Trim() = "" Then Continue For
+                Dim v As IGPValue = If(MemberDataType Is Nothing, New GPStringClass(), MemberDataType.CreateValue(Nothing))
+                v.SetAsText(part.Trim().Trim("'"c))
+                m_values.Add(v)
+            Next
+            Return New GPMessageClass()
+        End Function
+
+        Public Overrides Function Clone() As IClone
+            Dim c As GPMultiValueClass = CType(MyBase.Clone(), GPMultiValueClass)
+            c.m_values = New List(Of IGPValue)(m_values)
+            Return c
+        End Function
+    End Class
+
+    Public Class GPMultiValueTypeClass
+        Inherits GPDataTypeBase
+        Implements IGPMultiValueType
+
+        Public Sub New()
+            MyBase.New("GPMultiValue", "Multiple Value")
+        End Sub
+
+        Public Property MemberDataType As IGPDataType Implements IGPMultiValueType.MemberDataType
+
+        Protected Overrides Function NewValue() As IGPValue
+            Return New GPMultiValueClass() With {.MemberDataType = MemberDataType}
+        End Function
+    End Class
+
+    Partial Public Interface IGPValueTableType
+        ReadOnly Property Count As Integer
+        ReadOnly Property DataType(ByVal index As Integer) As IGPDataType
+        Sub AddDataType(ByVal dataType As IGPDataType, ByVal displayName As String, ByVal width As Integer, ByVal domain As IGPDomain)
+    End Interface
+
+    Partial Public Interface IGPValueTable
+        ReadOnly Property RecordCount As Integer
+        ReadOnly Property DataTypeCount As Integer
+        Sub AddDataType(ByVal dataType As IGPDataType)
+        Function GetRecord(ByVal row As Integer) As IArray
+        Function GetValue(ByVal row As Integer, ByVal column As Integer) As IGPValue
+        Sub AddRecord(ByVal record As IArray)
+    End Interface
+
+    ''' <summary>A table of values: columns of data types, rows of values; as text a row's
+    ''' values are joined by spaces and the rows by semicolons.</summary>
+    Public Class GPValueTableClass
+        Inherits GPValueBase
+        Implements IGPValueTable
+
+        Private ReadOnly m_types As New List(Of IGPDataType)
+        Private m_rows As New List(Of IArray)
+
+        Protected Overrides Function NewDataType() As IGPDataType
+            Dim t As New GPValueTableTypeClass()
+            For Each dt As IGPDataType In m_types
+                t.AddDataType(dt, dt.DisplayName, 100, Nothing)
+            Next
+            Return t
+        End Function
+
+        Public ReadOnly Property RecordCount As Integer Implements IGPValueTable.RecordCount
+            Get
+                Return m_rows.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property DataTypeCount As Integer Implements IGPValueTable.DataTypeCount
+            Get
+                Return m_types.Count
+            End Get
+        End Property
+
+        Public Sub AddDataType(ByVal dataType As IGPDataType) Implements IGPValueTable.AddDataType
+            m_types.Add(dataType)
+        End Sub
+
+        Public Function GetRecord(ByVal row As Integer) As IArray Implements IGPValueTable.GetRecord
+            Return m_rows(row)
+        End Function
+
+        Public Function GetValue(ByVal row As Integer, ByVal column As Integer) As IGPValue Implements IGPValueTable.GetValue
+            Return CType(m_rows(row).Element(column), IGPValue)
+        End Function
+
+        Public Sub AddRecord(ByVal record As IArray) Implements IGPValueTable.AddRecord
+            m_rows.Add(record)
+        End Sub
+
+        Public Overrides Function GetAsText() As String
+            Return String.Join(";", m_rows.Select(Function(r) String.Join(" ", Enumerable.Range(0, r.Count).Select(Function(i) CType(r.Element(i), IGPValue).GetAsText()))))
+        End Function
+
+        Public Overrides Function SetAsText(ByVal text As String) As IGPMessage
+            m_rows.Clear()
+            For Each line As String In If(text, "").Split(";"c)
+                If line.Trim() = "" Then Continue For
+                Dim parts As String() = line.Trim().Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+                Dim rec As New ArrayClass()
+                For i As Integer = 0 To Math.Max(m_types.Count, 1) - 1
+                    Dim v As IGPValue = If(i < m_types.Count, m_types(i).CreateValue(Nothing), New GPStringClass())
+                    v.SetAsText(If(i < parts.Length, parts(i), ""))
+                    rec.Add(v)
+                Next
+                m_rows.Add(rec)
+            Next
+            Return New GPMessageClass()
+        End Function
+
+        Public Overrides Function Clone() As IClone
+            Dim c As GPValueTableClass = CType(MyBase.Clone(), GPValueTableClass)
+            c.m_rows = New List(Of IArray)(m_rows)
+            Return c
+        End Function
+    End Class
+
+    Public Class GPValueTableTypeClass
+        Inherits GPDataTypeBase
+        Implements IGPValueTableType
+
+        Private ReadOnly m_types As New List(Of IGPDataType)
+
+        Public Sub New()
+            MyBase.New("GPValueTable", "Value Table")
+        End Sub
+
+        Public ReadOnly Property Count As Integer Implements IGPValueTableType.Count
+            Get
+                Return m_types.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property DataType(ByVal index As Integer) As IGPDataType Implements IGPValueTableType.DataType
+            Get
+                Return m_types(index)
+            End Get
+        End Property
+
+        Public Sub AddDataType(ByVal dataType As IGPDataType, ByVal displayName As String, ByVal width As Integer, ByVal domain As IGPDomain) Implements IGPValueTableType.AddDataType
+            m_types.Add(dataType)
+        End Sub
+
+        Protected Overrides Function NewValue() As IGPValue
+            Dim v As New GPValueTableClass()
+            For Each t As IGPDataType In m_types
+                v.AddDataType(t)
+            Next
+            Return v
+        End Function
+    End Class
+
+End Namespace
