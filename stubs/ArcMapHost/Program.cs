@@ -11,7 +11,9 @@ namespace ArcMapHost
   bars                     list the registered toolbars and menus, every item resolved
   run <ProgID> [x y]       create a command (OnCreate with the application) and click it;
                            a tool then gets a mouse click at map coordinates x y
-  categories <category>    list the classes registered in a component category";
+  categories <category>    list the classes registered in a component category
+  tools                    list the geoprocessing tools of the registered factories
+  params <tool>            list the parameters of a geoprocessing tool";
 
         [STAThread]
         static int Main(string[] args)
@@ -29,6 +31,12 @@ namespace ArcMapHost
                         double[] click = args.Length >= 4 ? new[] { double.Parse(args[2]), double.Parse(args[3]) } : null;
                         var cmd = host.Run(args[1], click);
                         Console.WriteLine("ran {0} \"{1}\"", args[1], cmd.Caption);
+                        return 0;
+                    case "tools":
+                        foreach (string line in host.Tools()) Console.WriteLine(line);
+                        return 0;
+                    case "params":
+                        foreach (string line in host.Parameters(args[1])) Console.WriteLine(line);
                         return 0;
                     case "categories":
                         foreach (Type t in Host.Registered(args[1])) Console.WriteLine(t == null ? "(unresolved)" : t.FullName);
