@@ -76,8 +76,6 @@ Partial Public Class ApConfig
     K_Required, _
     K_ForInput As String
 
-    Public Shared WithEvents apProgMgr As ApProgWorkMgr
-
     ''' <summary>
     ''' Loads any configured layers that are not yet in the map from a user-chosen folder, then
     ''' records the HUC number in the configuration. Returns False on dialog cancel, on an empty HUC

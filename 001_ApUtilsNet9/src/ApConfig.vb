@@ -23,16 +23,6 @@ Imports System.Runtime.Serialization.Formatters.Binary
 Partial Public Class ApConfig
     Inherits ApConfigG
 
-    Public Enum OtherUnit
-        meterIN = 0
-        meterFT = 1
-        meterMile = 2
-        meterKM = 3
-        meterCM = 4
-        meterMM = 5
-        meterM = 6
-        meterNAUTICALMILE = 7
-    End Enum
 
     ''' <summary>
     ''' This ProgID is used as the UID value to find the framework extension in the host
@@ -69,23 +59,23 @@ Partial Public Class ApConfig
     ''' </summary>
     Public Function Meter2OtherUnit(ByVal nOtherUnit As OtherUnit) As Double
         Select Case nOtherUnit
-            Case OtherUnit.meterIN
+            Case OtherUnit.Inch
                 Meter2OtherUnit = 39.37199783325195
-            Case OtherUnit.meterFT
+            Case OtherUnit.Foot
                 ' This is FeetPerMeter (3.281 as a Single) widened to Double, hence the trailing
                 ' digits. The inch value is likewise 39.372 widened from Single.
                 Meter2OtherUnit = 3.2809998989105225
-            Case OtherUnit.meterMile
+            Case OtherUnit.Mile
                 Meter2OtherUnit = 0.000621401472017169
-            Case OtherUnit.meterMM
+            Case OtherUnit.Kilometer
                 Meter2OtherUnit = 0.001
-            Case OtherUnit.meterKM
+            Case OtherUnit.Millimeter
                 Meter2OtherUnit = 1000
-            Case OtherUnit.meterCM
+            Case OtherUnit.Centimeter
                 Meter2OtherUnit = 100
-            Case OtherUnit.meterM
+            Case OtherUnit.Meter
                 Meter2OtherUnit = 1
-            Case OtherUnit.meterNAUTICALMILE
+            Case OtherUnit.AcreD
                 Meter2OtherUnit = 0.015719414747375305
         End Select
     End Function
@@ -106,56 +96,7 @@ Partial Public Class ApConfig
     Public Shared i As Integer
     Public Shared j As Integer
 
-    Public Shared K_HelpTopic As String
-    Public Shared K_MapName As String
-    Public Shared K_DefaultLocation As String
-    Public Shared K_Verify As String
-    Public Shared K_VectorLocation As String
-    Public Shared K_RasterLocation As String
-    Public Shared K_TimeSeriesLocation As String
-    Public Shared K_SchemaDatabaseLocation As String
-    Public Shared K_DllPath As String
-    Public Shared K_RootNodeName As String
-    Public Shared K_TemplateView As String
-    Public Shared K_ProgParams As String
-    Public Shared K_MapViews As String
-    Public Shared K_LayersNode As String
-    Public Shared K_LayerNode As String
-    Public Shared K_Fields As String
-    Public Shared K_Field As String
-
-    Public Shared K_ConfigNodeName As String
-    Public Shared K_DefaultNodeName As String
-
-    Public Shared K_ApFunctions As String
-    Public Shared K_ApFunction As String
-    Public Shared K_HelpFileName As String
-    Public Shared K_TargetLocation As String
-    Public Shared K_TargetDatasets As String
-    Public Shared K_TagName As String
-    Public Shared K_Name As String
-    Public Shared K_Alias As String
-    Public Shared K_Desc As String
-    Public Shared K_LayerType As String
-    Public Shared K_FeatureType As String
-    Public Shared K_ShapeType As String
-
-    Public Shared K_CanCreate As String
-    Public Shared K_Type As String
-    Public Shared K_FieldWidth As String
-    Public Shared K_Decimals As String
-    Public Shared K_AllowNull As String
-    Public Shared K_Null As String
-    Public Shared K_DomainName As String
-    Public Shared K_SubtypeName As String
-    Public Shared K_HasZ As String
-    Public Shared K_HasM As String
-    Public Shared K_Value As String
-    Public Shared K_UserForm As String
-    Public Shared K_UserFormdParams As String
-    Public Shared K_AdditionalParams As String
-    Public Shared K_Required As String 'Y or N
-    Public Shared K_ForInput As String 'Y or N Field is for input or not
+    ' The shared K_* keys are declared in ApConfig.3.vb and filled by iniConstants.
 
     '----- DefaultConfigPath gives complete path for DefaultConfig.xml file location
     Public Shared DefaultConfigPath As String

@@ -29,8 +29,7 @@ Imports ApUtilsNet9.ApNConfig
 ''' registration and any ArcMap customization that refers to this command will no longer find
 ''' it.
 ''' </summary>
-<ComClass(ApNExportToExcel.ClassId, ApNExportToExcel.InterfaceId, ApNExportToExcel.EventsId), _
-Guid("39B7CBA4-F86E-41EC-B369-29189DDFE913"), _
+<Guid("39B7CBA4-F86E-41EC-B369-29189DDFE913"), _
 ClassInterface(ClassInterfaceType.None)> _
 Public Class ApNExportToExcel
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseCommand

@@ -5,10 +5,10 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.DataSourcesGDB
 Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.ADF
-Imports ApFunctions
-Imports ApConfigBasic
+Imports ApUtilsNet9.ApNFunctions
+Imports ApUtilsNet9.ApConfigBasic
 Imports Microsoft.VisualBasic.ControlChars
-Imports ApConfig
+Imports ApUtilsNet9.ApConfig
 
 ''' <summary>
 ''' Dialog for picking an application, function group and alternative configuration, then copying it
@@ -116,7 +116,7 @@ Public Class ApNFrmConfig
             ' cboFunctions through cboApplications_SelectedIndexChanged.
             bLoading = False
             If NodeName <> "" Then
-                cboSetText(cboApplications, NodeName, False, False, False)
+                ApFunctions.cboSetText(cboApplications, NodeName, False, False, False)
             Else
                 ' If no application names were returned this throws, and cboLevels is then left
                 ' unfilled.
@@ -188,7 +188,7 @@ Public Class ApNFrmConfig
                             If sFunctionName <> "" Then
                                 ' Selecting an item here raises cboFunctions_SelectedIndexChanged,
                                 ' which fills cboConfigs.
-                                cboSetText(cboFunctions, sActiveNode, False, False, False)
+                                ApFunctions.cboSetText(cboFunctions, sActiveNode, False, False, False)
                             Else
                                 cboFunctions.SelectedIndex = 0
                             End If
@@ -262,7 +262,7 @@ Public Class ApNFrmConfig
                     Next nCount
                     If cboConfigs.Items.Count > 0 Then
                         If sActiveNode <> "" Then
-                            cboSetText(cboConfigs, sActiveNode, False, False, False)
+                            ApFunctions.cboSetText(cboConfigs, sActiveNode, False, False, False)
                         Else
                             cboConfigs.SelectedIndex = 0
                         End If

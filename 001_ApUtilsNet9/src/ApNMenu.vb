@@ -1,6 +1,5 @@
 <System.Runtime.InteropServices.Guid("4A28EB28-D906-4DDC-BEA7-87B13FCF43DE")> _
 <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)> _
-<ComClass("4A28EB28-D906-4DDC-BEA7-87B13FCF43DE", "8C82A306-CC88-4816-B337-E920451A5FAF", "042F619C-B2F5-4958-A983-E7F2D566A1C3")> _
 Public Class ApNMenu
     Implements ESRI.ArcGIS.SystemUI.IMenuDef
 

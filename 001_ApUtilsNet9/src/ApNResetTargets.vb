@@ -10,7 +10,6 @@ Imports ESRI.ArcGIS.Utility.BaseClasses
 ''' diverge.
 ''' </summary>
 <System.Runtime.InteropServices.Guid("A1E53D8F-3CCC-442D-B9F3-F309B5195684")> _
-<ComClass("A1E53D8F-3CCC-442D-B9F3-F309B5195684", "A5C1F135-BF3C-4362-BE25-E98DB2D5A8EE", "4AA2199A-8682-4FA2-A5E6-312A73251C68")> _
 <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)> _
 Public Class ApNResetTargets : Inherits BaseCommand
 

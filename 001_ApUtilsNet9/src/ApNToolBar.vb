@@ -1,6 +1,5 @@
 <System.Runtime.InteropServices.Guid("17EC5BA0-3FBE-4713-ADA8-4E31844590FF")> _
 <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)> _
-<ComClass("17EC5BA0-3FBE-4713-ADA8-4E31844590FF", "7D0AD0E6-D3EE-47D2-806E-3D61AE68804F", "B0A569EA-5690-454F-9E23-83A15AC2CCB0")> _
 Public Class ApNToolBar
     Implements ESRI.ArcGIS.SystemUI.IToolBarDef
 

@@ -5,6 +5,8 @@ Imports System.Windows.Forms
 Imports ApUniqueIDMgr
 Imports ESRI.ArcGIS.Geodatabase
 
+' ApConfigG is built once, in ApUtilsNet9 (referenced); this repeat of it stays out of the build.
+#If False Then
 ''' <summary>
 ''' Shared helpers for messages, combo boxes, control lists and settings files, built on
 ''' ApConfigBasic.
@@ -181,6 +183,7 @@ Public Class ApConfigG
     End Function
 
 End Class
+#End If
 
 Public Class ApConfigIDMgr
     Inherits ApConfigG

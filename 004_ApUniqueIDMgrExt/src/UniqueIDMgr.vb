@@ -9,8 +9,7 @@ Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.ADF.CATIDs
 Imports ApUniqueIDMgr
 
-<ComClass("782b3683-0025-4450-bdd8-fee9250996c8", "f38b1bbd-8a1a-413c-bccf-da45f1621e85", "ee79412f-d517-40fa-b93b-bf22c99dd1d9"), _
-Guid("782b3683-0025-4450-bdd8-fee9250996c8"), _
+<Guid("782b3683-0025-4450-bdd8-fee9250996c8"), _
 ProgId("ApUniqueIDMgrExt.UniqueIDMgr"), _
 ClassInterface(ClassInterfaceType.None)> _
 Partial Public Class UniqueIDMgr

@@ -7,14 +7,17 @@ Imports ESRI.ArcGIS.Carto
 
 Namespace ESRI.ArcGIS.ArcMapUI
 
-    Public Interface IMxApplication
+    Partial Public Interface IMxApplication
     End Interface
 
-    Public Interface IMxDocument
+    Partial Public Interface IMxDocument
         Property FocusMap As IMap
+        ReadOnly Property Maps As IMaps
+        ReadOnly Property ActiveView As IActiveView
+        Sub UpdateContents()
     End Interface
 
-    Public Class MxApplicationClass
+    Partial Public Class MxApplicationClass
         Implements IApplication, IMxApplication
 
         Private ReadOnly m_document As MxDocumentClass
@@ -91,8 +94,8 @@ Namespace ESRI.ArcGIS.ArcMapUI
         End Sub
     End Class
 
-    Public Class MxDocumentClass
-        Implements IDocument, IMxDocument
+    Partial Public Class MxDocumentClass
+        Implements IDocument, IMxDocument, IDocumentInfo2
 
         Private ReadOnly m_app As IApplication
         Friend ReadOnly StatusBar As New StatusBarClass()
@@ -119,10 +122,30 @@ Namespace ESRI.ArcGIS.ArcMapUI
         End Property
 
         Public Property FocusMap As IMap Implements IMxDocument.FocusMap
+
+        ''' <summary>The document's file; "" while unsaved.</summary>
+        Public Property Path As String = "" Implements IDocumentInfo2.Path
+
+        ''' <summary>The document's maps: the focus map.</summary>
+        Public ReadOnly Property Maps As IMaps Implements IMxDocument.Maps
+            Get
+                Return New MapsClass(New IMap() {FocusMap})
+            End Get
+        End Property
+
+        Public ReadOnly Property ActiveView As IActiveView Implements IMxDocument.ActiveView
+            Get
+                Return TryCast(FocusMap, IActiveView)
+            End Get
+        End Property
+
+        ''' <summary>Redraws the table of contents; the stand-in has nothing to draw.</summary>
+        Public Sub UpdateContents() Implements IMxDocument.UpdateContents
+        End Sub
     End Class
 
     ''' <summary>Status bar panes hold their last message.</summary>
-    Public Class StatusBarClass
+    Partial Public Class StatusBarClass
         Implements IStatusBar
 
         Private ReadOnly m_messages As New Dictionary(Of Integer, String)
@@ -141,7 +164,7 @@ Namespace ESRI.ArcGIS.ArcMapUI
 
     ''' <summary>The host's command bars: a command found by ProgID or CLSID is created once and
     ''' OnCreate is called with the application.</summary>
-    Public Class CommandBarsClass
+    Partial Public Class CommandBarsClass
         Implements ICommandBars
 
         Private ReadOnly m_app As IApplication
@@ -167,7 +190,7 @@ Namespace ESRI.ArcGIS.ArcMapUI
         End Function
     End Class
 
-    Public Class CommandItemClass
+    Partial Public Class CommandItemClass
         Implements ICommandItem
 
         Public ReadOnly Command As ICommand

@@ -5,27 +5,27 @@ Imports ESRI.ArcGIS.SystemUI
 
 Namespace ESRI.ArcGIS.Framework
 
-    Public Interface IDocument
+    Partial Public Interface IDocument
         ReadOnly Property Parent As IApplication
         Property Title As String
         ReadOnly Property CommandBars As ICommandBars
     End Interface
 
-    Public Interface ICommandItem
+    Partial Public Interface ICommandItem
         ReadOnly Property ID As UID
         ReadOnly Property Caption As String
         Sub Execute()
     End Interface
 
-    Public Interface ICommandBars
+    Partial Public Interface ICommandBars
         Function Find(ByVal identifier As Object, Optional ByVal noRecurse As Boolean = False, Optional ByVal noCreate As Boolean = False) As ICommandItem
     End Interface
 
-    Public Interface IStatusBar
+    Partial Public Interface IStatusBar
         Property Message(ByVal pane As Integer) As String
     End Interface
 
-    Public Interface IApplication
+    Partial Public Interface IApplication
         ReadOnly Property Document As IDocument
         ReadOnly Property StatusBar As IStatusBar
         ReadOnly Property hWnd As Integer
@@ -36,7 +36,7 @@ Namespace ESRI.ArcGIS.Framework
         Function FindExtensionByName(ByVal extensionName As String) As IExtension
     End Interface
 
-    Public Interface IRootLevelMenu
+    Partial Public Interface IRootLevelMenu
     End Interface
 
 End Namespace

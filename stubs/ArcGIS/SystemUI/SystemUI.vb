@@ -8,7 +8,7 @@ Namespace ESRI.ArcGIS.SystemUI
         esriCmdBarTypeShortcutMenu = 2
     End Enum
 
-    Public Interface ICommand
+    Partial Public Interface ICommand
         ReadOnly Property Bitmap As Integer
         ReadOnly Property Caption As String
         ReadOnly Property Category As String
@@ -23,7 +23,7 @@ Namespace ESRI.ArcGIS.SystemUI
         Sub OnCreate(ByVal hook As Object)
     End Interface
 
-    Public Interface ITool
+    Partial Public Interface ITool
         ReadOnly Property Cursor As Integer
         Function Deactivate() As Boolean
         Function OnContextMenu(ByVal x As Integer, ByVal y As Integer) As Boolean
@@ -36,31 +36,31 @@ Namespace ESRI.ArcGIS.SystemUI
         Sub Refresh(ByVal hdc As Integer)
     End Interface
 
-    Public Interface IItemDef
+    Partial Public Interface IItemDef
         Property ID As String
         Property Group As Boolean
         Property SubType As Integer
     End Interface
 
-    Public Interface IToolBarDef
+    Partial Public Interface IToolBarDef
         ReadOnly Property Caption As String
         ReadOnly Property ItemCount As Integer
         ReadOnly Property Name As String
         Sub GetItemInfo(ByVal pos As Integer, ByVal itemDef As IItemDef)
     End Interface
 
-    Public Interface IMenuDef
+    Partial Public Interface IMenuDef
         ReadOnly Property Caption As String
         ReadOnly Property ItemCount As Integer
         ReadOnly Property Name As String
         Sub GetItemInfo(ByVal pos As Integer, ByVal itemDef As IItemDef)
     End Interface
 
-    Public Interface ICompletionNotify
+    Partial Public Interface ICompletionNotify
         Sub SetComplete()
     End Interface
 
-    Public Interface IToolControl
+    Partial Public Interface IToolControl
         ReadOnly Property hWnd As Integer
         Function OnDrop(ByVal barType As esriCmdBarType) As Boolean
         Sub OnFocus(ByVal complete As ICompletionNotify)

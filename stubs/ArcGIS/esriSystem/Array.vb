@@ -1,7 +1,7 @@
 ' Stand-in for the host's ESRI.ArcGIS.esriSystem Array coclass: an ordered list of objects.
 Namespace ESRI.ArcGIS.esriSystem
 
-    Public Interface IArray
+    Partial Public Interface IArray
         ReadOnly Property Count As Integer
         ReadOnly Property Element(ByVal index As Integer) As Object
         Sub Add(ByVal unk As Object)
@@ -10,7 +10,7 @@ Namespace ESRI.ArcGIS.esriSystem
         Sub RemoveAll()
     End Interface
 
-    Public Class ArrayClass
+    Partial Public Class ArrayClass
         Implements IArray
 
         Protected ReadOnly Items As New List(Of Object)

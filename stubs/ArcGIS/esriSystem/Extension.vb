@@ -7,19 +7,19 @@ Namespace ESRI.ArcGIS.esriSystem
         esriESUnavailable = 4
     End Enum
 
-    Public Interface IExtension
+    Partial Public Interface IExtension
         ReadOnly Property Name As String
         Sub Startup(ByRef initializationData As Object)
         Sub Shutdown()
     End Interface
 
-    Public Interface IExtensionConfig
+    Partial Public Interface IExtensionConfig
         ReadOnly Property Description As String
         ReadOnly Property ProductName As String
         Property State As esriExtensionState
     End Interface
 
-    Public Interface IExtensionAccelerators
+    Partial Public Interface IExtensionAccelerators
         Sub CreateAccelerators()
     End Interface
 

@@ -2,14 +2,14 @@
 ' GUID in braces or as a ProgID.
 Namespace ESRI.ArcGIS.esriSystem
 
-    Public Interface IUID
+    Partial Public Interface IUID
         Property Value As Object
         Property SubType As Integer
         Sub Generate()
         Function Compare(ByVal otherID As IUID) As Boolean
     End Interface
 
-    Public Class UIDClass
+    Partial Public Class UIDClass
         Implements IUID
 
         Public Property Value As Object Implements IUID.Value
@@ -29,7 +29,7 @@ Namespace ESRI.ArcGIS.esriSystem
         End Function
     End Class
 
-    Public Class UID
+    Partial Public Class UID
         Inherits UIDClass
     End Class
 

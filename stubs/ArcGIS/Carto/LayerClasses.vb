@@ -1,0 +1,235 @@
+' Stand-in for the host's layer coclasses (ESRI.ArcGIS.Carto): a feature layer over a feature
+' class with its selection, a raster layer over a raster dataset, a group layer; renderers,
+' labels and colours are plain state.
+Imports ESRI.ArcGIS.Display
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+
+Namespace ESRI.ArcGIS.Carto
+
+    Partial Public Class FeatureLayerClass
+        Implements IGeoFeatureLayer, IFeatureSelection, ILegendInfo
+
+        Private m_name As String
+        Private m_selection As ISelectionSet
+        Private ReadOnly m_legend As New LegendGroupClass
+
+        ''' <summary>The layer's name; the feature class's alias until one is set.</summary>
+        Public Property Name As String Implements ILayer.Name
+            Get
+                If m_name Is Nothing AndAlso FeatureClass IsNot Nothing Then Return FeatureClass.AliasName
+                Return If(m_name, "")
+            End Get
+            Set(ByVal value As String)
+                m_name = value
+            End Set
+        End Property
+
+        Public Property Visible As Boolean = True Implements ILayer.Visible
+
+        Public ReadOnly Property Valid As Boolean Implements ILayer.Valid
+            Get
+                Return FeatureClass IsNot Nothing
+            End Get
+        End Property
+
+        Public Property FeatureClass As IFeatureClass Implements IFeatureLayer.FeatureClass
+        Public Property DataSourceType As String = "" Implements IFeatureLayer.DataSourceType
+        Public Property Renderer As IFeatureRenderer Implements IGeoFeatureLayer.Renderer
+        Public Property AnnotationProperties As IAnnotateLayerPropertiesCollection Implements IGeoFeatureLayer.AnnotationProperties
+        Public Property DisplayAnnotation As Boolean Implements IGeoFeatureLayer.DisplayAnnotation
+        Public Property DisplayField As String = "" Implements IGeoFeatureLayer.DisplayField
+        Public Property SelectionColor As IColor Implements IFeatureSelection.SelectionColor
+
+        ''' <summary>The selected features; an empty selection of the feature class until something is selected.</summary>
+        Public Property SelectionSet As ISelectionSet Implements IFeatureSelection.SelectionSet
+            Get
+                If m_selection Is Nothing AndAlso FeatureClass IsNot Nothing Then
+                    m_selection = FeatureClass.Select(Nothing, esriSelectionType.esriSelectionTypeIDSet, esriSelectionOption.esriSelectionOptionEmpty, Nothing)
+                End If
+                Return m_selection
+            End Get
+            Set(ByVal value As ISelectionSet)
+                m_selection = value
+            End Set
+        End Property
+
+        Public Sub Clear() Implements IFeatureSelection.Clear
+            m_selection = Nothing
+        End Sub
+
+        Public Sub SelectFeatures(ByVal filter As IQueryFilter, ByVal method As esriSelectionResultEnum, ByVal justOne As Boolean) Implements IFeatureSelection.SelectFeatures
+            m_selection = FeatureClass.Select(filter, esriSelectionType.esriSelectionTypeIDSet, If(justOne, esriSelectionOption.esriSelectionOptionOnlyOne, esriSelectionOption.esriSelectionOptionNormal), Nothing)
+        End Sub
+
+        Public ReadOnly Property LegendGroupCount As Integer Implements ILegendInfo.LegendGroupCount
+            Get
+                Return 1
+            End Get
+        End Property
+
+        Public ReadOnly Property LegendGroup(ByVal index As Integer) As ILegendGroup Implements ILegendInfo.LegendGroup
+            Get
+                Return m_legend
+            End Get
+        End Property
+    End Class
+
+    Public Class FeatureLayer
+        Inherits FeatureLayerClass
+    End Class
+
+    Partial Public Class LegendGroupClass
+        Implements ILegendGroup
+
+        Public Property Visible As Boolean = True Implements ILegendGroup.Visible
+        Public Property Heading As String = "" Implements ILegendGroup.Heading
+    End Class
+
+    Partial Public Class RasterLayerClass
+        Implements IRasterLayer, ILegendInfo
+
+        Private m_raster As IRaster
+        Private ReadOnly m_legend As New LegendGroupClass
+
+        Public Property Name As String = "" Implements ILayer.Name
+        Public Property Visible As Boolean = True Implements ILayer.Visible
+
+        Public ReadOnly Property Valid As Boolean Implements ILayer.Valid
+            Get
+                Return m_raster IsNot Nothing
+            End Get
+        End Property
+
+        Public ReadOnly Property Raster As IRaster Implements IRasterLayer.Raster
+            Get
+                Return m_raster
+            End Get
+        End Property
+
+        Public Sub CreateFromDataset(ByVal rasterDataset As IRasterDataset) Implements IRasterLayer.CreateFromDataset
+            m_raster = rasterDataset.CreateDefaultRaster()
+            If Name = "" AndAlso TypeOf rasterDataset Is IDataset Then Name = CType(rasterDataset, IDataset).Name
+        End Sub
+
+        Public Sub CreateFromRaster(ByVal raster As IRaster) Implements IRasterLayer.CreateFromRaster
+            m_raster = raster
+        End Sub
+
+        Public ReadOnly Property LegendGroupCount As Integer Implements ILegendInfo.LegendGroupCount
+            Get
+                Return 1
+            End Get
+        End Property
+
+        Public ReadOnly Property LegendGroup(ByVal index As Integer) As ILegendGroup Implements ILegendInfo.LegendGroup
+            Get
+                Return m_legend
+            End Get
+        End Property
+    End Class
+
+    Public Class RasterLayer
+        Inherits RasterLayerClass
+    End Class
+
+    Partial Public Class GroupLayerClass
+        Implements IGroupLayer, ICompositeLayer
+
+        Private ReadOnly m_layers As New List(Of ILayer)
+
+        Public Property Name As String = "" Implements ILayer.Name
+        Public Property Visible As Boolean = True Implements ILayer.Visible
+        Public Property Expanded As Boolean Implements IGroupLayer.Expanded
+
+        Public ReadOnly Property Valid As Boolean Implements ILayer.Valid
+            Get
+                Return True
+            End Get
+        End Property
+
+        Public ReadOnly Property Count As Integer Implements ICompositeLayer.Count
+            Get
+                Return m_layers.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property Layer(ByVal index As Integer) As ILayer Implements ICompositeLayer.Layer
+            Get
+                Return m_layers(index)
+            End Get
+        End Property
+
+        Public Sub Add(ByVal layer As ILayer) Implements IGroupLayer.Add
+            m_layers.Add(layer)
+        End Sub
+
+        Public Sub Clear() Implements IGroupLayer.Clear
+            m_layers.Clear()
+        End Sub
+    End Class
+
+    Public Class GroupLayer
+        Inherits GroupLayerClass
+    End Class
+
+    Partial Public Class StandaloneTableClass
+        Implements IStandaloneTable
+
+        Public Property Name As String = "" Implements IStandaloneTable.Name
+        Public Property Table As ITable Implements IStandaloneTable.Table
+    End Class
+
+    Public Class StandaloneTable
+        Inherits StandaloneTableClass
+    End Class
+
+End Namespace
+
+Namespace ESRI.ArcGIS.Carto
+
+    Partial Public Class UniqueValueRendererClass
+        Implements IUniqueValueRenderer, IFeatureRenderer
+
+        Private ReadOnly m_fields As New List(Of String)
+
+        Public Property FieldCount As Integer Implements IUniqueValueRenderer.FieldCount
+            Get
+                Return m_fields.Count
+            End Get
+            Set(ByVal value As Integer)
+                Do While m_fields.Count < value
+                    m_fields.Add("")
+                Loop
+                If m_fields.Count > value Then m_fields.RemoveRange(value, m_fields.Count - value)
+            End Set
+        End Property
+
+        Public Property Field(ByVal index As Integer) As String Implements IUniqueValueRenderer.Field
+            Get
+                Return m_fields(index)
+            End Get
+            Set(ByVal value As String)
+                m_fields(index) = value
+            End Set
+        End Property
+    End Class
+
+    Public Class UniqueValueRenderer
+        Inherits UniqueValueRendererClass
+    End Class
+
+    ''' <summary>The old geoprocessor's operations; dissolve is not part of the stand-in.</summary>
+    Partial Public Class BasicGeoprocessorClass
+        Implements IBasicGeoprocessor
+
+        Public Function Dissolve(ByVal inputTable As ITable, ByVal useSelected As Boolean, ByVal dissolveField As String, ByVal summaryFields As String, ByVal outputName As IDatasetName) As ITable Implements IBasicGeoprocessor.Dissolve
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+    Public Class BasicGeoprocessor
+        Inherits BasicGeoprocessorClass
+    End Class
+
+End Namespace

@@ -1,0 +1,311 @@
+' Stand-in for the host's field and filter coclasses (ESRI.ArcGIS.Geodatabase): Fields, Field,
+' QueryFilter and SpatialFilter hold plain state.
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Geometry
+
+Namespace ESRI.ArcGIS.Geodatabase
+
+    Partial Public Class FieldClass
+        Implements IField, IFieldEdit, IClone
+
+        Private m_name As String = ""
+        Private m_alias As String = ""
+        Private m_type As esriFieldType = esriFieldType.esriFieldTypeString
+        Private m_length As Integer
+        Private m_precision As Integer
+        Private m_scale As Integer
+        Private m_nullable As Boolean = True
+        Private m_editable As Boolean = True
+        Private m_required As Boolean
+        Private m_default As Object
+        Private m_domain As IDomain
+        Private m_geometryDef As IGeometryDef
+
+        Public Property Name As String Implements IField.Name
+            Get
+                Return m_name
+            End Get
+            Set(ByVal value As String)
+                m_name = value
+            End Set
+        End Property
+        Public WriteOnly Property Name_2 As String Implements IFieldEdit.Name_2
+            Set(ByVal value As String)
+                m_name = value
+            End Set
+        End Property
+
+        ''' <summary>The alias; the name while none is set.</summary>
+        Public Property AliasName As String Implements IField.AliasName
+            Get
+                Return If(m_alias <> "", m_alias, m_name)
+            End Get
+            Set(ByVal value As String)
+                m_alias = value
+            End Set
+        End Property
+        Public WriteOnly Property AliasName_2 As String Implements IFieldEdit.AliasName_2
+            Set(ByVal value As String)
+                m_alias = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Type As esriFieldType Implements IField.Type
+            Get
+                Return m_type
+            End Get
+        End Property
+        Public WriteOnly Property Type_2 As esriFieldType Implements IFieldEdit.Type_2
+            Set(ByVal value As esriFieldType)
+                m_type = value
+                If value = esriFieldType.esriFieldTypeOID Then m_nullable = False : m_editable = False : m_required = True
+            End Set
+        End Property
+
+        Public ReadOnly Property Length As Integer Implements IField.Length
+            Get
+                Return m_length
+            End Get
+        End Property
+        Public WriteOnly Property Length_2 As Integer Implements IFieldEdit.Length_2
+            Set(ByVal value As Integer)
+                m_length = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Precision As Integer Implements IField.Precision
+            Get
+                Return m_precision
+            End Get
+        End Property
+        Public WriteOnly Property Precision_2 As Integer Implements IFieldEdit.Precision_2
+            Set(ByVal value As Integer)
+                m_precision = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Scale As Integer Implements IField.Scale
+            Get
+                Return m_scale
+            End Get
+        End Property
+        Public WriteOnly Property Scale_2 As Integer Implements IFieldEdit.Scale_2
+            Set(ByVal value As Integer)
+                m_scale = value
+            End Set
+        End Property
+
+        Public ReadOnly Property IsNullable As Boolean Implements IField.IsNullable
+            Get
+                Return m_nullable
+            End Get
+        End Property
+        Public WriteOnly Property IsNullable_2 As Boolean Implements IFieldEdit.IsNullable_2
+            Set(ByVal value As Boolean)
+                m_nullable = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Editable As Boolean Implements IField.Editable
+            Get
+                Return m_editable
+            End Get
+        End Property
+        Public WriteOnly Property Editable_2 As Boolean Implements IFieldEdit.Editable_2
+            Set(ByVal value As Boolean)
+                m_editable = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Required As Boolean Implements IField.Required
+            Get
+                Return m_required
+            End Get
+        End Property
+        Public WriteOnly Property Required_2 As Boolean Implements IFieldEdit.Required_2
+            Set(ByVal value As Boolean)
+                m_required = value
+            End Set
+        End Property
+
+        Public ReadOnly Property DefaultValue As Object Implements IField.DefaultValue
+            Get
+                Return m_default
+            End Get
+        End Property
+        Public WriteOnly Property DefaultValue_2 As Object Implements IFieldEdit.DefaultValue_2
+            Set(ByVal value As Object)
+                m_default = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Domain As IDomain Implements IField.Domain
+            Get
+                Return m_domain
+            End Get
+        End Property
+        Public WriteOnly Property Domain_2 As IDomain Implements IFieldEdit.Domain_2
+            Set(ByVal value As IDomain)
+                m_domain = value
+            End Set
+        End Property
+
+        Public ReadOnly Property GeometryDef As IGeometryDef Implements IField.GeometryDef
+            Get
+                Return m_geometryDef
+            End Get
+        End Property
+        Public WriteOnly Property GeometryDef_2 As IGeometryDef Implements IFieldEdit.GeometryDef_2
+            Set(ByVal value As IGeometryDef)
+                m_geometryDef = value
+            End Set
+        End Property
+
+        Public Function Clone() As IClone Implements IClone.Clone
+            Return CType(MemberwiseClone(), IClone)
+        End Function
+    End Class
+
+    Public Class Field
+        Inherits FieldClass
+    End Class
+
+    ''' <summary>An ordered list of fields; names are found without regard to case.</summary>
+    Partial Public Class FieldsClass
+        Implements IFields, IFieldsEdit, IClone
+
+        Private ReadOnly m_fields As New List(Of IField)
+
+        Public ReadOnly Property FieldCount As Integer Implements IFields.FieldCount
+            Get
+                Return m_fields.Count
+            End Get
+        End Property
+
+        Public WriteOnly Property FieldCount_2 As Integer Implements IFieldsEdit.FieldCount_2
+            Set(ByVal value As Integer)
+                Do While m_fields.Count < value
+                    m_fields.Add(Nothing)
+                Loop
+                If m_fields.Count > value Then m_fields.RemoveRange(value, m_fields.Count - value)
+            End Set
+        End Property
+
+        Public ReadOnly Property Field(ByVal index As Integer) As IField Implements IFields.Field
+            Get
+                Return m_fields(index)
+            End Get
+        End Property
+
+        Public WriteOnly Property Field_2(ByVal index As Integer) As IField Implements IFieldsEdit.Field_2
+            Set(ByVal value As IField)
+                m_fields(index) = value
+            End Set
+        End Property
+
+        Public Function FindField(ByVal name As String) As Integer Implements IFields.FindField
+            For i As Integer = 0 To m_fields.Count - 1
+                If m_fields(i) IsNot Nothing AndAlso String.Equals(m_fields(i).Name, name, StringComparison.OrdinalIgnoreCase) Then Return i
+            Next
+            Return -1
+        End Function
+
+        Public Function FindFieldByAliasName(ByVal name As String) As Integer Implements IFields.FindFieldByAliasName
+            For i As Integer = 0 To m_fields.Count - 1
+                If m_fields(i) IsNot Nothing AndAlso String.Equals(m_fields(i).AliasName, name, StringComparison.OrdinalIgnoreCase) Then Return i
+            Next
+            Return -1
+        End Function
+
+        Public Sub AddField(ByVal field As IField) Implements IFieldsEdit.AddField
+            m_fields.Add(field)
+        End Sub
+
+        Public Sub DeleteField(ByVal field As IField) Implements IFieldsEdit.DeleteField
+            m_fields.Remove(field)
+        End Sub
+
+        Public Sub DeleteAllFields() Implements IFieldsEdit.DeleteAllFields
+            m_fields.Clear()
+        End Sub
+
+        ''' <summary>A copy holding copies of the fields.</summary>
+        Public Function Clone() As IClone Implements IClone.Clone
+            Dim c As New FieldsClass
+            For Each f As IField In m_fields
+                c.m_fields.Add(If(TypeOf f Is IClone, CType(CType(f, IClone).Clone(), IField), f))
+            Next
+            Return c
+        End Function
+    End Class
+
+    Public Class Fields
+        Inherits FieldsClass
+    End Class
+
+    Partial Public Class QueryFilterClass
+        Implements IQueryFilter
+
+        Public Property WhereClause As String = "" Implements IQueryFilter.WhereClause
+        Public Property SubFields As String = "*" Implements IQueryFilter.SubFields
+    End Class
+
+    Public Class QueryFilter
+        Inherits QueryFilterClass
+    End Class
+
+    Partial Public Class SpatialFilterClass
+        Implements ISpatialFilter
+
+        Public Property WhereClause As String = "" Implements IQueryFilter.WhereClause
+        Public Property SubFields As String = "*" Implements IQueryFilter.SubFields
+        Public Property Geometry As IGeometry Implements ISpatialFilter.Geometry
+        Public Property GeometryField As String = "" Implements ISpatialFilter.GeometryField
+        Public Property SpatialRel As esriSpatialRelEnum = esriSpatialRelEnum.esriSpatialRelIntersects Implements ISpatialFilter.SpatialRel
+    End Class
+
+    Public Class SpatialFilter
+        Inherits SpatialFilterClass
+    End Class
+
+End Namespace
+
+Namespace ESRI.ArcGIS.Geodatabase
+
+    ''' <summary>The name of a workspace: its path and the factory that opens it.</summary>
+    Partial Public Class WorkspaceNameClass
+        Implements IWorkspaceName
+
+        Public Property PathName As String = "" Implements IWorkspaceName.PathName
+        Public Property WorkspaceFactoryProgID As String = "" Implements IWorkspaceName.WorkspaceFactoryProgID
+
+        Public Function Open() As Object Implements IName.Open
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+    Public Class WorkspaceName
+        Inherits WorkspaceNameClass
+    End Class
+
+    ''' <summary>The name of a feature class still to be made: plain state.</summary>
+    Partial Public Class FeatureClassNameClass
+        Implements IFeatureClassName
+
+        Public Property Name As String = "" Implements IDatasetName.Name
+        Public Property WorkspaceName As IWorkspaceName Implements IDatasetName.WorkspaceName
+        Public Property FeatureDatasetName As IDatasetName Implements IFeatureClassName.FeatureDatasetName
+        Public Property FeatureType As esriFeatureType = esriFeatureType.esriFTSimple Implements IFeatureClassName.FeatureType
+        Public Property ShapeFieldName As String = "Shape" Implements IFeatureClassName.ShapeFieldName
+        Public Property ShapeType As esriGeometryType Implements IFeatureClassName.ShapeType
+
+        Public Function Open() As Object Implements IName.Open
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+    Public Class FeatureClassName
+        Inherits FeatureClassNameClass
+    End Class
+
+End Namespace
