@@ -291,7 +291,7 @@ Partial Public Class ApConfig
             If Not wsTableCursor Is Nothing Then
                 ' The cursor's COM reference is released at once rather than at garbage
                 ' collection.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(wsTableCursor)
+                Marshal.ReleaseComObject(wsTableCursor)
                 wsTableCursor = Nothing
             End If
         End Try

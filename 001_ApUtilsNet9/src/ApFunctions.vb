@@ -99,7 +99,7 @@ Public Class ApFunctions
             If Not pCursor Is Nothing Then
                 ' The cursor is released here so its COM object is freed now rather than whenever
                 ' the garbage collector runs.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                Marshal.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
         End Try
@@ -663,15 +663,15 @@ Public Class ApFunctions
             ' The raster operators are COM objects and are released here whether or not the
             ' extraction failed. After an exception the function returns whatever pRasterAll held
             ' at that point, which may be Nothing.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pExtractOp)
+            Marshal.ReleaseComObject(pExtractOp)
             pExtractOp = Nothing
 
             If (pLogicalOp IsNot Nothing) Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pLogicalOp)
+                Marshal.ReleaseComObject(pLogicalOp)
             End If
 
             If (pConditionalOp IsNot Nothing) Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pConditionalOp)
+                Marshal.ReleaseComObject(pConditionalOp)
             End If
 
         End Try
