@@ -964,4 +964,58 @@ Public Class ApFunctions
         End Try
         Return u
     End Function
+    '========================================================================================
+    ' Procedure : SnapToGrid
+    ' Purpose   : Snap a point to the centre of the nearest grid cell holding data (a stream
+    '             cell of a stream grid) within the given distance.
+    ' Requires  : pInPoint:        point to snap
+    '             pRasterDs:       the grid (cells without data are NoData)
+    '             snapTolInUnits:  search distance in map units
+    '             nOnGrid:         set to 1 when the point was snapped onto a cell with data
+    ' Returns   : the centre of the nearest cell with data, or pInPoint when none lies within
+    '             the distance
+    '========================================================================================
+    Public Shared Function SnapToGrid(ByVal pInPoint As IPoint, ByVal pRasterDs As IGeoDataset, _
+                                      ByVal snapTolInUnits As Double, ByRef nOnGrid As Integer) As IPoint
+        Dim pProps As IRasterProps = pRasterDs
+        Dim dCellX As Double = pProps.MeanCellSize.X
+        Dim dCellY As Double = pProps.MeanCellSize.Y
+        Dim xMin As Double = pProps.Extent.XMin
+        Dim yMax As Double = pProps.Extent.YMax
+        Dim nCol As Integer = Int((pInPoint.X - xMin) / dCellX)
+        Dim nRow As Integer = Int((yMax - pInPoint.Y) / dCellY)
+        Dim nDX As Integer = Math.Ceiling(snapTolInUnits / dCellX)
+        Dim nDY As Integer = Math.Ceiling(snapTolInUnits / dCellY)
+        Dim dBest As Double = Double.MaxValue
+        Dim xBest As Double, yBest As Double
+
+        Dim pCursor As IRasterCursor = CType(pRasterDs, IRaster).CreateCursor()
+        Do
+            Dim pBlock As IPixelBlock = pCursor.PixelBlock
+            Dim pTopLeft As IPnt = pCursor.TopLeft
+            For r As Integer = Math.Max(nRow - nDY, CInt(pTopLeft.Y)) To Math.Min(nRow + nDY, CInt(pTopLeft.Y) + pBlock.Height - 1)
+                For c As Integer = Math.Max(nCol - nDX, CInt(pTopLeft.X)) To Math.Min(nCol + nDX, CInt(pTopLeft.X) + pBlock.Width - 1)
+                    Dim v As Object = pBlock.GetVal(0, c - CInt(pTopLeft.X), r - CInt(pTopLeft.Y))
+                    If v Is Nothing OrElse IsDBNull(v) Then Continue For
+                    If pProps.NoDataValue IsNot Nothing AndAlso v = pProps.NoDataValue Then Continue For
+                    Dim x As Double = xMin + (c + 0.5) * dCellX
+                    Dim y As Double = yMax - (r + 0.5) * dCellY
+                    Dim d As Double = Math.Sqrt((x - pInPoint.X) ^ 2 + (y - pInPoint.Y) ^ 2)
+                    If d <= snapTolInUnits And d < dBest Then
+                        dBest = d
+                        xBest = x
+                        yBest = y
+                    End If
+                Next
+            Next
+        Loop While pCursor.Next()
+
+        If dBest = Double.MaxValue Then Return pInPoint
+        Dim pSnapped As IPoint = New ESRI.ArcGIS.Geometry.Point
+        pSnapped.PutCoords(xBest, yBest)
+        pSnapped.SpatialReference = pInPoint.SpatialReference
+        nOnGrid = 1
+        Return pSnapped
+    End Function
+
 End Class

@@ -315,6 +315,21 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Interface
 
     Partial Public Interface IRaster
+        Function CreateCursor() As IRasterCursor
+    End Interface
+
+    ''' <summary>Walks a raster block by block, from the top left.</summary>
+    Partial Public Interface IRasterCursor
+        ReadOnly Property PixelBlock As IPixelBlock
+        ReadOnly Property TopLeft As IPnt
+        Function [Next]() As Boolean
+        Sub Reset()
+    End Interface
+
+    Partial Public Interface IPixelBlock
+        ReadOnly Property Width As Integer
+        ReadOnly Property Height As Integer
+        Function GetVal(ByVal plane As Integer, ByVal x As Integer, ByVal y As Integer) As Object
     End Interface
 
 End Namespace
