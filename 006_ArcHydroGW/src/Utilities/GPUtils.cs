@@ -747,12 +747,7 @@ namespace ArcHydroGW.Utilities
             {
                 return a_first == a_second;
             }
-            IClone pClone = a_first as IClone;
-            if (pClone == null)
-            {
-                return a_first == a_second;
-            }
-            return pClone.IsEqual((IClone)a_second);
+            return a_first == a_second || a_first.Name == a_second.Name;
         }
 
         /// <summary>

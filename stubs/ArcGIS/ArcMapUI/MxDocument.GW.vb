@@ -16,12 +16,10 @@ Namespace ESRI.ArcGIS.ArcMapUI
     End Interface
 
     Partial Public Interface IMxDocument
-        ReadOnly Property ActiveView As IActiveView
         ReadOnly Property PageLayout As IPageLayout
         Property SearchTolerancePixels As Integer
         ReadOnly Property SelectedItem As Object
         ReadOnly Property SelectedLayer As ILayer
-        Sub UpdateContents()
     End Interface
 
 End Namespace
@@ -89,32 +87,6 @@ Namespace ESRI.ArcGIS.Controls
         Property Hook As Object
         ReadOnly Property ActiveView As IActiveView
         ReadOnly Property FocusMap As IMap
-    End Interface
-
-End Namespace
-
-Namespace ESRI.ArcGIS.DataSourcesRaster
-
-    Partial Public Interface IRaster
-        Function CreateCursor() As IRasterCursor
-    End Interface
-
-    Partial Public Interface IPixelBlock
-        ReadOnly Property Width As Integer
-        ReadOnly Property Height As Integer
-        Function GetVal(ByVal plane As Integer, ByVal x As Integer, ByVal y As Integer) As Object
-    End Interface
-
-    Partial Public Interface IRasterCursor
-        ReadOnly Property PixelBlock As IPixelBlock
-        ReadOnly Property TopLeft As IPnt
-        Function [Next]() As Boolean
-    End Interface
-
-    Partial Public Interface IRasterProps
-        Property Extent As IEnvelope
-        Property NoDataValue As Object
-        Function MeanCellSize() As IPnt
     End Interface
 
 End Namespace

@@ -25,7 +25,7 @@ Namespace ESRI.ArcGIS.ArcMapUI
         End Property
     End Class
 
-    Public Class SelectionEnvironmentClass
+    Partial Public Class SelectionEnvironmentClass
         Implements ISelectionEnvironment
         Public Property SearchTolerance As Integer = 3 Implements ISelectionEnvironment.SearchTolerance
     End Class
@@ -36,20 +36,11 @@ Namespace ESRI.ArcGIS.ArcMapUI
         Public Property SearchTolerancePixels As Integer = 3 Implements IMxDocument.SearchTolerancePixels
         Public Property PageLayout As IPageLayout Implements IMxDocument.PageLayout
 
-        Public ReadOnly Property ActiveView As IActiveView Implements IMxDocument.ActiveView
-            Get
-                Return TryCast(FocusMap, IActiveView)
-            End Get
-        End Property
-
         Public ReadOnly Property SelectedLayer As ILayer Implements IMxDocument.SelectedLayer
             Get
                 Return TryCast(SelectedItem, ILayer)
             End Get
         End Property
-
-        Public Sub UpdateContents() Implements IMxDocument.UpdateContents
-        End Sub
     End Class
 
     Partial Public Class StatusBarClass
@@ -80,7 +71,7 @@ Namespace ESRI.ArcGIS.ArcMapUI
     End Class
 
     ''' <summary>A progressor: its range, position and message as plain state.</summary>
-    Public Class StepProgressorClass
+    Partial Public Class StepProgressorClass
         Implements IStepProgressor
         Public Property MinRange As Integer Implements IProgressBar.MinRange
         Public Property MaxRange As Integer Implements IProgressBar.MaxRange
@@ -115,7 +106,7 @@ Namespace ESRI.ArcGIS.ArcMapUI
 
     ''' <summary>A bar created at run time: its items found through the command bars. A shortcut
     ''' menu pops up with nothing chosen (the host has no one to choose).</summary>
-    Public Class CommandBarClass
+    Partial Public Class CommandBarClass
         Implements ICommandBar
 
         Private ReadOnly m_bars As ICommandBars
@@ -159,10 +150,6 @@ Namespace ESRI.ArcGIS.Carto
                 Throw New NotImplementedException()
             End Get
         End Property
-
-        Public Sub ClearSelection() Implements IMap.ClearSelection
-            Throw New NotImplementedException()
-        End Sub
 
         Public Sub SelectByShape(ByVal shape As IGeometry, ByVal env As ISelectionEnvironment, ByVal justOne As Boolean) Implements IMap.SelectByShape
             Throw New NotImplementedException()

@@ -22,17 +22,12 @@ Namespace ESRI.ArcGIS.Carto
         ReadOnly Property BasicGraphicsLayer As IGraphicsLayer
         Property MapScale As Double
         Property SpatialReference As ISpatialReference
-        Sub ClearSelection()
         Sub SelectByShape(ByVal shape As IGeometry, ByVal env As ISelectionEnvironment, ByVal justOne As Boolean)
     End Interface
 
     Partial Public Interface IActiveView
-        Property Extent As IEnvelope
-        ReadOnly Property FocusMap As IMap
         ReadOnly Property ScreenDisplay As IScreenDisplay
         Function HitTestMap(ByVal location As IPoint) As IMap
-        Sub PartialRefresh(ByVal phase As esriViewDrawPhase, ByVal data As Object, ByVal envelope As IEnvelope)
-        Sub Refresh()
         Sub ContentsChanged()
     End Interface
 
@@ -44,16 +39,11 @@ Namespace ESRI.ArcGIS.Carto
     End Interface
 
     Partial Public Interface IFeatureLayer
-        Inherits ILayer
-        Property FeatureClass As IFeatureClass
         Property Selectable As Boolean
         Function Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor
     End Interface
 
     Partial Public Interface IGeoFeatureLayer
-        Inherits IFeatureLayer
-        Property Renderer As IFeatureRenderer
-        Property DisplayField As String
         Property RendererPropertyPageClassID As UID
     End Interface
 
@@ -61,22 +51,8 @@ Namespace ESRI.ArcGIS.Carto
         Property DefinitionExpression As String
     End Interface
 
-    Partial Public Interface IFeatureSelection
-        Property SelectionSet As ISelectionSet
-    End Interface
-
     Partial Public Interface IDisplayTable
         ReadOnly Property DisplayTable As ITable
-    End Interface
-
-    Partial Public Interface IStandaloneTable
-        Property Name As String
-        Property Table As ITable
-    End Interface
-
-    Partial Public Interface IStandaloneTableCollection
-        ReadOnly Property StandaloneTableCount As Integer
-        ReadOnly Property StandaloneTable(ByVal index As Integer) As IStandaloneTable
     End Interface
 
     Partial Public Interface ITableCollection
@@ -85,8 +61,6 @@ Namespace ESRI.ArcGIS.Carto
     End Interface
 
     Partial Public Interface IRasterLayer
-        Inherits ILayer
-        ReadOnly Property Raster As ESRI.ArcGIS.DataSourcesRaster.IRaster
         ReadOnly Property RowCount As Integer
         ReadOnly Property ColumnCount As Integer
     End Interface
@@ -102,14 +76,6 @@ Namespace ESRI.ArcGIS.Carto
 
     Partial Public Interface IGraphicsLayerScale
         Property ReferenceScale As Double
-    End Interface
-
-    Partial Public Interface IGraphicsContainer
-        Sub AddElement(ByVal element As IElement, ByVal zorder As Integer)
-    End Interface
-
-    Partial Public Interface IElement
-        Property Geometry As IGeometry
     End Interface
 
     Partial Public Interface ILineElement
@@ -132,16 +98,11 @@ Namespace ESRI.ArcGIS.Carto
         ReadOnly Property Row As IRow
     End Interface
 
-    Partial Public Interface IFeatureRenderer
-    End Interface
-
     Partial Public Interface ILookupSymbol
         Function LookupSymbol(ByVal firstPass As Boolean, ByVal feature As IFeature) As ISymbol
     End Interface
 
     Partial Public Interface IUniqueValueRenderer
-        Property FieldCount As Integer
-        Property Field(ByVal index As Integer) As String
         Property FieldType(ByVal index As Integer) As Boolean
         Property DefaultSymbol As ISymbol
         Property UseDefaultSymbol As Boolean

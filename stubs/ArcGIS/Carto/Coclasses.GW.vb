@@ -7,41 +7,28 @@ Imports ESRI.ArcGIS.Geometry
 
 Namespace ESRI.ArcGIS.Carto
 
-    Public Class LineElementClass
+    Partial Public Class LineElementClass
         Implements ILineElement, IElement
         Public Property Symbol As ILineSymbol Implements ILineElement.Symbol
         Public Property Geometry As IGeometry Implements IElement.Geometry
     End Class
 
-    Public Class MarkerElementClass
+    Partial Public Class MarkerElementClass
         Implements IMarkerElement, IElement
         Public Property Symbol As IMarkerSymbol Implements IMarkerElement.Symbol
         Public Property Geometry As IGeometry Implements IElement.Geometry
     End Class
 
-    ''' <summary>A renderer by unique values: the field, and a label and symbol per value.</summary>
-    Public Class UniqueValueRendererClass
-        Implements IUniqueValueRenderer, IFeatureRenderer
-
-        Private ReadOnly m_fields As New Dictionary(Of Integer, String)
+    ''' <summary>A renderer by unique values: a label and symbol per value.</summary>
+    Partial Public Class UniqueValueRenderer
         Private ReadOnly m_fieldTypes As New Dictionary(Of Integer, Boolean)
         Private ReadOnly m_values As New List(Of String)
         Private ReadOnly m_symbols As New Dictionary(Of String, ISymbol)
         Private ReadOnly m_labels As New Dictionary(Of String, String)
 
-        Public Property FieldCount As Integer Implements IUniqueValueRenderer.FieldCount
         Public Property DefaultSymbol As ISymbol Implements IUniqueValueRenderer.DefaultSymbol
         Public Property UseDefaultSymbol As Boolean Implements IUniqueValueRenderer.UseDefaultSymbol
         Public Property ColorScheme As String = "" Implements IUniqueValueRenderer.ColorScheme
-
-        Public Property Field(ByVal index As Integer) As String Implements IUniqueValueRenderer.Field
-            Get
-                Return If(m_fields.ContainsKey(index), m_fields(index), "")
-            End Get
-            Set(ByVal v As String)
-                m_fields(index) = v
-            End Set
-        End Property
 
         Public Property FieldType(ByVal index As Integer) As Boolean Implements IUniqueValueRenderer.FieldType
             Get
@@ -88,7 +75,7 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
     End Class
 
-    Public Class DataGraphTClass
+    Partial Public Class DataGraphTClass
         Implements IDataGraphT
         Public Property Name As String = "" Implements IDataGraphBase.Name
         Public Property UseSelectedSet As Boolean Implements IDataGraphBase.UseSelectedSet
@@ -118,7 +105,7 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
     End Class
 
-    Public Class DataGraphWindowClass
+    Partial Public Class DataGraphWindowClass
         Implements IDataGraphWindow2
         Public Property DataGraphBase As IDataGraphBase Implements IDataGraphWindow2.DataGraphBase
         Public Property Application As Object Implements IDataGraphWindow2.Application
@@ -132,7 +119,7 @@ End Namespace
 
 Namespace ESRI.ArcGIS.CartoUI
 
-    Public Class UniqueValuePropertyPageClass
+    Partial Public Class UniqueValuePropertyPageClass
         Implements ESRI.ArcGIS.Carto.IRendererPropertyPage
         Public ReadOnly Property ClassID As UID Implements ESRI.ArcGIS.Carto.IRendererPropertyPage.ClassID
             Get
@@ -146,7 +133,7 @@ End Namespace
 Namespace ESRI.ArcGIS.Controls
 
     ''' <summary>Finds the active view and focus map of the hook it is given.</summary>
-    Public Class HookHelperClass
+    Partial Public Class HookHelperClass
         Implements IHookHelper
         Public Property Hook As Object Implements IHookHelper.Hook
         Public ReadOnly Property ActiveView As ESRI.ArcGIS.Carto.IActiveView Implements IHookHelper.ActiveView
@@ -169,7 +156,7 @@ End Namespace
 
 Namespace ESRI.ArcGIS.Analyst3D
 
-    Public Class GeneralMultiPatchCreatorClass
+    Partial Public Class GeneralMultiPatchCreatorClass
         Implements IGeneralMultiPatchCreator
         Public Sub Init(ByVal numPoints As Integer, ByVal numParts As Integer, ByVal hasZs As Boolean, ByVal hasMs As Boolean, ByVal hasIDs As Boolean, ByVal numTextureCoordinates As Integer, ByVal textureMappingStrategy As Object) Implements IGeneralMultiPatchCreator.Init
             Throw New NotImplementedException()
@@ -193,7 +180,7 @@ End Namespace
 Namespace ESRI.ArcGIS.Geoprocessing
 
     ''' <summary>Opens a tool's dialog: the host shows the tool it was given.</summary>
-    Public Class GPToolCommandHelperClass
+    Partial Public Class GPToolCommandHelperClass
         Implements IGPToolCommandHelper
         Public Property Tool As IGPTool
         Public Sub SetTool(ByVal tool As IGPTool) Implements IGPToolCommandHelper.SetTool
@@ -205,7 +192,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Class
 
     ''' <summary>The geoprocessing dispatch object: its environment manager.</summary>
-    Public Class GpDispatchClass
+    Partial Public Class GpDispatchClass
         Implements IGPComHelper
         Private Shared ReadOnly s_environments As New GPEnvironmentManagerClass()
         Public ReadOnly Property EnvironmentManager As IGPEnvironmentManager Implements IGPComHelper.EnvironmentManager
@@ -213,6 +200,50 @@ Namespace ESRI.ArcGIS.Geoprocessing
                 Return s_environments
             End Get
         End Property
+    End Class
+
+End Namespace
+
+Namespace ESRI.ArcGIS.Carto
+
+    Partial Public Class FeatureLayer
+        Public Property Selectable As Boolean = True Implements IFeatureLayer.Selectable
+        Public Property RendererPropertyPageClassID As UID Implements IGeoFeatureLayer.RendererPropertyPageClassID
+
+        Public Function Search(ByVal QueryFilter As ESRI.ArcGIS.Geodatabase.IQueryFilter, ByVal Recycling As Boolean) As ESRI.ArcGIS.Geodatabase.IFeatureCursor Implements IFeatureLayer.Search
+            Return FeatureClass.Search(QueryFilter, Recycling)
+        End Function
+    End Class
+
+    ''' <summary>The raster's rows and columns, from its properties.</summary>
+    Partial Public Class RasterLayer
+        Public ReadOnly Property RowCount As Integer Implements IRasterLayer.RowCount
+            Get
+                Return CType(Raster, ESRI.ArcGIS.DataSourcesRaster.IRasterProps).Height
+            End Get
+        End Property
+
+        Public ReadOnly Property ColumnCount As Integer Implements IRasterLayer.ColumnCount
+            Get
+                Return CType(Raster, ESRI.ArcGIS.DataSourcesRaster.IRasterProps).Width
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>The map as its own view: it holds no screen; a hit anywhere is in the map.</summary>
+    Partial Public Class MapClass
+        Public ReadOnly Property ScreenDisplay As IScreenDisplay Implements IActiveView.ScreenDisplay
+            Get
+                Throw New NotImplementedException()
+            End Get
+        End Property
+
+        Public Function HitTestMap(ByVal location As IPoint) As IMap Implements IActiveView.HitTestMap
+            Return Me
+        End Function
+
+        Public Sub ContentsChanged() Implements IActiveView.ContentsChanged
+        End Sub
     End Class
 
 End Namespace

@@ -5,18 +5,18 @@ Imports ESRI.ArcGIS.Geoprocessing
 
 Namespace ESRI.ArcGIS.DataSourcesFile
 
-    Public Class DEFileClass
+    Partial Public Class DEFile
         Inherits DataElementBase
         Protected Overrides Function NewDataType() As IGPDataType
             Return New DEFileTypeClass()
         End Function
     End Class
 
-    Public Class DEFile
-        Inherits DEFileClass
+    Partial Public Class DEFileClass
+        Inherits DEFile
     End Class
 
-    Public Class DEFileTypeClass
+    Partial Public Class DEFileType
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("DEFile", "File")
@@ -26,18 +26,18 @@ Namespace ESRI.ArcGIS.DataSourcesFile
         End Function
     End Class
 
-    Public Class DEFileType
-        Inherits DEFileTypeClass
+    Partial Public Class DEFileTypeClass
+        Inherits DEFileType
     End Class
 
-    Public Class DETextFileClass
+    Partial Public Class DETextFile
         Inherits DataElementBase
         Protected Overrides Function NewDataType() As IGPDataType
             Return New DETextFileTypeClass()
         End Function
     End Class
 
-    Public Class DETextFileTypeClass
+    Partial Public Class DETextFileType
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("DETextFile", "Text File")
@@ -47,14 +47,14 @@ Namespace ESRI.ArcGIS.DataSourcesFile
         End Function
     End Class
 
-    Public Class DETextFileType
-        Inherits DETextFileTypeClass
+    Partial Public Class DETextFileTypeClass
+        Inherits DETextFileType
     End Class
 
 End Namespace
 
 Namespace ESRI.ArcGIS.DataSourcesFile
-    Public Class DETextFile
-        Inherits DETextFileClass
+    Partial Public Class DETextFileClass
+        Inherits DETextFile
     End Class
 End Namespace

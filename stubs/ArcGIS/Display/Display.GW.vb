@@ -46,15 +46,7 @@ Namespace ESRI.ArcGIS.Display
     End Enum
 
     Partial Public Interface IColor
-        Property RGB As Integer
         Property Transparency As Byte
-    End Interface
-
-    Partial Public Interface IRgbColor
-        Inherits IColor
-        Property Red As Integer
-        Property Green As Integer
-        Property Blue As Integer
     End Interface
 
     Partial Public Interface ISymbol

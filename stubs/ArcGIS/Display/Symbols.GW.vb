@@ -4,21 +4,8 @@ Imports ESRI.ArcGIS.Geometry
 
 Namespace ESRI.ArcGIS.Display
 
-    ''' <summary>A colour as RGB parts; RGB packs them as red + green*256 + blue*65536.</summary>
-    Public Class RgbColorClass
-        Implements IRgbColor
-        Public Property Red As Integer Implements IRgbColor.Red
-        Public Property Green As Integer Implements IRgbColor.Green
-        Public Property Blue As Integer Implements IRgbColor.Blue
+    Partial Public Class RgbColor
         Public Property Transparency As Byte = 255 Implements IColor.Transparency
-        Public Property RGB As Integer Implements IColor.RGB
-            Get
-                Return Red Or (Green << 8) Or (Blue << 16)
-            End Get
-            Set(ByVal value As Integer)
-                Red = value And &HFF : Green = (value >> 8) And &HFF : Blue = (value >> 16) And &HFF
-            End Set
-        End Property
     End Class
 
     Public Class SimpleMarkerSymbolClass

@@ -33,14 +33,14 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Property
     End Class
 
-    Public Class DEWorkspaceClass
+    Partial Public Class DEWorkspace
         Inherits DataElementBase
         Protected Overrides Function NewDataType() As IGPDataType
             Return New DEWorkspaceTypeClass()
         End Function
     End Class
 
-    Public Class DEWorkspaceTypeClass
+    Partial Public Class DEWorkspaceType
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("DEWorkspace", "Workspace")
@@ -50,18 +50,18 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
     End Class
 
-    Public Class DEWorkspaceType
-        Inherits DEWorkspaceTypeClass
+    Partial Public Class DEWorkspaceTypeClass
+        Inherits DEWorkspaceType
     End Class
 
-    Public Class DEFeatureDatasetClass
+    Partial Public Class DEFeatureDataset
         Inherits DataElementBase
         Protected Overrides Function NewDataType() As IGPDataType
             Return New DEFeatureDatasetTypeClass()
         End Function
     End Class
 
-    Public Class DEFeatureDatasetTypeClass
+    Partial Public Class DEFeatureDatasetType
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("DEFeatureDataset", "Feature Dataset")
@@ -71,12 +71,12 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
     End Class
 
-    Public Class DEFeatureDatasetType
-        Inherits DEFeatureDatasetTypeClass
+    Partial Public Class DEFeatureDatasetTypeClass
+        Inherits DEFeatureDatasetType
     End Class
 
     ''' <summary>The field data type of a parameter: its values are fields named by text.</summary>
-    Public Class FieldTypeClass
+    Partial Public Class FieldType
         Inherits GPDataTypeBase
         Implements IGPChoiceList
 
@@ -101,8 +101,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Property
     End Class
 
-    Public Class FieldType
-        Inherits FieldTypeClass
+    Partial Public Class FieldTypeClass
+        Inherits FieldType
     End Class
 
     Partial Public Interface IDETable
@@ -117,11 +117,11 @@ Namespace ESRI.ArcGIS.Geodatabase
 End Namespace
 
 Namespace ESRI.ArcGIS.Geodatabase
-    Public Class DEWorkspace
-        Inherits DEWorkspaceClass
+    Partial Public Class DEWorkspaceClass
+        Inherits DEWorkspace
     End Class
 
-    Public Class DEFeatureDataset
-        Inherits DEFeatureDatasetClass
+    Partial Public Class DEFeatureDatasetClass
+        Inherits DEFeatureDataset
     End Class
 End Namespace

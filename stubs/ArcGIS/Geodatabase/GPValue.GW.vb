@@ -76,7 +76,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Interface
 
     ''' <summary>One message: its type, code and text.</summary>
-    Public Class GPMessageClass
+    Partial Public Class GPMessage
         Implements IGPMessage
 
         Public Property Type As esriGPMessageType = esriGPMessageType.esriGPMessageTypeInformative Implements IGPMessage.Type
@@ -100,13 +100,13 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
     End Class
 
-    Public Class GPMessage
-        Inherits GPMessageClass
+    Partial Public Class GPMessageClass
+        Inherits GPMessage
     End Class
 
     ''' <summary>A list of messages; seen as one message it is an error when any message is one
     ''' (the view that the tools' Validate and Execute take of it).</summary>
-    Public Class GPMessagesClass
+    Partial Public Class GPMessages
         Implements IGPMessages, IGPMessage
 
         Private ReadOnly m_items As New List(Of IGPMessage)
@@ -216,8 +216,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
     End Class
 
-    Public Class GPMessages
-        Inherits GPMessagesClass
+    Partial Public Class GPMessagesClass
+        Inherits GPMessages
     End Class
 
 End Namespace

@@ -10,149 +10,11 @@ Namespace ESRI.ArcGIS.Geodatabase
         Function GetClassID() As UID
     End Interface
 
-    Partial Public Interface IWorkspace
-        ReadOnly Property PathName As String
-        ReadOnly Property WorkspaceFactory As IWorkspaceFactory
-    End Interface
-
-    Partial Public Interface IFeatureWorkspace
-        Function OpenTable(ByVal Name As String) As ITable
-    End Interface
-
     Partial Public Interface IWorkspaceEdit
-        Function IsBeingEdited() As Boolean
-        Sub StartEditing(ByVal withUndoRedo As Boolean)
-        Sub StartEditOperation()
-        Sub StopEditOperation()
         Sub HasEdits(ByRef pHasEdits As Boolean)
-        Sub StopEditing(ByVal saveEdits As Boolean)
-    End Interface
-
-    Partial Public Interface IDataset
-        ReadOnly Property Name As String
-        ReadOnly Property FullName As IName
-        ReadOnly Property Workspace As IWorkspace
-    End Interface
-
-    Partial Public Interface IGeoDataset
-        ReadOnly Property SpatialReference As ISpatialReference
-        ReadOnly Property Extent As IEnvelope
-    End Interface
-
-    Partial Public Interface IDatasetName
-        Property Name As String
-        Property WorkspaceName As IWorkspaceName
-    End Interface
-
-    Partial Public Interface IWorkspaceName
-        Property PathName As String
-    End Interface
-
-    Partial Public Interface IFeatureClassName
-        Property FeatureDatasetName As IDatasetName
     End Interface
 
     Partial Public Interface IFeatureDatasetName
-    End Interface
-
-    Partial Public Interface IClass
-        ReadOnly Property Fields As IFields
-        ReadOnly Property OIDFieldName As String
-        ReadOnly Property HasOID As Boolean
-        Function FindField(ByVal Name As String) As Integer
-        Sub AddField(ByVal Field As IField)
-    End Interface
-
-    Partial Public Interface ITable
-        Inherits IClass
-        Function CreateRow() As IRow
-        Function CreateRowBuffer() As IRowBuffer
-        Function Insert(ByVal useBuffering As Boolean) As ICursor
-        Function Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As ICursor
-        Function RowCount(ByVal QueryFilter As IQueryFilter) As Integer
-        Sub DeleteSearchedRows(ByVal QueryFilter As IQueryFilter)
-    End Interface
-
-    Partial Public Interface IObjectClass
-        Inherits IClass
-    End Interface
-
-    Partial Public Interface IFeatureClass
-        Inherits IObjectClass
-        ReadOnly Property ShapeType As esriGeometryType
-        ReadOnly Property ShapeFieldName As String
-        Function CreateFeatureBuffer() As IFeatureBuffer
-        Function Insert(ByVal useBuffering As Boolean) As IFeatureCursor
-        Function Search(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor
-    End Interface
-
-    Partial Public Interface IRowBuffer
-        ReadOnly Property Fields As IFields
-        Property Value(ByVal Index As Integer) As Object
-    End Interface
-
-    Partial Public Interface IRow
-        Inherits IRowBuffer
-        ReadOnly Property HasOID As Boolean
-        ReadOnly Property OID As Integer
-        ReadOnly Property Table As ITable
-        Sub Store()
-        Sub Delete()
-    End Interface
-
-    Partial Public Interface IObject
-        Inherits IRow
-    End Interface
-
-    Partial Public Interface IFeature
-        Inherits IObject
-        Property Shape As IGeometry
-    End Interface
-
-    Partial Public Interface IFeatureBuffer
-        Inherits IRowBuffer
-        Property Shape As IGeometry
-    End Interface
-
-    Partial Public Interface ICursor
-        Function NextRow() As IRow
-        Function InsertRow(ByVal buffer As IRowBuffer) As Object
-        Function FindField(ByVal Name As String) As Integer
-        Sub Flush()
-    End Interface
-
-    Partial Public Interface IFeatureCursor
-        Function NextFeature() As IFeature
-        Function InsertFeature(ByVal buffer As IFeatureBuffer) As Object
-        Function FindField(ByVal Name As String) As Integer
-        Sub Flush()
-    End Interface
-
-    Partial Public Interface IQueryFilter
-        Property WhereClause As String
-        Property SubFields As String
-    End Interface
-
-    ''' <summary>A query filter: its where clause and subfields as plain state.</summary>
-    Partial Public Class QueryFilterClass
-        Implements IQueryFilter
-        Public Property WhereClause As String = "" Implements IQueryFilter.WhereClause
-        Public Property SubFields As String = "*" Implements IQueryFilter.SubFields
-    End Class
-
-    Partial Public Interface ISelectionSet
-        ReadOnly Property Count As Integer
-        Sub Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean, <Runtime.InteropServices.Out> ByRef Cursor As ICursor)
-    End Interface
-
-    Partial Public Interface ISubtypes
-        ReadOnly Property HasSubtype As Boolean
-        ReadOnly Property Subtypes As IEnumSubtype
-    End Interface
-
-    Partial Public Interface IEnumSubtype
-        Function [Next](<Runtime.InteropServices.Out> ByRef SubtypeCode As Integer) As String
-        Sub Reset()
     End Interface
 
     Partial Public Interface IDataStatistics
@@ -207,7 +69,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Class
 
     ''' <summary>The results of DataStatistics over a list of numbers.</summary>
-    Public Class StatisticsResultsClass
+    Partial Public Class StatisticsResultsClass
         Implements IStatisticsResults
 
         Private ReadOnly m_values As List(Of Double)

@@ -11,41 +11,11 @@ Namespace ESRI.ArcGIS.Geometry
     End Structure
 
     Partial Public Interface IGeometry
-        ReadOnly Property GeometryType As esriGeometryType
-        ReadOnly Property Envelope As IEnvelope
-        ReadOnly Property IsEmpty As Boolean
-        Property SpatialReference As ISpatialReference
         Sub Project(ByVal newReferenceSystem As ISpatialReference)
     End Interface
 
-    Partial Public Interface IPoint
-        Inherits IGeometry
-        Property X As Double
-        Property Y As Double
-        Property Z As Double
-        Sub PutCoords(ByVal X As Double, ByVal Y As Double)
-    End Interface
-
     Partial Public Interface IEnvelope
-        Inherits IGeometry
-        Property XMin As Double
-        Property YMin As Double
-        Property XMax As Double
-        Property YMax As Double
-        ReadOnly Property Width As Double
-        ReadOnly Property Height As Double
         Sub Expand(ByVal dx As Double, ByVal dy As Double, ByVal asRatio As Boolean)
-    End Interface
-
-    Partial Public Interface IPointCollection
-        ReadOnly Property PointCount As Integer
-        ReadOnly Property Point(ByVal i As Integer) As IPoint
-        Sub AddPoint(ByVal inPoint As IPoint, ByRef before As Object, ByRef after As Object)
-    End Interface
-
-    Partial Public Interface IGeometryCollection
-        ReadOnly Property GeometryCount As Integer
-        Sub AddGeometry(ByVal inGeometry As IGeometry, ByRef before As Object, ByRef after As Object)
     End Interface
 
     Partial Public Interface IZAware
@@ -53,17 +23,11 @@ Namespace ESRI.ArcGIS.Geometry
     End Interface
 
     Partial Public Interface ISpatialReference
-        ReadOnly Property Name As String
         Sub GetDomain(<Runtime.InteropServices.Out> ByRef XMin As Double, <Runtime.InteropServices.Out> ByRef XMax As Double, <Runtime.InteropServices.Out> ByRef YMin As Double, <Runtime.InteropServices.Out> ByRef YMax As Double)
     End Interface
 
-    Partial Public Interface IPnt
-        Property X As Double
-        Property Y As Double
-    End Interface
-
     ''' <summary>A pair of numbers (a cell size, a corner) as plain state.</summary>
-    Public Class PntClass
+    Partial Public Class PntClass
         Implements IPnt
         Public Property X As Double Implements IPnt.X
         Public Property Y As Double Implements IPnt.Y
@@ -73,58 +37,25 @@ End Namespace
 
 Namespace ESRI.ArcGIS.Geometry
 
-    Partial Public Interface ICurve
-        Inherits IGeometry
-    End Interface
-
-    Partial Public Interface IPolycurve
-        Inherits ICurve
-    End Interface
-
-    Partial Public Interface IPolyline
-        Inherits IPolycurve
-    End Interface
-
     Partial Public Interface IMultiPatch
         Inherits IGeometry
     End Interface
 
-    ''' <summary>A point: its coordinates and spatial reference as plain state.</summary>
-    Partial Public Class PointClass
-        Implements IPoint, IZAware
+    ''' <summary>A point is Z aware where the code asks; projecting keeps the coordinates, as
+    ''' spatial references are plain names here.</summary>
+    Partial Public Class Point
+        Implements IZAware
 
-        Public Property X As Double Implements IPoint.X
-        Public Property Y As Double Implements IPoint.Y
-        Public Property Z As Double Implements IPoint.Z
         Public Property ZAware As Boolean Implements IZAware.ZAware
-        Public Property SpatialReference As ISpatialReference Implements IGeometry.SpatialReference
 
-        Public ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
-            Get
-                Return esriGeometryType.esriGeometryPoint
-            End Get
-        End Property
-
-        Public ReadOnly Property Envelope As IEnvelope Implements IGeometry.Envelope
-            Get
-                Return New EnvelopeClass() With {.XMin = X, .XMax = X, .YMin = Y, .YMax = Y, .SpatialReference = SpatialReference}
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEmpty As Boolean Implements IGeometry.IsEmpty
-            Get
-                Return Double.IsNaN(X) OrElse Double.IsNaN(Y)
-            End Get
-        End Property
-
-        ''' <summary>Spatial references are plain names here: projecting keeps the coordinates.</summary>
         Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
             SpatialReference = newReferenceSystem
         End Sub
+    End Class
 
-        Public Sub PutCoords(ByVal X As Double, ByVal Y As Double) Implements IPoint.PutCoords
-            Me.X = X
-            Me.Y = Y
+    Partial Public Class Polygon
+        Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
+            SpatialReference = newReferenceSystem
         End Sub
     End Class
 
@@ -170,6 +101,14 @@ Namespace ESRI.ArcGIS.Geometry
 
         Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
             SpatialReference = newReferenceSystem
+        End Sub
+
+        Public Sub SetEmpty() Implements IGeometry.SetEmpty
+            XMin = 0 : XMax = -1 : YMin = 0 : YMax = -1
+        End Sub
+
+        Public Sub PutCoords(ByVal XMin As Double, ByVal YMin As Double, ByVal XMax As Double, ByVal YMax As Double) Implements IEnvelope.PutCoords
+            Me.XMin = XMin : Me.YMin = YMin : Me.XMax = XMax : Me.YMax = YMax
         End Sub
 
         ''' <summary>Grows each side by dx and dy, or scales about the centre when asRatio.</summary>
@@ -231,8 +170,27 @@ Namespace ESRI.ArcGIS.Geometry
             End Get
         End Property
 
-        Public Sub AddPoint(ByVal inPoint As IPoint, ByRef before As Object, ByRef after As Object) Implements IPointCollection.AddPoint
+        Public Sub SetEmpty() Implements IGeometry.SetEmpty
+            Points.Clear()
+            Parts.Clear()
+        End Sub
+
+        Public Sub AddPoint(ByVal inPoint As IPoint, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing) Implements IPointCollection.AddPoint
             Points.Add(inPoint)
+        End Sub
+
+        Public Sub RemovePoints(ByVal index As Integer, ByVal count As Integer) Implements IPointCollection.RemovePoints
+            Points.RemoveRange(index, count)
+        End Sub
+
+        Public ReadOnly Property Geometry(ByVal index As Integer) As IGeometry Implements IGeometryCollection.Geometry
+            Get
+                Return Parts(index)
+            End Get
+        End Property
+
+        Public Sub RemoveGeometries(ByVal index As Integer, ByVal count As Integer) Implements IGeometryCollection.RemoveGeometries
+            Parts.RemoveRange(index, count)
         End Sub
 
         Public ReadOnly Property GeometryCount As Integer Implements IGeometryCollection.GeometryCount
@@ -241,7 +199,7 @@ Namespace ESRI.ArcGIS.Geometry
             End Get
         End Property
 
-        Public Sub AddGeometry(ByVal inGeometry As IGeometry, ByRef before As Object, ByRef after As Object) Implements IGeometryCollection.AddGeometry
+        Public Sub AddGeometry(ByVal inGeometry As IGeometry, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing) Implements IGeometryCollection.AddGeometry
             Parts.Add(inGeometry)
         End Sub
     End Class
@@ -250,6 +208,32 @@ Namespace ESRI.ArcGIS.Geometry
         Inherits PointListGeometry
         Implements IPolyline
         Protected Overrides ReadOnly Property Kind As esriGeometryType = esriGeometryType.esriGeometryPolyline
+
+        Public ReadOnly Property Length As Double Implements ICurve.Length
+            Get
+                Dim l As Double = 0
+                For i As Integer = 1 To Points.Count - 1
+                    l += Math.Sqrt((Points(i).X - Points(i - 1).X) ^ 2 + (Points(i).Y - Points(i - 1).Y) ^ 2)
+                Next
+                Return l
+            End Get
+        End Property
+
+        Public ReadOnly Property FromPoint As IPoint Implements ICurve.FromPoint
+            Get
+                Return If(Points.Count = 0, Nothing, Points(0))
+            End Get
+        End Property
+
+        Public ReadOnly Property ToPoint As IPoint Implements ICurve.ToPoint
+            Get
+                Return If(Points.Count = 0, Nothing, Points(Points.Count - 1))
+            End Get
+        End Property
+
+        Public Sub QueryPointAndDistance(ByVal extension As esriSegmentExtension, ByVal inPoint As IPoint, ByVal asRatio As Boolean, ByVal outPoint As IPoint, ByRef distanceAlongCurve As Double, ByRef distanceFromCurve As Double, ByRef bRightSide As Boolean) Implements ICurve.QueryPointAndDistance
+            Throw New NotImplementedException()
+        End Sub
     End Class
 
     Partial Public Class MultipointClass

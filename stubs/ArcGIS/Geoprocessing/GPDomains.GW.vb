@@ -74,7 +74,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Interface
 
     ''' <summary>Allowed file extensions; a value is a member when its text ends with one.</summary>
-    Public Class GPFileDomainClass
+    Partial Public Class GPFileDomain
         Inherits GPDomainBase
         Implements IGPFileDomain
 
@@ -91,8 +91,8 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
 
-    Public Class GPFileDomain
-        Inherits GPFileDomainClass
+    Partial Public Class GPFileDomainClass
+        Inherits GPFileDomain
     End Class
 
     Partial Public Interface IGPWorkspaceDomain
@@ -100,7 +100,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Sub AddType(ByVal workspaceType As esriWorkspaceType)
     End Interface
 
-    Public Class GPWorkspaceDomainClass
+    Partial Public Class GPWorkspaceDomain
         Inherits GPDomainBase
         Implements IGPWorkspaceDomain
 
@@ -111,8 +111,8 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Sub
     End Class
 
-    Public Class GPWorkspaceDomain
-        Inherits GPWorkspaceDomainClass
+    Partial Public Class GPWorkspaceDomainClass
+        Inherits GPWorkspaceDomain
     End Class
 
     Partial Public Interface IGPCodedValueDomain

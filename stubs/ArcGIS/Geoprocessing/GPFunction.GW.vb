@@ -36,7 +36,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     ''' <summary>The name of a tool: its labels, category and the factory that makes it; opening
     ''' the name asks the factory for the tool.</summary>
-    Public Class GPFunctionNameClass
+    Partial Public Class GPFunctionName
         Implements IGPFunctionName, IGPName
 
         Public Property MinimumProduct As Integer Implements IGPFunctionName.MinimumProduct
@@ -46,23 +46,14 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Public Property DisplayName As String = "" Implements IGPName.DisplayName
         Public Property Factory As IGPFunctionFactory Implements IGPName.Factory
 
-        Public Property NameString As String Implements IName.NameString
-            Get
-                Return Name
-            End Get
-            Set(ByVal value As String)
-                Name = value
-            End Set
-        End Property
-
         Public Function Open() As Object Implements IName.Open
             If Factory Is Nothing Then Return Nothing
             Return Factory.GetFunction(Name)
         End Function
     End Class
 
-    Public Class GPFunctionName
-        Inherits GPFunctionNameClass
+    Partial Public Class GPFunctionNameClass
+        Inherits GPFunctionName
     End Class
 
     ''' <summary>A list of tool names, filled as an array and read as an enumeration.</summary>
@@ -94,7 +85,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Interface
 
     ''' <summary>An environment setting: a named value of a data type.</summary>
-    Public Class GPEnvironmentClass
+    Partial Public Class GPEnvironment
         Implements IGPEnvironment
 
         Public Property Name As String = "" Implements IGPEnvironment.Name
@@ -106,8 +97,8 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Public Property DisplayOrder As Integer Implements IGPEnvironment.DisplayOrder
     End Class
 
-    Public Class GPEnvironment
-        Inherits GPEnvironmentClass
+    Partial Public Class GPEnvironmentClass
+        Inherits GPEnvironment
     End Class
 
     Partial Public Interface IEnumGPEnvironment

@@ -46,7 +46,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     ''' <summary>A tool parameter: plain state, set by the tool's ParameterInfo and read by the
     ''' host and by the tool's Validate and Execute.</summary>
-    Public Class GPParameterClass
+    Partial Public Class GPParameter
         Implements IGPParameterEdit3, IClone
 
         Private ReadOnly m_dependencies As New ArrayClass()
@@ -83,28 +83,14 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Sub
 
         Public Function Clone() As IClone Implements IClone.Clone
-            Dim p As GPParameterClass = CType(MemberwiseClone(), GPParameterClass)
+            Dim p As GPParameter = CType(MemberwiseClone(), GPParameter)
             If TypeOf Value Is IClone Then p.Value = CType(CType(Value, IClone).Clone(), IGPValue)
             Return p
         End Function
-
-        Public Sub Assign(ByVal src As IClone) Implements IClone.Assign
-            Dim p As GPParameterClass = CType(src, GPParameterClass)
-            Name = p.Name : DisplayName = p.DisplayName : DataType = p.DataType : Value = p.Value
-            Domain = p.Domain : Direction = p.Direction : ParameterType = p.ParameterType
-        End Sub
-
-        Public Function IsEqual(ByVal other As IClone) As Boolean Implements IClone.IsEqual
-            Return other Is Me
-        End Function
-
-        Public Function IsIdentical(ByVal other As IClone) As Boolean Implements IClone.IsIdentical
-            Return other Is Me
-        End Function
     End Class
 
-    Public Class GPParameter
-        Inherits GPParameterClass
+    Partial Public Class GPParameterClass
+        Inherits GPParameter
     End Class
 
 End Namespace

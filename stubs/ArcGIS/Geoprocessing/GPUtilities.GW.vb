@@ -20,7 +20,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     ''' <summary>The geoprocessing utilities: parameter checks against data types and domains,
     ''' and the unpacking and packing of parameter values.</summary>
-    Public Class GPUtilitiesClass
+    Partial Public Class GPUtilities
         Implements IGPUtilities
 
         ''' <summary>Checks each value against its parameter: a required input must have a value,
@@ -86,8 +86,8 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Sub
     End Class
 
-    Public Class GPUtilities
-        Inherits GPUtilitiesClass
+    Partial Public Class GPUtilitiesClass
+        Inherits GPUtilities
     End Class
 
 End Namespace

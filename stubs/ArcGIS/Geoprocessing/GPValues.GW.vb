@@ -40,18 +40,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
             Return CType(MemberwiseClone(), IClone)
         End Function
 
-        Public Sub Assign(ByVal src As IClone) Implements IClone.Assign
-            SetAsText(CType(src, IGPValue).GetAsText())
-        End Sub
-
-        Public Function IsEqual(ByVal other As IClone) As Boolean Implements IClone.IsEqual
-            Return TypeOf other Is IGPValue AndAlso CType(other, IGPValue).GetAsText() = GetAsText()
-        End Function
-
-        Public Function IsIdentical(ByVal other As IClone) As Boolean Implements IClone.IsIdentical
-            Return other Is Me
-        End Function
-
         Public Overrides Function ToString() As String
             Return GetAsText()
         End Function
@@ -102,7 +90,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Property Value As String
     End Interface
 
-    Public Class GPStringClass
+    Partial Public Class GPString
         Inherits GPValueBase
         Implements IGPString
 
@@ -120,11 +108,11 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Property
     End Class
 
-    Public Class GPString
-        Inherits GPStringClass
+    Partial Public Class GPStringClass
+        Inherits GPString
     End Class
 
-    Public Class GPStringTypeClass
+    Partial Public Class GPStringType
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPString", "String")
@@ -134,8 +122,8 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
 
-    Public Class GPStringType
-        Inherits GPStringTypeClass
+    Partial Public Class GPStringTypeClass
+        Inherits GPStringType
     End Class
 
     Partial Public Interface IGPLong

@@ -4,15 +4,7 @@
 Namespace ESRI.ArcGIS.esriSystem
 
     Partial Public Interface IName
-        Property NameString As String
         Function Open() As Object
-    End Interface
-
-    Partial Public Interface IClone
-        Function Clone() As IClone
-        Sub Assign(ByVal src As IClone)
-        Function IsEqual(ByVal other As IClone) As Boolean
-        Function IsIdentical(ByVal other As IClone) As Boolean
     End Interface
 
     Partial Public Interface ISet
@@ -26,7 +18,7 @@ Namespace ESRI.ArcGIS.esriSystem
     End Interface
 
     ''' <summary>An unordered collection walked with Next after Reset.</summary>
-    Public Class SetClass
+    Partial Public Class SetClass
         Implements ISet
 
         Private ReadOnly m_items As New List(Of Object)
@@ -75,7 +67,7 @@ Namespace ESRI.ArcGIS.esriSystem
     End Interface
 
     ''' <summary>An ordered list of values handed to a geoprocessing tool.</summary>
-    Public Class VarArrayClass
+    Partial Public Class VarArray
         Implements IVariantArray
 
         Private ReadOnly m_items As New List(Of Object)
@@ -112,8 +104,8 @@ Namespace ESRI.ArcGIS.esriSystem
         End Sub
     End Class
 
-    Public Class VarArray
-        Inherits VarArrayClass
+    Partial Public Class VarArrayClass
+        Inherits VarArray
     End Class
 
     Partial Public Interface IStatisticsResults
@@ -134,7 +126,7 @@ Namespace ESRI.ArcGIS.esriSystem
     End Interface
 
     ''' <summary>A cancel tracker: Continue is true until Cancel is called.</summary>
-    Public Class CancelTrackerClass
+    Partial Public Class CancelTrackerClass
         Implements ITrackCancel
 
         Private m_cancelled As Boolean
@@ -177,7 +169,7 @@ Namespace ESRI.ArcGIS.esriSystem
     End Interface
 
     ''' <summary>A stream of bytes held in memory, loaded from and saved to files.</summary>
-    Public Class MemoryBlobStreamClass
+    Partial Public Class MemoryBlobStreamClass
         Implements IMemoryBlobStream
 
         Public Property Bytes As Byte() = New Byte() {}
@@ -205,7 +197,7 @@ Namespace ESRI.ArcGIS.esriSystem
     End Interface
 
     ''' <summary>A zip archive on disk: files added go in under their own names.</summary>
-    Public Class ZipArchiveClass
+    Partial Public Class ZipArchiveClass
         Implements IZipArchive
 
         Private m_name As String

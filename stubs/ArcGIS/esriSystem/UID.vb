@@ -3,14 +3,14 @@
 ' stand wherever a UID is asked for.
 Namespace ESRI.ArcGIS.esriSystem
 
-    Public Interface IUID
+    Partial Public Interface IUID
         Property Value As Object
         Property SubType As Integer
         Sub Generate()
         Function Compare(ByVal otherID As IUID) As Boolean
     End Interface
 
-    Public Class UID
+    Partial Public Class UID
         Implements IUID
 
         Public Property Value As Object Implements IUID.Value
@@ -30,7 +30,7 @@ Namespace ESRI.ArcGIS.esriSystem
         End Function
     End Class
 
-    Public Class UIDClass
+    Partial Public Class UIDClass
         Inherits UID
     End Class
 
