@@ -121,6 +121,7 @@ namespace ArcMapHost
             ICommandItem item = Application.Document.CommandBars.Find(progId);
             if (item == null) throw new ArgumentException("no command for ProgID " + progId);
             ICommand cmd = ((CommandItemClass)item).Command;
+            Dialogs.Watch();
             item.Execute();
             if (cmd is ITool tool && click != null)
             {

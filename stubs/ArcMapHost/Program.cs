@@ -7,7 +7,9 @@ namespace ArcMapHost
     static class Program
     {
         const string Usage =
-@"usage: ArcMapHost.exe <verb> [arguments]
+@"usage: ArcMapHost.exe [--close-dialogs <seconds>] [--answer <button>] <verb> [arguments]
+  --close-dialogs <s>      write down and close each dialog a command opens after s seconds
+  --answer <button>        close such a dialog by pressing the button with this text
   bars                     list the registered toolbars and menus, every item resolved
   run <ProgID> [x y]       create a command (OnCreate with the application) and click it;
                            a tool then gets a mouse click at map coordinates x y
@@ -16,6 +18,15 @@ namespace ArcMapHost
         [STAThread]
         static int Main(string[] args)
         {
+            var rest = new System.Collections.Generic.List<string>(args);
+            while (rest.Count > 1 && rest[0].StartsWith("--"))
+            {
+                if (rest[0] == "--close-dialogs") Dialogs.CloseAfter = double.Parse(rest[1], System.Globalization.CultureInfo.InvariantCulture);
+                else if (rest[0] == "--answer") Dialogs.Answer = rest[1];
+                else { Console.WriteLine(Usage); return 2; }
+                rest.RemoveRange(0, 2);
+            }
+            args = rest.ToArray();
             if (args.Length == 0) { Console.WriteLine(Usage); return 2; }
             try
             {
@@ -42,9 +53,6 @@ namespace ArcMapHost
             {
                 Console.Error.WriteLine(e);
                 return 1;
-            }
-            finally
-            {
             }
         }
     }
