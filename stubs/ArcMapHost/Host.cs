@@ -66,9 +66,11 @@ namespace ArcMapHost
         public List<string> Bars(string category = "MxCommandBars")
         {
             var lines = new List<string>();
-            foreach (Guid id in ComponentCategories.Members(category))
+            // Toolbars first, then the menus that are command bars of their own.
+            var bars = ComponentCategories.Members(category).Select(ComClasses.Resolve)
+                .OrderBy(t => typeof(IToolBarDef).IsAssignableFrom(t) ? 0 : 1);
+            foreach (Type t in bars)
             {
-                Type t = ComClasses.Resolve(id);
                 object bar = Activator.CreateInstance(t);
                 if (bar is IToolBarDef tb)
                 {
@@ -99,6 +101,14 @@ namespace ArcMapHost
                     continue;
                 }
                 object item = Activator.CreateInstance(t);
+                string failed = "";
+                if (item is ICommand)
+                {
+                    // As the real host does, a command on a bar is created once and OnCreate is
+                    // called with the application before its caption shows.
+                    try { item = ((CommandItemClass)Application.Document.CommandBars.Find(def.ID)).Command; }
+                    catch (Exception e) { failed = " (OnCreate failed: " + (e.InnerException ?? e).Message + ")"; }
+                }
                 if (item is IMenuDef menu)
                 {
                     lines.Add(string.Format("{0}{1}menu \"{2}\" ({3})", indent, sep, menu.Caption, t.FullName));
@@ -108,7 +118,7 @@ namespace ArcMapHost
                 {
                     string caption = item is ICommand cmd ? cmd.Caption : "";
                     string kind = item is ITool ? "tool" : item is IToolControl ? "control" : "command";
-                    lines.Add(string.Format("{0}{1}{2} \"{3}\" ({4})", indent, sep, kind, caption, t.FullName));
+                    lines.Add(string.Format("{0}{1}{2} \"{3}\" ({4}){5}", indent, sep, kind, caption, t.FullName, failed));
                 }
             }
         }
