@@ -41,6 +41,7 @@ namespace ArcMapHost
                     case "run":
                         double[] click = args.Length >= 4 ? new[] { double.Parse(args[2]), double.Parse(args[3]) } : null;
                         var cmd = host.Run(args[1], click);
+                        Host.WaitForWindows();
                         Console.WriteLine("ran {0} \"{1}\"", args[1], cmd.Caption);
                         return 0;
                     case "tools":
