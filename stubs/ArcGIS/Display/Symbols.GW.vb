@@ -8,7 +8,7 @@ Namespace ESRI.ArcGIS.Display
         Public Property Transparency As Byte = 255 Implements IColor.Transparency
     End Class
 
-    Public Class SimpleMarkerSymbolClass
+    Partial Public Class SimpleMarkerSymbolClass
         Implements ISimpleMarkerSymbol, ISymbol
         Public Property Color As IColor Implements IMarkerSymbol.Color
         Public Property Size As Double = 8 Implements IMarkerSymbol.Size
@@ -16,7 +16,7 @@ Namespace ESRI.ArcGIS.Display
         Public Property Style As esriSimpleMarkerStyle Implements ISimpleMarkerSymbol.Style
     End Class
 
-    Public Class ArrowMarkerSymbolClass
+    Partial Public Class ArrowMarkerSymbolClass
         Implements IArrowMarkerSymbol, ISymbol
         Public Property Color As IColor Implements IMarkerSymbol.Color
         Public Property Size As Double = 8 Implements IMarkerSymbol.Size
@@ -24,14 +24,14 @@ Namespace ESRI.ArcGIS.Display
         Public Property Style As esriArrowMarkerStyle Implements IArrowMarkerSymbol.Style
     End Class
 
-    Public Class SimpleLineSymbolClass
+    Partial Public Class SimpleLineSymbolClass
         Implements ISimpleLineSymbol, ISymbol
         Public Property Color As IColor Implements ILineSymbol.Color
         Public Property Width As Double = 1 Implements ILineSymbol.Width
         Public Property Style As esriSimpleLineStyle Implements ISimpleLineSymbol.Style
     End Class
 
-    Public Class SimpleFillSymbolClass
+    Partial Public Class SimpleFillSymbolClass
         Implements ISimpleFillSymbol, ISymbol
         Public Property Color As IColor Implements ISimpleFillSymbol.Color
         Public Property Outline As ILineSymbol Implements ISimpleFillSymbol.Outline
@@ -40,7 +40,7 @@ Namespace ESRI.ArcGIS.Display
 
     ''' <summary>A ramp of Size random colours with hue, saturation and value in the given ranges;
     ''' the same seed gives the same colours.</summary>
-    Public Class RandomColorRampClass
+    Partial Public Class RandomColorRampClass
         Implements IRandomColorRamp
 
         Private m_colors As New List(Of IColor)
@@ -88,7 +88,7 @@ End Namespace
 Namespace ESRI.ArcGIS.DisplayUI
 
     ''' <summary>The symbol selector dialog: with no one to choose, it keeps the symbol given.</summary>
-    Public Class SymbolSelectorClass
+    Partial Public Class SymbolSelectorClass
         Implements ISymbolSelector
         Private ReadOnly m_symbols As New List(Of ESRI.ArcGIS.Display.ISymbol)
         Public Function AddSymbol(ByVal symbol As ESRI.ArcGIS.Display.ISymbol) As Boolean Implements ISymbolSelector.AddSymbol

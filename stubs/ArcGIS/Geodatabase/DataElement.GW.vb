@@ -11,7 +11,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Interface
 
     ''' <summary>A data element value: its text is the catalog path, its name the last part.</summary>
-    Public MustInherit Class DataElementBase
+    Partial Public MustInherit Class DataElementBase
         Inherits GPValueBase
         Implements IDataElement
 

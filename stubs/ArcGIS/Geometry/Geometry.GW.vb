@@ -123,7 +123,7 @@ Namespace ESRI.ArcGIS.Geometry
     End Class
 
     ''' <summary>What the point-list geometries share: their points, parts and Z awareness.</summary>
-    Public MustInherit Class PointListGeometry
+    Partial Public MustInherit Class PointListGeometry
         Implements IGeometry, IPointCollection, IGeometryCollection, IZAware
 
         Protected ReadOnly Points As New List(Of IPoint)

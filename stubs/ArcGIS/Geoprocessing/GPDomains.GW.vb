@@ -13,7 +13,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Interface
 
     ''' <summary>The plain domain: every value is a member.</summary>
-    Public MustInherit Class GPDomainBase
+    Partial Public MustInherit Class GPDomainBase
         Implements IGPDomain
 
         Public Overridable Function MemberOf(ByVal value As IGPValue) As IGPMessage Implements IGPDomain.MemberOf
@@ -34,7 +34,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Sub AddType(ByVal fieldType As esriFieldType)
     End Interface
 
-    Public Class GPFieldDomainClass
+    Partial Public Class GPFieldDomainClass
         Inherits GPDomainBase
         Implements IGPFieldDomain
 
@@ -52,7 +52,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Sub AddFeatureType(ByVal featureType As esriFeatureType)
     End Interface
 
-    Public Class GPFeatureClassDomainClass
+    Partial Public Class GPFeatureClassDomainClass
         Inherits GPDomainBase
         Implements IGPFeatureClassDomain
 
@@ -127,7 +127,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     ''' <summary>A list of allowed values, each with a name; a value is a member when its text or
     ''' name is listed.</summary>
-    Public Class GPCodedValueDomainClass
+    Partial Public Class GPCodedValueDomainClass
         Inherits GPDomainBase
         Implements IGPCodedValueDomain
 
@@ -201,7 +201,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Interface
 
     ''' <summary>A numeric range; a value is a member when it lies within the limits that are set.</summary>
-    Public Class GPNumericDomainClass
+    Partial Public Class GPNumericDomainClass
         Inherits GPDomainBase
         Implements IGPNumericDomain
 

@@ -57,7 +57,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Class
 
     ''' <summary>A list of tool names, filled as an array and read as an enumeration.</summary>
-    Public Class EnumGPNameClass
+    Partial Public Class EnumGPNameClass
         Inherits ArrayClass
         Implements IEnumGPName
 
@@ -107,7 +107,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Interface
 
     ''' <summary>A list of environments, filled as an array and read as an enumeration.</summary>
-    Public Class EnumGPEnvironmentClass
+    Partial Public Class EnumGPEnvironmentClass
         Inherits ArrayClass
         Implements IEnumGPEnvironment
 
@@ -131,7 +131,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     ''' <summary>The environments in force for a run: those of the registered factories and the
     ''' host's own, found by name.</summary>
-    Public Class GPEnvironmentManagerClass
+    Partial Public Class GPEnvironmentManagerClass
         Implements IGPEnvironmentManager
 
         Public ReadOnly Environments As New ArrayClass()

@@ -6,7 +6,7 @@ Imports ESRI.ArcGIS.Geodatabase
 Namespace ESRI.ArcGIS.Geoprocessing
 
     ''' <summary>What every value does: hold its text, give its data type, clone itself.</summary>
-    Public MustInherit Class GPValueBase
+    Partial Public MustInherit Class GPValueBase
         Implements IGPValue, IClone
 
         Protected m_text As String = ""
@@ -46,7 +46,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Class
 
     ''' <summary>What every data type does: give its names and create its values from text.</summary>
-    Public MustInherit Class GPDataTypeBase
+    Partial Public MustInherit Class GPDataTypeBase
         Implements IGPDataType
 
         Private ReadOnly m_name As String
@@ -130,7 +130,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Property Value As Integer
     End Interface
 
-    Public Class GPLongClass
+    Partial Public Class GPLongClass
         Inherits GPValueBase
         Implements IGPLong
 
@@ -150,7 +150,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Property
     End Class
 
-    Public Class GPLongTypeClass
+    Partial Public Class GPLongTypeClass
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPLong", "Long")
@@ -164,7 +164,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Property Value As Double
     End Interface
 
-    Public Class GPDoubleClass
+    Partial Public Class GPDoubleClass
         Inherits GPValueBase
         Implements IGPDouble
 
@@ -184,7 +184,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Property
     End Class
 
-    Public Class GPDoubleTypeClass
+    Partial Public Class GPDoubleTypeClass
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPDouble", "Double")
@@ -198,7 +198,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Property Value As Boolean
     End Interface
 
-    Public Class GPBooleanClass
+    Partial Public Class GPBooleanClass
         Inherits GPValueBase
         Implements IGPBoolean
 
@@ -216,7 +216,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Property
     End Class
 
-    Public Class GPBooleanTypeClass
+    Partial Public Class GPBooleanTypeClass
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPBoolean", "Boolean")
@@ -230,7 +230,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Property Value As Date
     End Interface
 
-    Public Class GPDateClass
+    Partial Public Class GPDateClass
         Inherits GPValueBase
         Implements IGPDate
 
@@ -250,7 +250,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Property
     End Class
 
-    Public Class GPDateTypeClass
+    Partial Public Class GPDateTypeClass
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPDate", "Date")
@@ -262,14 +262,14 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     ' ---- layers and table views: the value is the catalog path or layer name as text ----
 
-    Public Class GPFeatureLayerClass
+    Partial Public Class GPFeatureLayerClass
         Inherits GPValueBase
         Protected Overrides Function NewDataType() As IGPDataType
             Return New GPFeatureLayerTypeClass()
         End Function
     End Class
 
-    Public Class GPFeatureLayerTypeClass
+    Partial Public Class GPFeatureLayerTypeClass
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPFeatureLayer", "Feature Layer")
@@ -279,14 +279,14 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
 
-    Public Class GPTableViewClass
+    Partial Public Class GPTableViewClass
         Inherits GPValueBase
         Protected Overrides Function NewDataType() As IGPDataType
             Return New GPTableViewTypeClass()
         End Function
     End Class
 
-    Public Class GPTableViewTypeClass
+    Partial Public Class GPTableViewTypeClass
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPTableView", "Table View")
@@ -296,14 +296,14 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
 
-    Public Class GPRasterLayerClass
+    Partial Public Class GPRasterLayerClass
         Inherits GPValueBase
         Protected Overrides Function NewDataType() As IGPDataType
             Return New GPRasterLayerTypeClass()
         End Function
     End Class
 
-    Public Class GPRasterLayerTypeClass
+    Partial Public Class GPRasterLayerTypeClass
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPRasterLayer", "Raster Layer")
@@ -313,14 +313,14 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
 
-    Public Class GPRasterCatalogLayerClass
+    Partial Public Class GPRasterCatalogLayerClass
         Inherits GPValueBase
         Protected Overrides Function NewDataType() As IGPDataType
             Return New GPRasterCatalogLayerTypeClass()
         End Function
     End Class
 
-    Public Class GPRasterCatalogLayerTypeClass
+    Partial Public Class GPRasterCatalogLayerTypeClass
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPRasterCatalogLayer", "Raster Catalog Layer")
@@ -330,14 +330,14 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
 
-    Public Class GPTinLayerClass
+    Partial Public Class GPTinLayerClass
         Inherits GPValueBase
         Protected Overrides Function NewDataType() As IGPDataType
             Return New GPTinLayerTypeClass()
         End Function
     End Class
 
-    Public Class GPTinLayerTypeClass
+    Partial Public Class GPTinLayerTypeClass
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPTinLayer", "TIN Layer")
@@ -362,7 +362,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Interface
 
     ''' <summary>A list of values of one member type; as text they are joined by semicolons.</summary>
-    Public Class GPMultiValueClass
+    Partial Public Class GPMultiValueClass
         Inherits GPValueBase
         Implements IGPMultiValue
 
@@ -416,7 +416,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
 
-    Public Class GPMultiValueTypeClass
+    Partial Public Class GPMultiValueTypeClass
         Inherits GPDataTypeBase
         Implements IGPMultiValueType
 
@@ -448,7 +448,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     ''' <summary>A table of values: columns of data types, rows of values; as text a row's
     ''' values are joined by spaces and the rows by semicolons.</summary>
-    Public Class GPValueTableClass
+    Partial Public Class GPValueTableClass
         Inherits GPValueBase
         Implements IGPValueTable
 
@@ -518,7 +518,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
 
-    Public Class GPValueTableTypeClass
+    Partial Public Class GPValueTableTypeClass
         Inherits GPDataTypeBase
         Implements IGPValueTableType
 

@@ -9,7 +9,7 @@ Imports ESRI.ArcGIS.Geoprocessing
 
 Namespace ESRI.ArcGIS.Geoprocessor
 
-    Public Class Geoprocessor
+    Partial Public Class Geoprocessor
 
         ''' <summary>Environment values of the session, by name.</summary>
         Friend Shared ReadOnly Environments As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
@@ -153,7 +153,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Interface
 
     ''' <summary>The geoprocessor coclass: the same session environments and system tools.</summary>
-    Public Class GeoProcessorClass
+    Partial Public Class GeoProcessorClass
         Implements IGeoProcessor
 
         Private ReadOnly m_gp As New ESRI.ArcGIS.Geoprocessor.Geoprocessor()
@@ -176,7 +176,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
 
-    Public Class GeoProcessorResultClass
+    Partial Public Class GeoProcessorResultClass
         Implements IGeoProcessorResult
 
         Private ReadOnly m_value As Object

@@ -24,7 +24,7 @@ Namespace ESRI.ArcGIS.esriSystem
         Function CheckOutExtension(ByVal extensionCode As esriLicenseExtensionCode) As esriLicenseStatus
     End Interface
 
-    Public Class AoInitializeClass
+    Partial Public Class AoInitializeClass
         Implements IAoInitialize
 
         Public Function IsExtensionCheckedOut(ByVal extensionCode As esriLicenseExtensionCode) As Boolean Implements IAoInitialize.IsExtensionCheckedOut
