@@ -17,13 +17,15 @@ namespace ArcMapHost
         /// <summary>What each closed dialog showed.</summary>
         public static readonly List<string> Seen = new List<string>();
 
-        static Timer s_timer;
-        static readonly Dictionary<Form, DateTime> s_opened = new Dictionary<Form, DateTime>();
+        [ThreadStatic] static Timer s_timer;
+        [ThreadStatic] static Dictionary<Form, DateTime> s_opened;
 
-        /// <summary>Starts watching the open forms of this thread.</summary>
+        /// <summary>Starts watching the open forms of this thread (a form's timer ticks only on
+        /// the thread that runs its message loop).</summary>
         public static void Watch()
         {
             if (CloseAfter < 0 || s_timer != null) return;
+            s_opened = new Dictionary<Form, DateTime>();
             s_timer = new Timer { Interval = 200 };
             s_timer.Tick += (s, e) => Check();
             s_timer.Start();
@@ -33,12 +35,12 @@ namespace ArcMapHost
         {
             foreach (Form f in Application.OpenForms.Cast<Form>().ToList())
             {
-                if (!f.Visible) continue;
+                if (!f.Visible || f.InvokeRequired) continue;
                 if (!s_opened.ContainsKey(f)) s_opened[f] = DateTime.Now;
                 if ((DateTime.Now - s_opened[f]).TotalSeconds < CloseAfter) continue;
                 s_opened.Remove(f);
                 string text = Describe(f);
-                Seen.Add(text);
+                lock (Seen) Seen.Add(text);
                 Console.WriteLine("dialog: " + text);
                 Button answer = AllControls(f).OfType<Button>()
                     .FirstOrDefault(b => b.Visible && Answer != "" && b.Text.Replace("&", "") == Answer);

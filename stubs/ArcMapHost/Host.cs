@@ -66,6 +66,7 @@ namespace ArcMapHost
         public List<string> Bars(string category = "MxCommandBars")
         {
             var lines = new List<string>();
+            Dialogs.Watch();
             // Toolbars first, then the menus that are command bars of their own.
             var bars = ComponentCategories.Members(category).Select(ComClasses.Resolve)
                 .OrderBy(t => typeof(IToolBarDef).IsAssignableFrom(t) ? 0 : 1);

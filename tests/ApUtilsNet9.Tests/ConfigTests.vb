@@ -18,7 +18,7 @@ Public Class ConfigTests
 
     <Fact>
     Public Sub CommandCreationLoadsConfigurationThroughFrameworkExtension()
-        Dim host As New ArcMapHost.Host()
+        Dim host As ArcMapHost.Host = TestHost.Host
         host.Run("ApUtilsNet9.ApNResetTargets")
 
         Assert.Same(host.Application, ApConfig.apProgMgr.pApp)
@@ -29,7 +29,7 @@ Public Class ConfigTests
 
     <Fact>
     Public Sub Meter2OtherUnitGivesUnitsPerMeter()
-        Dim cfg As New ApNConfig(New ArcMapHost.Host().Application, False)
+        Dim cfg As New ApNConfig(TestHost.Host.Application, False)
         Assert.Equal(1000, cfg.Meter2OtherUnit(ApConfig.OtherUnit.Millimeter))
         Assert.Equal(0.001, cfg.Meter2OtherUnit(ApConfig.OtherUnit.Kilometer))
         Assert.Equal(1 / ApConfig.MetersPerAcreD, cfg.Meter2OtherUnit(ApConfig.OtherUnit.AcreD), 6)

@@ -3,14 +3,14 @@ Public Class ToolbarTests
 
     <Fact>
     Public Sub ToolbarListsAdditionalUtilitiesMenuWithItsCommands()
-        Dim host As New ArcMapHost.Host()
+        Dim host As ArcMapHost.Host = TestHost.Host
         Dim lines As List(Of String) = host.Bars()
         Dim i As Integer = lines.IndexOf("toolbar ""ApUtilsNet9"" (ApUtilsNet9.ApNToolBar)")
         Assert.True(i >= 0, String.Join(vbLf, lines))
         Assert.Equal(New String() {
             "  menu ""Additional Utilities"" (ApUtilsNet9.ApNMenu)",
             "    command ""Configure Function Parameters"" (ApUtilsNet9.ApNFunctionConfig)",
-            "    command """" (ApUtilsNet9.ApNExportToExcel)",
+            "    command ""Export To Excel"" (ApUtilsNet9.ApNExportToExcel)",
             "    ArcMapExportXMLGUI9.ClsArcMapExchange: MISSING",
             "    | command ""Reset Target Locations"" (ApUtilsNet9.ApNResetTargets)",
             "    | command ""CreateIDTable"" (ApUtilsNet9.ApCreateIDTable)"}, lines.Skip(i + 1).Take(6).ToArray())
@@ -18,7 +18,7 @@ Public Class ToolbarTests
 
     <Fact>
     Public Sub CreateIDTableIsRegisteredAsMapCommand()
-        Dim host As New ArcMapHost.Host()
+        Dim host As ArcMapHost.Host = TestHost.Host
         Assert.Contains(GetType(ApUtilsNet9.ApCreateIDTable), ArcMapHost.Host.Registered("MxCommands"))
     End Sub
 
