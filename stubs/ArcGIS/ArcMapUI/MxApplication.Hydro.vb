@@ -1,0 +1,80 @@
+' Stand-in for the desktop host's application additions the drainage parts use: the display,
+' the status bar's progressor and shortcut command bars built from command items.
+Imports ESRI.ArcGIS.Display
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.SystemUI
+
+Namespace ESRI.ArcGIS.ArcMapUI
+
+    Partial Public Interface IMxApplication
+        ReadOnly Property Display As IAppDisplay
+    End Interface
+
+    Partial Public Class MxApplicationClass
+        Private ReadOnly m_display As New AppDisplayClass()
+
+        Public ReadOnly Property Display As IAppDisplay Implements IMxApplication.Display
+            Get
+                Return m_display
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class StatusBarClass
+        Private ReadOnly m_progressBar As New StepProgressorClass()
+
+        Public ReadOnly Property ProgressBar As IStepProgressor Implements IStatusBar.ProgressBar
+            Get
+                Return m_progressBar
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class CommandBarsClass
+        Private ReadOnly m_bars As New Dictionary(Of String, CommandBarClass)(StringComparer.OrdinalIgnoreCase)
+
+        ''' <summary>A new (or the same named) command bar whose items are found through these
+        ''' command bars.</summary>
+        Public Function Create(ByVal Name As String, ByVal barType As esriCmdBarType) As ICommandBar Implements ICommandBars.Create
+            Dim bar As CommandBarClass = Nothing
+            If Not m_bars.TryGetValue(Name, bar) Then
+                bar = New CommandBarClass(Me, Name, barType)
+                m_bars(Name) = bar
+            End If
+            Return bar
+        End Function
+    End Class
+
+    ''' <summary>A command bar lists its command items; a shortcut menu's popup is recorded (the
+    ''' host shows no menu).</summary>
+    Public Class CommandBarClass
+        Implements ICommandBar
+
+        Private ReadOnly m_bars As ICommandBars
+        Public ReadOnly Name As String
+        Public ReadOnly BarType As esriCmdBarType
+        Public ReadOnly Items As New List(Of ICommandItem)
+        Public PopupCount As Integer
+
+        Public Sub New(ByVal bars As ICommandBars, ByVal name As String, ByVal barType As esriCmdBarType)
+            m_bars = bars
+            Me.Name = name
+            Me.BarType = barType
+        End Sub
+
+        Public Function Add(ByVal uid As UID, Optional ByRef index As Object = Nothing) As ICommandItem Implements ICommandBar.Add
+            Dim item As ICommandItem = m_bars.Find(CStr(uid.Value))
+            If item Is Nothing Then Return Nothing
+            Dim pos As Integer = Items.Count
+            If index IsNot Nothing AndAlso Not TypeOf index Is Reflection.Missing Then pos = Math.Min(CInt(index), Items.Count)
+            Items.Insert(pos, item)
+            Return item
+        End Function
+
+        Public Sub Popup(Optional ByVal X As Integer = 0, Optional ByVal Y As Integer = 0) Implements ICommandBar.Popup
+            PopupCount += 1
+        End Sub
+    End Class
+
+End Namespace

@@ -1,0 +1,17 @@
+' Stand-in for the host's ESRI.ArcGIS.DataSourcesRaster raster properties and statistics.
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+
+Namespace ESRI.ArcGIS.DataSourcesRaster
+
+    Partial Public Interface IRasterProps
+        ReadOnly Property MeanCellSize As IPnt
+        Property PixelType As rstPixelType
+    End Interface
+
+    Partial Public Interface IRasterStatistics
+        ReadOnly Property Minimum As Double
+        ReadOnly Property Maximum As Double
+    End Interface
+
+End Namespace

@@ -1,0 +1,40 @@
+' Stand-in for the host's ESRI.ArcGIS.Framework additions the drainage parts use: the status
+' bar's progressor, shortcut command bars and the mouse cursor.
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.SystemUI
+
+Namespace ESRI.ArcGIS.Framework
+
+    Partial Public Interface IStatusBar
+        ReadOnly Property ProgressBar As IStepProgressor
+    End Interface
+
+    Partial Public Interface ICommandBar
+        Function Add(ByVal uid As UID, Optional ByRef index As Object = Nothing) As ICommandItem
+        Sub Popup(Optional ByVal X As Integer = 0, Optional ByVal Y As Integer = 0)
+    End Interface
+
+    Partial Public Interface ICommandBars
+        Function Create(ByVal Name As String, ByVal barType As esriCmdBarType) As ICommandBar
+    End Interface
+
+    Partial Public Interface IMouseCursor
+        Sub SetCursor(ByVal cursor As Object)
+    End Interface
+
+    ''' <summary>Holds the cursor last set; the host draws no cursor.</summary>
+    Partial Public Class MouseCursorClass
+        Implements IMouseCursor
+
+        Public Property Cursor As Object
+
+        Public Sub SetCursor(ByVal cursor As Object) Implements IMouseCursor.SetCursor
+            Me.Cursor = cursor
+        End Sub
+    End Class
+
+    Partial Public Class MouseCursor
+        Inherits MouseCursorClass
+    End Class
+
+End Namespace

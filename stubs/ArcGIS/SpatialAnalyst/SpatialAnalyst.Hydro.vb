@@ -1,0 +1,97 @@
+' Stand-in for the host's ESRI.ArcGIS.SpatialAnalyst operators. The stand-in host holds no
+' Spatial Analyst licence: each operation fails as it would unlicensed.
+Imports ESRI.ArcGIS.GeoAnalyst
+Imports ESRI.ArcGIS.Geodatabase
+
+Namespace ESRI.ArcGIS.SpatialAnalyst
+
+    Partial Public Interface IRasterMakerOp
+        Function MakeConstant(ByVal constantValue As Double, ByVal makeInteger As Boolean) As IGeoDataset
+    End Interface
+
+    Partial Public Interface IMathOp
+        Function Minus(ByVal geoDataset1 As IGeoDataset, ByVal geoDataset2 As IGeoDataset) As IGeoDataset
+        Function Plus(ByVal geoDataset1 As IGeoDataset, ByVal geoDataset2 As IGeoDataset) As IGeoDataset
+    End Interface
+
+    Partial Public Interface ILogicalOp
+        Function IsNull(ByVal geoDataset As IGeoDataset) As IGeoDataset
+    End Interface
+
+    Partial Public Interface IConditionalOp
+        Function Con(ByVal conditionalRaster As IGeoDataset, ByVal trueRaster As IGeoDataset, Optional ByVal falseRaster As Object = Nothing) As IGeoDataset
+    End Interface
+
+    Partial Public Interface IExtractionOp
+    End Interface
+
+    Partial Public Interface IMapAlgebraOp
+        Sub BindRaster(ByVal raster As IGeoDataset, ByVal name As String)
+        Function Execute(ByVal expression As String) As IGeoDataset
+    End Interface
+
+    Partial Public Class RasterMakerOpClass
+        Implements IRasterMakerOp
+
+        Public Function MakeConstant(ByVal constantValue As Double, ByVal makeInteger As Boolean) As IGeoDataset Implements IRasterMakerOp.MakeConstant
+            Throw Licensing.Unlicensed()
+        End Function
+    End Class
+
+    Partial Public Class RasterMakerOp
+        Inherits RasterMakerOpClass
+    End Class
+
+    Partial Public Class RasterMathOpsClass
+        Implements IMathOp, ILogicalOp
+
+        Public Function Minus(ByVal geoDataset1 As IGeoDataset, ByVal geoDataset2 As IGeoDataset) As IGeoDataset Implements IMathOp.Minus
+            Throw Licensing.Unlicensed()
+        End Function
+
+        Public Function Plus(ByVal geoDataset1 As IGeoDataset, ByVal geoDataset2 As IGeoDataset) As IGeoDataset Implements IMathOp.Plus
+            Throw Licensing.Unlicensed()
+        End Function
+
+        Public Function IsNull(ByVal geoDataset As IGeoDataset) As IGeoDataset Implements ILogicalOp.IsNull
+            Throw Licensing.Unlicensed()
+        End Function
+    End Class
+
+    Partial Public Class RasterMathOps
+        Inherits RasterMathOpsClass
+    End Class
+
+    Partial Public Class RasterConditionalOpClass
+        Implements IConditionalOp
+
+        Public Function Con(ByVal conditionalRaster As IGeoDataset, ByVal trueRaster As IGeoDataset, Optional ByVal falseRaster As Object = Nothing) As IGeoDataset Implements IConditionalOp.Con
+            Throw Licensing.Unlicensed()
+        End Function
+    End Class
+
+    Partial Public Class RasterConditionalOp
+        Inherits RasterConditionalOpClass
+    End Class
+
+    Partial Public Class RasterExtractionOpClass
+        Implements IExtractionOp
+    End Class
+
+    Partial Public Class RasterMapAlgebraOpClass
+        Implements IMapAlgebraOp
+
+        Public Sub BindRaster(ByVal raster As IGeoDataset, ByVal name As String) Implements IMapAlgebraOp.BindRaster
+            Throw Licensing.Unlicensed()
+        End Sub
+
+        Public Function Execute(ByVal expression As String) As IGeoDataset Implements IMapAlgebraOp.Execute
+            Throw Licensing.Unlicensed()
+        End Function
+    End Class
+
+    Partial Public Class RasterMapAlgebraOp
+        Inherits RasterMapAlgebraOpClass
+    End Class
+
+End Namespace
