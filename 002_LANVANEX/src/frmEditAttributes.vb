@@ -407,7 +407,7 @@ Public Class frmEditAttributes
             MsgBox(ex.ToString)
         Finally
             If Not fieldValueRelateCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(fieldValueRelateCursor)
+                Marshal.ReleaseComObject(fieldValueRelateCursor)
                 fieldValueRelateCursor = Nothing
             End If
         End Try

@@ -17,8 +17,7 @@ Imports ESRI.ArcGIS.Geometry
 ''' ArcMap command that intersects the selected study area polygons with model grid cells and
 ''' records one row per new cell and area pair, with its area fraction, in an intersect table.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None), _
-ComClass(StudyAreaIntersect.ClassId, StudyAreaIntersect.InterfaceId, StudyAreaIntersect.EventsId)> _
+<ComClass(StudyAreaIntersect.ClassId, StudyAreaIntersect.InterfaceId, StudyAreaIntersect.EventsId)> _
 Public Class StudyAreaIntersect
     Inherits BaseCommand
 

@@ -16,7 +16,7 @@ Imports ESRI.APWR.ApHydro
 ''' ArcMap command that lowers stream cells in the DEM along each stream's slope, records the new
 ''' cell values as edit points, and writes the conditioned grid as a new raster layer.
 ''' </summary>
-<ComClass(AgreeSlopeBurn.ClassId, AgreeSlopeBurn.InterfaceId, AgreeSlopeBurn.EventsId), Guid("4DA23502-DA35-4B0B-B601-D6BD1D0340D9"), ClassInterface(ClassInterfaceType.None)> _
+<Guid("4DA23502-DA35-4B0B-B601-D6BD1D0340D9"), ClassInterface(ClassInterfaceType.None)> _
 Public Class AgreeSlopeBurn
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseCommand
 

@@ -19,8 +19,7 @@ Imports Microsoft.VisualBasic.Interaction
 ''' <summary>
 ''' Summary description for DSSExport.
 ''' </summary>
-<ComClass(DSSExport.ClassId, DSSExport.InterfaceId, DSSExport.EventsId), _
-    Guid("ce6ba0dd-6fa8-47e8-99c8-22719d8d3a12"), _
+<Guid("ce6ba0dd-6fa8-47e8-99c8-22719d8d3a12"), _
     ClassInterface(ClassInterfaceType.None)> _
 Public Class DSSExport
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseCommand
@@ -594,7 +593,7 @@ Public Class DSSExport
             'free reference
             If Not pCursor Is Nothing Then
                 ' The COM cursor is released before the edit session is stopped.
-                Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                Marshal.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
             ' The edits are saved before the DSS writer reads the catalog table.

@@ -453,7 +453,7 @@ Public Class MultiPointsDelineation
             ' Releases the read cursor before the delineation step. The Finally block covers the
             ' paths that exit early.
             If Not pFeatureCursor Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+                Marshal.ReleaseComObject(pFeatureCursor)
                 pFeatureCursor = Nothing
             End If
             hydroOp = New ArcHydroOp
@@ -478,7 +478,7 @@ Public Class MultiPointsDelineation
             outlineGeo = ArcHydroOp.WatershedDelineateForPoints(pWorkspace, pOutletGeoDs, pRasterDs, status)
             ' The descriptor is released as soon as delineation returns, before the result is
             ' checked.
-            Runtime.InteropServices.Marshal.ReleaseComObject(pOutputFcd)
+            Marshal.ReleaseComObject(pOutputFcd)
             pOutputFcd = Nothing
             If outlineGeo Is Nothing Then
                 msg = "Watershed could not be delineated from the outlet points!"
@@ -502,7 +502,7 @@ Public Class MultiPointsDelineation
                 outLppt = pFeatureCursor.NextFeature
             End While
             If Not pFeatureCursor Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+                Marshal.ReleaseComObject(pFeatureCursor)
                 pFeatureCursor = Nothing
             End If
 
@@ -534,7 +534,7 @@ Public Class MultiPointsDelineation
             ' released.
             m_activeview.Refresh()
             If Not pFeatureCursor Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+                Marshal.ReleaseComObject(pFeatureCursor)
                 pFeatureCursor = Nothing
             End If
         End Try

@@ -361,7 +361,7 @@ Public Class PopulateDrainAreaforDL
                 ' The cursor is released on every pass so one query per feature does not leave
                 ' cursors open. It is cleared so Finally does not release it twice.
                 If Not catchmentFeatureCursor Is Nothing Then
-                    Runtime.InteropServices.Marshal.ReleaseComObject(catchmentFeatureCursor)
+                    Marshal.ReleaseComObject(catchmentFeatureCursor)
                     catchmentFeatureCursor = Nothing
                 End If
                 myArea = 0.0
@@ -377,7 +377,7 @@ Public Class PopulateDrainAreaforDL
                     myArea = tArea.Area
                 End If
                 If Not catchmentFeatureCursor Is Nothing Then
-                    Runtime.InteropServices.Marshal.ReleaseComObject(catchmentFeatureCursor)
+                    Marshal.ReleaseComObject(catchmentFeatureCursor)
                     catchmentFeatureCursor = Nothing
                 End If
                 Dim myTotalArea As Double
@@ -443,11 +443,11 @@ Public Class PopulateDrainAreaforDL
             If Not pProgressBar Is Nothing Then pProgressBar.Hide()
             m_activeview.Refresh()
             If Not workFeatureSet Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(workFeatureSet)
+                Marshal.ReleaseComObject(workFeatureSet)
                 workFeatureSet = Nothing
             End If
             If Not catchmentFeatureCursor Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(catchmentFeatureCursor)
+                Marshal.ReleaseComObject(catchmentFeatureCursor)
                 catchmentFeatureCursor = Nothing
             End If
         End Try
