@@ -87,6 +87,28 @@ Public Class CreateHEPBridge
 
     End Sub
 
+    ''' <summary>
+    ''' The HEP types this tool creates: the bridge types. The other types belong to the tool of
+    ''' OtherHEPToolProgID, which OnClick makes the current tool instead.
+    ''' </summary>
+    Protected Overridable Function IsToolHEPType(ByVal hepType As String) As Boolean
+        Return hepType.StartsWith("BRIDGE")
+    End Function
+
+    Protected Overridable ReadOnly Property OtherHEPToolProgID() As String
+        Get
+            Return "LANVANEX.CreateHEP"
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' HEP types whose sub-element is one point, finished on its own left click (BRIDGE PIER);
+    ''' the points of the other types are finished or cancelled from the right-click menu.
+    ''' </summary>
+    Protected Overridable Function IsSinglePointHEPType(ByVal hepType As String) As Boolean
+        Return StrComp(hepType, "BRIDGE PIER", CompareMethod.Text) = 0
+    End Function
+
     Public Overrides Sub OnCreate(ByVal hook As Object)
         Try
             ' Only an ArcMap hook sets m_app; in any other host it stays Nothing.
@@ -94,6 +116,8 @@ Public Class CreateHEPBridge
                 m_app = CType(hook, IApplication)
                 m_doc = m_app.Document
                 m_ApConfigLANVANEX = New ApConfigLANVANEX(m_app, False, "ApN")
+                ' The HEP list holds the HEP type that the tooltip, message and clicks follow.
+                If ApConfigLANVANEX.FRM_HELPLIST Is Nothing Then ApConfigLANVANEX.FRM_HELPLIST = New frmHEPList
             End If
         Catch ex As Exception
             MsgBox("ApTool creation failure: " & ex.Message, MsgBoxStyle.Exclamation, "Warning")
@@ -128,16 +152,18 @@ Public Class CreateHEPBridge
     Public Overrides Sub OnClick()
         Dim bcb As ICommandBar
         Try
+            ' The HEP list is shown beside the map so the type can be chosen while the tool is used.
+            ApConfigLANVANEX.FRM_HELPLIST.Show()
             ' Non-bridge HEP types belong to the CreateHEP tool. It is added to a shortcut bar
             ' only to obtain its command item, which is then made the current tool.
-            If Not ApConfigLANVANEX.FRM_HELPLIST.cboHEP.Text.StartsWith("BRIDGE") Then
+            If Not IsToolHEPType(ApConfigLANVANEX.FRM_HELPLIST.cboHEP.Text) Then
                 Dim bcbs As ICommandBars = m_app.Document.CommandBars
                 Dim bcbItems(1) As ICommandItem
                 Dim uid As UIDClass
                 bcb = bcbs.Create("HEP", esriCmdBarType.esriCmdBarTypeShortcutMenu)
 
                 uid = New UIDClass
-                uid.Value = "LANVANEX.CreateHEP"
+                uid.Value = OtherHEPToolProgID
                 bcbItems(0) = bcb.Add(uid)
                 m_app.CurrentTool = bcbItems(0)
                 Exit Sub
@@ -167,7 +193,7 @@ Public Class CreateHEPBridge
         Try
             ' In pier mode the tool does not handle the right click and returns False, leaving the
             ' context menu to ArcMap. Each pier is finished on its own left click.
-            If StrComp(ApConfigLANVANEX.FRM_HELPLIST.cboHEP.Text, "BRIDGE PIER", CompareMethod.Text) = 0 Then
+            If IsSinglePointHEPType(ApConfigLANVANEX.FRM_HELPLIST.cboHEP.Text) Then
 
                 GoTo N0_Menu
             End If
@@ -210,7 +236,7 @@ N0_Menu:
         Dim res As String
         Try
             ' Piers are finished on each click, so nothing is left pending.
-            If StrComp(ApConfigLANVANEX.FRM_HELPLIST.cboHEP.Text, "BRIDGE PIER", CompareMethod.Text) = 0 Then
+            If IsSinglePointHEPType(ApConfigLANVANEX.FRM_HELPLIST.cboHEP.Text) Then
                 Return MyBase.Deactivate
 
             End If
@@ -292,7 +318,7 @@ N0_Menu:
                 If res1 <> ApConstants.W_NOTCREATEDSUCESS And res1 <> ApConstants.S_ok Then
                     MsgBox(msgReturn, MsgBoxStyle.Information, m_caption)
                 End If
-                If StrComp(ApConfigLANVANEX.FRM_HELPLIST.cboHEP.Text, "BRIDGE PIER", CompareMethod.Text) = 0 Then
+                If IsSinglePointHEPType(ApConfigLANVANEX.FRM_HELPLIST.cboHEP.Text) Then
                     ' A Nothing form means the point dialog was cancelled. Otherwise the pier
                     ' sub-element is created at once, so each pier is a single point.
                     If Not ApConfigLANVANEX.FRM_HEP_EDITATTRIBUTES Is Nothing Then
@@ -452,7 +478,7 @@ N0_Menu:
             Dim pselectedFeatCount As Long
             Dim pSelectedFeat, hepFeat As IFeature
             Dim errMsg As String
-            If Not ApConfigLANVANEX.FRM_HELPLIST.cboHEP.Text.StartsWith("BRIDGE") Then
+            If Not IsToolHEPType(ApConfigLANVANEX.FRM_HELPLIST.cboHEP.Text) Then
                 msgReturn = "Click CreateHEP Tool to create HEP of Non-BRIDGE type!"
                 Return 20003
             End If
@@ -709,6 +735,7 @@ N0_Menu:
                 gp.CleanupEditSession(False)
                 m_deleteStringHEPPoint = ""
                 m_bridgeComplete = True
+                ApConfigLANVANEX.BOOL_BRIDGE_CANCEL = False
                 GoTo EXIT_TAG
             End If
 

@@ -611,10 +611,10 @@ Public Class DSSExport
             pStepProgressor.Hide()
             pStepProgressor.Message = "Creating DSS file..."
 
-            ' The gage file is written only when WriteDSS reports success. Both receive the file
-            ' name with its extension (aFile), not the trimmed A part.
-            If DSSType.WriteDSS(m_dSSFileName, pTable, tblCat) Then
-                Call DSSType.GenerateGageFile(apLayers, m_dSSFileName, varSDate, BTime)
+            ' The gage file is written only when WriteDSS reports success. Both receive the
+            ' chosen file's full path, where the message below says the file was exported.
+            If DSSType.WriteDSS(m_dssFilePath, pTable, tblCat) Then
+                Call DSSType.GenerateGageFile(apLayers, m_dssFilePath, varSDate, BTime)
             End If
 
         Catch ex As Exception
