@@ -16,7 +16,7 @@ namespace ArcMapHost
     public partial class Host
     {
         /// <summary>The project's assemblies, loaded from the host's own folder.</summary>
-        public static readonly string[] Parts = { "ApUtilsNet9", "ApUniqueIDMgrExt" };
+        public static readonly string[] Parts = { "ApUtilsNet9", "ApUniqueIDMgrExt", "LANVANEX", "MiviBex", "ArcHydroNet" };
 
         static bool s_registered;
         public readonly MxApplicationClass Application = new MxApplicationClass();
