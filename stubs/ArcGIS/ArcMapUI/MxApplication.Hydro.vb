@@ -63,7 +63,7 @@ Namespace ESRI.ArcGIS.ArcMapUI
             Me.BarType = barType
         End Sub
 
-        Public Function Add(ByVal uid As UID, Optional ByRef index As Object = Nothing) As ICommandItem Implements ICommandBar.Add
+        Public Function Add(ByVal uid As IUID, Optional ByRef index As Object = Nothing) As ICommandItem Implements ICommandBar.Add
             Dim item As ICommandItem = m_bars.Find(CStr(uid.Value))
             If item Is Nothing Then Return Nothing
             Dim pos As Integer = Items.Count

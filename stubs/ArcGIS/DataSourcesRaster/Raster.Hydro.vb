@@ -5,7 +5,6 @@ Imports ESRI.ArcGIS.Geometry
 Namespace ESRI.ArcGIS.DataSourcesRaster
 
     Partial Public Interface IRasterProps
-        ReadOnly Property MeanCellSize As IPnt
         Property PixelType As rstPixelType
     End Interface
 

@@ -6,48 +6,11 @@ Imports ESRI.ArcGIS.esriSystem
 
 Namespace ESRI.ArcGIS.Geodatabase
 
-    Public Enum esriFieldType
-        esriFieldTypeSmallInteger = 0
-        esriFieldTypeInteger = 1
-        esriFieldTypeSingle = 2
-        esriFieldTypeDouble = 3
-        esriFieldTypeString = 4
-        esriFieldTypeDate = 5
-        esriFieldTypeOID = 6
-        esriFieldTypeGeometry = 7
-        esriFieldTypeBlob = 8
-        esriFieldTypeRaster = 9
-        esriFieldTypeGUID = 10
-        esriFieldTypeGlobalID = 11
-    End Enum
+    Partial Public Interface IWorkspaceDomains2
+    End Interface
 
-    Public Enum esriFeatureType
-        esriFTSimple = 1
-        esriFTSimpleJunction = 7
-        esriFTSimpleEdge = 8
-        esriFTComplexJunction = 9
-        esriFTComplexEdge = 10
-        esriFTAnnotation = 11
-    End Enum
-
-    Public Enum esriDatasetType
-        esriDTAny = 1
-        esriDTFeatureDataset = 4
-        esriDTFeatureClass = 5
-        esriDTTable = 10
-        esriDTRasterDataset = 12
-    End Enum
-
-    Public Enum esriSpatialRelEnum
-        esriSpatialRelUndefined = 0
-        esriSpatialRelIntersects = 1
-        esriSpatialRelEnvelopeIntersects = 2
-        esriSpatialRelTouches = 4
-        esriSpatialRelOverlaps = 5
-        esriSpatialRelCrosses = 6
-        esriSpatialRelWithin = 7
-        esriSpatialRelContains = 8
-    End Enum
+    Partial Public Interface IRelationshipClass
+    End Interface
 
     Public Enum esriRelCardinality
         esriRelCardinalityOneToOne = 1
@@ -76,120 +39,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         PT_DCOMPLEX = 12
     End Enum
 
-    Partial Public Interface IWorkspace
-        ReadOnly Property PathName As String
-    End Interface
-
-    Partial Public Interface IDataset
-        ReadOnly Property Name As String
-        ReadOnly Property Workspace As IWorkspace
-    End Interface
-
-    Partial Public Interface IGeoDataset
-        ReadOnly Property Extent As IEnvelope
-        ReadOnly Property SpatialReference As ISpatialReference
-    End Interface
-
-    Partial Public Interface IDomain
-        Property Name As String
-    End Interface
-
-    Partial Public Interface ICodedValueDomain
-        Inherits IDomain
-        ReadOnly Property CodeCount As Integer
-        ReadOnly Property Name(ByVal index As Integer) As String
-        ReadOnly Property Value(ByVal index As Integer) As Object
-    End Interface
-
-    Partial Public Interface IWorkspaceDomains2
-    End Interface
-
-    Partial Public Interface IField
-        ReadOnly Property Name As String
-        ReadOnly Property Type As esriFieldType
-        ReadOnly Property Editable As Boolean
-        ReadOnly Property Domain As IDomain
-    End Interface
-
-    Partial Public Interface IFields
-        ReadOnly Property FieldCount As Integer
-        ReadOnly Property Field(ByVal index As Integer) As IField
-        Function FindField(ByVal name As String) As Integer
-    End Interface
-
-    Partial Public Interface IRowBuffer
-        Property Value(ByVal index As Integer) As Object
-        ReadOnly Property Fields As IFields
-    End Interface
-
-    Partial Public Interface IRow
-        Inherits IRowBuffer
-        ReadOnly Property OID As Integer
-        Sub Store()
-        Sub Delete()
-    End Interface
-
-    Partial Public Interface IObject
-        Inherits IRow
-    End Interface
-
-    Partial Public Interface IFeature
-        Inherits IObject
-        Property Shape As IGeometry
-        ReadOnly Property ShapeCopy As IGeometry
-    End Interface
-
-    Partial Public Interface ICursor
-        Function NextRow() As IRow
-    End Interface
-
-    Partial Public Interface IFeatureCursor
-        Function NextFeature() As IFeature
-    End Interface
-
-    Partial Public Interface IQueryFilter
-        Property WhereClause As String
-    End Interface
-
-    Partial Public Interface ISelectionSet
-        ReadOnly Property Count As Integer
-        Sub Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean, ByRef Cursor As ICursor)
-    End Interface
-
-    Partial Public Interface IClass
-        ReadOnly Property Fields As IFields
-        ReadOnly Property OIDFieldName As String
-        Function FindField(ByVal name As String) As Integer
-    End Interface
-
-    Partial Public Interface IObjectClass
-        Inherits IClass
-    End Interface
-
-    Partial Public Interface IFeatureClass
-        Inherits IObjectClass
-        Function CreateFeature() As IFeature
-        Function Search(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor
-        Function FeatureCount(ByVal QueryFilter As IQueryFilter) As Integer
-    End Interface
-
-    Partial Public Interface ITable
-        Inherits IClass
-        Function CreateRow() As IRow
-        Function Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As ICursor
-        Sub DeleteSearchedRows(ByVal QueryFilter As IQueryFilter)
-    End Interface
-
-    Partial Public Interface IEnumSubtype
-        Sub Reset()
-        Function [Next](ByRef SubtypeCode As Integer) As String
-    End Interface
-
     Partial Public Interface ISubtypes
-        ReadOnly Property Subtypes As IEnumSubtype
-        ReadOnly Property SubtypeFieldName As String
         ReadOnly Property DefaultSubtypeCode As Integer
-        ReadOnly Property Domain(ByVal SubtypeCode As Integer, ByVal FieldName As String) As IDomain
     End Interface
 
     Partial Public Interface ITableSort
@@ -213,29 +64,9 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property Statistics As IStatisticsResults
     End Interface
 
-    Partial Public Interface IRaster
-    End Interface
-
-    Partial Public Interface IRasterDataset
-    End Interface
-
-    Partial Public Interface IRelationshipClass
-    End Interface
-
     Partial Public Interface IMemoryRelationshipClassFactory
         Function Open(ByVal Name As String, ByVal OriginClass As IObjectClass, ByVal OriginPrimaryKey As String, ByVal DestinationClass As IObjectClass, ByVal OriginForeignKey As String, ByVal ForwardPathLabel As String, ByVal BackwardPathLabel As String, ByVal Cardinality As esriRelCardinality) As IRelationshipClass
     End Interface
-
-    ''' <summary>A query filter holds its where clause and sub fields.</summary>
-    Partial Public Class QueryFilterClass
-        Implements IQueryFilter
-
-        Public Property WhereClause As String = "" Implements IQueryFilter.WhereClause
-    End Class
-
-    Partial Public Class QueryFilter
-        Inherits QueryFilterClass
-    End Class
 
     ''' <summary>Sorts the rows of a table that pass the query filter on the listed fields
     ''' (comma separated), each ascending unless set otherwise.</summary>
@@ -288,23 +119,51 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         Public ReadOnly Property Rows As ICursor Implements ITableSort.Rows
             Get
-                Return New RowListCursor(m_rows)
+                Return New RowListCursor(Table.Fields, m_rows)
             End Get
         End Property
 
+        ''' <summary>A read-only cursor over the sorted rows.</summary>
         Private Class RowListCursor
             Implements ICursor
 
             Private ReadOnly m_rows As IEnumerator(Of IRow)
+            Private ReadOnly m_fields As IFields
 
-            Public Sub New(ByVal rows As List(Of IRow))
+            Public Sub New(ByVal fields As IFields, ByVal rows As List(Of IRow))
+                m_fields = fields
                 m_rows = If(rows, New List(Of IRow)).GetEnumerator()
             End Sub
+
+            Public ReadOnly Property Fields As IFields Implements ICursor.Fields
+                Get
+                    Return m_fields
+                End Get
+            End Property
+
+            Public Function FindField(ByVal name As String) As Integer Implements ICursor.FindField
+                Return m_fields.FindField(name)
+            End Function
 
             Public Function NextRow() As IRow Implements ICursor.NextRow
                 If m_rows.MoveNext() Then Return m_rows.Current
                 Return Nothing
             End Function
+
+            Public Sub UpdateRow(ByVal row As IRow) Implements ICursor.UpdateRow
+                Throw New NotSupportedException("The rows of a table sort are read only.")
+            End Sub
+
+            Public Sub DeleteRow() Implements ICursor.DeleteRow
+                Throw New NotSupportedException("The rows of a table sort are read only.")
+            End Sub
+
+            Public Function InsertRow(ByVal buffer As IRowBuffer) As Object Implements ICursor.InsertRow
+                Throw New NotSupportedException("The rows of a table sort are read only.")
+            End Function
+
+            Public Sub Flush() Implements ICursor.Flush
+            End Sub
         End Class
     End Class
 

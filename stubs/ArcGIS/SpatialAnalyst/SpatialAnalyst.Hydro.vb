@@ -14,17 +14,6 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
         Function Plus(ByVal geoDataset1 As IGeoDataset, ByVal geoDataset2 As IGeoDataset) As IGeoDataset
     End Interface
 
-    Partial Public Interface ILogicalOp
-        Function IsNull(ByVal geoDataset As IGeoDataset) As IGeoDataset
-    End Interface
-
-    Partial Public Interface IConditionalOp
-        Function Con(ByVal conditionalRaster As IGeoDataset, ByVal trueRaster As IGeoDataset, Optional ByVal falseRaster As Object = Nothing) As IGeoDataset
-    End Interface
-
-    Partial Public Interface IExtractionOp
-    End Interface
-
     Partial Public Interface IMapAlgebraOp
         Sub BindRaster(ByVal raster As IGeoDataset, ByVal name As String)
         Function Execute(ByVal expression As String) As IGeoDataset
@@ -40,42 +29,6 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
 
     Partial Public Class RasterMakerOp
         Inherits RasterMakerOpClass
-    End Class
-
-    Partial Public Class RasterMathOpsClass
-        Implements IMathOp, ILogicalOp
-
-        Public Function Minus(ByVal geoDataset1 As IGeoDataset, ByVal geoDataset2 As IGeoDataset) As IGeoDataset Implements IMathOp.Minus
-            Throw Licensing.Unlicensed()
-        End Function
-
-        Public Function Plus(ByVal geoDataset1 As IGeoDataset, ByVal geoDataset2 As IGeoDataset) As IGeoDataset Implements IMathOp.Plus
-            Throw Licensing.Unlicensed()
-        End Function
-
-        Public Function IsNull(ByVal geoDataset As IGeoDataset) As IGeoDataset Implements ILogicalOp.IsNull
-            Throw Licensing.Unlicensed()
-        End Function
-    End Class
-
-    Partial Public Class RasterMathOps
-        Inherits RasterMathOpsClass
-    End Class
-
-    Partial Public Class RasterConditionalOpClass
-        Implements IConditionalOp
-
-        Public Function Con(ByVal conditionalRaster As IGeoDataset, ByVal trueRaster As IGeoDataset, Optional ByVal falseRaster As Object = Nothing) As IGeoDataset Implements IConditionalOp.Con
-            Throw Licensing.Unlicensed()
-        End Function
-    End Class
-
-    Partial Public Class RasterConditionalOp
-        Inherits RasterConditionalOpClass
-    End Class
-
-    Partial Public Class RasterExtractionOpClass
-        Implements IExtractionOp
     End Class
 
     Partial Public Class RasterMapAlgebraOpClass
