@@ -194,8 +194,12 @@ Namespace ApFramework9
             Return n
         End Function
 
+        ''' <summary>The function's parameter node; sParam may be a path below the function node
+        ''' (for example "HEPTypes/HEPType[@Name='WEIR']").</summary>
         Public Function GetFunctionParamNode(ByVal sConfig As String, ByVal sFunction As String, ByVal sParam As String, Optional ByVal sElement As String = "") As IXMLDOMNode
-            Return Child(GetFunctionNode(sConfig, sFunction, sElement), sParam, False)
+            Dim f As IXMLDOMNode = GetFunctionNode(sConfig, sFunction, sElement)
+            If f Is Nothing Then Return Nothing
+            Return m_xmlMgr.GetNodeByName(sParam, f)
         End Function
 
         Public Function GetFunctionParam(ByVal sConfig As String, ByVal sFunction As String, ByVal sParam As String, Optional ByVal sElement As String = "") As String
