@@ -1,5 +1,5 @@
-' Stand-in for the host's ESRI.ArcGIS.Carto layers: feature and raster layers with their
-' selection, identify, display table and joins, and the map's active view.
+' Stand-in for the host's ESRI.ArcGIS.Carto members that the drainage parts call beside those of
+' the other parts: the map's selection count, identify on a layer, display tables and joins.
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry

@@ -1,4 +1,4 @@
-' Stand-in for the host's ESRI.ArcGIS.DataSourcesRaster raster properties and statistics.
+' Stand-in for the host's ESRI.ArcGIS.DataSourcesRaster raster pixel type and statistics.
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 

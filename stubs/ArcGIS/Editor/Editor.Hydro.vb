@@ -1,5 +1,4 @@
-' Stand-in for the host's ESRI.ArcGIS.Editor contracts: edit sessions and operations, and the
-' snap environment.
+' Stand-in for the host's ESRI.ArcGIS.Editor snap environment.
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 

@@ -1,5 +1,5 @@
 ' Stand-in for the host's ESRI.ArcGIS.Framework additions the drainage parts use: the status
-' bar's progressor, shortcut command bars and the mouse cursor.
+' bar's progressor and shortcut command bars.
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.SystemUI
 

@@ -1,6 +1,6 @@
-' Stand-in for the host's ESRI.ArcGIS.Geodatabase library: the contracts of workspaces,
-' datasets, tables, rows, cursors, filters, selections, domains and subtypes, and the query
-' filter, table sort and data statistics coclasses.
+' Stand-in for the host's ESRI.ArcGIS.Geodatabase members that the drainage parts call beside
+' those of the other parts: subtypes' default code, table sort, data statistics, relationship
+' classes and join enumerations, raster pixel types.
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.esriSystem
 

@@ -1,5 +1,6 @@
-' Stand-in for the host's ESRI.ArcGIS.Geometry library: the geometry contracts and the point,
-' multipoint and envelope coclasses, holding their coordinates.
+' Stand-in for the host's ESRI.ArcGIS.Geometry members that the drainage parts call beside those
+' of the other parts: envelope expansion, sub-curves, label points, and the envelope and
+' multipoint coclasses holding their coordinates.
 Namespace ESRI.ArcGIS.Geometry
 
     Partial Public Interface IEnvelope

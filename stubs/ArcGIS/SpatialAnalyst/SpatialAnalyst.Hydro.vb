@@ -1,6 +1,5 @@
 ' Stand-in for the host's ESRI.ArcGIS.SpatialAnalyst operators. The stand-in host holds no
 ' Spatial Analyst licence: each operation fails as it would unlicensed.
-Imports ESRI.ArcGIS.GeoAnalyst
 Imports ESRI.ArcGIS.Geodatabase
 
 Namespace ESRI.ArcGIS.SpatialAnalyst
@@ -20,10 +19,11 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
     End Interface
 
     Partial Public Class RasterMakerOpClass
+        Inherits RasterOpBase
         Implements IRasterMakerOp
 
         Public Function MakeConstant(ByVal constantValue As Double, ByVal makeInteger As Boolean) As IGeoDataset Implements IRasterMakerOp.MakeConstant
-            Throw Licensing.Unlicensed()
+            Throw Unlicensed()
         End Function
     End Class
 
@@ -32,19 +32,32 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
     End Class
 
     Partial Public Class RasterMapAlgebraOpClass
+        Inherits RasterOpBase
         Implements IMapAlgebraOp
 
         Public Sub BindRaster(ByVal raster As IGeoDataset, ByVal name As String) Implements IMapAlgebraOp.BindRaster
-            Throw Licensing.Unlicensed()
+            Throw Unlicensed()
         End Sub
 
         Public Function Execute(ByVal expression As String) As IGeoDataset Implements IMapAlgebraOp.Execute
-            Throw Licensing.Unlicensed()
+            Throw Unlicensed()
         End Function
     End Class
 
     Partial Public Class RasterMapAlgebraOp
         Inherits RasterMapAlgebraOpClass
+    End Class
+
+    Partial Public Class RasterMathOpsClass
+        Implements IMathOp
+
+        Public Function Minus(ByVal geoDataset1 As IGeoDataset, ByVal geoDataset2 As IGeoDataset) As IGeoDataset Implements IMathOp.Minus
+            Throw Unlicensed()
+        End Function
+
+        Public Function Plus(ByVal geoDataset1 As IGeoDataset, ByVal geoDataset2 As IGeoDataset) As IGeoDataset Implements IMathOp.Plus
+            Throw Unlicensed()
+        End Function
     End Class
 
 End Namespace
