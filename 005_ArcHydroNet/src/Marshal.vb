@@ -1,15 +1,14 @@
 ''' <summary>
-''' Takes the place of System.Runtime.InteropServices.Marshal for this namespace: the host's
-''' objects may be plain .NET objects, which are not released; COM objects are passed on.
+''' COM release for the host's objects: a real COM object is released as before; any other
+''' object (a .NET object, as every object of the stand-in host is) holds no COM reference and is
+''' left alone. Named Marshal so that it takes the place of the imported
+''' System.Runtime.InteropServices.Marshal in this project.
 ''' </summary>
-Friend NotInheritable Class Marshal
-    Private Sub New()
-    End Sub
-
-    Public Shared Function ReleaseComObject(ByVal o As Object) As Integer
+Friend Module Marshal
+    Public Function ReleaseComObject(ByVal o As Object) As Integer
         If o IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(o) Then
             Return System.Runtime.InteropServices.Marshal.ReleaseComObject(o)
         End If
         Return 0
     End Function
-End Class
+End Module
