@@ -9,7 +9,7 @@ Imports ESRI.ArcGIS.Geometry
 Namespace ApFramework9
 
     ''' <summary>Values under keys, kept in the order they were added.</summary>
-    Partial Public Class dCollectionClass
+    Partial Public Class dCollection
         Implements IEnumerable
 
         Private ReadOnly m_keys As New List(Of String)
@@ -69,8 +69,10 @@ Namespace ApFramework9
         End Function
     End Class
 
-    Public Class dCollection
-        Inherits dCollectionClass
+    ' The parts assign New dCollectionClass to variables typed dCollection, so dCollection holds the members and
+    ' dCollectionClass derives from it.
+    Public Class dCollectionClass
+        Inherits dCollection
     End Class
 
     Partial Public Class ApErrorClass
@@ -219,7 +221,7 @@ Namespace ApFramework9
         Inherits ApLayerClass
     End Class
 
-    Partial Public Class ApLayersClass
+    Partial Public Class ApLayers
         Implements IEnumerable
 
         Private ReadOnly m_items As New dCollection
@@ -300,8 +302,10 @@ Namespace ApFramework9
         End Function
     End Class
 
-    Public Class ApLayers
-        Inherits ApLayersClass
+    ' The parts assign New ApLayersClass to variables typed ApLayers, so ApLayers holds the members and
+    ' ApLayersClass derives from it.
+    Public Class ApLayersClass
+        Inherits ApLayers
     End Class
 
     ''' <summary>A field mapping used when features are copied: source field to target field.</summary>

@@ -11,7 +11,7 @@ Imports ESRI.ArcGIS.Geodatabase
 
 Namespace ApFramework9
 
-    Partial Public Class ApUtilsGenClass
+    Partial Public Class ApUtilsGen
 
         ''' <summary>The program manager this belongs to.</summary>
         Friend ProgMgr As ApProgWorkMgrClass
@@ -172,8 +172,10 @@ Namespace ApFramework9
         End Function
     End Class
 
-    Public Class ApUtilsGen
-        Inherits ApUtilsGenClass
+    ' The parts assign New ApUtilsGenClass to variables typed ApUtilsGen, so ApUtilsGen holds the members and
+    ' ApUtilsGenClass derives from it.
+    Public Class ApUtilsGenClass
+        Inherits ApUtilsGen
     End Class
 
     Partial Public Class ApUtilsSupClass
