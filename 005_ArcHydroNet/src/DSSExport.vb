@@ -19,8 +19,7 @@ Imports Microsoft.VisualBasic.Interaction
 ''' <summary>
 ''' Summary description for DSSExport.
 ''' </summary>
-<ComClass(DSSExport.ClassId, DSSExport.InterfaceId, DSSExport.EventsId), _
-    Guid("ce6ba0dd-6fa8-47e8-99c8-22719d8d3a12"), _
+<Guid("ce6ba0dd-6fa8-47e8-99c8-22719d8d3a12"), _
     ClassInterface(ClassInterfaceType.None)> _
 Public Class DSSExport
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseCommand
@@ -594,7 +593,7 @@ Public Class DSSExport
             'free reference
             If Not pCursor Is Nothing Then
                 ' The COM cursor is released before the edit session is stopped.
-                Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                Marshal.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
             ' The edits are saved before the DSS writer reads the catalog table.
@@ -612,10 +611,10 @@ Public Class DSSExport
             pStepProgressor.Hide()
             pStepProgressor.Message = "Creating DSS file..."
 
-            ' The gage file is written only when WriteDSS reports success. Both receive the file
-            ' name with its extension (aFile), not the trimmed A part.
-            If DSSType.WriteDSS(m_dSSFileName, pTable, tblCat) Then
-                Call DSSType.GenerateGageFile(apLayers, m_dSSFileName, varSDate, BTime)
+            ' The gage file is written only when WriteDSS reports success. Both receive the
+            ' chosen file's full path, where the message below says the file was exported.
+            If DSSType.WriteDSS(m_dssFilePath, pTable, tblCat) Then
+                Call DSSType.GenerateGageFile(apLayers, m_dssFilePath, varSDate, BTime)
             End If
 
         Catch ex As Exception

@@ -11,7 +11,6 @@ Imports ESRI.ArcGIS.SystemUI
 Namespace ESRI.ArcGIS.ArcMapUI
 
     Partial Public Interface IMxApplication
-        ReadOnly Property Display As IScreenDisplay
         ReadOnly Property SelectionEnvironment As ISelectionEnvironment
     End Interface
 
@@ -27,14 +26,9 @@ End Namespace
 Namespace ESRI.ArcGIS.Framework
 
     Partial Public Interface IStatusBar
-        ReadOnly Property ProgressBar As IStepProgressor
         Sub ShowProgressBar(ByVal message As String, ByVal min As Integer, ByVal max As Integer, ByVal stepValue As Integer, ByVal onePanel As Boolean)
         Sub StepProgressBar()
         Sub HideProgressBar()
-    End Interface
-
-    Partial Public Interface ICommandBars
-        Function Create(ByVal Name As String, ByVal barType As esriCmdBarType) As ICommandBar
     End Interface
 
     Partial Public Interface ICommandItem
@@ -112,25 +106,9 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Function GetExtent(<Runtime.InteropServices.Out> ByRef extentType As esriGPExtentEnum) As IEnvelope
     End Interface
 
-    Partial Public Interface IGPTool
-        ReadOnly Property ParameterInfo As IArray
-    End Interface
-
     Partial Public Interface IGPToolCommandHelper
         Sub SetTool(ByVal tool As IGPTool)
         Sub Invoke(ByVal parameters As IArray)
-    End Interface
-
-End Namespace
-
-Namespace ESRI.ArcGIS.GeoprocessingUI
-
-    Partial Public Interface IArcToolbox
-        Function GetToolbyNameString(ByVal Name As String) As ESRI.ArcGIS.Geoprocessing.IGPTool
-    End Interface
-
-    Partial Public Interface IArcToolboxExtension
-        ReadOnly Property ArcToolbox As IArcToolbox
     End Interface
 
 End Namespace

@@ -132,20 +132,58 @@ Namespace ApFramework9
         apVector = 1
         Layer = 1
         APLYR_FC = 1
+        ApLTGdbFeatureClass = 1
+        ApLayerTypeFeature = 1
+        ApFeatureLayer = 1
         ' a raster
         RasterLayer = 2
+        ApLayerTypeRaster = 2
+        ApGridCoverage = 2
     End Enum
 
     Public Enum ApLayerCreation
+        ' the layer must exist in the map
         ApLayerCreationFromExisting = 0
+        ApLCreationNever = 0
+        apLayerMustExist = 0
+        ' the layer is made new (and added to the map)
+        ApLayerCreationCreateNewLayer = 1
+        ApLCreationAddLayer = 1
+        apLcFromFC = 1
+        ApReturn = 1
+        ' a grid the command writes
+        ApLayerCreationGridChange = 2
+        ' the layer must exist and be editable
+        apLayerMustBeEditable = 3
     End Enum
 
     Public Enum ApHas
         hasNo = 0
+        apHasNone = 0
     End Enum
 
     Public Enum ApFieldMustExist
         apNo = 0
+        ApFldMustExistNo = 0
+        ApFieldMustExistNo = 0
+        ' the field must exist
+        ApFieldMustExistYes = 1
+        ApFMmeMust = 1
+        apFldExist = 1
+        apFldMustExist = 1
+        apFieldMustExist = 1
+        ApTrue = 1
+        ' the field is added when missing
+        ApFMEmustBeAdded = 2
+        apFieldAdded = 2
+    End Enum
+
+    ''' <summary>Application constants of the library (GetAppConst).</summary>
+    Public Enum ApProgConstants
+        ' the template database of the unique-ID tables
+        ApPCUnqIdTblPath = 1
+        ' the geodatabase the unique-ID tables are copied from
+        ApPCUnqIdWkGdbPath = 2
     End Enum
 
 End Namespace
