@@ -18,7 +18,7 @@ namespace ArcHydroGW.Tests
         [Fact]
         public void BothToolbarsListTheirMenusAndItems()
         {
-            var lines = new ArcMapHost.Host().Bars();
+            var lines = TestHost.Host.Bars();
             Assert.Equal(new[] {
                 "  menu \"Arc Hydro GW\" (ArcHydroGW.ArcHydro.Toolbar.AHGWMenu)",
                 "    command \"Text Import\" (ArcHydroGW.ArcHydro.Import.TextImportCommand)",
@@ -57,7 +57,7 @@ namespace ArcHydroGW.Tests
         [Fact]
         public void FactoryCreatesTheGroundwaterAndSubsurfaceTools()
         {
-            var host = new ArcMapHost.Host();
+            var host = TestHost.Host;
             var tools = host.Tools().Select(l => l.Split('\t')[1]).ToList();
             Assert.Equal(27, tools.Count);
             var classes = new Dictionary<string, string> {
