@@ -7,13 +7,11 @@ using ESRI.ArcGIS.esriSystem;
 using ESRI.ArcGIS.DataSourcesFile;
 using ArcHydroGW.GPFactory;
 using ArcHydroGW.ArcHydro.GPtoolkit;
-#if MODFLOW_GPTOOLKIT
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Features;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Views;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Import;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.StressPeriods;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables;
-#endif
 using ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D;
 using ArcHydroGW.SubsurfaceAnalyst.GPtoolkit;
 
@@ -404,7 +402,6 @@ namespace ArcHydroGW.GPFactory
                 case "ImportGeoSectionFromXML":
                     IGPFunction gpFunction6 = new ImportGeoSectionFromXMLFunction();
                     return gpFunction6;
-#if MODFLOW_GPTOOLKIT
                 case "AddSPStartAndEnd":
                     IGPFunction gpFunction7 = new AddSPStartEndFunction();
                     return gpFunction7;
@@ -461,7 +458,6 @@ namespace ArcHydroGW.GPFactory
                 case "CreateMODFLOWNode3D":
                     IGPFunction gpFunction33 = new CreateModflowNode3DFunction();
                     return gpFunction33;
-#endif
                 case "RastersToGeoVolumes":
                     IGPFunction gpFunction34 = new RastersToGeoVolumes();
                     return gpFunction34;

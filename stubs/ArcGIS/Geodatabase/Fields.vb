@@ -50,10 +50,13 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Set
         End Property
 
-        Public ReadOnly Property Type As esriFieldType Implements IField.Type
+        Public Property Type As esriFieldType Implements IField.Type
             Get
                 Return m_type
             End Get
+            Set(ByVal value As esriFieldType)
+                Type_2 = value
+            End Set
         End Property
         Public WriteOnly Property Type_2 As esriFieldType Implements IFieldEdit.Type_2
             Set(ByVal value As esriFieldType)

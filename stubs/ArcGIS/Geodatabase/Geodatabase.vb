@@ -193,7 +193,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     Partial Public Interface IField
         Property Name As String
         Property AliasName As String
-        ReadOnly Property Type As esriFieldType
+        Property Type As esriFieldType
         ReadOnly Property Length As Integer
         ReadOnly Property Precision As Integer
         ReadOnly Property Scale As Integer

@@ -34,7 +34,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Sub AddType(ByVal fieldType As esriFieldType)
     End Interface
 
-    Public Class GPFieldDomainClass
+    Partial Public Class GPFieldDomain
         Inherits GPDomainBase
         Implements IGPFieldDomain
 
@@ -52,7 +52,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Sub AddFeatureType(ByVal featureType As esriFeatureType)
     End Interface
 
-    Public Class GPFeatureClassDomainClass
+    Partial Public Class GPFeatureClassDomain
         Inherits GPDomainBase
         Implements IGPFeatureClassDomain
 

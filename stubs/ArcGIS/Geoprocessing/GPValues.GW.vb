@@ -130,7 +130,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Property Value As Integer
     End Interface
 
-    Public Class GPLongClass
+    Partial Public Class GPLong
         Inherits GPValueBase
         Implements IGPLong
 
@@ -150,7 +150,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Property
     End Class
 
-    Public Class GPLongTypeClass
+    Partial Public Class GPLongType
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPLong", "Long")
@@ -198,7 +198,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Property Value As Boolean
     End Interface
 
-    Public Class GPBooleanClass
+    Partial Public Class GPBoolean
         Inherits GPValueBase
         Implements IGPBoolean
 
@@ -216,7 +216,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Property
     End Class
 
-    Public Class GPBooleanTypeClass
+    Partial Public Class GPBooleanType
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPBoolean", "Boolean")
@@ -262,14 +262,14 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     ' ---- layers and table views: the value is the catalog path or layer name as text ----
 
-    Public Class GPFeatureLayerClass
+    Partial Public Class GPFeatureLayer
         Inherits GPValueBase
         Protected Overrides Function NewDataType() As IGPDataType
             Return New GPFeatureLayerTypeClass()
         End Function
     End Class
 
-    Public Class GPFeatureLayerTypeClass
+    Partial Public Class GPFeatureLayerType
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPFeatureLayer", "Feature Layer")
@@ -279,14 +279,14 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
 
-    Public Class GPTableViewClass
+    Partial Public Class GPTableView
         Inherits GPValueBase
         Protected Overrides Function NewDataType() As IGPDataType
             Return New GPTableViewTypeClass()
         End Function
     End Class
 
-    Public Class GPTableViewTypeClass
+    Partial Public Class GPTableViewType
         Inherits GPDataTypeBase
         Public Sub New()
             MyBase.New("GPTableView", "Table View")

@@ -268,7 +268,7 @@ Namespace ApFramework9
             Return CType(m_items.GetValue(key), ApLayer)
         End Function
 
-        Public Function GetApLayerByTagName(ByVal tagName As String) As ApLayer
+        Public Function GetApLayerByTagName(ByRef tagName As String) As ApLayer
             For Each l As ApLayer In m_items
                 If String.Equals(l.TagName, tagName, StringComparison.OrdinalIgnoreCase) Then Return l
             Next

@@ -142,6 +142,9 @@ Namespace ApFramework9
 
     Public Enum ApHas
         hasNo = 0
+        hasYes = 1
+        ' the layer may have it or not
+        apHasOptional = 2
     End Enum
 
     Public Enum ApFieldMustExist

@@ -44,9 +44,9 @@ Namespace ESRI.APWR.ArcHydroGPTools
             Throw New NotImplementedException()
         End Function
 
-        Public Shared Sub GetApLayersByGPValueCollection(ByRef workMgr As ApProgWorkMgr, ByVal configNode As String, ByVal projectName As String, ByVal layers As ApLayers, ByVal values As Hashtable, ByRef message As String)
+        Public Shared Function GetApLayersByGPValueCollection(ByRef workMgr As ApProgWorkMgr, ByVal configNode As String, ByVal projectName As String, ByVal layers As ApLayers, ByVal values As Hashtable, ByRef message As String) As ApLayers
             Throw New NotImplementedException()
-        End Sub
+        End Function
     End Class
 
 End Namespace

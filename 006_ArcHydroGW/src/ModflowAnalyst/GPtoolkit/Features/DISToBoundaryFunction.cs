@@ -447,7 +447,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
             get
             {
                 IGPFunctionFactory functionFactory = new ArcHydroGW.GPFactory.AHFunctionFactory();
-                IGPFunctionName functionName = functionFactory.GetFunctionName("DISToBoundary");
+                IGPFunctionName functionName = (IGPFunctionName)functionFactory.GetFunctionName("DISToBoundary");
                 return (IName)functionName;
             }
         }

@@ -1307,5 +1307,33 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                 return null;
             }
         }
+
+        public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
+        {
+            if (m_Parameters == null)
+            {
+                m_Parameters = this.ParameterInfo;
+            }
+
+            IGPMessages validateMsgs = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
+            IGPMessage msg = (IGPMessage)validateMsgs;
+
+            if (msg.IsError())
+            {
+                return validateMsgs;
+            }
+
+            ImportMfOutputUtils utils = new ImportMfOutputUtils();
+            // Parameters 7 to 10 are the time, head, drawdown and flow tables. The matching derived
+            // outputs sit four places later, at 11 to 14.
+            int pidx = 7;
+            int vidx = 7 + 4;
+            utils.ValidateOutputTimeTable(paramvalues, pidx++, vidx++);
+            utils.ValidateOutputHeadTable(paramvalues, pidx++, vidx++);
+            utils.ValidateOutputDrawdownTable(paramvalues, pidx++, vidx++);
+            utils.ValidateOutputFlowTable(paramvalues, pidx++, vidx++);
+
+            return validateMsgs;
+        }
 	}
 }

@@ -429,6 +429,24 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
                 }
             }
         }
+
+        public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
+        {
+            IGPMessages validateMsgs = null;
+            try
+            {
+                // Builds the parameter definitions once; Execute validates against this same
+                // array.
+                if (m_Parameters == null)
+                    m_Parameters = ParameterInfo;
+                validateMsgs = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
+                return validateMsgs;
+            }
+            catch (Exception)
+            {
+                return validateMsgs;
+            }
+        }
         #endregion
 
         //Get DISVars Values

@@ -513,7 +513,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
                     ApLayer pAPLayerFeature;
                     IGPFeatureClassDomain gpDomainFC = new GPFeatureClassDomainClass();
                     gpDomainFC.AddFeatureType(esriFeatureType.esriFTSimple);
-                    gpDomainFC.AddType(esriGeometryType.esriGeometryMultiPoint);
+                    gpDomainFC.AddType(esriGeometryType.esriGeometryMultipoint);
                     gpDomainFC.AddType(esriGeometryType.esriGeometryPoint);
                     gpDomainFC.AddType(esriGeometryType.esriGeometryPolygon);
                     pIGPParamEdit.Domain = gpDomainFC;

@@ -293,7 +293,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
                         Dissolve gpDissolve = new Dissolve();
                         gpDissolve.in_features = (object)strOutputFCName;
                         gpDissolve.out_feature_class = (object)strOutputFC;
-                        var strFldName = strOutputFCName.StripPathFromFilename();
+                        var strFldName = StringHelper.StripPathFromFilename(strOutputFCName);
                         // K has to be one of the fields copied over from the query table, since
                         // Dissolve groups cells on it to give one polygon per model layer.
                         gpDissolve.dissolve_field = "K";
