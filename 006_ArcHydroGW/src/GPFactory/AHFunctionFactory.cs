@@ -100,7 +100,7 @@ namespace ArcHydroGW.GPFactory
 
         /// <summary>
         /// Builds the name object for one tool from its numeric index. The indices are not
-        /// contiguous (0–18, 20, 22, 25, 31–35), and only these values set any properties. Any
+        /// contiguous (0–18, 20, 22, 25, 31–42), and only these values set any properties. Any
         /// other index returns a GPFunctionNameClass with no name, category or factory set.
         /// </summary>
         private IGPFunctionName CreateGPFunctionNames(long index)
@@ -339,6 +339,62 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "DummyCommand";
                     gpName.Factory = this;
                     break;
+                case 36: // AddAbsoluteTime
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaStressPeriodsCategory;
+                    gpName.Description = "Add Absolute Time";
+                    gpName.DisplayName = "Add Absolute Time";
+                    gpName.Name = "AddAbsoluteTime";
+                    gpName.Factory = this;
+                    break;
+                case 37: // LinesToMODFLOW
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaTablesCategory;
+                    gpName.Description = "Lines To MODFLOW";
+                    gpName.DisplayName = "Lines To MODFLOW";
+                    gpName.Name = "LinesToMODFLOW";
+                    gpName.Factory = this;
+                    break;
+                case 38: // PointsToMODFLOW
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaTablesCategory;
+                    gpName.Description = "Points To MODFLOW";
+                    gpName.DisplayName = "Points To MODFLOW";
+                    gpName.Name = "PointsToMODFLOW";
+                    gpName.Factory = this;
+                    break;
+                case 39: // PolygonsToMODFLOW
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaTablesCategory;
+                    gpName.Description = "Polygons To MODFLOW";
+                    gpName.DisplayName = "Polygons To MODFLOW";
+                    gpName.Name = "PolygonsToMODFLOW";
+                    gpName.Factory = this;
+                    break;
+                case 40: // MODFLOWArrayFromPolygons
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaTablesCategory;
+                    gpName.Description = "MODFLOW Array From Polygons";
+                    gpName.DisplayName = "MODFLOW Array From Polygons";
+                    gpName.Name = "MODFLOWArrayFromPolygons";
+                    gpName.Factory = this;
+                    break;
+                case 41: // MODFLOWArrayFromRaster
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaTablesCategory;
+                    gpName.Description = "MODFLOW Array From Raster";
+                    gpName.DisplayName = "MODFLOW Array From Raster";
+                    gpName.Name = "MODFLOWArrayFromRaster";
+                    gpName.Factory = this;
+                    break;
+                case 42: // CreateMODFLOWFeatures
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaViewsCategory;
+                    gpName.Description = "Create MODFLOW Features";
+                    gpName.DisplayName = "Create MODFLOW Features";
+                    gpName.Name = "CreateMODFLOWFeatures";
+                    gpName.Factory = this;
+                    break;
                 default:
                     break;
             }
@@ -432,7 +488,7 @@ namespace ArcHydroGW.GPFactory
                 case "MakeMODFLOWFeatureLayer":
                     // This class name lacks the "Function" suffix the others use, but it is still
                     // the implementation for "MakeMODFLOWFeatureLayer".
-                    IGPFunction gpFunction16 = new MakeModflowFeatureLayer();
+                    IGPFunction gpFunction16 = new MakeMODFLOWFeatureLayer();
                     return gpFunction16;
                 case "BoundaryToDIS":
                     IGPFunction gpFunction17 = new BoundaryToDISFunction();
@@ -464,6 +520,27 @@ namespace ArcHydroGW.GPFactory
                 case "DummyCommand":
                     IGPFunction gpFunction35 = new DummyCommand();
                     return gpFunction35;
+                case "AddAbsoluteTime":
+                    IGPFunction gpFunction36 = new AddAbsoluteTimeFunction();
+                    return gpFunction36;
+                case "LinesToMODFLOW":
+                    IGPFunction gpFunction37 = new LinesToMODFLOW();
+                    return gpFunction37;
+                case "PointsToMODFLOW":
+                    IGPFunction gpFunction38 = new PointsToMODFLOW();
+                    return gpFunction38;
+                case "PolygonsToMODFLOW":
+                    IGPFunction gpFunction39 = new PolygonsToMODFLOW();
+                    return gpFunction39;
+                case "MODFLOWArrayFromPolygons":
+                    IGPFunction gpFunction40 = new MODFLOWArrayFromPolygons();
+                    return gpFunction40;
+                case "MODFLOWArrayFromRaster":
+                    IGPFunction gpFunction41 = new MODFLOWArrayFromRaster();
+                    return gpFunction41;
+                case "CreateMODFLOWFeatures":
+                    IGPFunction gpFunction42 = new CreateMODFLOWFeatures();
+                    return gpFunction42;
                 default:
                     return null;
             }
@@ -621,6 +698,20 @@ namespace ArcHydroGW.GPFactory
                     return (IGPName)this.CreateGPFunctionNames(34);
                 case "DummyCommand":
                     return (IGPName)this.CreateGPFunctionNames(35);
+                case "AddAbsoluteTime":
+                    return (IGPName)this.CreateGPFunctionNames(36);
+                case "LinesToMODFLOW":
+                    return (IGPName)this.CreateGPFunctionNames(37);
+                case "PointsToMODFLOW":
+                    return (IGPName)this.CreateGPFunctionNames(38);
+                case "PolygonsToMODFLOW":
+                    return (IGPName)this.CreateGPFunctionNames(39);
+                case "MODFLOWArrayFromPolygons":
+                    return (IGPName)this.CreateGPFunctionNames(40);
+                case "MODFLOWArrayFromRaster":
+                    return (IGPName)this.CreateGPFunctionNames(41);
+                case "CreateMODFLOWFeatures":
+                    return (IGPName)this.CreateGPFunctionNames(42);
                 default:
                     return null;
             }
@@ -662,6 +753,13 @@ namespace ArcHydroGW.GPFactory
             array.Add((object)this.CreateGPFunctionNames(33));
             array.Add((object)this.CreateGPFunctionNames(34));
             array.Add((object)this.CreateGPFunctionNames(35));
+            array.Add((object)this.CreateGPFunctionNames(36));
+            array.Add((object)this.CreateGPFunctionNames(37));
+            array.Add((object)this.CreateGPFunctionNames(38));
+            array.Add((object)this.CreateGPFunctionNames(39));
+            array.Add((object)this.CreateGPFunctionNames(40));
+            array.Add((object)this.CreateGPFunctionNames(41));
+            array.Add((object)this.CreateGPFunctionNames(42));
             return (IEnumGPName)array;
         }
 

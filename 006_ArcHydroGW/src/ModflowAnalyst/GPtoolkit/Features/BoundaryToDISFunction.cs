@@ -37,8 +37,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
     /// Native worker that writes the DISVARS and DELRC tables. It returns false on failure, and
     /// Execute then stops without adding its own error.
     /// </summary>
-    [DllImport("AHGW_Worker.dll")]
-    private static extern bool fnBoundaryToDIS( 
+    private static bool fnBoundaryToDIS( 
       ESRI.ArcGIS.Geodatabase.IFeatureClass pFC, 
       ESRI.ArcGIS.esriSystem.ITrackCancel ipTrackCancel, 
       string szXField, 
@@ -51,7 +50,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
       int nTimeUnit,
       int nLengthUnit,
 	   IGPMessages message
-    );
+    ) => AHGW_Worker.Worker.fnBoundaryToDIS(pFC, ipTrackCancel, szXField, szYField, szAngleField, nRows, nCols, ipDISVarsTable, ipDELRCTable, nLayers, nTimeUnit, nLengthUnit, message);
 
 		public BoundaryToDISFunction()
 		{

@@ -767,11 +767,10 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
         }
 
         /// <summary>
-        /// Interfaces are passed as COM pointers and strings with the default ANSI marshalling. The
-        /// bool return uses the default 4-byte Win32 BOOL.
+        /// The worker library's refined-grid function: the interfaces and strings go to it as
+        /// they are, and it returns false on failure.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnBoundaryToDISRefine")]
-         private static extern bool fnBoundaryToDISRefine(
+         private static bool fnBoundaryToDISRefine(
                     IFeatureClass pFC, 
                     ITrackCancel ipTrackCancel,
                     string szXField, 
@@ -787,7 +786,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                     Int32 nTimeUnit,
                     Int32 nLengthUnit,
                     IGPMessages message
-            );
+            ) => AHGW_Worker.Worker.fnBoundaryToDISRefine(pFC, ipTrackCancel, szXField, szYField, szAngleField, pRefineFC, szBaseField, szBiasField, szLimitField, ipDISVarsTable, ipDELRCTable, nLayers, nTimeUnit, nLengthUnit, message);
 
 
 		#endregion

@@ -28,9 +28,8 @@
 		private IGPUtilities m_GPUtilities;
 
 		// Dll Import
-		[DllImport("AHGW_Worker.dll", EntryPoint = "fnBuildBoundaryRectangle")]
-		static extern bool fnBuildBoundaryRectangle(IFeatureClass ipBoundaryFC, ITrackCancel ipTrackCancel, double xorigin, double yorigin, 
-		double angle, double width, double height, IGPMessages message);
+		static bool fnBuildBoundaryRectangle(IFeatureClass ipBoundaryFC, ITrackCancel ipTrackCancel, double xorigin, double yorigin, 
+		double angle, double width, double height, IGPMessages message) => AHGW_Worker.Worker.fnBuildBoundaryRectangle(ipBoundaryFC, ipTrackCancel, xorigin, yorigin, angle, width, height, message);
 
 		/// <summary>
 		/// Metadata file, help file and help context ID are returned unchanged by the matching

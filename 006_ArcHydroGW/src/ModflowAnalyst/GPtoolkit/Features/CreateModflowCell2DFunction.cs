@@ -48,12 +48,11 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
         private ApProgWorkMgr m_apProgMgr;
         private string m_configNodeName;
 
-        //declare imported unmanaged function
-        [DllImport("AHGW_Worker.dll")]
-        static extern bool fnBuildCell2DFeatures(IFeatureClass pCell2D, 
+        //declare the worker library function
+        static bool fnBuildCell2DFeatures(IFeatureClass pCell2D, 
                     ITrackCancel ipTrackCancel, double XOrigin, double YOrigin, 
                     double Angle, int nlayers, int nrows, int ncols, 
-                    double[] row_width, double[] col_width, IGPMessages message);
+                    double[] row_width, double[] col_width, IGPMessages message) => AHGW_Worker.Worker.fnBuildCell2DFeatures(pCell2D, ipTrackCancel, XOrigin, YOrigin, Angle, nlayers, nrows, ncols, row_width, col_width, message);
 
 
         public CreateModflowCell2DFunction()

@@ -54,13 +54,12 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
         /// The worker takes the tables and field indices positionally. Argument order must match
         /// the native export exactly; a swap would go through without any error.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnCreateCell3D")]
-        private static extern bool fnCreateCell3D(IFeatureClass ipCell3D, ITable ipTopElevTable, ITable ipBotmElevTable,
+        private static bool fnCreateCell3D(IFeatureClass ipCell3D, ITable ipTopElevTable, ITable ipBotmElevTable,
             ITable ipDISLayersTable, ITable ipBasicTable, ITable ipBasicArrayMultTable, ITrackCancel ipTrackCancel,
             IGPMessages ipMessage, double XOrigin, double YOrigin, double Angle, int nlayers, int nrows, int ncols,
             double[] row_width, double[] col_width, int idx_top_ijk, int idx_top_topelev, int idx_botm_ijk, int idx_botm_botmelev,
             int idx_botm_botmelevcbd, int idx_disl_layer, int idx_disl_laycbd, int idx_disl_amtopelev, int idx_disl_ambotmelev, 
-            int idx_disl_ambotmelevcbd, int idx_bas_ijk, int idx_bas_ibound, int idx_bam_layer, int idx_bam_amibound);
+            int idx_disl_ambotmelevcbd, int idx_bas_ijk, int idx_bas_ibound, int idx_bam_layer, int idx_bam_amibound) => AHGW_Worker.Worker.fnCreateCell3D(ipCell3D, ipTopElevTable, ipBotmElevTable, ipDISLayersTable, ipBasicTable, ipBasicArrayMultTable, ipTrackCancel, ipMessage, XOrigin, YOrigin, Angle, nlayers, nrows, ncols, row_width, col_width, idx_top_ijk, idx_top_topelev, idx_botm_ijk, idx_botm_botmelev, idx_botm_botmelevcbd, idx_disl_layer, idx_disl_laycbd, idx_disl_amtopelev, idx_disl_ambotmelev, idx_disl_ambotmelevcbd, idx_bas_ijk, idx_bas_ibound, idx_bam_layer, idx_bam_amibound);
         #endregion
 
         #region constructors

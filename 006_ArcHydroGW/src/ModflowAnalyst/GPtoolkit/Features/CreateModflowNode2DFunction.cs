@@ -35,8 +35,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
         private string m_ahProjName;        //ArcHydro XML Project name
         private ApProgWorkMgr m_apProgMgr;
         private string m_configNodeName;
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnCreateNodesFromCell2D")]
-        private static extern bool fnCreateNodesFromCell2D(IFeatureClass ipCell2D, IFeatureClass ipNode, ITrackCancel ipTrackCancel, IGPMessages messages);
+        private static bool fnCreateNodesFromCell2D(IFeatureClass ipCell2D, IFeatureClass ipNode, ITrackCancel ipTrackCancel, IGPMessages messages) => AHGW_Worker.Worker.fnCreateNodesFromCell2D(ipCell2D, ipNode, ipTrackCancel, messages);
         #endregion
         private string m_metadatafile = "CreateModflowNode2D.xml";
         private int m_HelpContextID = 7330005;

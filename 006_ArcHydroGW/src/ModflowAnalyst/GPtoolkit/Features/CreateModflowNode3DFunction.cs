@@ -39,8 +39,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
         private ApFramework9.ApProgWorkMgr m_apProgMgr;
         private string m_configNodeName;
 
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnCreateNode3D")]
-        static extern bool fnCreateNode3D(
+        static bool fnCreateNode3D(
             ESRI.ArcGIS.Geodatabase.IFeatureClass ipNode3D,
             ESRI.ArcGIS.Geodatabase.ITable ipTopElevTable,
             ESRI.ArcGIS.Geodatabase.ITable ipBotmElevTable,
@@ -70,7 +69,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
             int idx_bas_ijk,
             int idx_bas_ibound,
             int idx_bam_layer,
-            int idx_bam_amibound);
+            int idx_bam_amibound) => AHGW_Worker.Worker.fnCreateNode3D(ipNode3D, ipTopElevTable, ipBotmElevTable, ipDISLayersTable, ipBasicTable, ipBasicArrayMultTable, ipTrackCancel, ipMessage, XOrigin, YOrigin, Angle, nlayers, nrows, ncols, row_width, col_width, idx_top_ijk, idx_top_topelev, idx_botm_ijk, idx_botm_botmelev, idx_botm_botmelevcbd, idx_disl_layer, idx_disl_laycbd, idx_disl_amtopelev, idx_disl_ambotmelev, idx_disl_ambotmelevcbd, idx_bas_ijk, idx_bas_ibound, idx_bam_layer, idx_bam_amibound);
 
 
         #endregion

@@ -40,12 +40,10 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
         private string m_configNodeName = null;
 
         /// <summary>
-        /// The grid boundary is built by the native AHGW_Worker library. The ArcObjects arguments
-        /// cross as COM interfaces, and the native code reports through message and honours
-        /// ipTrackCancel.
+        /// The grid boundary is built by the AHGW_Worker library. It reports through message and
+        /// honours ipTrackCancel.
         /// </summary>
-        [DllImport("AHGW_Worker.dll")]
-        static extern bool fnDISToBoundary(ITable ipDISVarsTable, ITable ipDELRCTable, IFeatureClass ipBoundaryFC, ITrackCancel ipTrackCancel, double xorigin, double yorigin, double angle, IGPMessages message);
+        static bool fnDISToBoundary(ITable ipDISVarsTable, ITable ipDELRCTable, IFeatureClass ipBoundaryFC, ITrackCancel ipTrackCancel, double xorigin, double yorigin, double angle, IGPMessages message) => AHGW_Worker.Worker.fnDISToBoundary(ipDISVarsTable, ipDELRCTable, ipBoundaryFC, ipTrackCancel, xorigin, yorigin, angle, message);
 
 		/// <summary>
 		/// m_gp is created here because ParameterInfo reads environment values from it before

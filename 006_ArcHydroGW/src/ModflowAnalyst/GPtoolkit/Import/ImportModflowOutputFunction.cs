@@ -1012,7 +1012,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
             get
             {
                 IGPFunctionFactory gpFunctionFactory = new ArcHydroGW.GPFactory.AHFunctionFactory();
-                return (IName)gpFunctionFactory.GetFunctionName("ImportMODFLOWOutput");
+                return (IName)gpFunctionFactory.GetFunctionName("ImportModflowOutput");
             }
         }
 
@@ -1072,7 +1072,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
         {
             get
             {
-                return "ImportMODFLOWOutput";
+                return "ImportModflowOutput";
             }
         }
 

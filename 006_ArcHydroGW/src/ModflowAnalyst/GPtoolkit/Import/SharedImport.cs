@@ -39,8 +39,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
      /// Native entry point that runs the solver and writes tables into the geodatabase; it is
      /// handed the message and cancel objects so it can report progress and stop itself.
      /// </summary>
-     [DllImport( "AHGW_Worker.dll", EntryPoint = "fnImportModflowTables")]
-     private static extern bool fnImportModflowTables(
+     private static bool fnImportModflowTables(
                      string szMf2kexe,
                      string szNameFile,
                      string szGDBName, 
@@ -48,7 +47,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                      IGPMessages ipMessage,
                      ITrackCancel ipTrackCancel,
                      IGPEnvironmentManager ipEnvMgr,
-                     IGPParameter ipOutputParameter);
+                     IGPParameter ipOutputParameter) => AHGW_Worker.Worker.fnImportModflowTables(szMf2kexe, szNameFile, szGDBName, nType, ipMessage, ipTrackCancel, ipEnvMgr, ipOutputParameter);
 
 
       /// <summary>

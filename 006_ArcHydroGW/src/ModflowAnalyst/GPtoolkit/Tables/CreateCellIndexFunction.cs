@@ -480,9 +480,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
         }
 
         //Call to ModelWork
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnBuildCellIndex")]
-        private static extern bool fnBuildCellIndex(ITable pCellIndexT, ITrackCancel pTrackCancel,
-             int nlayers, int nrows, int ncols, IGPMessages message);
+        private static bool fnBuildCellIndex(ITable pCellIndexT, ITrackCancel pTrackCancel,
+             int nlayers, int nrows, int ncols, IGPMessages message) => AHGW_Worker.Worker.fnBuildCellIndex(pCellIndexT, pTrackCancel, nlayers, nrows, ncols, message);
 
 	}
 } //ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables

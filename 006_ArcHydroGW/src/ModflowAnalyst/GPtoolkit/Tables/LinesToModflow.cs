@@ -43,15 +43,13 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
 
     #region IGPFunction
     /// <summary>
-    /// Native worker entry point, called with the Cdecl convention. Each COM object is passed as
-    /// IUnknown and each boolean option as an int (0 or 1). Keep this signature in step with the
-    /// native export, since a mismatch is not caught at compile time.
+    /// Worker library entry point. Each object is passed untyped and each boolean option as an
+    /// int (0 or 1), so a mismatch in the argument order is not caught at compile time.
     /// </summary>
-    [DllImport(@"AHGW_Worker.dll", CallingConvention = System.Runtime.InteropServices.CallingConvention.Cdecl)]
-    static extern bool fnLinesToMODFLOW([MarshalAs(UnmanagedType.IUnknown)]object a_InputFC, string szUniqueIDFld, [MarshalAs(UnmanagedType.IUnknown)]object a_TargetTable,
+    static bool fnLinesToMODFLOW([MarshalAs(UnmanagedType.IUnknown)]object a_InputFC, string szUniqueIDFld, [MarshalAs(UnmanagedType.IUnknown)]object a_TargetTable,
         string szTargetField, int lLayerNum, int lActiveCells, int lAppend, [MarshalAs(UnmanagedType.IUnknown)] object a_BasicTable, [MarshalAs(UnmanagedType.IUnknown)]object a_CellIndexTable,
       [MarshalAs(UnmanagedType.IUnknown)]object a_TrackCancel, [MarshalAs(UnmanagedType.IUnknown)]object a_Message, int basic_idx_ijk, int basic_idx_ibound, int cellindex_idx_ij, int cellindex_idx_ijk,
-      [MarshalAs(UnmanagedType.IUnknown)]object a_Cell2DFC, int cell2d_idx_ij, int target_sourceid, [MarshalAs(UnmanagedType.IUnknown)]object a_InputQF);
+      [MarshalAs(UnmanagedType.IUnknown)]object a_Cell2DFC, int cell2d_idx_ij, int target_sourceid, [MarshalAs(UnmanagedType.IUnknown)]object a_InputQF) => AHGW_Worker.Worker.fnLinesToMODFLOW(a_InputFC, szUniqueIDFld, a_TargetTable, szTargetField, lLayerNum, lActiveCells, lAppend, a_BasicTable, a_CellIndexTable, a_TrackCancel, a_Message, basic_idx_ijk, basic_idx_ibound, cellindex_idx_ij, cellindex_idx_ijk, a_Cell2DFC, cell2d_idx_ij, target_sourceid, a_InputQF);
 
     public UID DialogCLSID
     {

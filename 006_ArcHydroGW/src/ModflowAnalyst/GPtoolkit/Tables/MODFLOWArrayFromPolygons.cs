@@ -24,8 +24,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
         private string m_configNodeName;
         #endregion
 
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        private static extern Boolean fnMODFLOWArrayFromPolygons(
+        private static Boolean fnMODFLOWArrayFromPolygons(
             [MarshalAs(UnmanagedType.IUnknown)]object ipPolygonCursor,
             [MarshalAs(UnmanagedType.IUnknown)]object ipPolygonFC,
             string szSourceField,
@@ -36,7 +35,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
             int nLayerID,
             int nSPID,
             [MarshalAs(UnmanagedType.IUnknown)]object ipTrackCancel,
-            [MarshalAs(UnmanagedType.IUnknown)]object ipMessage);
+            [MarshalAs(UnmanagedType.IUnknown)]object ipMessage) => AHGW_Worker.Worker.fnMODFLOWArrayFromPolygons(ipPolygonCursor, ipPolygonFC, szSourceField, ipMODFLOWTable, szTargetField, ipNode2D, ipCellIndexTable, nLayerID, nSPID, ipTrackCancel, ipMessage);
 
         private string m_metadatafile = "MODFLOWArrayFromPolygons.xml";
         private int m_HelpContextID = 7330028;

@@ -59,11 +59,10 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
         #region IGPFunction Members
 
         /// <summary>
-        /// The native entry point is cdecl and takes COM objects as IUnknown. Its parameter order
-        /// must stay the same as in the worker library.
+        /// The worker library's entry point takes the objects untyped. Its parameter order must
+        /// stay the same as in the worker library.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        static extern bool fnMODFLOWArrayFromRaster(
+        static bool fnMODFLOWArrayFromRaster(
           [MarshalAs(UnmanagedType.IUnknown)] object ipRaster,
           [MarshalAs(UnmanagedType.IUnknown)]object ipTargetTable,
           String szTargetField,
@@ -72,7 +71,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
           int  nLayerID,
           int nSPID,
           [MarshalAs(UnmanagedType.IUnknown)]object ipTrackCancel,
-          [MarshalAs(UnmanagedType.IUnknown)]object ipMessage);
+          [MarshalAs(UnmanagedType.IUnknown)]object ipMessage) => AHGW_Worker.Worker.fnMODFLOWArrayFromRaster(ipRaster, ipTargetTable, szTargetField, ipNode2D, ipCellIndexTable, nLayerID, nSPID, ipTrackCancel, ipMessage);
 
         public UID DialogCLSID
         {

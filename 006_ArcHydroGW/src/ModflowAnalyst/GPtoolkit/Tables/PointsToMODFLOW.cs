@@ -38,11 +38,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
         private const short MustExistTrue = 3;
 
         /// <summary>
-        /// The native worker receives ArcObjects as raw IUnknown pointers together with
-        /// pre-resolved field indexes.
+        /// The worker receives the objects untyped together with pre-resolved field indexes.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        private static extern bool fnPointsToMODFLOW([MarshalAs(UnmanagedType.IUnknown)] object a_InputFC
+        private static bool fnPointsToMODFLOW([MarshalAs(UnmanagedType.IUnknown)] object a_InputFC
                                                    , string szUniqueIDFld
                                                    , [MarshalAs(UnmanagedType.IUnknown)] object a_TargetTable
                                                    , int lLayerNum
@@ -59,7 +57,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
                                                    , [MarshalAs(UnmanagedType.IUnknown)] object a_Cell2DFC
                                                    , int cell2d_idx_ij
                                                    , int target_sourceid
-                                                   , [MarshalAs(UnmanagedType.IUnknown)] object a_InputQF);
+                                                   , [MarshalAs(UnmanagedType.IUnknown)] object a_InputQF) => AHGW_Worker.Worker.fnPointsToMODFLOW(a_InputFC, szUniqueIDFld, a_TargetTable, lLayerNum, lActiveCells, lAppend, a_BasicTable, a_CellIndexTable, a_TrackCancel, a_Message, basic_idx_ijk, basic_idx_ibound, cellindex_idx_ij, cellindex_idx_ijk, a_Cell2DFC, cell2d_idx_ij, target_sourceid, a_InputQF);
 
         #region Constructor
 

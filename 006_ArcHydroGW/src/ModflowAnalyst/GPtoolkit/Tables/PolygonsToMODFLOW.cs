@@ -33,9 +33,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
         private string m_configNodeName;
         private Geoprocessor m_gp;
 
-        //declare unmanaged function to call here
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        private static extern bool fnPolygonsToMODFLOW([MarshalAs(UnmanagedType.IUnknown)] object a_InputFC, string szUniqueIDFld, [MarshalAs(UnmanagedType.IUnknown)] object a_TargetTable, string szTargetField, int lLayerNum, int lActiveCells, int lAppend, [MarshalAs(UnmanagedType.IUnknown)] object a_BasicTable, [MarshalAs(UnmanagedType.IUnknown)] object a_CellIndexTable, [MarshalAs(UnmanagedType.IUnknown)]  object a_TrackCancel, [MarshalAs(UnmanagedType.IUnknown)]  object a_Message, int basic_idx_ijk, int basic_idx_ibound, int cellindex_idx_ij, int cellindex_idx_ijk, [MarshalAs(UnmanagedType.IUnknown)] object a_Cell2DFC, int cell2d_idx_ij, int target_sourceid, [MarshalAs(UnmanagedType.IUnknown)] object a_InputQF);
+        //declare the worker library function to call here
+        private static bool fnPolygonsToMODFLOW([MarshalAs(UnmanagedType.IUnknown)] object a_InputFC, string szUniqueIDFld, [MarshalAs(UnmanagedType.IUnknown)] object a_TargetTable, string szTargetField, int lLayerNum, int lActiveCells, int lAppend, [MarshalAs(UnmanagedType.IUnknown)] object a_BasicTable, [MarshalAs(UnmanagedType.IUnknown)] object a_CellIndexTable, [MarshalAs(UnmanagedType.IUnknown)]  object a_TrackCancel, [MarshalAs(UnmanagedType.IUnknown)]  object a_Message, int basic_idx_ijk, int basic_idx_ibound, int cellindex_idx_ij, int cellindex_idx_ijk, [MarshalAs(UnmanagedType.IUnknown)] object a_Cell2DFC, int cell2d_idx_ij, int target_sourceid, [MarshalAs(UnmanagedType.IUnknown)] object a_InputQF) => AHGW_Worker.Worker.fnPolygonsToMODFLOW(a_InputFC, szUniqueIDFld, a_TargetTable, szTargetField, lLayerNum, lActiveCells, lAppend, a_BasicTable, a_CellIndexTable, a_TrackCancel, a_Message, basic_idx_ijk, basic_idx_ibound, cellindex_idx_ij, cellindex_idx_ijk, a_Cell2DFC, cell2d_idx_ij, target_sourceid, a_InputQF);
 
         //for new help implementation
         private string m_metadatafile = "PolygonsToMODFLOW.xml";

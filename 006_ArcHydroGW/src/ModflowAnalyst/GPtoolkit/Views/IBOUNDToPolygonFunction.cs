@@ -38,14 +38,12 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
         /// Both native entry points take the target feature class and a source table, and return
         /// false on failure.
         /// </summary>
-        [DllImport("AHGW_Worker.dll")]
-        static extern bool fnAddFldsToFC(
+        static bool fnAddFldsToFC(
             IFeatureClass ipInputFC,
-            ITable ipTable);
-        [DllImport("AHGW_Worker.dll")]
-        static extern bool fnAddDataToFC(
+            ITable ipTable) => AHGW_Worker.Worker.fnAddFldsToFC(ipInputFC, ipTable);
+        static bool fnAddDataToFC(
             IFeatureClass ipInputFC,
-            ITable ipTable);
+            ITable ipTable) => AHGW_Worker.Worker.fnAddDataToFC(ipInputFC, ipTable);
 
         /// <summary>
         /// The utilities object is created once and shared by validation, dataset opening and

@@ -46,11 +46,10 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
         string m_szHelpFile = "ArcHydroGW.chm";
 
         /// <summary>
-        /// The argument order and types must match the native export exactly. With Cdecl the caller
-        /// cleans the stack, so any change here must also be made in AHGW_Worker.dll.
+        /// The argument order and types must match the worker library's function exactly, so any
+        /// change here must also be made in AHGW_Worker.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        static extern bool fnMakeMFFeatureLayer(
+        static bool fnMakeMFFeatureLayer(
             [MarshalAs(UnmanagedType.IUnknown)] object ipInputFC,
             [MarshalAs(UnmanagedType.IUnknown)] object ipMFTable,
             [MarshalAs(UnmanagedType.IUnknown)] object ipBasicTable,
@@ -71,7 +70,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
             string szUnionTable,
             int lActive,
             int nLayerNum,
-            int nVersion92        );
+            int nVersion92        ) => AHGW_Worker.Worker.fnMakeMFFeatureLayer(ipInputFC, ipMFTable, ipBasicTable, ipIndexTable, ipEnvMgr, ipGPUtil, pGPTrackCancel, szOutputLayer, ipGPMessages, szFields, szSQLExpression, szTableName, szBasicTableName, szIndexTableName, szFCIndex, szTableIndex, UnionTable, szUnionTable, lActive, nLayerNum, nVersion92);
 
 
         public MakeMODFLOWFeatureLayer()

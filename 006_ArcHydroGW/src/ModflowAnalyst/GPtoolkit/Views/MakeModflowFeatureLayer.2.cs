@@ -50,8 +50,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 		private int idx_Feature_IJ = -1;
 		private int idx_Table_IJK = -1;
 		private int idx_Table_IJ = -1;
-		[DllImport("AHGW_Worker.dll")]
-		private static extern bool fnModflowQuery(ESRI.ArcGIS.Geodatabase.IFeatureClass ipInputFC,
+		private static bool fnModflowQuery(ESRI.ArcGIS.Geodatabase.IFeatureClass ipInputFC,
 			ESRI.ArcGIS.Geodatabase.ITable ipMFTable,
 			ESRI.ArcGIS.Geodatabase.ITable ipBasicTable,
 			ESRI.ArcGIS.Geodatabase.ITable ipIndexTable,
@@ -71,7 +70,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 			string szUnionTable,
 			int lActive,
 			int nLayerNumer
-			);
+			) => AHGW_Worker.Worker.fnModflowQuery(ipInputFC, ipMFTable, ipBasicTable, ipIndexTable, ipEnvMgr, ipGPUtil, pGPTrackCancel, ipOutputValue, ipGPMessages, szFields, szSQLExpression, szTableName, szBasicTableName, szIndexTableName, szFCIndex, szTableIndex, UnionTable, szUnionTable, lActive, nLayerNumer);
 
 		private int m_HelpContextID = 7330015;
 		private string m_szHelpFile = "ArcHydroGW.chm";

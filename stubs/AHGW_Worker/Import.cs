@@ -1,0 +1,34 @@
+// Stand-in for the native worker library AHGW_Worker.dll: the import of a MODFLOW model into the
+// MODFLOW tables of a geodatabase (MODFLOW Analyst Import tools).
+using System;
+using ESRI.ArcGIS.esriSystem;
+using ESRI.ArcGIS.Geodatabase;
+using ESRI.ArcGIS.Geoprocessing;
+
+namespace AHGW_Worker
+{
+    public static partial class Worker
+    {
+        /// <summary>
+        /// Import MODFLOW Tables: reads the MODFLOW-2000 model of a name file (through the bundled
+        /// MODFLOW executable) and creates and fills the MODFLOW input tables of the geodatabase
+        /// (CellIndex, MDFGlobals, NameFile, DISVars, DELRC, TopElev, BotmElev, DISLayers,
+        /// StressPeriods, BASVars, Basic, BasicArrayMult, OCVars, OCTS, CBFlags, the package,
+        /// solver, parameter, zone, multiplier and observation tables). The caller has deleted the
+        /// old MODFLOW tables of the geodatabase first.
+        /// </summary>
+        /// <param name="szMf2kexe">Path of the MODFLOW-2000 executable (default: the install's MF2K\mf2k_ahgw.exe).</param>
+        /// <param name="szNameFile">Path of the model's name file (.mfn, .mfs, .nam).</param>
+        /// <param name="szGDBName">Path of the geodatabase written.</param>
+        /// <param name="nType">What to import: 0 (the import of the tables).</param>
+        /// <param name="ipMessage">Messages of the run; the function reports its errors here.</param>
+        /// <param name="ipTrackCancel">Cancel tracker of the run.</param>
+        /// <param name="ipEnvMgr">Environments of the run.</param>
+        /// <param name="ipOutputParameter">The tool's derived output geodatabase parameter.</param>
+        /// <returns>False on failure (the caller then stops without an error of its own).</returns>
+        public static bool fnImportModflowTables(string szMf2kexe, string szNameFile, string szGDBName, int nType, IGPMessages ipMessage, ITrackCancel ipTrackCancel, IGPEnvironmentManager ipEnvMgr, IGPParameter ipOutputParameter)
+        {
+            throw new NotImplementedException();
+        }
+    }
+}
