@@ -16,7 +16,7 @@ namespace ArcMapHost
     public partial class Host
     {
         /// <summary>The project's assemblies, loaded from the host's own folder.</summary>
-        public static readonly string[] Parts = { "ArcHydroFramework", "ApUtilsNet9", "ApUniqueIDMgrExt", "ArcHydroGW" };
+        public static readonly string[] Parts = { "ArcHydroFramework", "ApUtilsNet9", "ApUniqueIDMgrExt", "LANVANEX", "MiviBex", "ArcHydroNet", "ArcHydroGW" };
 
         static bool s_registered;
         public readonly MxApplicationClass Application = new MxApplicationClass();
@@ -66,6 +66,7 @@ namespace ArcMapHost
         public List<string> Bars(string category = "MxCommandBars")
         {
             var lines = new List<string>();
+            Dialogs.Watch();
             // Toolbars first, then the menus that are command bars of their own.
             var bars = ComponentCategories.Members(category).Select(ComClasses.Resolve)
                 .OrderBy(t => typeof(IToolBarDef).IsAssignableFrom(t) ? 0 : 1);

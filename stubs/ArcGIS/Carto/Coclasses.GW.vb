@@ -230,11 +230,13 @@ Namespace ESRI.ArcGIS.Carto
         End Property
     End Class
 
-    ''' <summary>The map as its own view: it holds no screen; a hit anywhere is in the map.</summary>
+    ''' <summary>The map as its own view: its screen display; a hit anywhere is in the map.</summary>
     Partial Public Class MapClass
+        Private ReadOnly m_screenDisplay As New AppDisplayClass()
+
         Public ReadOnly Property ScreenDisplay As IScreenDisplay Implements IActiveView.ScreenDisplay
             Get
-                Throw New NotImplementedException()
+                Return m_screenDisplay
             End Get
         End Property
 

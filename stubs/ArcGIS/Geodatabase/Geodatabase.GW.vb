@@ -1,6 +1,6 @@
 ' Stand-in for the host's geodatabase contracts (ESRI.ArcGIS.Geodatabase) as the groundwater part
-' calls them: workspaces, datasets, tables, rows, cursors, filters, selections, statistics,
-' sorting and subtypes.
+' calls them besides the common members: factory class IDs, edit state and the distinct values
+' of data statistics; statistics results.
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geometry
 
@@ -18,42 +18,29 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Interface
 
     Partial Public Interface IDataStatistics
-        Property Field As String
-        Property Cursor As ICursor
-        ReadOnly Property Statistics As IStatisticsResults
         ReadOnly Property UniqueValues As IEnumerator
         ReadOnly Property UniqueValueCount As Integer
     End Interface
 
-    ''' <summary>Statistics of one field over the rows of a cursor: count, extremes, mean,
-    ''' standard deviation, sum and the distinct values in ascending order.</summary>
-    Partial Public Class DataStatisticsClass
-        Implements IDataStatistics
-
-        Public Property Field As String = "" Implements IDataStatistics.Field
-        Public Property Cursor As ICursor Implements IDataStatistics.Cursor
+    ''' <summary>The field's values over the rows of the cursor (read once), and their distinct
+    ''' values in ascending order.</summary>
+    Partial Public Class DataStatistics
         Private m_values As List(Of Object)
 
         Private Function Values() As List(Of Object)
             If m_values Is Nothing Then
                 m_values = New List(Of Object)
-                Dim row As IRow = Cursor.NextRow()
+                Dim row As IRow = m_cursor.NextRow()
                 Dim index As Integer = -1
                 While row IsNot Nothing
                     If index < 0 Then index = row.Fields.FindField(Field)
                     Dim v As Object = row.Value(index)
                     If v IsNot Nothing AndAlso Not TypeOf v Is DBNull Then m_values.Add(v)
-                    row = Cursor.NextRow()
+                    row = m_cursor.NextRow()
                 End While
             End If
             Return m_values
         End Function
-
-        Public ReadOnly Property Statistics As IStatisticsResults Implements IDataStatistics.Statistics
-            Get
-                Return New StatisticsResultsClass(Values().Select(Function(v) Convert.ToDouble(v)).ToList())
-            End Get
-        End Property
 
         Public ReadOnly Property UniqueValues As IEnumerator Implements IDataStatistics.UniqueValues
             Get
@@ -115,29 +102,6 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Return m_values.Sum()
             End Get
         End Property
-    End Class
-
-    Partial Public Interface ITableSort
-        Property Table As ITable
-        Property Fields As String
-        Property QueryFilter As IQueryFilter
-        ReadOnly Property Rows As ICursor
-        Sub Sort(ByVal trackCancel As ITrackCancel)
-    End Interface
-
-    Partial Public Class TableSortClass
-        Implements ITableSort
-        Public Property Table As ITable Implements ITableSort.Table
-        Public Property Fields As String = "" Implements ITableSort.Fields
-        Public Property QueryFilter As IQueryFilter Implements ITableSort.QueryFilter
-        Public ReadOnly Property Rows As ICursor Implements ITableSort.Rows
-            Get
-                Throw New NotImplementedException()
-            End Get
-        End Property
-        Public Sub Sort(ByVal trackCancel As ITrackCancel) Implements ITableSort.Sort
-            Throw New NotImplementedException()
-        End Sub
     End Class
 
 End Namespace

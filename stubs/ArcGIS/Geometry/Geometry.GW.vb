@@ -14,10 +14,6 @@ Namespace ESRI.ArcGIS.Geometry
         Sub Project(ByVal newReferenceSystem As ISpatialReference)
     End Interface
 
-    Partial Public Interface IEnvelope
-        Sub Expand(ByVal dx As Double, ByVal dy As Double, ByVal asRatio As Boolean)
-    End Interface
-
     Partial Public Interface IZAware
         Property ZAware As Boolean
     End Interface
@@ -59,71 +55,20 @@ Namespace ESRI.ArcGIS.Geometry
         End Sub
     End Class
 
-    ''' <summary>An envelope: its bounds as plain state.</summary>
     Partial Public Class EnvelopeClass
-        Implements IEnvelope
-
-        Public Property XMin As Double Implements IEnvelope.XMin
-        Public Property YMin As Double Implements IEnvelope.YMin
-        Public Property XMax As Double Implements IEnvelope.XMax
-        Public Property YMax As Double Implements IEnvelope.YMax
-        Public Property SpatialReference As ISpatialReference Implements IGeometry.SpatialReference
-
-        Public ReadOnly Property Width As Double Implements IEnvelope.Width
-            Get
-                Return XMax - XMin
-            End Get
-        End Property
-
-        Public ReadOnly Property Height As Double Implements IEnvelope.Height
-            Get
-                Return YMax - YMin
-            End Get
-        End Property
-
-        Public ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
-            Get
-                Return esriGeometryType.esriGeometryEnvelope
-            End Get
-        End Property
-
-        Public ReadOnly Property Envelope As IEnvelope Implements IGeometry.Envelope
-            Get
-                Return Me
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEmpty As Boolean Implements IGeometry.IsEmpty
-            Get
-                Return XMax < XMin OrElse YMax < YMin
-            End Get
-        End Property
-
         Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
             SpatialReference = newReferenceSystem
         End Sub
+    End Class
 
-        Public Sub SetEmpty() Implements IGeometry.SetEmpty
-            XMin = 0 : XMax = -1 : YMin = 0 : YMax = -1
-        End Sub
-
-        Public Sub PutCoords(ByVal XMin As Double, ByVal YMin As Double, ByVal XMax As Double, ByVal YMax As Double) Implements IEnvelope.PutCoords
-            Me.XMin = XMin : Me.YMin = YMin : Me.XMax = XMax : Me.YMax = YMax
-        End Sub
-
-        ''' <summary>Grows each side by dx and dy, or scales about the centre when asRatio.</summary>
-        Public Sub Expand(ByVal dx As Double, ByVal dy As Double, ByVal asRatio As Boolean) Implements IEnvelope.Expand
-            If asRatio Then
-                Dim w As Double = Width * (dx - 1) / 2, h As Double = Height * (dy - 1) / 2
-                XMin -= w : XMax += w : YMin -= h : YMax += h
-            Else
-                XMin -= dx : XMax += dx : YMin -= dy : YMax += dy
-            End If
+    Partial Public Class Multipoint
+        Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
+            SpatialReference = newReferenceSystem
         End Sub
     End Class
 
     ''' <summary>What the point-list geometries share: their points, parts and Z awareness.</summary>
-    Public MustInherit Class PointListGeometry
+    Partial Public MustInherit Class PointListGeometry
         Implements IGeometry, IPointCollection, IGeometryCollection, IZAware
 
         Protected ReadOnly Points As New List(Of IPoint)
@@ -234,11 +179,10 @@ Namespace ESRI.ArcGIS.Geometry
         Public Sub QueryPointAndDistance(ByVal extension As esriSegmentExtension, ByVal inPoint As IPoint, ByVal asRatio As Boolean, ByVal outPoint As IPoint, ByRef distanceAlongCurve As Double, ByRef distanceFromCurve As Double, ByRef bRightSide As Boolean) Implements ICurve.QueryPointAndDistance
             Throw New NotImplementedException()
         End Sub
-    End Class
 
-    Partial Public Class MultipointClass
-        Inherits PointListGeometry
-        Protected Overrides ReadOnly Property Kind As esriGeometryType = esriGeometryType.esriGeometryMultipoint
+        Public Sub GetSubcurve(ByVal fromDistance As Double, ByVal toDistance As Double, ByVal asRatio As Boolean, ByRef outSubcurve As ICurve) Implements ICurve.GetSubcurve
+            Throw New NotImplementedException()
+        End Sub
     End Class
 
     Partial Public Class TriangleStripClass

@@ -1,6 +1,6 @@
-' Stand-in for ApFramework9 as the MODFLOW tools call it besides the common members: where a
-' requested layer was found (its target location), the spellings of "how a field must exist",
-' the library's default interfaces, and the calls the C# tools make without ByRef.
+' Stand-in for ApFramework9 as the MODFLOW tools call it besides the common members: the
+' spellings of "how a field must exist", the library's default interfaces, and the calls the C#
+' tools make without ByRef.
 Namespace ApFramework9
 
     ''' <summary>A configured field must exist (1) or should exist (3): the MODFLOW tools' spellings.</summary>
@@ -47,12 +47,6 @@ Namespace ApFramework9
         Private Sub SaveNode2FileOfInterface(ByRef fileName As String, ByRef nodeName As String) Implements _ApXmlMgr.SaveNode2File
             SaveNode2File(fileName, nodeName)
         End Sub
-    End Class
-
-    Partial Public Class ApLayer
-        ''' <summary>The workspace (or feature dataset) path where the layer's dataset was found
-        ''' or is to be created; Name is the dataset's name there.</summary>
-        Public Property TargetLocation As String = ""
     End Class
 
     ' A C# caller of the COM library may leave out ByRef on these calls; the overloads below take
