@@ -452,7 +452,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 			get
 			{
 				IGPFunctionFactory pFactory = new AHFunctionFactory();
-				return (IName)pFactory.GetFunctionName("MakeModflowFeatureLayer");
+				return (IName)pFactory.GetFunctionName("MakeMODFLOWFeatureLayer");
 			}
 		}
 
@@ -485,7 +485,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 		{
 			get
 			{
-				return "MakeModflowFeatureLayer";
+				return "MakeMODFLOWFeatureLayer";
 			}
 		}
 
