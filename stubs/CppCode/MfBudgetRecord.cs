@@ -64,7 +64,7 @@ namespace CppCode
                     return true;
                 case 2:
                     v.type = EMfCbfReaderWrapper.CBF_LIST_ENUM.CLE_CBF_WELL;
-                    ReadList(f, v, 1);
+                    ReadList(f, ref v, 1);
                     return true;
                 case 3:
                     v.type = EMfCbfReaderWrapper.CBF_LIST_ENUM.CLE_CBF_DRAIN_ET;
@@ -92,7 +92,7 @@ namespace CppCode
                         for (int n = 1; n < nval; n++) f.ReadText(16);
                         f.EndRecord();
                     }
-                    ReadList(f, v, nval);
+                    ReadList(f, ref v, nval);
                     return true;
                 default:
                     return false;
@@ -111,7 +111,7 @@ namespace CppCode
         }
 
         /// <summary>NLIST, then per cell its number and nval reals of which the first is the flow.</summary>
-        static void ReadList(MfBinaryFile f, EMfCbfReaderWrapper.Values v, int nval)
+        static void ReadList(MfBinaryFile f, ref EMfCbfReaderWrapper.Values v, int nval)
         {
             f.BeginRecord();
             v.nTimes = f.ReadInt();
