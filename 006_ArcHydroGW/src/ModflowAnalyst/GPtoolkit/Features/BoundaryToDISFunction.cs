@@ -619,25 +619,25 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
       }
     }
 
-        public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
+    public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
+    {
+      try
+      {
+        // ParameterInfo is built on first validation and then reused. Execute relies on
+        // this cached array and on the configuration ParameterInfo loaded.
+        if (m_Parameters == null)
         {
-            try
-            {
-                // ParameterInfo is built on first validation and then reused. Execute relies on
-                // this cached array and on the configuration ParameterInfo loaded.
-                if (m_Parameters == null)
-                {
-                    m_Parameters = ParameterInfo;
-                }
-
-                IGPMessages validateMessages = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
-
-                return validateMessages;
-            }
-            catch (Exception)
-            {
-                return null;
-            }
+          m_Parameters = ParameterInfo;
         }
+
+        IGPMessages validateMessages = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
+
+        return validateMessages;
+      }
+      catch (Exception)
+      {
+        return null;
+      }
+    }
   }
 }

@@ -479,30 +479,30 @@
 			}
 		}
 
-        public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
-        {
-            try
-            {
-                // ParameterInfo is built on first validation and then reused. Execute relies on
-                // this cached array and on the configuration ParameterInfo loaded.
-                if (m_Parameters == null)
-                {
-                    m_Parameters = ParameterInfo;
-                }
+		public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
+		{
+			try
+			{
+				// ParameterInfo is built on first validation and then reused. Execute relies on
+				// this cached array and on the configuration ParameterInfo loaded.
+				if (m_Parameters == null)
+				{
+					m_Parameters = ParameterInfo;
+				}
 
-                IGPMessages validateMessages = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
+				IGPMessages validateMessages = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
 
-                // The derived output is the input the tool updates.
-                IGPValue gpValue = m_GPUtilities.UnpackGPValue(paramvalues.get_Element(0));
-                IGPValue outValue = (IGPValue)((IClone)gpValue).Clone();
-                m_GPUtilities.PackGPValue(outValue, (IGPParameter)paramvalues.get_Element(6));
+				// The derived output is the input the tool updates.
+				IGPValue gpValue = m_GPUtilities.UnpackGPValue(paramvalues.get_Element(0));
+				IGPValue outValue = (IGPValue)((IClone)gpValue).Clone();
+				m_GPUtilities.PackGPValue(outValue, (IGPParameter)paramvalues.get_Element(6));
 
-                return validateMessages;
-            }
-            catch (Exception)
-            {
-                return null;
-            }
-        }
+				return validateMessages;
+			}
+			catch (Exception)
+			{
+				return null;
+			}
+		}
 	}
 }

@@ -450,28 +450,28 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
 			}
 		}
 
-        public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
-        {
-            if (m_Parameters == null)
-            {
-                m_Parameters = this.ParameterInfo;
-            }
+		public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
+		{
+			if (m_Parameters == null)
+			{
+				m_Parameters = this.ParameterInfo;
+			}
 
-            IGPMessages validateMsgs = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
-            IGPMessage msg = (IGPMessage)validateMsgs;
+			IGPMessages validateMsgs = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
+			IGPMessage msg = (IGPMessage)validateMsgs;
 
-            if (msg.IsError())
-            {
-                return validateMsgs;
-            }
+			if (msg.IsError())
+			{
+				return validateMsgs;
+			}
 
-            ImportMfOutputUtils utils = new ImportMfOutputUtils();
-            // Parameter 0 is the OutputFiles table the file is added to; its derived output is
-            // the last parameter, 7.
-            utils.ValidateOutputFilesTable(paramvalues, 0, 7);
+			ImportMfOutputUtils utils = new ImportMfOutputUtils();
+			// Parameter 0 is the OutputFiles table the file is added to; its derived output is
+			// the last parameter, 7.
+			utils.ValidateOutputFilesTable(paramvalues, 0, 7);
 
-            return validateMsgs;
-        }
+			return validateMsgs;
+		}
 		#endregion
 		#endregion
 
