@@ -745,12 +745,32 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
             }
 		}
 
+		public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
+		{
+			try
+			{
+				// ParameterInfo is built on first validation and then reused. Execute relies on
+				// this cached array and on the configuration ParameterInfo loaded.
+				if (m_Parameters == null)
+				{
+					m_Parameters = ParameterInfo;
+				}
+
+				IGPMessages validateMessages = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
+
+				return validateMessages;
+			}
+			catch (Exception)
+			{
+				return null;
+			}
+		}
+
         /// <summary>
-        /// Interfaces are passed as COM pointers and strings with the default ANSI marshalling. The
-        /// bool return uses the default 4-byte Win32 BOOL.
+        /// The worker library's refined-grid function: the interfaces and strings go to it as
+        /// they are, and it returns false on failure.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnBoundaryToDISRefine")]
-         private static extern bool fnBoundaryToDISRefine(
+         private static bool fnBoundaryToDISRefine(
                     IFeatureClass pFC, 
                     ITrackCancel ipTrackCancel,
                     string szXField, 
@@ -766,7 +786,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                     Int32 nTimeUnit,
                     Int32 nLengthUnit,
                     IGPMessages message
-            );
+            ) => AHGW_Worker.Worker.fnBoundaryToDISRefine(pFC, ipTrackCancel, szXField, szYField, szAngleField, pRefineFC, szBaseField, szBiasField, szLimitField, ipDISVarsTable, ipDELRCTable, nLayers, nTimeUnit, nLengthUnit, message);
 
 
 		#endregion

@@ -28,9 +28,8 @@
 		private IGPUtilities m_GPUtilities;
 
 		// Dll Import
-		[DllImport("AHGW_Worker.dll", EntryPoint = "fnBuildBoundaryRectangle")]
-		static extern bool fnBuildBoundaryRectangle(IFeatureClass ipBoundaryFC, ITrackCancel ipTrackCancel, double xorigin, double yorigin, 
-		double angle, double width, double height, IGPMessages message);
+		static bool fnBuildBoundaryRectangle(IFeatureClass ipBoundaryFC, ITrackCancel ipTrackCancel, double xorigin, double yorigin, 
+		double angle, double width, double height, IGPMessages message) => AHGW_Worker.Worker.fnBuildBoundaryRectangle(ipBoundaryFC, ipTrackCancel, xorigin, yorigin, angle, width, height, message);
 
 		/// <summary>
 		/// Metadata file, help file and help context ID are returned unchanged by the matching
@@ -477,6 +476,32 @@
 					//Hide the tool when there is an exception
 					return null; // Configtables failed
 				}
+			}
+		}
+
+		public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
+		{
+			try
+			{
+				// ParameterInfo is built on first validation and then reused. Execute relies on
+				// this cached array and on the configuration ParameterInfo loaded.
+				if (m_Parameters == null)
+				{
+					m_Parameters = ParameterInfo;
+				}
+
+				IGPMessages validateMessages = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
+
+				// The derived output is the input the tool updates.
+				IGPValue gpValue = m_GPUtilities.UnpackGPValue(paramvalues.get_Element(0));
+				IGPValue outValue = (IGPValue)((IClone)gpValue).Clone();
+				m_GPUtilities.PackGPValue(outValue, (IGPParameter)paramvalues.get_Element(6));
+
+				return validateMessages;
+			}
+			catch (Exception)
+			{
+				return null;
 			}
 		}
 	}
