@@ -16,6 +16,9 @@ using ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables;
 #endif
 using ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D;
 using ArcHydroGW.SubsurfaceAnalyst.GPtoolkit;
+using ArcHydroGW.ModflowAnalyst.GPtoolkit.Export;
+using ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters;
+using ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Solvers;
 
 
 namespace ArcHydroGW.GPFactory
@@ -55,6 +58,7 @@ namespace ArcHydroGW.GPFactory
         private const string m_MaStressPeriodsCategory = @"MODFLOW Analyst\Stress Periods";
         private const string m_MaTablesCategory = @"MODFLOW Analyst\Tables";
         private const string m_MaViewsCategory = @"MODFLOW Analyst\Views";
+        private const string m_MaExportCategory = @"MODFLOW Analyst\Export";
         #endregion
 
         #region ArcGIS Component Category Registrar generated code
@@ -102,7 +106,7 @@ namespace ArcHydroGW.GPFactory
 
         /// <summary>
         /// Builds the name object for one tool from its numeric index. The indices are not
-        /// contiguous (0–18, 20, 22, 25, 31–35), and only these values set any properties. Any
+        /// contiguous (0–18, 20, 22, 25, 31–64), and only these values set any properties. Any
         /// other index returns a GPFunctionNameClass with no name, category or factory set.
         /// </summary>
         private IGPFunctionName CreateGPFunctionNames(long index)
@@ -341,6 +345,238 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "DummyCommand";
                     gpName.Factory = this;
                     break;
+                case 36: // ExportDISFile
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export DIS File";
+                    gpName.DisplayName = "Export DIS File";
+                    gpName.Name = "ExportDISFile";
+                    gpName.Factory = this;
+                    break;
+                case 37: // ExportPackageBasic
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package Basic";
+                    gpName.DisplayName = "Export Package Basic";
+                    gpName.Name = "ExportPackageBasic";
+                    gpName.Factory = this;
+                    break;
+                case 38: // ExportPackageBCF
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package BCF";
+                    gpName.DisplayName = "Export Package BCF";
+                    gpName.Name = "ExportPackageBCF";
+                    gpName.Factory = this;
+                    break;
+                case 39: // ExportPackageLPF
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package LPF";
+                    gpName.DisplayName = "Export Package LPF";
+                    gpName.Name = "ExportPackageLPF";
+                    gpName.Factory = this;
+                    break;
+                case 40: // ExportPackageEVT
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package EVT";
+                    gpName.DisplayName = "Export Package EVT";
+                    gpName.Name = "ExportPackageEVT";
+                    gpName.Factory = this;
+                    break;
+                case 41: // ExportPackageRecharge
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package Recharge";
+                    gpName.DisplayName = "Export Package Recharge";
+                    gpName.Name = "ExportPackageRecharge";
+                    gpName.Factory = this;
+                    break;
+                case 42: // ExportNameFile
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Name File";
+                    gpName.DisplayName = "Export Name File";
+                    gpName.Name = "ExportNameFile";
+                    gpName.Factory = this;
+                    break;
+                case 43: // ExportOutputControl
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Output Control";
+                    gpName.DisplayName = "Export Output Control";
+                    gpName.Name = "ExportOutputControl";
+                    gpName.Factory = this;
+                    break;
+                case 44: // ExportMLTFile
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export MLT File";
+                    gpName.DisplayName = "Export MLT File";
+                    gpName.Name = "ExportMLTFile";
+                    gpName.Factory = this;
+                    break;
+                case 45: // ExportZONFile
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export ZON File";
+                    gpName.DisplayName = "Export ZON File";
+                    gpName.Name = "ExportZONFile";
+                    gpName.Factory = this;
+                    break;
+                case 46: // ExportPackagePES
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package PES";
+                    gpName.DisplayName = "Export Package PES";
+                    gpName.Name = "ExportPackagePES";
+                    gpName.Factory = this;
+                    break;
+                case 47: // ExportPackageLPFParameters
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package LPF with Parameters";
+                    gpName.DisplayName = "Export Package LPF with Parameters";
+                    gpName.Name = "ExportPackageLPFParameters";
+                    gpName.Factory = this;
+                    break;
+                case 48: // ExportPackageEVTParameters
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package EVT with Parameters";
+                    gpName.DisplayName = "Export Package EVT with Parameters";
+                    gpName.Name = "ExportPackageEVTParameters";
+                    gpName.Factory = this;
+                    break;
+                case 49: // ExportPackageRCHParameters
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package RCH with Parameters";
+                    gpName.DisplayName = "Export Package RCH with Parameters";
+                    gpName.Name = "ExportPackageRCHParameters";
+                    gpName.Factory = this;
+                    break;
+                case 50: // ExportPackageHFB
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package HFB";
+                    gpName.DisplayName = "Export Package HFB";
+                    gpName.Name = "ExportPackageHFB";
+                    gpName.Factory = this;
+                    break;
+                case 51: // ExportPackageCHOB
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package CHOB";
+                    gpName.DisplayName = "Export Package CHOB";
+                    gpName.Name = "ExportPackageCHOB";
+                    gpName.Factory = this;
+                    break;
+                case 52: // ExportPackageDROB
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package DROB";
+                    gpName.DisplayName = "Export Package DROB";
+                    gpName.Name = "ExportPackageDROB";
+                    gpName.Factory = this;
+                    break;
+                case 53: // ExportPackageRVOB
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package RVOB";
+                    gpName.DisplayName = "Export Package RVOB";
+                    gpName.Name = "ExportPackageRVOB";
+                    gpName.Factory = this;
+                    break;
+                case 54: // ExportPackageRiver
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package River";
+                    gpName.DisplayName = "Export Package River";
+                    gpName.Name = "ExportPackageRiver";
+                    gpName.Factory = this;
+                    break;
+                case 55: // ExportPackageDrain
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package Drain";
+                    gpName.DisplayName = "Export Package Drain";
+                    gpName.Name = "ExportPackageDrain";
+                    gpName.Factory = this;
+                    break;
+                case 56: // ExportPackageGHB
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package GHB";
+                    gpName.DisplayName = "Export Package GHB";
+                    gpName.Name = "ExportPackageGHB";
+                    gpName.Factory = this;
+                    break;
+                case 57: // ExportPackageWell
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package Well";
+                    gpName.DisplayName = "Export Package Well";
+                    gpName.Name = "ExportPackageWell";
+                    gpName.Factory = this;
+                    break;
+                case 58: // ExportPackageCHD
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package CHD";
+                    gpName.DisplayName = "Export Package CHD";
+                    gpName.Name = "ExportPackageCHD";
+                    gpName.Factory = this;
+                    break;
+                case 59: // ExportSolverDE4
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Solver DE4";
+                    gpName.DisplayName = "Export Solver DE4";
+                    gpName.Name = "ExportSolverDE4";
+                    gpName.Factory = this;
+                    break;
+                case 60: // ExportSolverGMG
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Solver GMG";
+                    gpName.DisplayName = "Export Solver GMG";
+                    gpName.Name = "ExportSolverGMG";
+                    gpName.Factory = this;
+                    break;
+                case 61: // ExportSolverLMG
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Solver LMG";
+                    gpName.DisplayName = "Export Solver LMG";
+                    gpName.Name = "ExportSolverLMG";
+                    gpName.Factory = this;
+                    break;
+                case 62: // ExportSolverPCG
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Solver PCG";
+                    gpName.DisplayName = "Export Solver PCG";
+                    gpName.Name = "ExportSolverPCG";
+                    gpName.Factory = this;
+                    break;
+                case 63: // ExportSolverSIP
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Solver SIP";
+                    gpName.DisplayName = "Export Solver SIP";
+                    gpName.Name = "ExportSolverSIP";
+                    gpName.Factory = this;
+                    break;
+                case 64: // ExportSolverSOR
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Solver SOR";
+                    gpName.DisplayName = "Export Solver SOR";
+                    gpName.Name = "ExportSolverSOR";
+                    gpName.Factory = this;
+                    break;
                 default:
                     break;
             }
@@ -468,6 +704,93 @@ namespace ArcHydroGW.GPFactory
                 case "DummyCommand":
                     IGPFunction gpFunction35 = new DummyCommand();
                     return gpFunction35;
+                case "ExportDISFile":
+                    IGPFunction gpFunction36 = new ExportDisFileFunction();
+                    return gpFunction36;
+                case "ExportPackageBasic":
+                    IGPFunction gpFunction37 = new ExportPackageBasicFunction();
+                    return gpFunction37;
+                case "ExportPackageBCF":
+                    IGPFunction gpFunction38 = new ExportPackageBCF();
+                    return gpFunction38;
+                case "ExportPackageLPF":
+                    IGPFunction gpFunction39 = new ExportPackageLpfFunction();
+                    return gpFunction39;
+                case "ExportPackageEVT":
+                    IGPFunction gpFunction40 = new ExportPackageEVT();
+                    return gpFunction40;
+                case "ExportPackageRecharge":
+                    IGPFunction gpFunction41 = new ExportPackageRechargeFunction();
+                    return gpFunction41;
+                case "ExportNameFile":
+                    IGPFunction gpFunction42 = new ExportNameFile();
+                    return gpFunction42;
+                case "ExportOutputControl":
+                    IGPFunction gpFunction43 = new ExportOutputControl();
+                    return gpFunction43;
+                case "ExportMLTFile":
+                    IGPFunction gpFunction44 = new ExportMLTFile();
+                    return gpFunction44;
+                case "ExportZONFile":
+                    IGPFunction gpFunction45 = new ExportZONFile();
+                    return gpFunction45;
+                case "ExportPackagePES":
+                    IGPFunction gpFunction46 = new ExportPackagePES();
+                    return gpFunction46;
+                case "ExportPackageLPFParameters":
+                    IGPFunction gpFunction47 = new ExportPackageLPFParameters();
+                    return gpFunction47;
+                case "ExportPackageEVTParameters":
+                    IGPFunction gpFunction48 = new ExportPackageEVTParameters();
+                    return gpFunction48;
+                case "ExportPackageRCHParameters":
+                    IGPFunction gpFunction49 = new ExportPackageRCHParameters();
+                    return gpFunction49;
+                case "ExportPackageHFB":
+                    IGPFunction gpFunction50 = new ExportPackageHFB();
+                    return gpFunction50;
+                case "ExportPackageCHOB":
+                    IGPFunction gpFunction51 = new ExportPackageCHOB();
+                    return gpFunction51;
+                case "ExportPackageDROB":
+                    IGPFunction gpFunction52 = new ExportPackageDROB();
+                    return gpFunction52;
+                case "ExportPackageRVOB":
+                    IGPFunction gpFunction53 = new ExportPackageRVOB();
+                    return gpFunction53;
+                case "ExportPackageRiver":
+                    IGPFunction gpFunction54 = new ExportPackageRiver();
+                    return gpFunction54;
+                case "ExportPackageDrain":
+                    IGPFunction gpFunction55 = new ExportPackageDrain();
+                    return gpFunction55;
+                case "ExportPackageGHB":
+                    IGPFunction gpFunction56 = new ExportPackageGHB();
+                    return gpFunction56;
+                case "ExportPackageWell":
+                    IGPFunction gpFunction57 = new ExportPackageWell();
+                    return gpFunction57;
+                case "ExportPackageCHD":
+                    IGPFunction gpFunction58 = new ExportPackageCHD();
+                    return gpFunction58;
+                case "ExportSolverDE4":
+                    IGPFunction gpFunction59 = new ExportSolverDE4();
+                    return gpFunction59;
+                case "ExportSolverGMG":
+                    IGPFunction gpFunction60 = new ExportSolverGMG();
+                    return gpFunction60;
+                case "ExportSolverLMG":
+                    IGPFunction gpFunction61 = new ExportSolverLMG();
+                    return gpFunction61;
+                case "ExportSolverPCG":
+                    IGPFunction gpFunction62 = new ExportSolverPCG();
+                    return gpFunction62;
+                case "ExportSolverSIP":
+                    IGPFunction gpFunction63 = new ExportSolverSIP();
+                    return gpFunction63;
+                case "ExportSolverSOR":
+                    IGPFunction gpFunction64 = new ExportSolverSOR();
+                    return gpFunction64;
                 default:
                     return null;
             }
@@ -625,6 +948,64 @@ namespace ArcHydroGW.GPFactory
                     return (IGPName)this.CreateGPFunctionNames(34);
                 case "DummyCommand":
                     return (IGPName)this.CreateGPFunctionNames(35);
+                case "ExportDISFile":
+                    return (IGPName)this.CreateGPFunctionNames(36);
+                case "ExportPackageBasic":
+                    return (IGPName)this.CreateGPFunctionNames(37);
+                case "ExportPackageBCF":
+                    return (IGPName)this.CreateGPFunctionNames(38);
+                case "ExportPackageLPF":
+                    return (IGPName)this.CreateGPFunctionNames(39);
+                case "ExportPackageEVT":
+                    return (IGPName)this.CreateGPFunctionNames(40);
+                case "ExportPackageRecharge":
+                    return (IGPName)this.CreateGPFunctionNames(41);
+                case "ExportNameFile":
+                    return (IGPName)this.CreateGPFunctionNames(42);
+                case "ExportOutputControl":
+                    return (IGPName)this.CreateGPFunctionNames(43);
+                case "ExportMLTFile":
+                    return (IGPName)this.CreateGPFunctionNames(44);
+                case "ExportZONFile":
+                    return (IGPName)this.CreateGPFunctionNames(45);
+                case "ExportPackagePES":
+                    return (IGPName)this.CreateGPFunctionNames(46);
+                case "ExportPackageLPFParameters":
+                    return (IGPName)this.CreateGPFunctionNames(47);
+                case "ExportPackageEVTParameters":
+                    return (IGPName)this.CreateGPFunctionNames(48);
+                case "ExportPackageRCHParameters":
+                    return (IGPName)this.CreateGPFunctionNames(49);
+                case "ExportPackageHFB":
+                    return (IGPName)this.CreateGPFunctionNames(50);
+                case "ExportPackageCHOB":
+                    return (IGPName)this.CreateGPFunctionNames(51);
+                case "ExportPackageDROB":
+                    return (IGPName)this.CreateGPFunctionNames(52);
+                case "ExportPackageRVOB":
+                    return (IGPName)this.CreateGPFunctionNames(53);
+                case "ExportPackageRiver":
+                    return (IGPName)this.CreateGPFunctionNames(54);
+                case "ExportPackageDrain":
+                    return (IGPName)this.CreateGPFunctionNames(55);
+                case "ExportPackageGHB":
+                    return (IGPName)this.CreateGPFunctionNames(56);
+                case "ExportPackageWell":
+                    return (IGPName)this.CreateGPFunctionNames(57);
+                case "ExportPackageCHD":
+                    return (IGPName)this.CreateGPFunctionNames(58);
+                case "ExportSolverDE4":
+                    return (IGPName)this.CreateGPFunctionNames(59);
+                case "ExportSolverGMG":
+                    return (IGPName)this.CreateGPFunctionNames(60);
+                case "ExportSolverLMG":
+                    return (IGPName)this.CreateGPFunctionNames(61);
+                case "ExportSolverPCG":
+                    return (IGPName)this.CreateGPFunctionNames(62);
+                case "ExportSolverSIP":
+                    return (IGPName)this.CreateGPFunctionNames(63);
+                case "ExportSolverSOR":
+                    return (IGPName)this.CreateGPFunctionNames(64);
                 default:
                     return null;
             }
@@ -666,6 +1047,35 @@ namespace ArcHydroGW.GPFactory
             array.Add((object)this.CreateGPFunctionNames(33));
             array.Add((object)this.CreateGPFunctionNames(34));
             array.Add((object)this.CreateGPFunctionNames(35));
+            array.Add((object)this.CreateGPFunctionNames(36));
+            array.Add((object)this.CreateGPFunctionNames(37));
+            array.Add((object)this.CreateGPFunctionNames(38));
+            array.Add((object)this.CreateGPFunctionNames(39));
+            array.Add((object)this.CreateGPFunctionNames(40));
+            array.Add((object)this.CreateGPFunctionNames(41));
+            array.Add((object)this.CreateGPFunctionNames(42));
+            array.Add((object)this.CreateGPFunctionNames(43));
+            array.Add((object)this.CreateGPFunctionNames(44));
+            array.Add((object)this.CreateGPFunctionNames(45));
+            array.Add((object)this.CreateGPFunctionNames(46));
+            array.Add((object)this.CreateGPFunctionNames(47));
+            array.Add((object)this.CreateGPFunctionNames(48));
+            array.Add((object)this.CreateGPFunctionNames(49));
+            array.Add((object)this.CreateGPFunctionNames(50));
+            array.Add((object)this.CreateGPFunctionNames(51));
+            array.Add((object)this.CreateGPFunctionNames(52));
+            array.Add((object)this.CreateGPFunctionNames(53));
+            array.Add((object)this.CreateGPFunctionNames(54));
+            array.Add((object)this.CreateGPFunctionNames(55));
+            array.Add((object)this.CreateGPFunctionNames(56));
+            array.Add((object)this.CreateGPFunctionNames(57));
+            array.Add((object)this.CreateGPFunctionNames(58));
+            array.Add((object)this.CreateGPFunctionNames(59));
+            array.Add((object)this.CreateGPFunctionNames(60));
+            array.Add((object)this.CreateGPFunctionNames(61));
+            array.Add((object)this.CreateGPFunctionNames(62));
+            array.Add((object)this.CreateGPFunctionNames(63));
+            array.Add((object)this.CreateGPFunctionNames(64));
             return (IEnumGPName)array;
         }
 

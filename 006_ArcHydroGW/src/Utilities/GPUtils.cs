@@ -1047,6 +1047,68 @@ namespace ArcHydroGW.Utilities
         }
 
         /// <summary>
+        /// As QuerySingleField with a field name, for a field given by its index. The value stays
+        /// NODATA when the table is null or empty, when the index is -1, or when the value is DBNull.
+        /// </summary>
+        public static void QuerySingleField(ITable a_table, int a_fieldIdx, ref int a_value)
+        {
+            a_value = ArcHydroGW.DataClasses.Constants.NODATA;
+            object valObject = QuerySingleValue(a_table, a_fieldIdx);
+            if (valObject != null)
+            {
+                a_value = Convert.ToInt32(valObject);
+            }
+        }
+
+        /// <summary>
+        /// String version of the single-value read by field index. The value stays "" when the table
+        /// is null or empty, when the index is -1, or when the value is DBNull.
+        /// </summary>
+        public static void QuerySingleField(ITable a_table, int a_fieldIdx, ref string a_value)
+        {
+            a_value = "";
+            object valObject = QuerySingleValue(a_table, a_fieldIdx);
+            if (valObject != null)
+            {
+                a_value = Convert.ToString(valObject);
+            }
+        }
+
+        /// <summary>
+        /// Double version of the single-value read by field index. The value stays NODATA when the
+        /// table is null or empty, when the index is -1, or when the value is DBNull.
+        /// </summary>
+        public static void QuerySingleField(ITable a_table, int a_fieldIdx, ref double a_value)
+        {
+            a_value = ArcHydroGW.DataClasses.Constants.NODATA;
+            object valObject = QuerySingleValue(a_table, a_fieldIdx);
+            if (valObject != null)
+            {
+                a_value = Convert.ToDouble(valObject);
+            }
+        }
+
+        /// <summary>
+        /// The value at the field index in the first row the cursor returns; null when there is no
+        /// table, no row or no such field, or when the value is DBNull.
+        /// </summary>
+        private static object QuerySingleValue(ITable a_table, int a_fieldIdx)
+        {
+            if (null == a_table || a_fieldIdx < 0)
+            {
+                return null;
+            }
+            ICursor pCursor = a_table.Search(null, true);
+            IRow theRow = pCursor.NextRow();
+            if (null == theRow)
+            {
+                return null;
+            }
+            object valObject = theRow.get_Value(a_fieldIdx);
+            return (valObject is System.DBNull) ? null : valObject;
+        }
+
+        /// <summary>
         /// Fills a_array with a_arrayField from the rows that match the where clause, ordered by
         /// a_sortField. An empty where clause means all rows. A DBNull value leaves 0 at its
         /// position, so the index still lines up with the sorted row order.

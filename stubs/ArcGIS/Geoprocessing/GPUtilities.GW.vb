@@ -8,7 +8,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
     Partial Public Interface IGPUtilities
         Function InternalValidate(ByVal paramInfo As IArray, ByVal paramValues As IArray, ByVal updateValues As Boolean, ByVal checkExistence As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
         Function UnpackGPValue(ByVal param As Object) As IGPValue
-        Sub PackGPValue(ByVal value As IGPValue, ByVal param As IGPParameter)
+        Sub PackGPValue(ByVal value As IGPValue, ByVal param As Object)
         Function CreateParameterValue(ByVal text As String, ByVal dataType As IGPDataType, ByVal direction As esriGPParameterDirection) As IGPValue
         Sub DecodeFeatureLayer(ByVal value As IGPValue, <Runtime.InteropServices.Out> ByRef featureClass As IFeatureClass, <Runtime.InteropServices.Out> ByRef queryFilter As IQueryFilter)
         Function DecodeDETable(ByVal value As IGPValue) As IDETable
@@ -50,7 +50,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
             Return TryCast(param, IGPValue)
         End Function
 
-        Public Sub PackGPValue(ByVal value As IGPValue, ByVal param As IGPParameter) Implements IGPUtilities.PackGPValue
+        Public Sub PackGPValue(ByVal value As IGPValue, ByVal param As Object) Implements IGPUtilities.PackGPValue
             param.Value = value
         End Sub
 

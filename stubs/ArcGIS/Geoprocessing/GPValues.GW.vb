@@ -432,12 +432,14 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Class
 
     Partial Public Interface IGPValueTableType
+        Inherits IGPDataType
         ReadOnly Property Count As Integer
         ReadOnly Property DataType(ByVal index As Integer) As IGPDataType
         Sub AddDataType(ByVal dataType As IGPDataType, ByVal displayName As String, ByVal width As Integer, ByVal domain As IGPDomain)
     End Interface
 
     Partial Public Interface IGPValueTable
+        Inherits IGPValue
         ReadOnly Property RecordCount As Integer
         ReadOnly Property DataTypeCount As Integer
         Sub AddDataType(ByVal dataType As IGPDataType)
@@ -448,7 +450,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     ''' <summary>A table of values: columns of data types, rows of values; as text a row's
     ''' values are joined by spaces and the rows by semicolons.</summary>
-    Public Class GPValueTableClass
+    Partial Public Class GPValueTable
         Inherits GPValueBase
         Implements IGPValueTable
 
@@ -512,13 +514,17 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
 
         Public Overrides Function Clone() As IClone
-            Dim c As GPValueTableClass = CType(MyBase.Clone(), GPValueTableClass)
+            Dim c As GPValueTable = CType(MyBase.Clone(), GPValueTable)
             c.m_rows = New List(Of IArray)(m_rows)
             Return c
         End Function
     End Class
 
-    Public Class GPValueTableTypeClass
+    Partial Public Class GPValueTableClass
+        Inherits GPValueTable
+    End Class
+
+    Partial Public Class GPValueTableType
         Inherits GPDataTypeBase
         Implements IGPValueTableType
 
@@ -551,6 +557,10 @@ Namespace ESRI.ArcGIS.Geoprocessing
             Next
             Return v
         End Function
+    End Class
+
+    Partial Public Class GPValueTableTypeClass
+        Inherits GPValueTableType
     End Class
 
 End Namespace

@@ -10,7 +10,7 @@ Namespace ESRI.ArcGIS.esriSystem
         Sub RemoveAll()
     End Interface
 
-    Partial Public Class ArrayClass
+    Partial Public Class Array
         Implements IArray
 
         Protected ReadOnly Items As New List(Of Object)
@@ -42,6 +42,10 @@ Namespace ESRI.ArcGIS.esriSystem
         Public Sub RemoveAll() Implements IArray.RemoveAll
             Items.Clear()
         End Sub
+    End Class
+
+    Partial Public Class ArrayClass
+        Inherits Array
     End Class
 
 End Namespace

@@ -144,8 +144,28 @@ Namespace ApFramework9
         hasNo = 0
     End Enum
 
+    ''' <summary>Whether a requested field must exist in its table: 1 required, 3 may be absent
+    ''' (one member per spelling the callers use).</summary>
     Public Enum ApFieldMustExist
         apNo = 0
+        pxFIELDMUSTEXIST = 1
+        REQUIREDFIELD = 1
+        apFMERequired = 1
+        AP_TYPE_SHOULD = 1
+        FieldMustExist = 1
+        apTrue = 1
+        apAlwaysRequired = 1
+        apFieldMustExist = 1
+        ApFieldMustExist_FL = 1
+        pxFIELDDONTCARE = 3
+        OPTIONALFIELD = 3
+        apFMEOptional = 3
+        AP_TYPE_MAY = 3
+        FieldMightExist = 3
+        apFalse = 3
+        apMayMissing = 3
+        apFieldOptional = 3
+        ApFieldMustExist_NA = 3
     End Enum
 
 End Namespace

@@ -56,8 +56,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         /// the native export exactly, because a swapped index would read the wrong column with no
         /// error.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        static extern bool fnExportDisFile(string szFilename,       //!< Pathname of output file.
+        static bool fnExportDisFile(string szFilename,       //!< Pathname of output file.
                                            string szComments,
                                            int nlay,         //!< Number of model layers; this is the total number of layers.
                                            int nrow,         //!< Number of model rows.
@@ -89,7 +88,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                                            int idx_spr_SSorTr,
                                            [MarshalAs(UnmanagedType.IUnknown)]object a_TrackCancel,
                                            [MarshalAs(UnmanagedType.IUnknown)]object a_Message
-                                          );
+                                          ) =>
+            AHGW_Worker.Worker.fnExportDisFile(szFilename, szComments, nlay, nrow, ncol, itmuni, lenuni, a_DELRC, idx_drc_direction, idx_drc_num, idx_drc_width, a_TopElev, idx_top_IJK, idx_top_topelev, a_BotmElev, idx_btm_IJK, idx_btm_botmelev, idx_btm_botmelevcbd, a_DISLayers, idx_dsl_layer, idx_dsl_laycbd, idx_dsl_am_topelev, idx_dsl_am_botmelev, idx_dsl_am_botmelevcbd, a_StressPeriods, idx_spr_SPID, idx_spr_PERLEN, idx_spr_NSTP, idx_spr_TSMULT, idx_spr_SSorTr, a_TrackCancel, a_Message);
 
         public ExportDisFileFunction()
         {

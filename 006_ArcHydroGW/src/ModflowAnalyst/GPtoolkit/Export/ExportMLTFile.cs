@@ -7,7 +7,6 @@ using ESRI.ArcGIS.Geodatabase;
 using ESRI.ArcGIS.DataSourcesFile;
 using ESRI.ArcGIS.Geoprocessor;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Features;
-using ArcHydroGW.ModflowAnalyst.GPtoolkit.Properties;
 using ApFramework9;
 using ESRI.APWR.ArcHydroGPTools;
 using AHGW_Worker;
@@ -37,11 +36,11 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         /// across as raw IUnknown COM pointers; the field indices must be positions in those same
         /// tables.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnExportMLTFile", CallingConvention = CallingConvention.Cdecl)]
-        private static extern bool fnExportMLTFile(string szFilename, string szComments, int numi, int numj,
+        private static bool fnExportMLTFile(string szFilename, string szComments, int numi, int numj,
             [MarshalAs(UnmanagedType.IUnknown)]object a_Multipliers, int idx_mlt_multid, int idx_mlt_ij, int idx_mlt_rmlt,
             [MarshalAs(UnmanagedType.IUnknown)]object a_MultNames, int idx_mnm_multid, int idx_mnm_multname, int idx_mnm_arraymult, int idx_mnm_function,
-            [MarshalAs(UnmanagedType.IUnknown)]object a_Message, [MarshalAs(UnmanagedType.IUnknown)]object a_TrackCancel);
+            [MarshalAs(UnmanagedType.IUnknown)]object a_Message, [MarshalAs(UnmanagedType.IUnknown)]object a_TrackCancel) =>
+            AHGW_Worker.Worker.fnExportMLTFile(szFilename, szComments, numi, numj, a_Multipliers, idx_mlt_multid, idx_mlt_ij, idx_mlt_rmlt, a_MultNames, idx_mnm_multid, idx_mnm_multname, idx_mnm_arraymult, idx_mnm_function, a_Message, a_TrackCancel);
 
         public ExportMLTFile() {
             m_GPUtilities = new GPUtilitiesClass();

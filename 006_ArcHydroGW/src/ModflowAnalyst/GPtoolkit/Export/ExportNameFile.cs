@@ -10,7 +10,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
     using ESRI.ArcGIS.Geometry;
     using ESRI.ArcGIS.Geoprocessor;
     using ESRI.ArcGIS.DataSourcesFile;
-    using ESRI.APWR;
+    using ArcHydroGPTools = ESRI.APWR.ArcHydroGPTools;
     using System.Collections;
     using ArcHydroGW;
 
@@ -47,11 +47,11 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         /// The native export function reads each row through COM and writes the file itself. The
         /// index arguments are zero-based field positions in the table.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnExportNameFile", CallingConvention = CallingConvention.Cdecl)]
-        static extern bool fnExportNameFile(string szFilename, string szComments, [MarshalAs(UnmanagedType.IUnknown)] 
+        static bool fnExportNameFile(string szFilename, string szComments, [MarshalAs(UnmanagedType.IUnknown)] 
             object a_NameFile,
             int idx_nf_filetype, int idx_nf_nunit, int idx_nf_fname, int idx_nf_use,
-            [MarshalAs(UnmanagedType.IUnknown)] object a_Message, [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel);
+            [MarshalAs(UnmanagedType.IUnknown)] object a_Message, [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel) =>
+            AHGW_Worker.Worker.fnExportNameFile(szFilename, szComments, a_NameFile, idx_nf_filetype, idx_nf_nunit, idx_nf_fname, idx_nf_use, a_Message, a_TrackCancel);
 
         #region IGPFunction Members
 

@@ -34,8 +34,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         private ApProgWorkMgr m_apProgMgr;
         private string m_configNodeName;
 
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnExportOutputControl", CallingConvention = CallingConvention.Cdecl)]
-        private static extern bool fnExportOutputControl(string szFilename, string szComments,
+        private static bool fnExportOutputControl(string szFilename, string szComments,
                                                          [MarshalAs(UnmanagedType.IUnknown)] object a_OCVars,
                                                          int idx_ocv_ihedfm, int idx_ocv_iddnfm,
                                                          int idx_ocv_ihedun, int idx_ocv_iddnun,
@@ -47,7 +46,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                                                          int idx_oct_ddpr, int idx_oct_hdsv,
                                                          int idx_oct_ddsv,
                                                          [MarshalAs(UnmanagedType.IUnknown)] object a_Message,
-                                                         [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel);
+                                                         [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel) =>
+            AHGW_Worker.Worker.fnExportOutputControl(szFilename, szComments, a_OCVars, idx_ocv_ihedfm, idx_ocv_iddnfm, idx_ocv_ihedun, idx_ocv_iddnun, idx_ocv_ibdopt, idx_ocv_iauxsv, a_OCTS, idx_oct_spid, idx_oct_tsnum, idx_oct_ihddfl, idx_oct_ibudfl, idx_oct_icbcfl, idx_oct_hdpr, idx_oct_ddpr, idx_oct_hdsv, idx_oct_ddsv, a_Message, a_TrackCancel);
 
 
         public ExportOutputControl()

@@ -40,8 +40,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 		/// matching table, and the argument order must match the exported signature exactly because
 		/// nothing checks it across the boundary.
 		/// </summary>
-		[DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl, EntryPoint = "fnExportPackageBCF")]
-		private static extern bool fnExportPackageBCF(string szFilename, string szComments, int numi,
+		private static bool fnExportPackageBCF(string szFilename, string szComments, int numi,
 			int numj,	int numk, int IBCFCB, double HDRY, int IWDFLG, 
 			double WETFCT, int IWETIT, int IHDWET,	[MarshalAs(UnmanagedType.IUnknown)] object a_BCFProperties,
 			int idx_bcp_ijk, int idx_bcp_hy, int idx_bcp_tran,
@@ -53,7 +52,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 			[MarshalAs(UnmanagedType.IUnknown)] object a_StressPeriods,
 			int idx_spd_ssortr,
 			[MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel,
-			[MarshalAs(UnmanagedType.IUnknown)] object a_Message);
+			[MarshalAs(UnmanagedType.IUnknown)] object a_Message) =>
+		    AHGW_Worker.Worker.fnExportPackageBCF(szFilename, szComments, numi, numj, numk, IBCFCB, HDRY, IWDFLG, WETFCT, IWETIT, IHDWET, a_BCFProperties, idx_bcp_ijk, idx_bcp_hy, idx_bcp_tran, idx_bcp_vcont, idx_bcp_sf1, idx_bcp_sf2, idx_bcp_wetdry, a_BCFLayers, idx_bcl_layer, idx_bcl_layavg, idx_bcl_laycon, idx_bcl_trpy, idx_bcl_am_sf1, idx_bcl_am_tran, idx_bcl_am_hy, idx_bcl_am_vcont, idx_bcl_am_sf2, idx_bcl_am_wetdry, a_StressPeriods, idx_spd_ssortr, a_TrackCancel, a_Message);
 
 		// These are used for help
 		private string m_metadatafile = "ExportPackageBCF.xml";

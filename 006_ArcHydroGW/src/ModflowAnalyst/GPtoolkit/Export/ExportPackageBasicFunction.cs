@@ -33,8 +33,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 	{
 		#region Custom dll import
 
-		[DllImport("AHGW_Worker.dll", CallingConvention=CallingConvention.Cdecl)]
-		static extern Boolean fnExportBasic(
+		static Boolean fnExportBasic(
 			[MarshalAs(UnmanagedType.IUnknown)]object a_BasicTable	, 
 			[MarshalAs(UnmanagedType.IUnknown)]object a_BasicArrayMultTable ,
 			String szFilename ,
@@ -53,7 +52,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 			Int32 idx_bam_Layer ,
 			Double dHNOFLO ,
 			[MarshalAs(UnmanagedType.IUnknown)]object a_TrackCancel ,
-			[MarshalAs(UnmanagedType.IUnknown)]object a_Message );
+			[MarshalAs(UnmanagedType.IUnknown)]object a_Message ) =>
+		    AHGW_Worker.Worker.fnExportBasic(a_BasicTable, a_BasicArrayMultTable, szFilename, szHeading1, szHeading2, szComments, szOptions, numi, numj, numk, idx_bas_IJK, idx_bas_IBOUND, idx_bas_STRT, idx_bam_AM_IBOUND, idx_bam_AM_STRT, idx_bam_Layer, dHNOFLO, a_TrackCancel, a_Message);
 		#endregion
 
 		#region member variables

@@ -28,13 +28,13 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         //
         #region C++ functions
 
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        extern static private bool fnExportListBc(string szFilename, string szComments,
+        static private bool fnExportListBc(string szFilename, string szComments,
             int numi, int numj, int numk, [MarshalAs(UnmanagedType.IUnknown)] Object a_ListBcTable,
             int idx_lbc_ijk, int idx_lbc_spid, int[] PrimaryFields, int nNumPrimary, int[] AuxFields, int nNumAux,
             [MarshalAs(UnmanagedType.IUnknown)] Object a_CBFlags, int idx_cbf_flag,
             [MarshalAs(UnmanagedType.IUnknown)] Object a_StressPeriods, int idx_spd_spid,
-            [MarshalAs(UnmanagedType.IUnknown)] Object a_Message, [MarshalAs(UnmanagedType.IUnknown)] Object a_TrackCancel);
+            [MarshalAs(UnmanagedType.IUnknown)] Object a_Message, [MarshalAs(UnmanagedType.IUnknown)] Object a_TrackCancel) =>
+            AHGW_Worker.Worker.fnExportListBc(szFilename, szComments, numi, numj, numk, a_ListBcTable, idx_lbc_ijk, idx_lbc_spid, PrimaryFields, nNumPrimary, AuxFields, nNumAux, a_CBFlags, idx_cbf_flag, a_StressPeriods, idx_spd_spid, a_Message, a_TrackCancel);
 
         #endregion
         //

@@ -49,9 +49,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 
     // Imported Unmanaged DLL Calls
 
-    [DllImport("AHGW_Worker.dll", EntryPoint = "fnExportPackageCHOB", 
-       CallingConvention = CallingConvention.Cdecl)]
-    private static extern bool fnExportPackageCHOB(
+    private static bool fnExportPackageCHOB(
       string szFilename,
       string szComments,
       int numi,
@@ -75,7 +73,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
       double tomultch,
       double evfch,
       [MarshalAs(UnmanagedType.IUnknown)]object a_Message
-      );
+      ) =>
+        AHGW_Worker.Worker.fnExportPackageCHOB(szFilename, szComments, numi, numj, numk, a_FLOBTable, a_FLOBFactorsTable, a_OBSVarsTable, idx_flob_flobtype, idx_flob_flobid, idx_flob_obsname, idx_flob_irefsp, idx_flob_toffset, idx_flob_hobs, idx_flob_statistic, idx_flob_statflag, idx_flob_plotsymbol, idx_flobfac_flobid, idx_flobfac_ijk, idx_flobfac_factor, tomultch, evfch, a_Message);
 
 
     //Constructor

@@ -18,8 +18,6 @@ using GWConfig;
 
 using ApFramework9;
 using ArcHydroGW.Utilities;
-using ArcHydroGW.IO;
-using ArcHydroGW.ModelConfig;
 using ArcHydroGW.GPFactory;
 using ESRI.APWR.ArcHydroGPTools;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Features;
@@ -35,8 +33,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 		//############################ DECLARATIONS #####################################################
 		#region IGPFunction Members
 
-		[DllImport("AHGW_Worker.dll", EntryPoint = "fnExportPackageDROB", CallingConvention = CallingConvention.Cdecl)]
-		private static extern bool fnExportPackageDROB(
+		private static bool fnExportPackageDROB(
 			string szFilename, 
 			string szComments, 
 			int numi, 
@@ -60,7 +57,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 			double tomultdr, 
 			double evfdr,			
 			[MarshalAs(UnmanagedType.IUnknown)]Object a_Message
-		);
+		) =>
+		    AHGW_Worker.Worker.fnExportPackageDROB(szFilename, szComments, numi, numj, numk, a_FLOBTable, a_FLOBFactorsTable, a_OBSVarsTable, idx_flob_flobtype, idx_flob_flobid, idx_flob_obsname, idx_flob_irefsp, idx_flob_toffset, idx_flob_hobs, idx_flob_statistic, idx_flob_statflag, idx_flob_plotsymbol, idx_flobfac_flobid, idx_flobfac_ijk, idx_flobfac_factor, tomultdr, evfdr, a_Message);
 		private string m_metadatafile = "ExportPackageDROB.xml";
 		private IArray m_Parameters;
 		private IGPUtilities m_GPUtilities;

@@ -62,13 +62,13 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         /// must match the native signature exactly, since Cdecl marshalling checks nothing. Returns
         /// false when the file could not be written.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        private static extern bool fnExportListBc(string szFilename, string szComments,
+        private static bool fnExportListBc(string szFilename, string szComments,
             int numi, int numj, int numk, [MarshalAs(UnmanagedType.IUnknown)] object a_ListBcTable, int idx_lbc_ijk, int idx_lbc_spid, int[] PrimaryFields, int nNumPrimary, 
             int[] AuxFields, int nNumAux,
             [MarshalAs(UnmanagedType.IUnknown)] object a_CBFlags, int idx_cbf_flag,
             [MarshalAs(UnmanagedType.IUnknown)] object a_StressPeriods, int idx_spd_spid,
-            [MarshalAs(UnmanagedType.IUnknown)] object a_Message, [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel);
+            [MarshalAs(UnmanagedType.IUnknown)] object a_Message, [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel) =>
+            AHGW_Worker.Worker.fnExportListBc(szFilename, szComments, numi, numj, numk, a_ListBcTable, idx_lbc_ijk, idx_lbc_spid, PrimaryFields, nNumPrimary, AuxFields, nNumAux, a_CBFlags, idx_cbf_flag, a_StressPeriods, idx_spd_spid, a_Message, a_TrackCancel);
 
         
         /// <summary>
@@ -467,7 +467,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                     spd_ghbField, spd_chdField, spd_rchcbField, spd_rchirchField;
                 SharedFeatures.GetStressPeriodsFieldIdx2(pLayers, tblStressPeriods,
                     out spd_spidField, out spd_perlenField, out spd_nstpField, out spd_tsmultField,
-                                        out spd_sssrField, out spd_drnField, out spd_rivField, out spd_welField, 
+                                        out spd_sssrField, out spd_rivField, out spd_welField, out spd_drnField, 
                     out spd_ghbField, out spd_chdField, out spd_rchcbField, out spd_rchirchField);
                 // Only the SPID and TSMULT indices are checked here. Of the stress-period indices,
                 // only SPID is passed to the writer.

@@ -53,10 +53,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         /// order and types must match the exported function exactly, because a mismatch is not
         /// caught at compile time and shows up only as a wrong call at run time.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnExportPackageEVT", CallingConvention = CallingConvention.Cdecl)]
-
-
-        private static extern bool fnExportPackageEVT(string szFilename, string szComments,
+        private static bool fnExportPackageEVT(string szFilename, string szComments,
                                                 int nNEVTOP, int nIEVTCB, int numi, int numj, int numk,
                                                 [MarshalAs(UnmanagedType.IUnknown)] object a_EVTArrays,
                                                 int idx_eva_ij,
@@ -78,7 +75,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                                                 int idx_spd_evt_inexdp,
                                                 int idx_spd_evt_inievt,
                                                 [MarshalAs(UnmanagedType.IUnknown)] object a_Message,
-                                                [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel);
+                                                [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel) =>
+            AHGW_Worker.Worker.fnExportPackageEVT(szFilename, szComments, nNEVTOP, nIEVTCB, numi, numj, numk, a_EVTArrays, idx_eva_ij, idx_eva_spid, idx_eva_surf, idx_eva_evtr, idx_eva_expd, idx_eva_ievt, a_EVTArrayMult, idx_evm_spid, idx_evm_am_surf, idx_evm_am_evtr, idx_evm_am_expd, idx_evm_am_ievt, a_StressPeriods, idx_spd_spid, idx_spd_evt_insurf, idx_spd_evt_inevtr, idx_spd_evt_inexdp, idx_spd_evt_inievt, a_Message, a_TrackCancel);
                                                 
         #region Constructor
 
@@ -613,7 +611,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 
                 int pSP_fi_spid, pSP_fi_perlen, pSP_fi_nstp, pSP_fi_tsmult, pSP_fi_sstr, pSP_fi_rivitmp, pSP_fi_weltmp, pSP_fi_drntmp;
                 int pSP_fi_spEVTInSurf, pSP_fi_spEVTInEvtr, pSP_fi_spEVTInExDp, pSP_fi_spEVTInIEvt;
-                ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetStressPeriodsFieldIdx2(pApLayers, pStressPeriodsTable, out pSP_fi_spid, out pSP_fi_perlen, out pSP_fi_nstp, out pSP_fi_tsmult, out pSP_fi_sstr, out pSP_fi_rivitmp, out pSP_fi_weltmp, out pSP_fi_drntmp, out pSP_fi_spEVTInSurf, out pSP_fi_spEVTInEvtr, out pSP_fi_spEVTInExDp, out pSP_fi_spEVTInIEvt);
+                ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetStressPeriodsFieldIdx2(pApLayers, pStressPeriodsTable, out pSP_fi_spid, out pSP_fi_perlen, out pSP_fi_nstp, out pSP_fi_tsmult, out pSP_fi_sstr, out pSP_fi_rivitmp, out pSP_fi_weltmp, out pSP_fi_drntmp, out _, out _, out _, out _, out pSP_fi_spEVTInSurf, out pSP_fi_spEVTInEvtr, out pSP_fi_spEVTInExDp, out pSP_fi_spEVTInIEvt);
                 // Only the SPID field and the four EVT input flag fields are required here. The
                 // other stress period indices are fetched but not passed to the worker, so a
                 // missing value for them does not stop the export.

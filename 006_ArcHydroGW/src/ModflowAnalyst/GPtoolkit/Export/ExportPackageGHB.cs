@@ -21,8 +21,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 	[ProgId("ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.ExportPackageGHB")]
 	public class ExportPackageGHB : IGPFunction
 	{
-		[DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-		private static extern bool fnExportListBc(string szFilename,
+		private static bool fnExportListBc(string szFilename,
 			string szComments,			
 			int numi, int numj, int numk, 			
 			[MarshalAs(UnmanagedType.IUnknown)] object a_ListBcTable, int idx_lbc_ijk, int idx_lbc_spid,
@@ -31,7 +30,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 			[MarshalAs(UnmanagedType.IUnknown)] object a_CBFlags, int idx_cbf_flag,			
 			[MarshalAs(UnmanagedType.IUnknown)] object a_StressPeriods, int idx_spd_spid,
 			[MarshalAs(UnmanagedType.IUnknown)] object a_Message,
-			[MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel);
+			[MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel) =>
+		    AHGW_Worker.Worker.fnExportListBc(szFilename, szComments, numi, numj, numk, a_ListBcTable, idx_lbc_ijk, idx_lbc_spid, PrimaryFields, nNumPrimary, AuxFields, nNumAux, a_CBFlags, idx_cbf_flag, a_StressPeriods, idx_spd_spid, a_Message, a_TrackCancel);
 
 
 		private IArray m_Parameters = null;
@@ -487,7 +487,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				int FieldIdxINEXDP,FieldIdxINIEVT;
 
 				SharedFeatures.GetStressPeriodsFieldIdx2(tempLayers, dbfStressPeriods,
-					out FieldIdxSPID2,out FieldIdxRIVITMP,
+					out FieldIdxSPID2,out _,out _,out _,out _,out FieldIdxRIVITMP,
 					out FieldIdxWELITMP,out FieldIdxDRNITMP,
 					out FieldIdxGHBITMP,out FieldIdxCHDITMP,
 					out FieldIdxINRECH,out FieldIdxINIRCH,

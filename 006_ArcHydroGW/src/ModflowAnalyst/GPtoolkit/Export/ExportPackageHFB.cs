@@ -23,8 +23,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 	public class ExportPackageHFB : IGPFunction
 	{
 
-        [ DllImport("AHGW_Worker.DLL", CallingConvention = CallingConvention.Cdecl)]
-        static private extern bool fnExportPackgeHFB6(
+        static private bool fnExportPackgeHFB6(
               string    szFilename 
             , string    szComments 
             , int       numi
@@ -44,7 +43,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
             , int               idx_par_keyval
             , [MarshalAs(UnmanagedType.IUnknown)] object    a_Message
             , [MarshalAs(UnmanagedType.IUnknown)] object    a_TrackCancel
-        );
+        ) =>
+            AHGW_Worker.Worker.fnExportPackgeHFB6(szFilename, szComments, numi, numj, numk, a_HFB6, idx_hfb_ijk1, idx_hfb_ijk2, idx_hfb_hydchr, idx_hfb_factor, idx_hfb_sourceid, a_Params, idx_par_paramid, idx_par_parnam, idx_par_partype, idx_par_parval, idx_par_keyval, a_Message, a_TrackCancel);
 
         // property variables
         private string m_metadatafile = "ExportPackageHFB.xml";
@@ -361,7 +361,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 
                 // get PARAM table fields
                 int idxPARAMID, idxPARNAM, idxPARTYPE, idxTABLECODE, idxFIELDCODE, idxPARVAL, idxKEYVAL, idxB, idxBL, idxBU, idxBSCAL, idxLN, idxISENS, idxLOGINTERP, idxLOGMINVAL, idxTIED, idxSOURCE;
-                ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetParamsFieldIdx( apLayers, inTable1, out idxPARAMID, out idxPARNAM, out idxPARTYPE, out idxTABLECODE, out idxFIELDCODE, out idxPARVAL, out idxKEYVAL, out idxB, out idxBL, out idxBU, out idxBSCAL, out idxLN, out idxISENS, out idxLOGINTERP, out idxLOGMINVAL, out idxTIED, out idxSOURCE );
+                ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetParamsFieldIdx( apLayers, inTable1, out idxPARAMID, out idxPARNAM, out idxPARTYPE, out idxTABLECODE, out idxFIELDCODE, out idxPARVAL, out idxB, out idxKEYVAL, out idxBL, out idxBU, out idxBSCAL, out idxLN, out idxISENS, out idxLOGINTERP, out idxLOGMINVAL, out idxTIED, out idxSOURCE );
                 // check PARAMS that HFB6 requires
 
                 if (idxPARAMID == -1 || idxPARNAM== -1 || idxPARTYPE== -1 || idxPARVAL== -1 || idxKEYVAL== -1)

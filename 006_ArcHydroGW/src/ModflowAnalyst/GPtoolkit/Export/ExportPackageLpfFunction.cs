@@ -25,8 +25,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         /// as a COM IUnknown and each idx_ argument is a field index in that table, so every index
         /// must be a valid column (not -1) before the call.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", EntryPoint="fnExportPackageLPF", CallingConvention=CallingConvention.Cdecl, CharSet=CharSet.Ansi)]
-        private static extern bool fnExportPackageLPF(string szFilename,
+        private static bool fnExportPackageLPF(string szFilename,
                                                         string szComments,
                                                         int numi, //DIS
                                                         int numj, //DIS
@@ -66,7 +65,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                                                         int idx_lpv_iwetit,
                                                         int idx_lpv_ihdwet,
                                                         [MarshalAs(UnmanagedType.IUnknown)]object a_TrackCancel,
-                                                        [MarshalAs(UnmanagedType.IUnknown)]object a_Message);
+                                                        [MarshalAs(UnmanagedType.IUnknown)]object a_Message) =>
+            AHGW_Worker.Worker.fnExportPackageLPF(szFilename, szComments, numi, numj, numk, nILPFCB, dHDRY, a_DISLayers, idx_dsl_layers, idx_dsl_laycbd, a_StressPeriods, idx_spd_ssortr, a_LPFLayers, idx_lpl_layer, idx_lpl_laytyp, idx_lpl_layavg, idx_lpl_chani, idx_lpl_layvka, idx_lpl_laywet, idx_lpl_am_hk, idx_lpl_am_hani, idx_lpl_am_vka, idx_lpl_am_ss, idx_lpl_am_sy, idx_lpl_am_wetdry, idx_lpl_am_vkcb, a_LPFProperties, idx_lpp_ijk, idx_lpp_hk, idx_lpp_hani, idx_lpp_vka, idx_lpp_ss, idx_lpp_sy, idx_lpp_wetdry, idx_lpp_vkcb, a_LPFVars, idx_lpv_wetfct, idx_lpv_iwetit, idx_lpv_ihdwet, a_TrackCancel, a_Message);
         #endregion
 
         #region Private Managment Members

@@ -39,8 +39,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         /// index passed must come from the same table object that is passed as a_PES. It returns
         /// false when the file could not be written.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        static extern Boolean fnExportPackagePES(
+        static Boolean fnExportPackagePES(
           string szFilename, //status file
           string szComments, //package comments
           [MarshalAs(UnmanagedType.IUnknown)] object /*ITable*/ a_PES,
@@ -65,7 +64,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
           int idx_lastx,
           [MarshalAs(UnmanagedType.IUnknown)] object /*IGPMessages*/ a_Message,
           [MarshalAs(UnmanagedType.IUnknown)] object/*ITrackCancel*/ a_TrackCancel
-          );
+          ) =>
+            AHGW_Worker.Worker.fnExportPackagePES(szFilename, szComments, a_PES, idx_maxiter, idx_maxchange, idx_tol, idx_sosc, idx_ibeflg, idx_iycflg, idx_iostar, idx_nopt, idx_nfit, idx_sosr, idx_rmar, idx_rmarm, idx_iap, idx_iprcov, idx_iprint, idx_lprint, idx_csa, idx_fconv, idx_lastx, a_Message, a_TrackCancel);
 
         string m_metadatafile = "ExportPackagePES.xml";
         int m_HelpContextID = 7350020;

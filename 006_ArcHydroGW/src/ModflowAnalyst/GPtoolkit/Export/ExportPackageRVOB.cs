@@ -31,12 +31,12 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         /// when it cannot write the file, and it also receives the message object so it can add its
         /// own errors.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnExportPackageRVOB", CallingConvention = CallingConvention.Cdecl)]
-        private static extern bool fnExportPackageRVOB([MarshalAs(UnmanagedType.LPStr)] string szFilename, [MarshalAs(UnmanagedType.LPStr)] string szComments,
+        private static bool fnExportPackageRVOB([MarshalAs(UnmanagedType.LPStr)] string szFilename, [MarshalAs(UnmanagedType.LPStr)] string szComments,
             int numi, int numj, int numk, [MarshalAs(UnmanagedType.IUnknown)] object a_FLOBTable, [MarshalAs(UnmanagedType.IUnknown)] object a_FLOBFactorsTable,
             [MarshalAs(UnmanagedType.IUnknown)] object a_OBSVarsTable, int idx_flob_flobtype, int idx_flob_flobid, int idx_flob_obsname, int idx_flob_irefsp,
             int idx_flob_toffset, int idx_flob_hobs, int idx_flob_statistic, int idx_flob_statflag, int idx_flob_plotsymbol, int idx_flobfac_flobid,
-            int idx_flobfac_ijk, int idx_flobfac_factor, double tomultrv, double evfrv, [MarshalAs(UnmanagedType.IUnknown)] object a_Message);
+            int idx_flobfac_ijk, int idx_flobfac_factor, double tomultrv, double evfrv, [MarshalAs(UnmanagedType.IUnknown)] object a_Message) =>
+            AHGW_Worker.Worker.fnExportPackageRVOB(szFilename, szComments, numi, numj, numk, a_FLOBTable, a_FLOBFactorsTable, a_OBSVarsTable, idx_flob_flobtype, idx_flob_flobid, idx_flob_obsname, idx_flob_irefsp, idx_flob_toffset, idx_flob_hobs, idx_flob_statistic, idx_flob_statflag, idx_flob_plotsymbol, idx_flobfac_flobid, idx_flobfac_ijk, idx_flobfac_factor, tomultrv, evfrv, a_Message);
 
         #endregion
 
@@ -381,12 +381,12 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 int idx_obsVars_tomulth, idx_obsVars_evfh, idx_obsVars_tomultgb, idx_obsVars_evfgb, idx_obsVars_tomultdr, idx_obsVars_evfdr;
                 int idx_obsVars_outnam, idx_obsVars_tomultch, idx_obsVars_evfch, idx_obsVars_iscals;
                 ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetOBSVarsFieldIdx(arrLayers, pOBSTable,
-                    out idx_obsVars_tomultch, out idx_obsVars_evfch,
+                    out idx_obsVars_outnam, out idx_obsVars_iscals,
                     out idx_obsVars_tomulth, out idx_obsVars_evfh,
                     out idx_obsVars_tomultgb, out idx_obsVars_evfgb,
                     out idx_obsVars_tomultdr, out idx_obsVars_evfdr,
                     out idx_obsVars_tomultrv, out idx_obsVars_evfrv,
-                    out idx_obsVars_outnam, out idx_obsVars_iscals);
+                    out idx_obsVars_tomultch, out idx_obsVars_evfch);
 
                 // TOMULTRV and EVFRV are registered as optional fields further up, so the
                 // configuration check lets them pass when they are absent. This test makes them

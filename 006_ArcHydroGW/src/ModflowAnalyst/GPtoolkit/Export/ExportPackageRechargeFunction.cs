@@ -56,8 +56,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         /// Native export entry point, using the cdecl calling convention. The table, message and
         /// cancel arguments are marshalled as IUnknown pointers.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnExportPackageRecharge", CallingConvention = CallingConvention.Cdecl)]
-        private static extern bool fnExportPackageRecharge(string szFilename, string szComments,
+        private static bool fnExportPackageRecharge(string szFilename, string szComments,
             int nNRCHOP, int nIRCHCB, int numi, int numj, int numk,
             [MarshalAs(UnmanagedType.IUnknown)]
             object a_RCHArrays,
@@ -71,7 +70,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
             [MarshalAs(UnmanagedType.IUnknown)]
             object a_Message,
             [MarshalAs(UnmanagedType.IUnknown)]
-                     object a_TrackCancel);
+                     object a_TrackCancel) =>
+            AHGW_Worker.Worker.fnExportPackageRecharge(szFilename, szComments, nNRCHOP, nIRCHCB, numi, numj, numk, a_RCHArrays, idx_rca_ij, idx_rca_spid, idx_rca_rech, idx_rca_irch, a_RCHArrayMult, idx_rcm_spid, idx_rcm_am_rech, idx_rcm_am_irch, a_StressPeriods, idx_spd_spid, idx_spd_rch_inrech, idx_spd_rch_inirch, a_Message, a_TrackCancel);
 
         #endregion
 
@@ -585,7 +585,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 // are checked and forwarded. A -1 in the other indexes does not stop the export.
                 ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetStressPeriodsFieldIdx2(apLayers, stressPeriodsDArray,
                     out fld_idx_spd_spid, out fld_idx_spd_perlen, out fld_idx_spd_nstp, out fld_idx_spd_tsmult, out fld_idx_spd_sstd,
-                    out fld_idx_spd_itmp,
+                    out fld_idx_spd_itmp, out _, out _, out _, out _,
                     out fld_idx_spd_rch_inrech, out fld_idx_spd_rch_inirch, out fld_idx_spd_evt_insurf,
                     out fld_idx_spd_evt_inevtr, out fld_idx_spd_evt_inexdip, out fld_idx_spd_evt_iuevt);
 

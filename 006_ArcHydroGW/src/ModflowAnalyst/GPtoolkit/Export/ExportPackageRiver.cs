@@ -35,8 +35,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         /// indices into those tables. The two int arrays must hold at least nNumPrimary and nNumAux
         /// entries. A false return means the file was not written.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        private static extern bool fnExportListBc(string szFilename,
+        private static bool fnExportListBc(string szFilename,
                                         string szComments,
                                         int numi,
                                         int numj,
@@ -53,7 +52,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                                         [MarshalAs(UnmanagedType.IUnknown)] Object a_StressPeriods,
                                         int idx_spd_spid,                                        
                                         [MarshalAs(UnmanagedType.IUnknown)] Object a_Message,
-                                        [MarshalAs(UnmanagedType.IUnknown)] Object a_TrackCancel);
+                                        [MarshalAs(UnmanagedType.IUnknown)] Object a_TrackCancel) =>
+            AHGW_Worker.Worker.fnExportListBc(szFilename, szComments, numi, numj, numk, a_ListBcTable, idx_lbc_ijk, idx_lbc_spid, PrimaryFields, nNumPrimary, AuxFields, nNumAux, a_CBFlags, idx_cbf_flag, a_StressPeriods, idx_spd_spid, a_Message, a_TrackCancel);
 
 
         public ExportPackageRiver()

@@ -11,8 +11,6 @@ using ArcHydroGW.Utilities;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Features;
 
 using ApFramework9;
-using CommonLib;
-using CommonLib.ExportPackage;
 
 using System.Collections;
 using ESRI.APWR.ArcHydroGPTools;
@@ -37,15 +35,15 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         private ApProgWorkMgr m_apProgMgr;
         private string m_configNodeName;
        
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        static extern bool fnExportListBc(string szFilename, string szComments,
+        static bool fnExportListBc(string szFilename, string szComments,
                                         int numi, int numj, int numk,
                                       [MarshalAs(UnmanagedType.IUnknown)] object a_ListBcTable, int idx_lbc_ijk, int idx_lbc_spid,
                                       int[] PrimaryFields, int nNumPrimary,
                                       int[] AuxFields, int nNumAux,
                                       [MarshalAs(UnmanagedType.IUnknown)] object a_CBFlags, int idx_cbf_flag,
                                       [MarshalAs(UnmanagedType.IUnknown)] object a_StressPeriods, int idx_spd_spid,
-                                      [MarshalAs(UnmanagedType.IUnknown)] object a_Message, [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel);
+                                      [MarshalAs(UnmanagedType.IUnknown)] object a_Message, [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel) =>
+            AHGW_Worker.Worker.fnExportListBc(szFilename, szComments, numi, numj, numk, a_ListBcTable, idx_lbc_ijk, idx_lbc_spid, PrimaryFields, nNumPrimary, AuxFields, nNumAux, a_CBFlags, idx_cbf_flag, a_StressPeriods, idx_spd_spid, a_Message, a_TrackCancel);
                          
         private string m_metadatafile = "ExportPackageWell.xml";
         private int m_HelpContextID = 7350018;

@@ -42,8 +42,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 		private string m_configNodeName;
 
         //This is a reference to the function within the AHGW_Worker native DLL.
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        static private extern bool fnExportZONFile(String szFilename, String szComments, int numi, int numj, [MarshalAs(UnmanagedType.IUnknown)] object a_Zones, int idx_zon_zoneid, int idx_zon_ij, int idx_zon_izon, [MarshalAs(UnmanagedType.IUnknown)] object a_ZoneNames, int idx_znm_zoneid, int idx_znm_zonename, int idx_znm_arraymult, [MarshalAs(UnmanagedType.IUnknown)] object a_Message, [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel);
+        static private bool fnExportZONFile(String szFilename, String szComments, int numi, int numj, [MarshalAs(UnmanagedType.IUnknown)] object a_Zones, int idx_zon_zoneid, int idx_zon_ij, int idx_zon_izon, [MarshalAs(UnmanagedType.IUnknown)] object a_ZoneNames, int idx_znm_zoneid, int idx_znm_zonename, int idx_znm_arraymult, [MarshalAs(UnmanagedType.IUnknown)] object a_Message, [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel) =>
+            AHGW_Worker.Worker.fnExportZONFile(szFilename, szComments, numi, numj, a_Zones, idx_zon_zoneid, idx_zon_ij, idx_zon_izon, a_ZoneNames, idx_znm_zoneid, idx_znm_zonename, idx_znm_arraymult, a_Message, a_TrackCancel);
 
         private string m_metadatafile = "ExportZONFile.xml";
 

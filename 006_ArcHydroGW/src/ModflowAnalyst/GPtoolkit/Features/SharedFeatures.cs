@@ -17,7 +17,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
     [ProgId("ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures")]
     [Guid("7e214174-dc43-490c-ba0c-86709a7f20b2")]
     [ClassInterface(ClassInterfaceType.None)]
-    public class SharedFeatures
+    public partial class SharedFeatures
     {
         #region Functions
         /// <summary>Get DIS Variables Field Index</summary>

@@ -32,8 +32,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 		/// CharSet given, the strings are marshalled as ANSI. The bool return is marshalled as a
 		/// 4-byte Win32 BOOL. Tables and message objects cross as raw IUnknown COM pointers.
 		/// </summary>
-		[DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-		static extern bool fnExportPackageEVTParams(string szFilename, string szComments, int nNEVTOP, 
+		static bool fnExportPackageEVTParams(string szFilename, string szComments, int nNEVTOP, 
 			int nIEVTCB, int numi, int numj, int numk, [MarshalAs(System.Runtime.InteropServices.UnmanagedType.IUnknown)] 
             object a_EVTArrays, int idx_eva_ij, int idx_eva_spid, int idx_eva_surf, int idx_eva_evtr, 
 			int idx_eva_expd, int idx_eva_ievt, [MarshalAs(System.Runtime.InteropServices.UnmanagedType.IUnknown)] 
@@ -48,7 +47,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 			int idx_mnm_multname, [MarshalAs(System.Runtime.InteropServices.UnmanagedType.IUnknown)] object a_ZoneNames, 
 			int idx_znm_zoneid, int idx_znm_zonename, [MarshalAs(System.Runtime.InteropServices.UnmanagedType.IUnknown)] 
             object a_IZ, int idx_iz_clusterid, int idx_iz_iz, [MarshalAs(System.Runtime.InteropServices.UnmanagedType.IUnknown)] 
-			object a_Message, [MarshalAs(System.Runtime.InteropServices.UnmanagedType.IUnknown)] object a_TrackCancel);
+			object a_Message, [MarshalAs(System.Runtime.InteropServices.UnmanagedType.IUnknown)] object a_TrackCancel) =>
+		    AHGW_Worker.Worker.fnExportPackageEVTParams(szFilename, szComments, nNEVTOP, nIEVTCB, numi, numj, numk, a_EVTArrays, idx_eva_ij, idx_eva_spid, idx_eva_surf, idx_eva_evtr, idx_eva_expd, idx_eva_ievt, a_EVTArrayMult, idx_evm_spid, idx_evm_am_surf, idx_evm_am_evtr, idx_evm_am_expd, idx_evm_am_ievt, a_StressPeriods, idx_spd_spid, idx_spd_evt_insurf, idx_spd_evt_inevtr, idx_spd_evt_inexdp, idx_spd_evt_inievt, a_Params, idx_par_paramid, idx_par_parnam, idx_par_partype, idx_par_parval, a_ParInstances, idx_pin_parinstid, idx_pin_paramid, a_Clusters, idx_clu_clusterid, idx_clu_parinstid, idx_clu_zoneid, idx_clu_multid, a_MultNames, idx_mnm_multid, idx_mnm_multname, a_ZoneNames, idx_znm_zoneid, idx_znm_zonename, a_IZ, idx_iz_clusterid, idx_iz_iz, a_Message, a_TrackCancel);
 		
         private string m_metadatafile = "ExportPackageEVTParameters.xml";
 		private int m_HelpContextID = 7350027;
@@ -1046,7 +1046,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
                 SharedFeatures.GetStressPeriodsFieldIdx2(apLayers, in_stressperiods_table, 
 					out idx_spd_spid, out idx_spd_perlen, out idx_spd_nstp, out idx_spd_tsmult, 
-					out idx_spd_ssortr, out idx_spd_extra1, out idx_spd_extra2, out idx_spd_extra3, 
+					out idx_spd_ssortr, out idx_spd_extra1, out idx_spd_extra2, out idx_spd_extra3, out _, out _, out _, out _,
 					out idx_spd_evt_insurf, out idx_spd_evt_inevtr, out idx_spd_evt_inexdp, out idx_spd_evt_inievt);
 
                 // Only the stress-period indexes that the worker receives are checked. The other

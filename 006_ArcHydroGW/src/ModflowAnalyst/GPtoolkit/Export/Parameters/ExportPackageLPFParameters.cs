@@ -32,8 +32,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 		private int m_HelpContextID = 7350030;
 		private string m_szHelpFile = "ArcHydroGW.chm";
 
-		[DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-		static extern bool fnExportPackageLPFParams(
+		static bool fnExportPackageLPFParams(
 				String szFilename,
 				String szComments,
 				Int32 numi,
@@ -98,7 +97,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 				Int32 idx_iz_iz,
         [MarshalAs(UnmanagedType.IUnknown)] Object a_TrackCancel,
 				[MarshalAs(UnmanagedType.IUnknown)] Object a_Message
-				);
+				) =>
+		    AHGW_Worker.Worker.fnExportPackageLPFParams(szFilename, szComments, numi, numj, numk, nILPFCB, dHDRY, a_DISLayers, idx_dsl_layers, idx_dsl_laycbd, a_StressPeriods, idx_spd_ssortr, a_LPFLayers, idx_lpl_layer, idx_lpl_laytyp, idx_lpl_layavg, idx_lpl_chani, idx_lpl_layvka, idx_lpl_laywet, idx_lpl_am_hk, idx_lpl_am_hani, idx_lpl_am_vka, idx_lpl_am_ss, idx_lpl_am_sy, idx_lpl_am_wetdry, idx_lpl_am_vkcb, a_LPFProperties, idx_lpp_ijk, idx_lpp_hk, idx_lpp_hani, idx_lpp_vka, idx_lpp_ss, idx_lpp_sy, idx_lpp_wetdry, idx_lpp_vkcb, a_LPFVars, idx_lpv_wetfct, idx_lpv_iwetit, idx_lpv_ihdwet, a_Params, idx_par_paramid, idx_par_parnam, idx_par_partype, idx_par_parval, a_ParInstances, idx_pin_parinstid, idx_pin_paramid, a_Clusters, idx_clu_clusterid, idx_clu_parinstid, idx_clu_zoneid, idx_clu_multid, idx_clu_layer, a_MultNames, idx_mnm_multid, idx_mnm_multname, a_ZoneNames, idx_znm_zoneid, idx_znm_zonename, a_IZ, idx_iz_clusterid, idx_iz_iz, a_TrackCancel, a_Message);
 		#endregion Private Members
 
 		#region Constructor
@@ -165,8 +165,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
           // The tag passed here must match the tag used in ParameterInfo and in the layer assembly
           // below, including the mixed case of "CBFlags".
-          ApFramework9.ApLayer aLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "LPFVARS", ref tableName);
-          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, aLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
+          ApFramework9.ApLayer prjLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "LPFVARS", ref tableName);
+          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, prjLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 
           m_GPUtilities.PackGPValue(gpValue, gpParameter);
           retVal = true;
@@ -181,8 +181,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
           string tableName = "";
 
-          ApFramework9.ApLayer aLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "LPFLAYERS", ref tableName);
-          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, aLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
+          ApFramework9.ApLayer prjLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "LPFLAYERS", ref tableName);
+          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, prjLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 
           m_GPUtilities.PackGPValue(gpValue, gpParameter);
           retVal = true;
@@ -197,8 +197,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
           string tableName = "";
 
-          ApFramework9.ApLayer aLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "LPFPROPERTIES", ref tableName);
-          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, aLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
+          ApFramework9.ApLayer prjLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "LPFPROPERTIES", ref tableName);
+          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, prjLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 
           m_GPUtilities.PackGPValue(gpValue, gpParameter);
           retVal = true;
@@ -213,8 +213,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
           string tableName = "";
 
-          ApFramework9.ApLayer aLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "CBFlags", ref tableName);
-          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, aLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
+          ApFramework9.ApLayer prjLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "CBFlags", ref tableName);
+          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, prjLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 
           m_GPUtilities.PackGPValue(gpValue, gpParameter);
           retVal = true;
@@ -229,8 +229,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
           string tableName = "";
 
-          ApFramework9.ApLayer aLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "DISVARS", ref tableName);
-          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, aLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
+          ApFramework9.ApLayer prjLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "DISVARS", ref tableName);
+          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, prjLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 
           m_GPUtilities.PackGPValue(gpValue, gpParameter);
           retVal = true;
@@ -245,8 +245,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
           string tableName = "";
 
-          ApFramework9.ApLayer aLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "DISLAYERS", ref tableName);
-          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, aLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
+          ApFramework9.ApLayer prjLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "DISLAYERS", ref tableName);
+          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, prjLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 
           m_GPUtilities.PackGPValue(gpValue, gpParameter);
           retVal = true;
@@ -261,8 +261,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
           string tableName = "";
 
-          ApFramework9.ApLayer aLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "STRESSPERIODS", ref tableName);
-          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, aLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
+          ApFramework9.ApLayer prjLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "STRESSPERIODS", ref tableName);
+          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, prjLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 
           m_GPUtilities.PackGPValue(gpValue, gpParameter);
           retVal = true;
@@ -277,8 +277,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
           string tableName = "";
 
-          ApFramework9.ApLayer aLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "PARAMS", ref tableName);
-          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, aLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
+          ApFramework9.ApLayer prjLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "PARAMS", ref tableName);
+          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, prjLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 
           m_GPUtilities.PackGPValue(gpValue, gpParameter);
           retVal = true;
@@ -293,8 +293,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
           string tableName = "";
 
-          ApFramework9.ApLayer aLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "PARINSTANCES", ref tableName);
-          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, aLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
+          ApFramework9.ApLayer prjLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "PARINSTANCES", ref tableName);
+          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, prjLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 
           m_GPUtilities.PackGPValue(gpValue, gpParameter);
           retVal = true;
@@ -309,8 +309,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
           string tableName = "";
 
-          ApFramework9.ApLayer aLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "CLUSTERS", ref tableName);
-          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, aLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
+          ApFramework9.ApLayer prjLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "CLUSTERS", ref tableName);
+          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, prjLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 
           m_GPUtilities.PackGPValue(gpValue, gpParameter);
           retVal = true;
@@ -325,8 +325,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
           string tableName = "";
 
-          ApFramework9.ApLayer aLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "IZ", ref tableName);
-          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, aLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
+          ApFramework9.ApLayer prjLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "IZ", ref tableName);
+          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, prjLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 
           m_GPUtilities.PackGPValue(gpValue, gpParameter);
           retVal = true;
@@ -341,8 +341,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
           string tableName = "";
 
-          ApFramework9.ApLayer aLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "ZONENAMES", ref tableName);
-          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, aLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
+          ApFramework9.ApLayer prjLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "ZONENAMES", ref tableName);
+          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, prjLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 
           m_GPUtilities.PackGPValue(gpValue, gpParameter);
           retVal = true;
@@ -357,8 +357,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
           string tableName = "";
 
-          ApFramework9.ApLayer aLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "MULTNAMES", ref tableName);
-          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, aLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
+          ApFramework9.ApLayer prjLayer = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "MULTNAMES", ref tableName);
+          IGPValue gpValue = ESRI.APWR.ArcHydroGPTools.ApConfigGP.GPValueFromApLayer(tableName, prjLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 
           m_GPUtilities.PackGPValue(gpValue, gpParameter);
           retVal =   true;

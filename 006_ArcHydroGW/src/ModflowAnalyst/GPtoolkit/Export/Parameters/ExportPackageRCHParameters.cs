@@ -54,8 +54,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         /// are passed through so the native side can report progress and honour cancellation. A
         /// false return means the recharge file was not written.
         /// </summary>
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        extern static bool fnExportPackageRCHParams(string szFilename, string szComments,
+        static bool fnExportPackageRCHParams(string szFilename, string szComments,
                                                     int nNRCHOP, int nIRCHCB,
                                                     int numi, int numj, int numk,
                                                     [MarshalAs(UnmanagedType.IUnknown)] object a_RCHArrays,
@@ -94,7 +93,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                                                     int idx_iz_clusterid,
                                                     int idx_iz_iz,
                                                     [MarshalAs(UnmanagedType.IUnknown)] object a_Message,
-                                                    [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel);
+                                                    [MarshalAs(UnmanagedType.IUnknown)] object a_TrackCancel) =>
+            AHGW_Worker.Worker.fnExportPackageRCHParams(szFilename, szComments, nNRCHOP, nIRCHCB, numi, numj, numk, a_RCHArrays, idx_rca_ij, idx_rca_spid, idx_rca_rech, idx_rca_irch, a_RCHArrayMult, idx_rcm_spid, idx_rcm_am_rech, idx_rcm_am_irch, a_StressPeriods, idx_spd_spid, idx_spd_rch_inrech, idx_spd_rch_inirch, a_Params, idx_par_paramid, idx_par_parnam, idx_par_partype, idx_par_parval, a_ParInstances, idx_pin_parinstid, idx_pin_paramid, a_Clusters, idx_clu_clusterid, idx_clu_parinstid, idx_clu_zoneid, idx_clu_multid, a_MultNames, idx_mnm_multid, idx_mnm_multname, a_ZoneNames, idx_znm_zoneid, idx_znm_zonename, a_IZ, idx_iz_clusterid, idx_iz_iz, a_Message, a_TrackCancel);
 
         private string m_metadatafile = @"ExportPackageRCHParameters.xml";
 
@@ -1033,7 +1033,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 int spTablefld_itmp_rch;
                 int spTablefld_itmp_evt;
                 SharedFeatures.GetStressPeriodsFieldIdx2(allApLayers, stressPeriodsTable, out spTablefld_spID, out spTablefld_perlen, out spTablefld_nstp, out spTablefld_tsmult, out spTablefld_ssortr,
-                                                         out spTablefld_itmp_riv, out spTablefld_rch_inrech, out spTablefld_rch_inirch, out spTablefld_itmp_ghb, out spTablefld_itmp_chd, out spTablefld_itmp_rch, out spTablefld_itmp_evt);
+                                                         out spTablefld_itmp_riv, out _, out _, out spTablefld_itmp_ghb, out spTablefld_itmp_chd, out spTablefld_rch_inrech, out spTablefld_rch_inirch);
                 if (spTablefld_spID == -1 || spTablefld_rch_inrech == -1 || spTablefld_rch_inirch == -1)
                 {
                     message.AddError(2, "Could not find StressPeriods table fields.");

@@ -221,7 +221,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Solvers
                 }
 
                 if (bRelistAfter) { pMessage = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr); }
-                int severity = pMessage.MaxSeverity;
+                int severity = (int)pMessage.MaxSeverity;
                 pMessages = pMessage;
                 
             }

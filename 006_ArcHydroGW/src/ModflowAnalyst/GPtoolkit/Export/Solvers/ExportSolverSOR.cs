@@ -257,7 +257,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Solvers
 
                 // severity is read here but never used afterwards.
                 int severity;
-                severity = gpMessages.MaxSeverity;
+                severity = (int)gpMessages.MaxSeverity;
 
                 return gpMessages;
             }

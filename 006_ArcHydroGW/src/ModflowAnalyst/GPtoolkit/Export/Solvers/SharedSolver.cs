@@ -15,11 +15,11 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Solvers
     public class SharedSolver
     {
         // ExportSolver function
-        [DllImport("AHGW_Worker.dll", CallingConvention = CallingConvention.Cdecl)]
-        private static extern bool fnExportSolver(
+        private static bool fnExportSolver(
             [MarshalAs(UnmanagedType.IUnknown)] object a_Table, string szFilename, string szComments, int nNumFields,
             int[] fieldIndexes, string szTagName, [MarshalAs(UnmanagedType.IUnknown)] object  a_TrackCancel,
-            [MarshalAs(UnmanagedType.IUnknown)] object a_Message);
+            [MarshalAs(UnmanagedType.IUnknown)] object a_Message) =>
+            AHGW_Worker.Worker.fnExportSolver(a_Table, szFilename, szComments, nNumFields, fieldIndexes, szTagName, a_TrackCancel, a_Message);
         
         public static void ExecuteSolver(string tableTagName, IArray paramvalues,
 		    ITrackCancel trackcancel, IGPEnvironmentManager envMgr, IGPMessages message,
