@@ -59,7 +59,7 @@ namespace ArcHydroGW.Tests
         {
             var host = new ArcMapHost.Host();
             var tools = host.Tools().Select(l => l.Split('\t')[1]).ToList();
-            Assert.Equal(27, tools.Count);
+            Assert.Equal(56, tools.Count);
             var classes = new Dictionary<string, string> {
                 { "MakeTimeSeriesStatistics", "ArcHydroGW.ArcHydro.GPtoolkit.TimeSeriesStatsFunction" },
                 { "AddToRasterSeries", "ArcHydroGW.ArcHydro.GPtoolkit.AddToRasterSeriesFunction" },

@@ -1,0 +1,18 @@
+// The host as the installed product is found: the registry values the groundwater part reads
+// point at the host's own folder, where its configuration GroundwaterTools.xml is installed.
+using System;
+using Microsoft.Win32;
+
+namespace ArcMapHost
+{
+    public partial class Host
+    {
+        static Host()
+        {
+            string folder = AppDomain.CurrentDomain.BaseDirectory;
+            if (!folder.EndsWith("/") && !folder.EndsWith("\\")) folder += System.IO.Path.DirectorySeparatorChar;
+            using (RegistryKey key = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\Quavatro\ArcHydroGW"))
+                key.SetValue("Install_Path", folder);
+        }
+    }
+}
