@@ -51,10 +51,6 @@ Namespace ESRI.ArcGIS.Carto
         Property DefinitionExpression As String
     End Interface
 
-    Partial Public Interface IDisplayTable
-        ReadOnly Property DisplayTable As ITable
-    End Interface
-
     Partial Public Interface ITableCollection
         ReadOnly Property TableCount As Integer
         ReadOnly Property Table(ByVal index As Integer) As ITable
@@ -84,10 +80,6 @@ Namespace ESRI.ArcGIS.Carto
 
     Partial Public Interface IMarkerElement
         Property Symbol As IMarkerSymbol
-    End Interface
-
-    Partial Public Interface IIdentify
-        Function Identify(ByVal geom As IGeometry) As IArray
     End Interface
 
     Partial Public Interface IIdentifyObj

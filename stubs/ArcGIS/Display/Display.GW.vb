@@ -98,18 +98,23 @@ Namespace ESRI.ArcGIS.Display
         Sub CreateRamp(<Runtime.InteropServices.Out> ByRef ok As Boolean)
     End Interface
 
-    Partial Public Interface IScreenDisplay
-        ReadOnly Property DisplayTransformation As IDisplayTransformation
-    End Interface
-
     Partial Public Interface IDisplayTransformation
-        Function ToMapPoint(ByVal x As Integer, ByVal y As Integer) As IPoint
         Sub TransformRect(ByVal rect As IEnvelope, ByRef deviceRect As tagRECT, ByVal options As Integer)
     End Interface
 
     Partial Public Interface INewEnvelopeFeedback
         Function [Stop]() As IEnvelope
     End Interface
+
+    Partial Public Class DisplayTransformationClass
+        ''' <summary>The pixel rectangle of a map envelope (the inverse of ToMapPoint).</summary>
+        Public Sub TransformRect(ByVal rect As IEnvelope, ByRef deviceRect As tagRECT, ByVal options As Integer) Implements IDisplayTransformation.TransformRect
+            deviceRect.left = CInt((rect.XMin - OriginX) / Resolution)
+            deviceRect.right = CInt((rect.XMax - OriginX) / Resolution)
+            deviceRect.top = CInt((OriginY - rect.YMax) / Resolution)
+            deviceRect.bottom = CInt((OriginY - rect.YMin) / Resolution)
+        End Sub
+    End Class
 
 End Namespace
 

@@ -5,11 +5,6 @@ Imports ESRI.ArcGIS.SystemUI
 
 Namespace ESRI.ArcGIS.Framework
 
-    Partial Public Interface ICommandBar
-        Function Add(ByVal identifier As UID, Optional ByRef index As Object = Nothing) As ICommandItem
-        Function Popup(ByVal x As Integer, ByVal y As Integer) As ICommandItem
-    End Interface
-
     Partial Public Interface IApplicationWindows
         ReadOnly Property DataWindows As ISet
     End Interface

@@ -1,5 +1,5 @@
 ' Stand-in for the host's ESRI.ArcGIS.esriSystem helpers used by the groundwater part: names,
-' cloning, sets, variant arrays, statistics results, cancel trackers, progressors, memory blob
+' sets, variant arrays, statistics results, progress bars, memory blob
 ' streams and zip archives.
 Namespace ESRI.ArcGIS.esriSystem
 
@@ -117,49 +117,11 @@ Namespace ESRI.ArcGIS.esriSystem
         ReadOnly Property Sum As Double
     End Interface
 
-    Partial Public Interface ITrackCancel
-        Property CancelOnClick As Boolean
-        Property CancelOnKeyPress As Boolean
-        Function [Continue]() As Boolean
-        Sub Cancel()
-        Sub Reset()
-    End Interface
-
-    ''' <summary>A cancel tracker: Continue is true until Cancel is called.</summary>
-    Partial Public Class CancelTrackerClass
-        Implements ITrackCancel
-
-        Private m_cancelled As Boolean
-
-        Public Property CancelOnClick As Boolean Implements ITrackCancel.CancelOnClick
-        Public Property CancelOnKeyPress As Boolean Implements ITrackCancel.CancelOnKeyPress
-
-        Public Function [Continue]() As Boolean Implements ITrackCancel.Continue
-            Return Not m_cancelled
-        End Function
-
-        Public Sub Cancel() Implements ITrackCancel.Cancel
-            m_cancelled = True
-        End Sub
-
-        Public Sub Reset() Implements ITrackCancel.Reset
-            m_cancelled = False
-        End Sub
-    End Class
-
     Partial Public Interface IProgressBar
-        Property MinRange As Integer
-        Property MaxRange As Integer
-        Property StepValue As Integer
-        Property Position As Integer
-        Sub [Step]()
     End Interface
 
     Partial Public Interface IStepProgressor
         Inherits IProgressBar
-        Property Message As String
-        Sub Show()
-        Sub Hide()
     End Interface
 
     Partial Public Interface IMemoryBlobStream
