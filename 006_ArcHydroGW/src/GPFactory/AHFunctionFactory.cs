@@ -7,13 +7,11 @@ using ESRI.ArcGIS.esriSystem;
 using ESRI.ArcGIS.DataSourcesFile;
 using ArcHydroGW.GPFactory;
 using ArcHydroGW.ArcHydro.GPtoolkit;
-#if MODFLOW_GPTOOLKIT
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Features;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Views;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Import;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.StressPeriods;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables;
-#endif
 using ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D;
 using ArcHydroGW.SubsurfaceAnalyst.GPtoolkit;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Export;
@@ -106,7 +104,7 @@ namespace ArcHydroGW.GPFactory
 
         /// <summary>
         /// Builds the name object for one tool from its numeric index. The indices are not
-        /// contiguous (0–18, 20, 22, 25, 31–64), and only these values set any properties. Any
+        /// contiguous (0–18, 20, 22, 25, 31–71), and only these values set any properties. Any
         /// other index returns a GPFunctionNameClass with no name, category or factory set.
         /// </summary>
         private IGPFunctionName CreateGPFunctionNames(long index)
@@ -345,7 +343,63 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "DummyCommand";
                     gpName.Factory = this;
                     break;
-                case 36: // ExportDISFile
+                case 36: // AddAbsoluteTime
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaStressPeriodsCategory;
+                    gpName.Description = "Add Absolute Time";
+                    gpName.DisplayName = "Add Absolute Time";
+                    gpName.Name = "AddAbsoluteTime";
+                    gpName.Factory = this;
+                    break;
+                case 37: // LinesToMODFLOW
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaTablesCategory;
+                    gpName.Description = "Lines To MODFLOW";
+                    gpName.DisplayName = "Lines To MODFLOW";
+                    gpName.Name = "LinesToMODFLOW";
+                    gpName.Factory = this;
+                    break;
+                case 38: // PointsToMODFLOW
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaTablesCategory;
+                    gpName.Description = "Points To MODFLOW";
+                    gpName.DisplayName = "Points To MODFLOW";
+                    gpName.Name = "PointsToMODFLOW";
+                    gpName.Factory = this;
+                    break;
+                case 39: // PolygonsToMODFLOW
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaTablesCategory;
+                    gpName.Description = "Polygons To MODFLOW";
+                    gpName.DisplayName = "Polygons To MODFLOW";
+                    gpName.Name = "PolygonsToMODFLOW";
+                    gpName.Factory = this;
+                    break;
+                case 40: // MODFLOWArrayFromPolygons
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaTablesCategory;
+                    gpName.Description = "MODFLOW Array From Polygons";
+                    gpName.DisplayName = "MODFLOW Array From Polygons";
+                    gpName.Name = "MODFLOWArrayFromPolygons";
+                    gpName.Factory = this;
+                    break;
+                case 41: // MODFLOWArrayFromRaster
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaTablesCategory;
+                    gpName.Description = "MODFLOW Array From Raster";
+                    gpName.DisplayName = "MODFLOW Array From Raster";
+                    gpName.Name = "MODFLOWArrayFromRaster";
+                    gpName.Factory = this;
+                    break;
+                case 42: // CreateMODFLOWFeatures
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaViewsCategory;
+                    gpName.Description = "Create MODFLOW Features";
+                    gpName.DisplayName = "Create MODFLOW Features";
+                    gpName.Name = "CreateMODFLOWFeatures";
+                    gpName.Factory = this;
+                    break;
+                case 43: // ExportDISFile
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export DIS File";
@@ -353,7 +407,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportDISFile";
                     gpName.Factory = this;
                     break;
-                case 37: // ExportPackageBasic
+                case 44: // ExportPackageBasic
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package Basic";
@@ -361,7 +415,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageBasic";
                     gpName.Factory = this;
                     break;
-                case 38: // ExportPackageBCF
+                case 45: // ExportPackageBCF
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package BCF";
@@ -369,7 +423,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageBCF";
                     gpName.Factory = this;
                     break;
-                case 39: // ExportPackageLPF
+                case 46: // ExportPackageLPF
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package LPF";
@@ -377,7 +431,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageLPF";
                     gpName.Factory = this;
                     break;
-                case 40: // ExportPackageEVT
+                case 47: // ExportPackageEVT
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package EVT";
@@ -385,7 +439,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageEVT";
                     gpName.Factory = this;
                     break;
-                case 41: // ExportPackageRecharge
+                case 48: // ExportPackageRecharge
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package Recharge";
@@ -393,7 +447,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageRecharge";
                     gpName.Factory = this;
                     break;
-                case 42: // ExportNameFile
+                case 49: // ExportNameFile
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Name File";
@@ -401,7 +455,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportNameFile";
                     gpName.Factory = this;
                     break;
-                case 43: // ExportOutputControl
+                case 50: // ExportOutputControl
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Output Control";
@@ -409,7 +463,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportOutputControl";
                     gpName.Factory = this;
                     break;
-                case 44: // ExportMLTFile
+                case 51: // ExportMLTFile
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export MLT File";
@@ -417,7 +471,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportMLTFile";
                     gpName.Factory = this;
                     break;
-                case 45: // ExportZONFile
+                case 52: // ExportZONFile
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export ZON File";
@@ -425,7 +479,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportZONFile";
                     gpName.Factory = this;
                     break;
-                case 46: // ExportPackagePES
+                case 53: // ExportPackagePES
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package PES";
@@ -433,7 +487,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackagePES";
                     gpName.Factory = this;
                     break;
-                case 47: // ExportPackageLPFParameters
+                case 54: // ExportPackageLPFParameters
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package LPF with Parameters";
@@ -441,7 +495,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageLPFParameters";
                     gpName.Factory = this;
                     break;
-                case 48: // ExportPackageEVTParameters
+                case 55: // ExportPackageEVTParameters
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package EVT with Parameters";
@@ -449,7 +503,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageEVTParameters";
                     gpName.Factory = this;
                     break;
-                case 49: // ExportPackageRCHParameters
+                case 56: // ExportPackageRCHParameters
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package RCH with Parameters";
@@ -457,7 +511,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageRCHParameters";
                     gpName.Factory = this;
                     break;
-                case 50: // ExportPackageHFB
+                case 57: // ExportPackageHFB
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package HFB";
@@ -465,7 +519,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageHFB";
                     gpName.Factory = this;
                     break;
-                case 51: // ExportPackageCHOB
+                case 58: // ExportPackageCHOB
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package CHOB";
@@ -473,7 +527,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageCHOB";
                     gpName.Factory = this;
                     break;
-                case 52: // ExportPackageDROB
+                case 59: // ExportPackageDROB
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package DROB";
@@ -481,7 +535,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageDROB";
                     gpName.Factory = this;
                     break;
-                case 53: // ExportPackageRVOB
+                case 60: // ExportPackageRVOB
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package RVOB";
@@ -489,7 +543,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageRVOB";
                     gpName.Factory = this;
                     break;
-                case 54: // ExportPackageRiver
+                case 61: // ExportPackageRiver
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package River";
@@ -497,7 +551,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageRiver";
                     gpName.Factory = this;
                     break;
-                case 55: // ExportPackageDrain
+                case 62: // ExportPackageDrain
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package Drain";
@@ -505,7 +559,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageDrain";
                     gpName.Factory = this;
                     break;
-                case 56: // ExportPackageGHB
+                case 63: // ExportPackageGHB
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package GHB";
@@ -513,7 +567,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageGHB";
                     gpName.Factory = this;
                     break;
-                case 57: // ExportPackageWell
+                case 64: // ExportPackageWell
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package Well";
@@ -521,7 +575,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageWell";
                     gpName.Factory = this;
                     break;
-                case 58: // ExportPackageCHD
+                case 65: // ExportPackageCHD
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Package CHD";
@@ -529,7 +583,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportPackageCHD";
                     gpName.Factory = this;
                     break;
-                case 59: // ExportSolverDE4
+                case 66: // ExportSolverDE4
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Solver DE4";
@@ -537,7 +591,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportSolverDE4";
                     gpName.Factory = this;
                     break;
-                case 60: // ExportSolverGMG
+                case 67: // ExportSolverGMG
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Solver GMG";
@@ -545,7 +599,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportSolverGMG";
                     gpName.Factory = this;
                     break;
-                case 61: // ExportSolverLMG
+                case 68: // ExportSolverLMG
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Solver LMG";
@@ -553,7 +607,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportSolverLMG";
                     gpName.Factory = this;
                     break;
-                case 62: // ExportSolverPCG
+                case 69: // ExportSolverPCG
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Solver PCG";
@@ -561,7 +615,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportSolverPCG";
                     gpName.Factory = this;
                     break;
-                case 63: // ExportSolverSIP
+                case 70: // ExportSolverSIP
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Solver SIP";
@@ -569,7 +623,7 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "ExportSolverSIP";
                     gpName.Factory = this;
                     break;
-                case 64: // ExportSolverSOR
+                case 71: // ExportSolverSOR
                     gpName = (IGPName)gpFunctionName;
                     gpName.Category = m_MaExportCategory;
                     gpName.Description = "Export Solver SOR";
@@ -640,7 +694,6 @@ namespace ArcHydroGW.GPFactory
                 case "ImportGeoSectionFromXML":
                     IGPFunction gpFunction6 = new ImportGeoSectionFromXMLFunction();
                     return gpFunction6;
-#if MODFLOW_GPTOOLKIT
                 case "AddSPStartAndEnd":
                     IGPFunction gpFunction7 = new AddSPStartEndFunction();
                     return gpFunction7;
@@ -671,7 +724,7 @@ namespace ArcHydroGW.GPFactory
                 case "MakeMODFLOWFeatureLayer":
                     // This class name lacks the "Function" suffix the others use, but it is still
                     // the implementation for "MakeMODFLOWFeatureLayer".
-                    IGPFunction gpFunction16 = new MakeModflowFeatureLayer();
+                    IGPFunction gpFunction16 = new MakeMODFLOWFeatureLayer();
                     return gpFunction16;
                 case "BoundaryToDIS":
                     IGPFunction gpFunction17 = new BoundaryToDISFunction();
@@ -697,100 +750,120 @@ namespace ArcHydroGW.GPFactory
                 case "CreateMODFLOWNode3D":
                     IGPFunction gpFunction33 = new CreateModflowNode3DFunction();
                     return gpFunction33;
-#endif
                 case "RastersToGeoVolumes":
                     IGPFunction gpFunction34 = new RastersToGeoVolumes();
                     return gpFunction34;
                 case "DummyCommand":
                     IGPFunction gpFunction35 = new DummyCommand();
                     return gpFunction35;
-                case "ExportDISFile":
-                    IGPFunction gpFunction36 = new ExportDisFileFunction();
+                case "AddAbsoluteTime":
+                    IGPFunction gpFunction36 = new AddAbsoluteTimeFunction();
                     return gpFunction36;
-                case "ExportPackageBasic":
-                    IGPFunction gpFunction37 = new ExportPackageBasicFunction();
+                case "LinesToMODFLOW":
+                    IGPFunction gpFunction37 = new LinesToMODFLOW();
                     return gpFunction37;
-                case "ExportPackageBCF":
-                    IGPFunction gpFunction38 = new ExportPackageBCF();
+                case "PointsToMODFLOW":
+                    IGPFunction gpFunction38 = new PointsToMODFLOW();
                     return gpFunction38;
-                case "ExportPackageLPF":
-                    IGPFunction gpFunction39 = new ExportPackageLpfFunction();
+                case "PolygonsToMODFLOW":
+                    IGPFunction gpFunction39 = new PolygonsToMODFLOW();
                     return gpFunction39;
-                case "ExportPackageEVT":
-                    IGPFunction gpFunction40 = new ExportPackageEVT();
+                case "MODFLOWArrayFromPolygons":
+                    IGPFunction gpFunction40 = new MODFLOWArrayFromPolygons();
                     return gpFunction40;
-                case "ExportPackageRecharge":
-                    IGPFunction gpFunction41 = new ExportPackageRechargeFunction();
+                case "MODFLOWArrayFromRaster":
+                    IGPFunction gpFunction41 = new MODFLOWArrayFromRaster();
                     return gpFunction41;
-                case "ExportNameFile":
-                    IGPFunction gpFunction42 = new ExportNameFile();
+                case "CreateMODFLOWFeatures":
+                    IGPFunction gpFunction42 = new CreateMODFLOWFeatures();
                     return gpFunction42;
-                case "ExportOutputControl":
-                    IGPFunction gpFunction43 = new ExportOutputControl();
+                case "ExportDISFile":
+                    IGPFunction gpFunction43 = new ExportDisFileFunction();
                     return gpFunction43;
-                case "ExportMLTFile":
-                    IGPFunction gpFunction44 = new ExportMLTFile();
+                case "ExportPackageBasic":
+                    IGPFunction gpFunction44 = new ExportPackageBasicFunction();
                     return gpFunction44;
-                case "ExportZONFile":
-                    IGPFunction gpFunction45 = new ExportZONFile();
+                case "ExportPackageBCF":
+                    IGPFunction gpFunction45 = new ExportPackageBCF();
                     return gpFunction45;
-                case "ExportPackagePES":
-                    IGPFunction gpFunction46 = new ExportPackagePES();
+                case "ExportPackageLPF":
+                    IGPFunction gpFunction46 = new ExportPackageLpfFunction();
                     return gpFunction46;
-                case "ExportPackageLPFParameters":
-                    IGPFunction gpFunction47 = new ExportPackageLPFParameters();
+                case "ExportPackageEVT":
+                    IGPFunction gpFunction47 = new ExportPackageEVT();
                     return gpFunction47;
-                case "ExportPackageEVTParameters":
-                    IGPFunction gpFunction48 = new ExportPackageEVTParameters();
+                case "ExportPackageRecharge":
+                    IGPFunction gpFunction48 = new ExportPackageRechargeFunction();
                     return gpFunction48;
-                case "ExportPackageRCHParameters":
-                    IGPFunction gpFunction49 = new ExportPackageRCHParameters();
+                case "ExportNameFile":
+                    IGPFunction gpFunction49 = new ExportNameFile();
                     return gpFunction49;
-                case "ExportPackageHFB":
-                    IGPFunction gpFunction50 = new ExportPackageHFB();
+                case "ExportOutputControl":
+                    IGPFunction gpFunction50 = new ExportOutputControl();
                     return gpFunction50;
-                case "ExportPackageCHOB":
-                    IGPFunction gpFunction51 = new ExportPackageCHOB();
+                case "ExportMLTFile":
+                    IGPFunction gpFunction51 = new ExportMLTFile();
                     return gpFunction51;
-                case "ExportPackageDROB":
-                    IGPFunction gpFunction52 = new ExportPackageDROB();
+                case "ExportZONFile":
+                    IGPFunction gpFunction52 = new ExportZONFile();
                     return gpFunction52;
-                case "ExportPackageRVOB":
-                    IGPFunction gpFunction53 = new ExportPackageRVOB();
+                case "ExportPackagePES":
+                    IGPFunction gpFunction53 = new ExportPackagePES();
                     return gpFunction53;
-                case "ExportPackageRiver":
-                    IGPFunction gpFunction54 = new ExportPackageRiver();
+                case "ExportPackageLPFParameters":
+                    IGPFunction gpFunction54 = new ExportPackageLPFParameters();
                     return gpFunction54;
-                case "ExportPackageDrain":
-                    IGPFunction gpFunction55 = new ExportPackageDrain();
+                case "ExportPackageEVTParameters":
+                    IGPFunction gpFunction55 = new ExportPackageEVTParameters();
                     return gpFunction55;
-                case "ExportPackageGHB":
-                    IGPFunction gpFunction56 = new ExportPackageGHB();
+                case "ExportPackageRCHParameters":
+                    IGPFunction gpFunction56 = new ExportPackageRCHParameters();
                     return gpFunction56;
-                case "ExportPackageWell":
-                    IGPFunction gpFunction57 = new ExportPackageWell();
+                case "ExportPackageHFB":
+                    IGPFunction gpFunction57 = new ExportPackageHFB();
                     return gpFunction57;
-                case "ExportPackageCHD":
-                    IGPFunction gpFunction58 = new ExportPackageCHD();
+                case "ExportPackageCHOB":
+                    IGPFunction gpFunction58 = new ExportPackageCHOB();
                     return gpFunction58;
-                case "ExportSolverDE4":
-                    IGPFunction gpFunction59 = new ExportSolverDE4();
+                case "ExportPackageDROB":
+                    IGPFunction gpFunction59 = new ExportPackageDROB();
                     return gpFunction59;
-                case "ExportSolverGMG":
-                    IGPFunction gpFunction60 = new ExportSolverGMG();
+                case "ExportPackageRVOB":
+                    IGPFunction gpFunction60 = new ExportPackageRVOB();
                     return gpFunction60;
-                case "ExportSolverLMG":
-                    IGPFunction gpFunction61 = new ExportSolverLMG();
+                case "ExportPackageRiver":
+                    IGPFunction gpFunction61 = new ExportPackageRiver();
                     return gpFunction61;
-                case "ExportSolverPCG":
-                    IGPFunction gpFunction62 = new ExportSolverPCG();
+                case "ExportPackageDrain":
+                    IGPFunction gpFunction62 = new ExportPackageDrain();
                     return gpFunction62;
-                case "ExportSolverSIP":
-                    IGPFunction gpFunction63 = new ExportSolverSIP();
+                case "ExportPackageGHB":
+                    IGPFunction gpFunction63 = new ExportPackageGHB();
                     return gpFunction63;
-                case "ExportSolverSOR":
-                    IGPFunction gpFunction64 = new ExportSolverSOR();
+                case "ExportPackageWell":
+                    IGPFunction gpFunction64 = new ExportPackageWell();
                     return gpFunction64;
+                case "ExportPackageCHD":
+                    IGPFunction gpFunction65 = new ExportPackageCHD();
+                    return gpFunction65;
+                case "ExportSolverDE4":
+                    IGPFunction gpFunction66 = new ExportSolverDE4();
+                    return gpFunction66;
+                case "ExportSolverGMG":
+                    IGPFunction gpFunction67 = new ExportSolverGMG();
+                    return gpFunction67;
+                case "ExportSolverLMG":
+                    IGPFunction gpFunction68 = new ExportSolverLMG();
+                    return gpFunction68;
+                case "ExportSolverPCG":
+                    IGPFunction gpFunction69 = new ExportSolverPCG();
+                    return gpFunction69;
+                case "ExportSolverSIP":
+                    IGPFunction gpFunction70 = new ExportSolverSIP();
+                    return gpFunction70;
+                case "ExportSolverSOR":
+                    IGPFunction gpFunction71 = new ExportSolverSOR();
+                    return gpFunction71;
                 default:
                     return null;
             }
@@ -948,64 +1021,78 @@ namespace ArcHydroGW.GPFactory
                     return (IGPName)this.CreateGPFunctionNames(34);
                 case "DummyCommand":
                     return (IGPName)this.CreateGPFunctionNames(35);
-                case "ExportDISFile":
+                case "AddAbsoluteTime":
                     return (IGPName)this.CreateGPFunctionNames(36);
-                case "ExportPackageBasic":
+                case "LinesToMODFLOW":
                     return (IGPName)this.CreateGPFunctionNames(37);
-                case "ExportPackageBCF":
+                case "PointsToMODFLOW":
                     return (IGPName)this.CreateGPFunctionNames(38);
-                case "ExportPackageLPF":
+                case "PolygonsToMODFLOW":
                     return (IGPName)this.CreateGPFunctionNames(39);
-                case "ExportPackageEVT":
+                case "MODFLOWArrayFromPolygons":
                     return (IGPName)this.CreateGPFunctionNames(40);
-                case "ExportPackageRecharge":
+                case "MODFLOWArrayFromRaster":
                     return (IGPName)this.CreateGPFunctionNames(41);
-                case "ExportNameFile":
+                case "CreateMODFLOWFeatures":
                     return (IGPName)this.CreateGPFunctionNames(42);
-                case "ExportOutputControl":
+                case "ExportDISFile":
                     return (IGPName)this.CreateGPFunctionNames(43);
-                case "ExportMLTFile":
+                case "ExportPackageBasic":
                     return (IGPName)this.CreateGPFunctionNames(44);
-                case "ExportZONFile":
+                case "ExportPackageBCF":
                     return (IGPName)this.CreateGPFunctionNames(45);
-                case "ExportPackagePES":
+                case "ExportPackageLPF":
                     return (IGPName)this.CreateGPFunctionNames(46);
-                case "ExportPackageLPFParameters":
+                case "ExportPackageEVT":
                     return (IGPName)this.CreateGPFunctionNames(47);
-                case "ExportPackageEVTParameters":
+                case "ExportPackageRecharge":
                     return (IGPName)this.CreateGPFunctionNames(48);
-                case "ExportPackageRCHParameters":
+                case "ExportNameFile":
                     return (IGPName)this.CreateGPFunctionNames(49);
-                case "ExportPackageHFB":
+                case "ExportOutputControl":
                     return (IGPName)this.CreateGPFunctionNames(50);
-                case "ExportPackageCHOB":
+                case "ExportMLTFile":
                     return (IGPName)this.CreateGPFunctionNames(51);
-                case "ExportPackageDROB":
+                case "ExportZONFile":
                     return (IGPName)this.CreateGPFunctionNames(52);
-                case "ExportPackageRVOB":
+                case "ExportPackagePES":
                     return (IGPName)this.CreateGPFunctionNames(53);
-                case "ExportPackageRiver":
+                case "ExportPackageLPFParameters":
                     return (IGPName)this.CreateGPFunctionNames(54);
-                case "ExportPackageDrain":
+                case "ExportPackageEVTParameters":
                     return (IGPName)this.CreateGPFunctionNames(55);
-                case "ExportPackageGHB":
+                case "ExportPackageRCHParameters":
                     return (IGPName)this.CreateGPFunctionNames(56);
-                case "ExportPackageWell":
+                case "ExportPackageHFB":
                     return (IGPName)this.CreateGPFunctionNames(57);
-                case "ExportPackageCHD":
+                case "ExportPackageCHOB":
                     return (IGPName)this.CreateGPFunctionNames(58);
-                case "ExportSolverDE4":
+                case "ExportPackageDROB":
                     return (IGPName)this.CreateGPFunctionNames(59);
-                case "ExportSolverGMG":
+                case "ExportPackageRVOB":
                     return (IGPName)this.CreateGPFunctionNames(60);
-                case "ExportSolverLMG":
+                case "ExportPackageRiver":
                     return (IGPName)this.CreateGPFunctionNames(61);
-                case "ExportSolverPCG":
+                case "ExportPackageDrain":
                     return (IGPName)this.CreateGPFunctionNames(62);
-                case "ExportSolverSIP":
+                case "ExportPackageGHB":
                     return (IGPName)this.CreateGPFunctionNames(63);
-                case "ExportSolverSOR":
+                case "ExportPackageWell":
                     return (IGPName)this.CreateGPFunctionNames(64);
+                case "ExportPackageCHD":
+                    return (IGPName)this.CreateGPFunctionNames(65);
+                case "ExportSolverDE4":
+                    return (IGPName)this.CreateGPFunctionNames(66);
+                case "ExportSolverGMG":
+                    return (IGPName)this.CreateGPFunctionNames(67);
+                case "ExportSolverLMG":
+                    return (IGPName)this.CreateGPFunctionNames(68);
+                case "ExportSolverPCG":
+                    return (IGPName)this.CreateGPFunctionNames(69);
+                case "ExportSolverSIP":
+                    return (IGPName)this.CreateGPFunctionNames(70);
+                case "ExportSolverSOR":
+                    return (IGPName)this.CreateGPFunctionNames(71);
                 default:
                     return null;
             }
@@ -1076,6 +1163,13 @@ namespace ArcHydroGW.GPFactory
             array.Add((object)this.CreateGPFunctionNames(62));
             array.Add((object)this.CreateGPFunctionNames(63));
             array.Add((object)this.CreateGPFunctionNames(64));
+            array.Add((object)this.CreateGPFunctionNames(65));
+            array.Add((object)this.CreateGPFunctionNames(66));
+            array.Add((object)this.CreateGPFunctionNames(67));
+            array.Add((object)this.CreateGPFunctionNames(68));
+            array.Add((object)this.CreateGPFunctionNames(69));
+            array.Add((object)this.CreateGPFunctionNames(70));
+            array.Add((object)this.CreateGPFunctionNames(71));
             return (IEnumGPName)array;
         }
 

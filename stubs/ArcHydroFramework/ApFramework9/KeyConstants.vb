@@ -160,6 +160,9 @@ Namespace ApFramework9
     Public Enum ApHas
         hasNo = 0
         apHasNone = 0
+        hasYes = 1
+        ' the layer may have it or not
+        apHasOptional = 2
     End Enum
 
     ''' <summary>Whether a requested field must exist in its table: 1 required, 2 added when

@@ -37,8 +37,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
     /// Native worker that writes the DISVARS and DELRC tables. It returns false on failure, and
     /// Execute then stops without adding its own error.
     /// </summary>
-    [DllImport("AHGW_Worker.dll")]
-    private static extern bool fnBoundaryToDIS( 
+    private static bool fnBoundaryToDIS( 
       ESRI.ArcGIS.Geodatabase.IFeatureClass pFC, 
       ESRI.ArcGIS.esriSystem.ITrackCancel ipTrackCancel, 
       string szXField, 
@@ -51,7 +50,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
       int nTimeUnit,
       int nLengthUnit,
 	   IGPMessages message
-    );
+    ) => AHGW_Worker.Worker.fnBoundaryToDIS(pFC, ipTrackCancel, szXField, szYField, szAngleField, nRows, nCols, ipDISVarsTable, ipDELRCTable, nLayers, nTimeUnit, nLengthUnit, message);
 
 		public BoundaryToDISFunction()
 		{
@@ -617,6 +616,27 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
         } catch (Exception) {
           return null;
         }
+      }
+    }
+
+    public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
+    {
+      try
+      {
+        // ParameterInfo is built on first validation and then reused. Execute relies on
+        // this cached array and on the configuration ParameterInfo loaded.
+        if (m_Parameters == null)
+        {
+          m_Parameters = ParameterInfo;
+        }
+
+        IGPMessages validateMessages = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
+
+        return validateMessages;
+      }
+      catch (Exception)
+      {
+        return null;
       }
     }
   }

@@ -35,8 +35,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
         private string m_ahProjName;        //ArcHydro XML Project name
         private ApProgWorkMgr m_apProgMgr;
         private string m_configNodeName;
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnCreateNodesFromCell2D")]
-        private static extern bool fnCreateNodesFromCell2D(IFeatureClass ipCell2D, IFeatureClass ipNode, ITrackCancel ipTrackCancel, IGPMessages messages);
+        private static bool fnCreateNodesFromCell2D(IFeatureClass ipCell2D, IFeatureClass ipNode, ITrackCancel ipTrackCancel, IGPMessages messages) => AHGW_Worker.Worker.fnCreateNodesFromCell2D(ipCell2D, ipNode, ipTrackCancel, messages);
         #endregion
         private string m_metadatafile = "CreateModflowNode2D.xml";
         private int m_HelpContextID = 7330005;
@@ -361,6 +360,27 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 {
                     return null;
                 }
+            }
+        }
+
+        public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
+        {
+            try
+            {
+                // ParameterInfo is built on first validation and then reused. Execute relies on
+                // this cached array and on the configuration ParameterInfo loaded.
+                if (m_Parameters == null)
+                {
+                    m_Parameters = ParameterInfo;
+                }
+
+                IGPMessages validateMessages = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
+
+                return validateMessages;
+            }
+            catch (Exception)
+            {
+                return null;
             }
         }
         #endregion

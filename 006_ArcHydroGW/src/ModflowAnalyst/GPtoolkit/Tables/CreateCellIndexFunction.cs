@@ -429,6 +429,24 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
                 }
             }
         }
+
+        public IGPMessages Validate(IArray paramvalues, bool updateValues, IGPEnvironmentManager envMgr)
+        {
+            IGPMessages validateMsgs = null;
+            try
+            {
+                // Builds the parameter definitions once; Execute validates against this same
+                // array.
+                if (m_Parameters == null)
+                    m_Parameters = ParameterInfo;
+                validateMsgs = m_GPUtilities.InternalValidate(m_Parameters, paramvalues, updateValues, true, envMgr);
+                return validateMsgs;
+            }
+            catch (Exception)
+            {
+                return validateMsgs;
+            }
+        }
         #endregion
 
         //Get DISVars Values
@@ -462,9 +480,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
         }
 
         //Call to ModelWork
-        [DllImport("AHGW_Worker.dll", EntryPoint = "fnBuildCellIndex")]
-        private static extern bool fnBuildCellIndex(ITable pCellIndexT, ITrackCancel pTrackCancel,
-             int nlayers, int nrows, int ncols, IGPMessages message);
+        private static bool fnBuildCellIndex(ITable pCellIndexT, ITrackCancel pTrackCancel,
+             int nlayers, int nrows, int ncols, IGPMessages message) => AHGW_Worker.Worker.fnBuildCellIndex(pCellIndexT, pTrackCancel, nlayers, nrows, ncols, message);
 
 	}
 } //ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables

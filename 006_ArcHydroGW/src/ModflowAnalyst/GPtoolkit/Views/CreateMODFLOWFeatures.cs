@@ -24,8 +24,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
         private ESRI.ArcGIS.esriSystem.IArray m_Parameters = null;
         private ESRI.ArcGIS.Geoprocessing.IGPUtilities m_GPUtilities;
 
-        [DllImport("AHGW_Worker.dll", CharSet = CharSet.Ansi, ExactSpelling = false, CallingConvention = CallingConvention.Cdecl)]
-        private static extern bool fnCreateMFFeatures([MarshalAs(UnmanagedType.IUnknown)] object ipInputFC, [MarshalAs(UnmanagedType.IUnknown)] object ipMFTable, [MarshalAs(UnmanagedType.IUnknown)] object ipBasicTable, [MarshalAs(UnmanagedType.IUnknown)] object ipIndexTable, [MarshalAs(UnmanagedType.IUnknown)] object ipEnvMgr, [MarshalAs(UnmanagedType.IUnknown)] object ipGPUtil, [MarshalAs(UnmanagedType.IUnknown)] object pGPTrackCancel, [MarshalAs(UnmanagedType.IUnknown)] object ipOutputValue, [MarshalAs(UnmanagedType.IUnknown)] object ipGPMessages, string szFields, string szSQLExpression, string szTableName, string szBasicTableName, string szIndexTableName, string szFCIndex, string szTableIndex, [MarshalAs(UnmanagedType.IUnknown)] object UnionTable, string szUnionTable, Int32 lActive, Int32 nLayerNum, Int32 nVersion92);
+        private static bool fnCreateMFFeatures([MarshalAs(UnmanagedType.IUnknown)] object ipInputFC, [MarshalAs(UnmanagedType.IUnknown)] object ipMFTable, [MarshalAs(UnmanagedType.IUnknown)] object ipBasicTable, [MarshalAs(UnmanagedType.IUnknown)] object ipIndexTable, [MarshalAs(UnmanagedType.IUnknown)] object ipEnvMgr, [MarshalAs(UnmanagedType.IUnknown)] object ipGPUtil, [MarshalAs(UnmanagedType.IUnknown)] object pGPTrackCancel, [MarshalAs(UnmanagedType.IUnknown)] object ipOutputValue, [MarshalAs(UnmanagedType.IUnknown)] object ipGPMessages, string szFields, string szSQLExpression, string szTableName, string szBasicTableName, string szIndexTableName, string szFCIndex, string szTableIndex, [MarshalAs(UnmanagedType.IUnknown)] object UnionTable, string szUnionTable, Int32 lActive, Int32 nLayerNum, Int32 nVersion92) => AHGW_Worker.Worker.fnCreateMFFeatures(ipInputFC, ipMFTable, ipBasicTable, ipIndexTable, ipEnvMgr, ipGPUtil, pGPTrackCancel, ipOutputValue, ipGPMessages, szFields, szSQLExpression, szTableName, szBasicTableName, szIndexTableName, szFCIndex, szTableIndex, UnionTable, szUnionTable, lActive, nLayerNum, nVersion92);
 
         // flags to determine if the index field is IJ or IJK for those features and tables
         // we look for IJK first, IJ second
@@ -513,7 +512,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
                     ApLayer pAPLayerFeature;
                     IGPFeatureClassDomain gpDomainFC = new GPFeatureClassDomainClass();
                     gpDomainFC.AddFeatureType(esriFeatureType.esriFTSimple);
-                    gpDomainFC.AddType(esriGeometryType.esriGeometryMultiPoint);
+                    gpDomainFC.AddType(esriGeometryType.esriGeometryMultipoint);
                     gpDomainFC.AddType(esriGeometryType.esriGeometryPoint);
                     gpDomainFC.AddType(esriGeometryType.esriGeometryPolygon);
                     pIGPParamEdit.Domain = gpDomainFC;

@@ -38,14 +38,12 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
         /// Both native entry points take the target feature class and a source table, and return
         /// false on failure.
         /// </summary>
-        [DllImport("AHGW_Worker.dll")]
-        static extern bool fnAddFldsToFC(
+        static bool fnAddFldsToFC(
             IFeatureClass ipInputFC,
-            ITable ipTable);
-        [DllImport("AHGW_Worker.dll")]
-        static extern bool fnAddDataToFC(
+            ITable ipTable) => AHGW_Worker.Worker.fnAddFldsToFC(ipInputFC, ipTable);
+        static bool fnAddDataToFC(
             IFeatureClass ipInputFC,
-            ITable ipTable);
+            ITable ipTable) => AHGW_Worker.Worker.fnAddDataToFC(ipInputFC, ipTable);
 
         /// <summary>
         /// The utilities object is created once and shared by validation, dataset opening and
@@ -293,7 +291,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
                         Dissolve gpDissolve = new Dissolve();
                         gpDissolve.in_features = (object)strOutputFCName;
                         gpDissolve.out_feature_class = (object)strOutputFC;
-                        var strFldName = strOutputFCName.StripPathFromFilename();
+                        var strFldName = StringHelper.StripPathFromFilename(strOutputFCName);
                         // K has to be one of the fields copied over from the query table, since
                         // Dissolve groups cells on it to give one polygon per model layer.
                         gpDissolve.dissolve_field = "K";
