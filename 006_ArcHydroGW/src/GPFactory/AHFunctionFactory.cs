@@ -14,6 +14,9 @@ using ArcHydroGW.ModflowAnalyst.GPtoolkit.StressPeriods;
 using ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables;
 using ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D;
 using ArcHydroGW.SubsurfaceAnalyst.GPtoolkit;
+using ArcHydroGW.ModflowAnalyst.GPtoolkit.Export;
+using ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters;
+using ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Solvers;
 
 
 namespace ArcHydroGW.GPFactory
@@ -53,6 +56,7 @@ namespace ArcHydroGW.GPFactory
         private const string m_MaStressPeriodsCategory = @"MODFLOW Analyst\Stress Periods";
         private const string m_MaTablesCategory = @"MODFLOW Analyst\Tables";
         private const string m_MaViewsCategory = @"MODFLOW Analyst\Views";
+        private const string m_MaExportCategory = @"MODFLOW Analyst\Export";
         #endregion
 
         #region ArcGIS Component Category Registrar generated code
@@ -100,7 +104,7 @@ namespace ArcHydroGW.GPFactory
 
         /// <summary>
         /// Builds the name object for one tool from its numeric index. The indices are not
-        /// contiguous (0–18, 20, 22, 25, 31–42), and only these values set any properties. Any
+        /// contiguous (0–18, 20, 22, 25, 31–71), and only these values set any properties. Any
         /// other index returns a GPFunctionNameClass with no name, category or factory set.
         /// </summary>
         private IGPFunctionName CreateGPFunctionNames(long index)
@@ -395,6 +399,238 @@ namespace ArcHydroGW.GPFactory
                     gpName.Name = "CreateMODFLOWFeatures";
                     gpName.Factory = this;
                     break;
+                case 43: // ExportDISFile
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export DIS File";
+                    gpName.DisplayName = "Export DIS File";
+                    gpName.Name = "ExportDISFile";
+                    gpName.Factory = this;
+                    break;
+                case 44: // ExportPackageBasic
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package Basic";
+                    gpName.DisplayName = "Export Package Basic";
+                    gpName.Name = "ExportPackageBasic";
+                    gpName.Factory = this;
+                    break;
+                case 45: // ExportPackageBCF
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package BCF";
+                    gpName.DisplayName = "Export Package BCF";
+                    gpName.Name = "ExportPackageBCF";
+                    gpName.Factory = this;
+                    break;
+                case 46: // ExportPackageLPF
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package LPF";
+                    gpName.DisplayName = "Export Package LPF";
+                    gpName.Name = "ExportPackageLPF";
+                    gpName.Factory = this;
+                    break;
+                case 47: // ExportPackageEVT
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package EVT";
+                    gpName.DisplayName = "Export Package EVT";
+                    gpName.Name = "ExportPackageEVT";
+                    gpName.Factory = this;
+                    break;
+                case 48: // ExportPackageRecharge
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package Recharge";
+                    gpName.DisplayName = "Export Package Recharge";
+                    gpName.Name = "ExportPackageRecharge";
+                    gpName.Factory = this;
+                    break;
+                case 49: // ExportNameFile
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Name File";
+                    gpName.DisplayName = "Export Name File";
+                    gpName.Name = "ExportNameFile";
+                    gpName.Factory = this;
+                    break;
+                case 50: // ExportOutputControl
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Output Control";
+                    gpName.DisplayName = "Export Output Control";
+                    gpName.Name = "ExportOutputControl";
+                    gpName.Factory = this;
+                    break;
+                case 51: // ExportMLTFile
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export MLT File";
+                    gpName.DisplayName = "Export MLT File";
+                    gpName.Name = "ExportMLTFile";
+                    gpName.Factory = this;
+                    break;
+                case 52: // ExportZONFile
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export ZON File";
+                    gpName.DisplayName = "Export ZON File";
+                    gpName.Name = "ExportZONFile";
+                    gpName.Factory = this;
+                    break;
+                case 53: // ExportPackagePES
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package PES";
+                    gpName.DisplayName = "Export Package PES";
+                    gpName.Name = "ExportPackagePES";
+                    gpName.Factory = this;
+                    break;
+                case 54: // ExportPackageLPFParameters
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package LPF with Parameters";
+                    gpName.DisplayName = "Export Package LPF with Parameters";
+                    gpName.Name = "ExportPackageLPFParameters";
+                    gpName.Factory = this;
+                    break;
+                case 55: // ExportPackageEVTParameters
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package EVT with Parameters";
+                    gpName.DisplayName = "Export Package EVT with Parameters";
+                    gpName.Name = "ExportPackageEVTParameters";
+                    gpName.Factory = this;
+                    break;
+                case 56: // ExportPackageRCHParameters
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package RCH with Parameters";
+                    gpName.DisplayName = "Export Package RCH with Parameters";
+                    gpName.Name = "ExportPackageRCHParameters";
+                    gpName.Factory = this;
+                    break;
+                case 57: // ExportPackageHFB
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package HFB";
+                    gpName.DisplayName = "Export Package HFB";
+                    gpName.Name = "ExportPackageHFB";
+                    gpName.Factory = this;
+                    break;
+                case 58: // ExportPackageCHOB
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package CHOB";
+                    gpName.DisplayName = "Export Package CHOB";
+                    gpName.Name = "ExportPackageCHOB";
+                    gpName.Factory = this;
+                    break;
+                case 59: // ExportPackageDROB
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package DROB";
+                    gpName.DisplayName = "Export Package DROB";
+                    gpName.Name = "ExportPackageDROB";
+                    gpName.Factory = this;
+                    break;
+                case 60: // ExportPackageRVOB
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package RVOB";
+                    gpName.DisplayName = "Export Package RVOB";
+                    gpName.Name = "ExportPackageRVOB";
+                    gpName.Factory = this;
+                    break;
+                case 61: // ExportPackageRiver
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package River";
+                    gpName.DisplayName = "Export Package River";
+                    gpName.Name = "ExportPackageRiver";
+                    gpName.Factory = this;
+                    break;
+                case 62: // ExportPackageDrain
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package Drain";
+                    gpName.DisplayName = "Export Package Drain";
+                    gpName.Name = "ExportPackageDrain";
+                    gpName.Factory = this;
+                    break;
+                case 63: // ExportPackageGHB
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package GHB";
+                    gpName.DisplayName = "Export Package GHB";
+                    gpName.Name = "ExportPackageGHB";
+                    gpName.Factory = this;
+                    break;
+                case 64: // ExportPackageWell
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package Well";
+                    gpName.DisplayName = "Export Package Well";
+                    gpName.Name = "ExportPackageWell";
+                    gpName.Factory = this;
+                    break;
+                case 65: // ExportPackageCHD
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Package CHD";
+                    gpName.DisplayName = "Export Package CHD";
+                    gpName.Name = "ExportPackageCHD";
+                    gpName.Factory = this;
+                    break;
+                case 66: // ExportSolverDE4
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Solver DE4";
+                    gpName.DisplayName = "Export Solver DE4";
+                    gpName.Name = "ExportSolverDE4";
+                    gpName.Factory = this;
+                    break;
+                case 67: // ExportSolverGMG
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Solver GMG";
+                    gpName.DisplayName = "Export Solver GMG";
+                    gpName.Name = "ExportSolverGMG";
+                    gpName.Factory = this;
+                    break;
+                case 68: // ExportSolverLMG
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Solver LMG";
+                    gpName.DisplayName = "Export Solver LMG";
+                    gpName.Name = "ExportSolverLMG";
+                    gpName.Factory = this;
+                    break;
+                case 69: // ExportSolverPCG
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Solver PCG";
+                    gpName.DisplayName = "Export Solver PCG";
+                    gpName.Name = "ExportSolverPCG";
+                    gpName.Factory = this;
+                    break;
+                case 70: // ExportSolverSIP
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Solver SIP";
+                    gpName.DisplayName = "Export Solver SIP";
+                    gpName.Name = "ExportSolverSIP";
+                    gpName.Factory = this;
+                    break;
+                case 71: // ExportSolverSOR
+                    gpName = (IGPName)gpFunctionName;
+                    gpName.Category = m_MaExportCategory;
+                    gpName.Description = "Export Solver SOR";
+                    gpName.DisplayName = "Export Solver SOR";
+                    gpName.Name = "ExportSolverSOR";
+                    gpName.Factory = this;
+                    break;
                 default:
                     break;
             }
@@ -541,6 +777,93 @@ namespace ArcHydroGW.GPFactory
                 case "CreateMODFLOWFeatures":
                     IGPFunction gpFunction42 = new CreateMODFLOWFeatures();
                     return gpFunction42;
+                case "ExportDISFile":
+                    IGPFunction gpFunction43 = new ExportDisFileFunction();
+                    return gpFunction43;
+                case "ExportPackageBasic":
+                    IGPFunction gpFunction44 = new ExportPackageBasicFunction();
+                    return gpFunction44;
+                case "ExportPackageBCF":
+                    IGPFunction gpFunction45 = new ExportPackageBCF();
+                    return gpFunction45;
+                case "ExportPackageLPF":
+                    IGPFunction gpFunction46 = new ExportPackageLpfFunction();
+                    return gpFunction46;
+                case "ExportPackageEVT":
+                    IGPFunction gpFunction47 = new ExportPackageEVT();
+                    return gpFunction47;
+                case "ExportPackageRecharge":
+                    IGPFunction gpFunction48 = new ExportPackageRechargeFunction();
+                    return gpFunction48;
+                case "ExportNameFile":
+                    IGPFunction gpFunction49 = new ExportNameFile();
+                    return gpFunction49;
+                case "ExportOutputControl":
+                    IGPFunction gpFunction50 = new ExportOutputControl();
+                    return gpFunction50;
+                case "ExportMLTFile":
+                    IGPFunction gpFunction51 = new ExportMLTFile();
+                    return gpFunction51;
+                case "ExportZONFile":
+                    IGPFunction gpFunction52 = new ExportZONFile();
+                    return gpFunction52;
+                case "ExportPackagePES":
+                    IGPFunction gpFunction53 = new ExportPackagePES();
+                    return gpFunction53;
+                case "ExportPackageLPFParameters":
+                    IGPFunction gpFunction54 = new ExportPackageLPFParameters();
+                    return gpFunction54;
+                case "ExportPackageEVTParameters":
+                    IGPFunction gpFunction55 = new ExportPackageEVTParameters();
+                    return gpFunction55;
+                case "ExportPackageRCHParameters":
+                    IGPFunction gpFunction56 = new ExportPackageRCHParameters();
+                    return gpFunction56;
+                case "ExportPackageHFB":
+                    IGPFunction gpFunction57 = new ExportPackageHFB();
+                    return gpFunction57;
+                case "ExportPackageCHOB":
+                    IGPFunction gpFunction58 = new ExportPackageCHOB();
+                    return gpFunction58;
+                case "ExportPackageDROB":
+                    IGPFunction gpFunction59 = new ExportPackageDROB();
+                    return gpFunction59;
+                case "ExportPackageRVOB":
+                    IGPFunction gpFunction60 = new ExportPackageRVOB();
+                    return gpFunction60;
+                case "ExportPackageRiver":
+                    IGPFunction gpFunction61 = new ExportPackageRiver();
+                    return gpFunction61;
+                case "ExportPackageDrain":
+                    IGPFunction gpFunction62 = new ExportPackageDrain();
+                    return gpFunction62;
+                case "ExportPackageGHB":
+                    IGPFunction gpFunction63 = new ExportPackageGHB();
+                    return gpFunction63;
+                case "ExportPackageWell":
+                    IGPFunction gpFunction64 = new ExportPackageWell();
+                    return gpFunction64;
+                case "ExportPackageCHD":
+                    IGPFunction gpFunction65 = new ExportPackageCHD();
+                    return gpFunction65;
+                case "ExportSolverDE4":
+                    IGPFunction gpFunction66 = new ExportSolverDE4();
+                    return gpFunction66;
+                case "ExportSolverGMG":
+                    IGPFunction gpFunction67 = new ExportSolverGMG();
+                    return gpFunction67;
+                case "ExportSolverLMG":
+                    IGPFunction gpFunction68 = new ExportSolverLMG();
+                    return gpFunction68;
+                case "ExportSolverPCG":
+                    IGPFunction gpFunction69 = new ExportSolverPCG();
+                    return gpFunction69;
+                case "ExportSolverSIP":
+                    IGPFunction gpFunction70 = new ExportSolverSIP();
+                    return gpFunction70;
+                case "ExportSolverSOR":
+                    IGPFunction gpFunction71 = new ExportSolverSOR();
+                    return gpFunction71;
                 default:
                     return null;
             }
@@ -712,6 +1035,64 @@ namespace ArcHydroGW.GPFactory
                     return (IGPName)this.CreateGPFunctionNames(41);
                 case "CreateMODFLOWFeatures":
                     return (IGPName)this.CreateGPFunctionNames(42);
+                case "ExportDISFile":
+                    return (IGPName)this.CreateGPFunctionNames(43);
+                case "ExportPackageBasic":
+                    return (IGPName)this.CreateGPFunctionNames(44);
+                case "ExportPackageBCF":
+                    return (IGPName)this.CreateGPFunctionNames(45);
+                case "ExportPackageLPF":
+                    return (IGPName)this.CreateGPFunctionNames(46);
+                case "ExportPackageEVT":
+                    return (IGPName)this.CreateGPFunctionNames(47);
+                case "ExportPackageRecharge":
+                    return (IGPName)this.CreateGPFunctionNames(48);
+                case "ExportNameFile":
+                    return (IGPName)this.CreateGPFunctionNames(49);
+                case "ExportOutputControl":
+                    return (IGPName)this.CreateGPFunctionNames(50);
+                case "ExportMLTFile":
+                    return (IGPName)this.CreateGPFunctionNames(51);
+                case "ExportZONFile":
+                    return (IGPName)this.CreateGPFunctionNames(52);
+                case "ExportPackagePES":
+                    return (IGPName)this.CreateGPFunctionNames(53);
+                case "ExportPackageLPFParameters":
+                    return (IGPName)this.CreateGPFunctionNames(54);
+                case "ExportPackageEVTParameters":
+                    return (IGPName)this.CreateGPFunctionNames(55);
+                case "ExportPackageRCHParameters":
+                    return (IGPName)this.CreateGPFunctionNames(56);
+                case "ExportPackageHFB":
+                    return (IGPName)this.CreateGPFunctionNames(57);
+                case "ExportPackageCHOB":
+                    return (IGPName)this.CreateGPFunctionNames(58);
+                case "ExportPackageDROB":
+                    return (IGPName)this.CreateGPFunctionNames(59);
+                case "ExportPackageRVOB":
+                    return (IGPName)this.CreateGPFunctionNames(60);
+                case "ExportPackageRiver":
+                    return (IGPName)this.CreateGPFunctionNames(61);
+                case "ExportPackageDrain":
+                    return (IGPName)this.CreateGPFunctionNames(62);
+                case "ExportPackageGHB":
+                    return (IGPName)this.CreateGPFunctionNames(63);
+                case "ExportPackageWell":
+                    return (IGPName)this.CreateGPFunctionNames(64);
+                case "ExportPackageCHD":
+                    return (IGPName)this.CreateGPFunctionNames(65);
+                case "ExportSolverDE4":
+                    return (IGPName)this.CreateGPFunctionNames(66);
+                case "ExportSolverGMG":
+                    return (IGPName)this.CreateGPFunctionNames(67);
+                case "ExportSolverLMG":
+                    return (IGPName)this.CreateGPFunctionNames(68);
+                case "ExportSolverPCG":
+                    return (IGPName)this.CreateGPFunctionNames(69);
+                case "ExportSolverSIP":
+                    return (IGPName)this.CreateGPFunctionNames(70);
+                case "ExportSolverSOR":
+                    return (IGPName)this.CreateGPFunctionNames(71);
                 default:
                     return null;
             }
@@ -760,6 +1141,35 @@ namespace ArcHydroGW.GPFactory
             array.Add((object)this.CreateGPFunctionNames(40));
             array.Add((object)this.CreateGPFunctionNames(41));
             array.Add((object)this.CreateGPFunctionNames(42));
+            array.Add((object)this.CreateGPFunctionNames(43));
+            array.Add((object)this.CreateGPFunctionNames(44));
+            array.Add((object)this.CreateGPFunctionNames(45));
+            array.Add((object)this.CreateGPFunctionNames(46));
+            array.Add((object)this.CreateGPFunctionNames(47));
+            array.Add((object)this.CreateGPFunctionNames(48));
+            array.Add((object)this.CreateGPFunctionNames(49));
+            array.Add((object)this.CreateGPFunctionNames(50));
+            array.Add((object)this.CreateGPFunctionNames(51));
+            array.Add((object)this.CreateGPFunctionNames(52));
+            array.Add((object)this.CreateGPFunctionNames(53));
+            array.Add((object)this.CreateGPFunctionNames(54));
+            array.Add((object)this.CreateGPFunctionNames(55));
+            array.Add((object)this.CreateGPFunctionNames(56));
+            array.Add((object)this.CreateGPFunctionNames(57));
+            array.Add((object)this.CreateGPFunctionNames(58));
+            array.Add((object)this.CreateGPFunctionNames(59));
+            array.Add((object)this.CreateGPFunctionNames(60));
+            array.Add((object)this.CreateGPFunctionNames(61));
+            array.Add((object)this.CreateGPFunctionNames(62));
+            array.Add((object)this.CreateGPFunctionNames(63));
+            array.Add((object)this.CreateGPFunctionNames(64));
+            array.Add((object)this.CreateGPFunctionNames(65));
+            array.Add((object)this.CreateGPFunctionNames(66));
+            array.Add((object)this.CreateGPFunctionNames(67));
+            array.Add((object)this.CreateGPFunctionNames(68));
+            array.Add((object)this.CreateGPFunctionNames(69));
+            array.Add((object)this.CreateGPFunctionNames(70));
+            array.Add((object)this.CreateGPFunctionNames(71));
             return (IEnumGPName)array;
         }
 

@@ -165,6 +165,8 @@ Namespace ApFramework9
         apHasOptional = 2
     End Enum
 
+    ''' <summary>Whether a requested field must exist in its table: 1 required, 2 added when
+    ''' missing, 3 may be absent (one member per spelling the callers use).</summary>
     Public Enum ApFieldMustExist
         apNo = 0
         ApFldMustExistNo = 0
@@ -175,10 +177,27 @@ Namespace ApFramework9
         apFldExist = 1
         apFldMustExist = 1
         apFieldMustExist = 1
-        ApTrue = 1
+        apTrue = 1
+        pxFIELDMUSTEXIST = 1
+        REQUIREDFIELD = 1
+        apFMERequired = 1
+        AP_TYPE_SHOULD = 1
+        FieldMustExist = 1
+        apAlwaysRequired = 1
+        ApFieldMustExist_FL = 1
         ' the field is added when missing
         ApFMEmustBeAdded = 2
         apFieldAdded = 2
+        ' the field may be absent
+        pxFIELDDONTCARE = 3
+        OPTIONALFIELD = 3
+        apFMEOptional = 3
+        AP_TYPE_MAY = 3
+        FieldMightExist = 3
+        apFalse = 3
+        apMayMissing = 3
+        apFieldOptional = 3
+        ApFieldMustExist_NA = 3
     End Enum
 
     ''' <summary>Application constants of the library (GetAppConst).</summary>
