@@ -27,7 +27,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Sub StopEditing(ByVal saveEdits As Boolean)
         Sub StartEditOperation()
         Sub StopEditOperation()
-        Sub AbortEditOperation()
         Function IsBeingEdited() As Boolean
     End Interface
 
@@ -91,7 +90,6 @@ Namespace ESRI.ArcGIS.Geodatabase
     Partial Public Interface IObjectClass
         Inherits IClass
         ReadOnly Property AliasName As String
-        ReadOnly Property ObjectClassID As Integer
     End Interface
 
     Partial Public Interface IFeatureClass
@@ -101,7 +99,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property FeatureType As esriFeatureType
         ReadOnly Property FeatureDataset As IFeatureDataset
         Function CreateFeature() As IFeature
-        Function GetFeature(ByVal ID As Integer) As IFeature
         Function Search(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor
         Function Update(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor
         Function Insert(ByVal useBuffering As Boolean) As IFeatureCursor
@@ -113,7 +110,6 @@ Namespace ESRI.ArcGIS.Geodatabase
     Partial Public Interface ITable
         Inherits IClass
         Function CreateRow() As IRow
-        Function GetRow(ByVal OID As Integer) As IRow
         Function Search(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As ICursor
         Function Update(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As ICursor
         Function Insert(ByVal useBuffering As Boolean) As ICursor
@@ -168,8 +164,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property Fields As IFields
         Function NextFeature() As IFeature
         Function FindField(ByVal name As String) As Integer
-        Sub UpdateFeature(ByVal feature As IFeature)
-        Sub DeleteFeature()
         Function InsertFeature(ByVal buffer As IFeatureBuffer) As Object
         Sub Flush()
     End Interface

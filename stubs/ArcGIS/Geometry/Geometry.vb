@@ -55,7 +55,6 @@ Namespace ESRI.ArcGIS.Geometry
 
     Partial Public Interface IRing
         Inherits ICurve
-        ReadOnly Property IsExterior As Boolean
     End Interface
 
     Partial Public Interface IPnt

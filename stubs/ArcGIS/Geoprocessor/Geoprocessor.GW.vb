@@ -22,7 +22,6 @@ Namespace ESRI.ArcGIS.Geoprocessor
         Private ReadOnly m_toolboxes As New List(Of String)
 
         Public Property OverwriteOutput As Boolean
-        Public Property AddOutputsToMap As Boolean = True
 
         Public Sub SetEnvironmentValue(ByVal environmentName As String, ByVal value As Object)
             SyncLock Environments
@@ -37,12 +36,6 @@ Namespace ESRI.ArcGIS.Geoprocessor
             End SyncLock
             Return Nothing
         End Function
-
-        Public Sub ResetEnvironments()
-            SyncLock Environments
-                Environments.Clear()
-            End SyncLock
-        End Sub
 
         ''' <summary>Writes the environment values as GPEnvironment elements: Name, and a Value
         ''' that holds the value's CatalogPath and Name for paths, else its Value text.</summary>
@@ -122,10 +115,6 @@ Namespace ESRI.ArcGIS.Geoprocessor
 
         Public Function GetMessage(ByVal index As Integer) As String
             Return m_messages.GetMessage(index).Description
-        End Function
-
-        Public Function GetMessages(ByRef severity As Object) As String
-            Return CType(m_messages, IGPMessage).Description
         End Function
 
         ''' <summary>The severity of a message: 0 informative, 1 warning, 2 error.</summary>

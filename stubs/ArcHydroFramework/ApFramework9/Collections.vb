@@ -169,13 +169,6 @@ Namespace ApFramework9
             Return Nothing
         End Function
 
-        Public Function GetApFieldByName(ByVal name As String) As ApField
-            For Each f As ApField In m_items
-                If String.Equals(f.Name, name, StringComparison.OrdinalIgnoreCase) Then Return f
-            Next
-            Return Nothing
-        End Function
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return m_items.GetEnumerator()
         End Function

@@ -254,14 +254,6 @@ Namespace ApFramework9
             Return GetLocation(ApKeyConstants.VECTORLOCATION, sConfig, sMapName)
         End Function
 
-        Public Function GetRasterLocation(ByVal sConfig As String, Optional ByVal sMapName As String = "") As String
-            Return GetLocation(ApKeyConstants.RASTERLOCATION, sConfig, sMapName)
-        End Function
-
-        Public Function GetTimeSeriesLocation(ByVal sConfig As String, Optional ByVal sMapName As String = "") As String
-            Return GetLocation(ApKeyConstants.TIMESERIESLOCATION, sConfig, sMapName)
-        End Function
-
         Public Sub SetVectorLocation(ByVal sConfig As String, ByVal sLocation As String, Optional ByVal sElement As String = "")
             SetLocation(ApKeyConstants.VECTORLOCATION, sConfig, sLocation, sElement)
         End Sub
