@@ -169,19 +169,11 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
     End Class
 
-    Partial Public Class GroupLayerClass
-        Inherits GroupLayer
-    End Class
-
     Partial Public Class StandaloneTable
         Implements IStandaloneTable
 
         Public Property Name As String = "" Implements IStandaloneTable.Name
         Public Property Table As ITable Implements IStandaloneTable.Table
-    End Class
-
-    Partial Public Class StandaloneTableClass
-        Inherits StandaloneTable
     End Class
 
 End Namespace
@@ -226,10 +218,6 @@ Namespace ESRI.ArcGIS.Carto
         Public Function Dissolve(ByVal inputTable As ITable, ByVal useSelected As Boolean, ByVal dissolveField As String, ByVal summaryFields As String, ByVal outputName As IDatasetName) As ITable Implements IBasicGeoprocessor.Dissolve
             Throw New NotImplementedException()
         End Function
-    End Class
-
-    Partial Public Class BasicGeoprocessorClass
-        Inherits BasicGeoprocessor
     End Class
 
 End Namespace

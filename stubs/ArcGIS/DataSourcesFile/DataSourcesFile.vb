@@ -35,8 +35,4 @@ Namespace ESRI.ArcGIS.DataSourcesFile
         Inherits ShapefileWorkspaceFactory
     End Class
 
-    Partial Public Class ArcInfoWorkspaceFactoryClass
-        Inherits ArcInfoWorkspaceFactory
-    End Class
-
 End Namespace

@@ -54,10 +54,6 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
         End Property
     End Class
 
-    Partial Public Class SdeWorkspaceFactoryClass
-        Inherits SdeWorkspaceFactory
-    End Class
-
     Partial Public Class ScratchWorkspaceFactory
         Implements IScratchWorkspaceFactory
 
@@ -66,10 +62,6 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
                 Throw New NotImplementedException()
             End Get
         End Property
-    End Class
-
-    Partial Public Class ScratchWorkspaceFactoryClass
-        Inherits ScratchWorkspaceFactory
     End Class
 
 End Namespace

@@ -55,10 +55,6 @@ Namespace ESRI.ArcGIS.Framework
         End Function
     End Class
 
-    Partial Public Class ListDialogClass
-        Inherits ListDialog
-    End Class
-
     Partial Public Interface IMouseCursor
         Sub SetCursor(ByVal cursor As Object)
     End Interface

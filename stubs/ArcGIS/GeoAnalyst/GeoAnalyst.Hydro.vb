@@ -64,8 +64,4 @@ Namespace ESRI.ArcGIS.GeoAnalyst
         End Function
     End Class
 
-    Partial Public Class RasterConvertHelperClass
-        Inherits RasterConvertHelper
-    End Class
-
 End Namespace

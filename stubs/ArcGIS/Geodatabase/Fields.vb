@@ -267,10 +267,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Property SpatialRel As esriSpatialRelEnum = esriSpatialRelEnum.esriSpatialRelIntersects Implements ISpatialFilter.SpatialRel
     End Class
 
-    Partial Public Class SpatialFilterClass
-        Inherits SpatialFilter
-    End Class
-
 End Namespace
 
 Namespace ESRI.ArcGIS.Geodatabase
@@ -287,10 +283,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
     End Class
 
-    Partial Public Class WorkspaceNameClass
-        Inherits WorkspaceName
-    End Class
-
     ''' <summary>The name of a feature class still to be made: plain state.</summary>
     Partial Public Class FeatureClassName
         Implements IFeatureClassName
@@ -305,10 +297,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function Open() As Object Implements IName.Open
             Throw New NotImplementedException()
         End Function
-    End Class
-
-    Partial Public Class FeatureClassNameClass
-        Inherits FeatureClassName
     End Class
 
 End Namespace

@@ -201,8 +201,4 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
     End Class
 
-    Partial Public Class MemoryRelationshipClassFactoryClass
-        Inherits MemoryRelationshipClassFactory
-    End Class
-
 End Namespace

@@ -27,10 +27,6 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
         End Function
     End Class
 
-    Partial Public Class RasterMakerOpClass
-        Inherits RasterMakerOp
-    End Class
-
     Partial Public Class RasterMapAlgebraOp
         Inherits RasterOpBase
         Implements IMapAlgebraOp
@@ -42,10 +38,6 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
         Public Function Execute(ByVal expression As String) As IGeoDataset Implements IMapAlgebraOp.Execute
             Throw Unlicensed()
         End Function
-    End Class
-
-    Partial Public Class RasterMapAlgebraOpClass
-        Inherits RasterMapAlgebraOp
     End Class
 
     Partial Public Class RasterMathOps

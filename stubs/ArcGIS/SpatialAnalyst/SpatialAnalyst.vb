@@ -33,10 +33,6 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
         End Function
     End Class
 
-    Partial Public Class RasterConditionalOpClass
-        Inherits RasterConditionalOp
-    End Class
-
     Partial Public Class RasterExtractionOp
         Inherits RasterOpBase
         Implements IExtractionOp
@@ -57,10 +53,6 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
         Public Function IsNull(ByVal geoDataset As IGeoDataset) As IGeoDataset Implements ILogicalOp.IsNull
             Throw Unlicensed()
         End Function
-    End Class
-
-    Partial Public Class RasterMathOpsClass
-        Inherits RasterMathOps
     End Class
 
 End Namespace

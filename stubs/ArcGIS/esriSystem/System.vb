@@ -34,10 +34,6 @@ Namespace ESRI.ArcGIS.esriSystem
         End Function
     End Class
 
-    Partial Public Class PropertySetClass
-        Inherits PropertySet
-    End Class
-
     Partial Public Interface IVariantStream
         Function Read() As Object
         Sub Write(ByVal value As Object)

@@ -50,10 +50,6 @@ Namespace ESRI.ArcGIS.esriSystem
         End Sub
     End Class
 
-    Partial Public Class XMLStreamClass
-        Inherits XMLStream
-    End Class
-
     Partial Public Class XMLWriter
         Implements IXMLWriter
 
@@ -61,19 +57,11 @@ Namespace ESRI.ArcGIS.esriSystem
         End Sub
     End Class
 
-    Partial Public Class XMLWriterClass
-        Inherits XMLWriter
-    End Class
-
     Partial Public Class XMLReader
         Implements IXMLReader
 
         Public Sub ReadFrom(ByVal inputStream As Object) Implements IXMLReader.ReadFrom
         End Sub
-    End Class
-
-    Partial Public Class XMLReaderClass
-        Inherits XMLReader
     End Class
 
     Partial Public Class XMLFlags
@@ -92,10 +80,6 @@ Namespace ESRI.ArcGIS.esriSystem
         End Function
     End Class
 
-    Partial Public Class XMLFlagsClass
-        Inherits XMLFlags
-    End Class
-
     Partial Public Class XMLSerializer
         Implements IXMLSerializer
 
@@ -106,10 +90,6 @@ Namespace ESRI.ArcGIS.esriSystem
         Public Function ReadObject(ByVal reader As IXMLReader, ByVal env As Object, ByVal flags As IXMLFlags) As Object Implements IXMLSerializer.ReadObject
             Throw New NotImplementedException()
         End Function
-    End Class
-
-    Partial Public Class XMLSerializerClass
-        Inherits XMLSerializer
     End Class
 
 End Namespace

@@ -79,10 +79,6 @@ Namespace ApFramework9
         Public Property Source As String = ""
     End Class
 
-    Partial Public Class ApErrorClass
-        Inherits ApError
-    End Class
-
     ''' <summary>Splits "k1=v1;k2=v2" into a dCollection (keys upper-cased when bUpper).</summary>
     Friend Module ParamParser
         Friend Function Parse(ByVal text As String, ByVal sDelimiter As String, ByVal sAssign As String, ByVal bUpper As Boolean) As dCollection
@@ -303,10 +299,6 @@ Namespace ApFramework9
         Public Property ToField As String = ""
     End Class
 
-    Partial Public Class TrnFieldClass
-        Inherits TrnField
-    End Class
-
     Partial Public Class TrnFields
         Implements IEnumerable
 
@@ -325,10 +317,6 @@ Namespace ApFramework9
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return m_items.GetEnumerator()
         End Function
-    End Class
-
-    Partial Public Class TrnFieldsClass
-        Inherits TrnFields
     End Class
 
 End Namespace

@@ -184,8 +184,4 @@ Namespace ApFramework9
         End Function
     End Class
 
-    Partial Public Class ApUtilsSupClass
-        Inherits ApUtilsSup
-    End Class
-
 End Namespace

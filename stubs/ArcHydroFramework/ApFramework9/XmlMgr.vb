@@ -86,8 +86,4 @@ Namespace ApFramework9
         End Function
     End Class
 
-    Partial Public Class ApXmlMgrClass
-        Inherits ApXmlMgr
-    End Class
-
 End Namespace

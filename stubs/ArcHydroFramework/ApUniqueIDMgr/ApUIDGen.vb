@@ -28,10 +28,6 @@ Namespace ApUniqueIDMgr
         End Property
     End Class
 
-    Partial Public Class UniqueIDClass
-        Inherits UniqueID
-    End Class
-
     Partial Public Class UniqueIDs
         Private ReadOnly m_items As New Dictionary(Of String, UniqueID)(StringComparer.OrdinalIgnoreCase)
 

@@ -365,8 +365,4 @@ Namespace MSXML2
         End Function
     End Class
 
-    Partial Public Class DOMDocumentClass
-        Inherits DOMDocument
-    End Class
-
 End Namespace
