@@ -9,14 +9,14 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
     /// <summary>
     /// Field indexes of the MODFLOW package tables that the export tools read. Each helper works as
     /// the ones in SharedFeatures.cs: the field names come from the tagged layer of apLayers when it
-    /// is there, else the tags themselves are the names; an index is -1 when its field is not found,
-    /// and a configured layer that lacks one of the tags leaves every index at -1.
+    /// maps the field's tag, else the tags themselves are the names; an index is -1 when its field
+    /// is not found.
     /// </summary>
     public partial class SharedFeatures
     {
         #region Export Functions
         /// <summary>The indexes of the tagged fields, in the order of the tags.</summary>
-        private static int[] GetTaggedFieldIdx(ApLayers apLayers, string layerTag, ITable pTable, params string[] fieldTags)
+        private static int[] GetTaggedFieldIdx(ApLayers apLayers, string layerTag, IClass pTable, params string[] fieldTags)
         {
             int[] idx = new int[fieldTags.Length];
             for (int i = 0; i < idx.Length; i++) idx[i] = -1;
@@ -30,7 +30,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
 
                 string[] names = new string[fieldTags.Length];
                 for (int i = 0; i < names.Length; i++) {
-                    names[i] = (pApLayer != null) ? pApLayer.Fields.GetApFieldByTagName(fieldTags[i]).Name : fieldTags[i];
+                    ApField apField = (pApLayer != null) ? pApLayer.Fields.GetApFieldByTagName(fieldTags[i]) : null;
+                    names[i] = (apField != null) ? apField.Name : fieldTags[i];
                 }
                 for (int i = 0; i < names.Length; i++) {
                     idx[i] = pTable.FindField(names[i]);

@@ -397,44 +397,11 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
         /// Time fields of the DISVars table: the time unit (ITMUNI), the unit of years
         /// (YEARTIMEUNITS, a field the table may lack) and the reference time (REFTIME).
         /// </summary>
-        public static void GetDISVarsFieldIdx3(ApLayers apLayers,
-                                               ITable pDISVarsTable,
-                                               out int itmuni,
-                                               out int yeartimeunits,
-                                               out int reftime)
+        public static void GetDISVarsFieldIdx3(ApLayers apLayers, ITable pDISVarsTable,
+            out int itmuni, out int yeartimeunits, out int reftime)
         {
-            itmuni = -1;
-            yeartimeunits = -1;
-            reftime = -1;
-
-            try {
-                ApLayer pApLayer = null;
-
-                if (apLayers != null) {
-                    pApLayer = apLayers.GetApLayerByTagName("DISVARS");
-                }
-
-                if (pApLayer != null) {
-                    ApFields apFields = pApLayer.Fields;
-                    ApField apField;
-
-                    apField = apFields.GetApFieldByTagName("ITMUNI");
-                    string iitmuni = apField.Name;
-                    apField = apFields.GetApFieldByTagName("REFTIME");
-                    string ireftime = apField.Name;
-
-                    itmuni = pDISVarsTable.FindField(iitmuni);
-                    reftime = pDISVarsTable.FindField(ireftime);
-                    apField = apFields.GetApFieldByTagName("YEARTIMEUNITS");
-                    yeartimeunits = pDISVarsTable.FindField(apField == null ? "YearTimeUnits" : apField.Name);
-                }
-                else {
-                    itmuni = pDISVarsTable.FindField("ITMUNI");
-                    yeartimeunits = pDISVarsTable.FindField("YearTimeUnits");
-                    reftime = pDISVarsTable.FindField("RefTime");
-                }
-            }
-            catch (Exception exc) {}
+            int[] idx = GetTaggedFieldIdx(apLayers, "DISVARS", pDISVarsTable, "ITMUNI", "YEARTIMEUNITS", "REFTIME");
+            itmuni = idx[0]; yeartimeunits = idx[1]; reftime = idx[2];
         }
 
         /// <summary>
@@ -443,152 +410,34 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
         /// the start of the run (TOTALTIME), the time within the stress period (PERIODTIME) and
         /// the absolute time (ABSOLUTETIME).
         /// </summary>
-        public static void GetOutputTimeFieldIdx(ApLayers apLayers,
-                                                 ITable pOutputTimeTable,
-                                                 out int spnum,
-                                                 out int tsnum,
-                                                 out int ignorelastoutput,
-                                                 out int totaltime,
-                                                 out int periodtime,
-                                                 out int absolutetime)
+        public static void GetOutputTimeFieldIdx(ApLayers apLayers, ITable pOutputTimeTable,
+            out int spnum, out int tsnum, out int ignorelastoutput, out int totaltime,
+            out int periodtime, out int absolutetime)
         {
-            spnum = -1;
-            tsnum = -1;
-            ignorelastoutput = -1;
-            totaltime = -1;
-            periodtime = -1;
-            absolutetime = -1;
-
-            try {
-                ApLayer pApLayer = null;
-
-                if (apLayers != null) {
-                    pApLayer = apLayers.GetApLayerByTagName("OUTPUTTIME");
-                }
-
-                if (pApLayer != null) {
-                    ApFields apFields = pApLayer.Fields;
-                    ApField apField;
-
-                    apField = apFields.GetApFieldByTagName("SPNUM");
-                    string ispnum = apField.Name;
-                    apField = apFields.GetApFieldByTagName("TSNUM");
-                    string itsnum = apField.Name;
-                    apField = apFields.GetApFieldByTagName("TOTALTIME");
-                    string itotaltime = apField.Name;
-                    apField = apFields.GetApFieldByTagName("PERIODTIME");
-                    string iperiodtime = apField.Name;
-                    apField = apFields.GetApFieldByTagName("ABSOLUTETIME");
-                    string iabsolutetime = apField.Name;
-
-                    spnum = pOutputTimeTable.FindField(ispnum);
-                    tsnum = pOutputTimeTable.FindField(itsnum);
-                    totaltime = pOutputTimeTable.FindField(itotaltime);
-                    periodtime = pOutputTimeTable.FindField(iperiodtime);
-                    absolutetime = pOutputTimeTable.FindField(iabsolutetime);
-                    apField = apFields.GetApFieldByTagName("IGNORELASTOUTPUT");
-                    ignorelastoutput = pOutputTimeTable.FindField(apField == null ? "IgnoreLastOutput" : apField.Name);
-                }
-                else {
-                    spnum = pOutputTimeTable.FindField("SPNum");
-                    tsnum = pOutputTimeTable.FindField("TSNum");
-                    ignorelastoutput = pOutputTimeTable.FindField("IgnoreLastOutput");
-                    totaltime = pOutputTimeTable.FindField("TotalTime");
-                    periodtime = pOutputTimeTable.FindField("PeriodTime");
-                    absolutetime = pOutputTimeTable.FindField("AbsoluteTime");
-                }
-            }
-            catch (Exception exc) {}
+            int[] idx = GetTaggedFieldIdx(apLayers, "OUTPUTTIME", pOutputTimeTable, "SPNUM", "TSNUM", "IGNORELASTOUTPUT", "TOTALTIME", "PERIODTIME", "ABSOLUTETIME");
+            spnum = idx[0]; tsnum = idx[1]; ignorelastoutput = idx[2]; totaltime = idx[3];
+            periodtime = idx[4]; absolutetime = idx[5];
         }
 
         /// <summary>
         /// Fields of the Cell2D feature class: its object ID field and the cell number (IJ).
         /// </summary>
-        public static void GetCell2DFieldIdx(ApLayers apLayers,
-                                             IFeatureClass pCell2DFC,
-                                             out int objectid,
-                                             out int ij)
+        public static void GetCell2DFieldIdx(ApLayers apLayers, IFeatureClass pCell2DFC,
+            out int objectid, out int ij)
         {
-            objectid = -1;
-            ij = -1;
-
-            try {
-                objectid = pCell2DFC.FindField(pCell2DFC.OIDFieldName);
-
-                ApLayer pApLayer = null;
-
-                if (apLayers != null) {
-                    pApLayer = apLayers.GetApLayerByTagName("CELL2D");
-                }
-
-                if (pApLayer != null) {
-                    ApField apField = pApLayer.Fields.GetApFieldByTagName("IJ");
-                    string iij = apField.Name;
-
-                    ij = pCell2DFC.FindField(iij);
-                }
-                else {
-                    ij = pCell2DFC.FindField("IJ");
-                }
-            }
-            catch (Exception exc) {}
+            objectid = pCell2DFC.FindField(pCell2DFC.OIDFieldName);
+            ij = GetTaggedFieldIdx(apLayers, "CELL2D", pCell2DFC, "IJ")[0];
         }
 
         /// <summary>
         /// Fields of the CellIndex table: row (I), column (J), layer (K), the cell number within
         /// a layer (IJ) and within the grid (IJK).
         /// </summary>
-        public static void GetCellIndexFieldIdx(ApLayers apLayers,
-                                                ITable pCellIndexTable,
-                                                out int i,
-                                                out int j,
-                                                out int k,
-                                                out int ij,
-                                                out int ijk)
+        public static void GetCellIndexFieldIdx(ApLayers apLayers, ITable pCellIndexTable,
+            out int i, out int j, out int k, out int ij, out int ijk)
         {
-            i = -1;
-            j = -1;
-            k = -1;
-            ij = -1;
-            ijk = -1;
-
-            try {
-                ApLayer pApLayer = null;
-
-                if (apLayers != null) {
-                    pApLayer = apLayers.GetApLayerByTagName("CELLINDEX");
-                }
-
-                if (pApLayer != null) {
-                    ApFields apFields = pApLayer.Fields;
-                    ApField apField;
-
-                    apField = apFields.GetApFieldByTagName("I");
-                    string ii = apField.Name;
-                    apField = apFields.GetApFieldByTagName("J");
-                    string ij_ = apField.Name;
-                    apField = apFields.GetApFieldByTagName("K");
-                    string ik = apField.Name;
-                    apField = apFields.GetApFieldByTagName("IJ");
-                    string iij = apField.Name;
-                    apField = apFields.GetApFieldByTagName("IJK");
-                    string iijk = apField.Name;
-
-                    i = pCellIndexTable.FindField(ii);
-                    j = pCellIndexTable.FindField(ij_);
-                    k = pCellIndexTable.FindField(ik);
-                    ij = pCellIndexTable.FindField(iij);
-                    ijk = pCellIndexTable.FindField(iijk);
-                }
-                else {
-                    i = pCellIndexTable.FindField("I");
-                    j = pCellIndexTable.FindField("J");
-                    k = pCellIndexTable.FindField("K");
-                    ij = pCellIndexTable.FindField("IJ");
-                    ijk = pCellIndexTable.FindField("IJK");
-                }
-            }
-            catch (Exception exc) {}
+            int[] idx = GetTaggedFieldIdx(apLayers, "CELLINDEX", pCellIndexTable, "I", "J", "K", "IJ", "IJK");
+            i = idx[0]; j = idx[1]; k = idx[2]; ij = idx[3]; ijk = idx[4];
         }
 
         /// <summary> Get Nums of Rows Columns and layers from a table </summary>
