@@ -1,8 +1,12 @@
-' Stand-in for the host's point coclass (ESRI.ArcGIS.Geometry): coordinates as plain state.
+' Stand-in for the host's point coclass (ESRI.ArcGIS.Geometry): coordinates as plain state, the
+' operators of every geometry (a buffer around it, its intersection with another).
+Imports Nts = NetTopologySuite.Geometries
+
 Namespace ESRI.ArcGIS.Geometry
 
     Partial Public Class Point
-        Implements IPoint, esriSystem.IClone
+        Inherits GeometryBase
+        Implements IPoint
 
         Private m_empty As Boolean = True
         Private m_x, m_y As Double
@@ -29,27 +33,20 @@ Namespace ESRI.ArcGIS.Geometry
 
         Public Property Z As Double Implements IPoint.Z
         Public Property M As Double Implements IPoint.M
-        Public Property SpatialReference As ISpatialReference Implements IGeometry.SpatialReference
 
-        Public ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
+        Public Overrides ReadOnly Property GeometryType As esriGeometryType
             Get
                 Return esriGeometryType.esriGeometryPoint
             End Get
         End Property
 
-        Public ReadOnly Property IsEmpty As Boolean Implements IGeometry.IsEmpty
+        Public Overrides ReadOnly Property IsEmpty As Boolean
             Get
                 Return m_empty
             End Get
         End Property
 
-        Public ReadOnly Property Envelope As IEnvelope Implements IGeometry.Envelope
-            Get
-                Return New EnvelopeClass() With {.XMin = X, .XMax = X, .YMin = Y, .YMax = Y, .SpatialReference = SpatialReference}
-            End Get
-        End Property
-
-        Public Sub SetEmpty() Implements IGeometry.SetEmpty
+        Public Overrides Sub SetEmpty()
             m_empty = True
         End Sub
 
@@ -64,9 +61,26 @@ Namespace ESRI.ArcGIS.Geometry
             Y = m_y
         End Sub
 
-        Public Function Clone() As esriSystem.IClone Implements esriSystem.IClone.Clone
-            Return CType(MemberwiseClone(), esriSystem.IClone)
+        Friend Overrides Function Vertices() As IEnumerable(Of IPoint)
+            Return If(m_empty, New IPoint() {}, New IPoint() {Me})
         End Function
+
+        Friend Overrides Function ToNtsGeometry() As Nts.Geometry
+            If m_empty Then Return NtsGeometry.Factory.CreatePoint()
+            Return NtsGeometry.Factory.CreatePoint(NtsGeometry.Coordinate(Me, ZAware))
+        End Function
+
+        Protected Overrides Function CopyShape() As GeometryBase
+            Dim c As New PointClass()
+            c.TakeShape(Me)
+            Return c
+        End Function
+
+        Protected Overrides Sub TakeShape(ByVal other As GeometryBase)
+            Dim p As Point = CType(other, Point)
+            m_x = p.m_x : m_y = p.m_y : m_empty = p.m_empty
+            Z = p.Z : M = p.M
+        End Sub
     End Class
 
     Partial Public Class PointClass

@@ -1,162 +1,121 @@
-' Stand-in for the host's polygon coclass (ESRI.ArcGIS.Geometry): a ring of points built with
-' AddPoint, with its area (signed: positive for a clockwise ring) and perimeter.
-Imports ESRI.ArcGIS.esriSystem
+' Stand-in for the host's polygon coclass (ESRI.ArcGIS.Geometry): rings of points (outer rings
+' and holes) built with AddPoint / AddGeometry, with the area (signed: a clockwise ring counts
+' positive, a counterclockwise one, a hole, negative), centroid, label point and perimeter.
+Imports Nts = NetTopologySuite.Geometries
 
 Namespace ESRI.ArcGIS.Geometry
 
     Partial Public Class Polygon
-        Implements IPolygon, IPointCollection, IGeometryCollection, IArea, ITopologicalOperator2, IClone
+        Inherits PointListGeometry
+        Implements IPolygon, IArea
 
-        Protected ReadOnly Points As New List(Of IPoint)
-
-        Public Property SpatialReference As ISpatialReference Implements IGeometry.SpatialReference
-        Public Property IsKnownSimple As Boolean Implements ITopologicalOperator.IsKnownSimple
-
-        Public WriteOnly Property IsKnownSimple_2 As Boolean Implements ITopologicalOperator2.IsKnownSimple_2
-            Set(ByVal value As Boolean)
-                IsKnownSimple = value
-            End Set
-        End Property
-
-        Public ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
+        Public Overrides ReadOnly Property GeometryType As esriGeometryType
             Get
                 Return esriGeometryType.esriGeometryPolygon
             End Get
         End Property
 
-        Public ReadOnly Property IsEmpty As Boolean Implements IGeometry.IsEmpty
+        Protected Overrides Function NewPart() As PointSequence
+            Return New RingClass() With {.ZAware = ZAware}
+        End Function
+
+        Friend ReadOnly Property Rings As IEnumerable(Of RingClass)
             Get
-                Return Points.Count = 0
+                Return Parts.OfType(Of RingClass)()
             End Get
         End Property
 
-        Public ReadOnly Property Envelope As IEnvelope Implements IGeometry.Envelope
-            Get
-                Throw New NotImplementedException()
-            End Get
-        End Property
+        ''' <summary>The rings as NTS polygons: each clockwise ring (or any ring no outer ring
+        ''' holds) an outer ring, each counterclockwise ring inside one a hole of the smallest
+        ''' outer ring holding it.</summary>
+        Friend Overrides Function ToNtsGeometry() As Nts.Geometry
+            Dim shells As New List(Of KeyValuePair(Of Nts.Polygon, List(Of Nts.LinearRing)))
+            For Each r As RingClass In Rings.Where(Function(x) x.Coordinates(False, True).Length >= 4).OrderByDescending(Function(x) Math.Abs(x.SignedArea))
+                Dim ring As Nts.LinearRing = NtsGeometry.Factory.CreateLinearRing(r.Coordinates(ZAware, True))
+                Dim holder As Nts.Polygon = Nothing
+                If r.SignedArea < 0 Then
+                    holder = shells.Select(Function(s) s.Key).Where(Function(s) s.Contains(ring.InteriorPoint) OrElse s.Covers(ring)).OrderBy(Function(s) s.Area).FirstOrDefault()
+                End If
+                If holder Is Nothing Then
+                    shells.Add(New KeyValuePair(Of Nts.Polygon, List(Of Nts.LinearRing))(NtsGeometry.Factory.CreatePolygon(ring), New List(Of Nts.LinearRing)))
+                Else
+                    shells.First(Function(s) s.Key Is holder).Value.Add(ring)
+                End If
+            Next
+            Dim polys As Nts.Polygon() = shells.Select(Function(s) NtsGeometry.Factory.CreatePolygon(CType(s.Key.ExteriorRing, Nts.LinearRing), s.Value.ToArray())).ToArray()
+            If polys.Length = 1 Then Return polys(0)
+            Return NtsGeometry.Factory.CreateMultiPolygon(polys)
+        End Function
 
-        Public Sub SetEmpty() Implements IGeometry.SetEmpty
-            Points.Clear()
+        ''' <summary>Closes every ring: its first point is added at its end where they differ.</summary>
+        Public Sub Close() Implements IPolygon.Close
+            For Each r As RingClass In Rings
+                If r.Pts.Count = 0 Then Continue For
+                Dim first As IPoint = r.Pts(0), last As IPoint = r.Pts(r.Pts.Count - 1)
+                If first.X <> last.X OrElse first.Y <> last.Y Then r.Pts.Add(CopyPoint(first))
+            Next
         End Sub
 
-        Public ReadOnly Property PointCount As Integer Implements IPointCollection.PointCount
-            Get
-                Return Points.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property Point(ByVal index As Integer) As IPoint Implements IPointCollection.Point
-            Get
-                Return Points(index)
-            End Get
-        End Property
-
-        Public Sub AddPoint(ByVal inPoint As IPoint, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing) Implements IPointCollection.AddPoint
-            Dim p As New PointClass
-            p.PutCoords(inPoint.X, inPoint.Y)
-            p.Z = inPoint.Z
-            Points.Add(p)
-        End Sub
-
-        Public Sub RemovePoints(ByVal index As Integer, ByVal count As Integer) Implements IPointCollection.RemovePoints
-            Points.RemoveRange(index, count)
-        End Sub
-
-        ''' <summary>The polygon's rings: the stand-in holds one.</summary>
-        Public ReadOnly Property GeometryCount As Integer Implements IGeometryCollection.GeometryCount
-            Get
-                Return If(Points.Count = 0, 0, 1)
-            End Get
-        End Property
-
-        Public ReadOnly Property Geometry(ByVal index As Integer) As IGeometry Implements IGeometryCollection.Geometry
-            Get
-                Throw New NotImplementedException()
-            End Get
-        End Property
-
-        Public Sub AddGeometry(ByVal inGeometry As IGeometry, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing) Implements IGeometryCollection.AddGeometry
-            Throw New NotImplementedException()
-        End Sub
-
-        Public Sub RemoveGeometries(ByVal index As Integer, ByVal count As Integer) Implements IGeometryCollection.RemoveGeometries
-            If index = 0 AndAlso count >= 1 Then Points.Clear()
-        End Sub
-
-        ''' <summary>The ring's area by the shoelace formula: positive for a clockwise ring, negative for a hole.</summary>
+        ''' <summary>The sum of the rings' signed areas: positive for clockwise outer rings, holes
+        ''' (counterclockwise) subtract.</summary>
         Public ReadOnly Property Area As Double Implements IArea.Area
             Get
-                Dim a As Double = 0
-                For i As Integer = 0 To Points.Count - 1
-                    Dim p As IPoint = Points(i), q As IPoint = Points((i + 1) Mod Points.Count)
-                    a += p.X * q.Y - q.X * p.Y
-                Next
-                Return -a / 2
+                Return Rings.Sum(Function(r) r.SignedArea)
             End Get
         End Property
 
         Public ReadOnly Property Centroid As IPoint Implements IArea.Centroid
             Get
-                Throw New NotImplementedException()
+                Return AreaPoint(Function(g) g.Centroid)
             End Get
         End Property
 
-        ''' <summary>The perimeter.</summary>
-        Public ReadOnly Property Length As Double Implements ICurve.Length
+        ''' <summary>A point inside the polygon.</summary>
+        Public ReadOnly Property LabelPoint As IPoint Implements IArea.LabelPoint
             Get
-                Dim l As Double = 0
-                For i As Integer = 1 To Points.Count - 1
-                    l += Math.Sqrt((Points(i).X - Points(i - 1).X) ^ 2 + (Points(i).Y - Points(i - 1).Y) ^ 2)
-                Next
-                Return l
+                Return AreaPoint(Function(g) g.InteriorPoint)
             End Get
         End Property
 
-        Public ReadOnly Property FromPoint As IPoint Implements ICurve.FromPoint
+        Private Function AreaPoint(ByVal pick As Func(Of Nts.Geometry, Nts.Point)) As IPoint
+            Dim g As Nts.Geometry = ToNtsGeometry()
+            Dim p As Nts.Point = Nothing
+            Try
+                p = pick(g)
+            Catch ex As NetTopologySuite.Geometries.TopologyException
+                p = pick(NetTopologySuite.Geometries.Utilities.GeometryFixer.Fix(g))
+            End Try
+            Dim r As New PointClass() With {.SpatialReference = SpatialReference}
+            If p IsNot Nothing AndAlso Not p.IsEmpty Then r.PutCoords(p.X, p.Y)
+            Return r
+        End Function
+
+        Private ReadOnly Property CurveLength As Double Implements ICurve.Length
             Get
-                Return If(Points.Count = 0, Nothing, Points(0))
+                Return Length
             End Get
         End Property
 
-        Public ReadOnly Property ToPoint As IPoint Implements ICurve.ToPoint
+        Private ReadOnly Property CurveFromPoint As IPoint Implements ICurve.FromPoint
             Get
-                Return If(Points.Count = 0, Nothing, Points(Points.Count - 1))
+                Return FromPoint
             End Get
         End Property
 
-        Public Sub QueryPointAndDistance(ByVal extension As esriSegmentExtension, ByVal inPoint As IPoint, ByVal asRatio As Boolean, ByVal outPoint As IPoint, ByRef distanceAlongCurve As Double, ByRef distanceFromCurve As Double, ByRef bRightSide As Boolean) Implements ICurve.QueryPointAndDistance
-            Throw New NotImplementedException()
+        Private ReadOnly Property CurveToPoint As IPoint Implements ICurve.ToPoint
+            Get
+                Return ToPoint
+            End Get
+        End Property
+
+        ''' <summary>The nearest point on the polygon's outline.</summary>
+        Private Sub CurveQueryPointAndDistance(ByVal extension As esriSegmentExtension, ByVal inPoint As IPoint, ByVal asRatio As Boolean, ByVal outPoint As IPoint, ByRef distanceAlongCurve As Double, ByRef distanceFromCurve As Double, ByRef bRightSide As Boolean) Implements ICurve.QueryPointAndDistance
+            QueryPointAndDistance(extension, inPoint, asRatio, outPoint, distanceAlongCurve, distanceFromCurve, bRightSide)
         End Sub
 
-        Public Sub Simplify() Implements ITopologicalOperator.Simplify
-            Throw New NotImplementedException()
+        Private Sub CurveGetSubcurve(ByVal fromDistance As Double, ByVal toDistance As Double, ByVal asRatio As Boolean, ByRef outSubcurve As ICurve) Implements ICurve.GetSubcurve
+            GetSubcurve(fromDistance, toDistance, asRatio, outSubcurve)
         End Sub
-
-        Public Function Buffer(ByVal distance As Double) As IGeometry Implements ITopologicalOperator.Buffer
-            Throw New NotImplementedException()
-        End Function
-
-        Public Function Intersect(ByVal other As IGeometry, ByVal resultDimension As esriGeometryDimension) As IGeometry Implements ITopologicalOperator.Intersect
-            Throw New NotImplementedException()
-        End Function
-
-        Public Function Union(ByVal other As IGeometry) As IGeometry Implements ITopologicalOperator.Union
-            Throw New NotImplementedException()
-        End Function
-
-        Public Function Difference(ByVal other As IGeometry) As IGeometry Implements ITopologicalOperator.Difference
-            Throw New NotImplementedException()
-        End Function
-
-        Public Function Clone() As IClone Implements IClone.Clone
-            Dim c As New PolygonClass
-            For Each p As IPoint In Points
-                c.AddPoint(p)
-            Next
-            c.SpatialReference = SpatialReference
-            Return c
-        End Function
     End Class
 
     Partial Public Class PolygonClass
