@@ -72,6 +72,24 @@ Namespace ESRI.ArcGIS.Geometry
             End Select
         End Function
 
+        ''' <summary>Whether a spatial filter's relation holds, read as the host reads it: the query
+        ''' geometry intersects / touches / overlaps / crosses the shape, lies within it or contains
+        ''' it; the envelope relations compare envelopes; an undefined relation means intersects.</summary>
+        Public Function Satisfies(ByVal queryGeometry As IGeometry, ByVal shape As IGeometry, ByVal relation As ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum) As Boolean
+            If queryGeometry Is Nothing OrElse shape Is Nothing OrElse queryGeometry.IsEmpty OrElse shape.IsEmpty Then Return False
+            Dim q As Nts.Geometry = ToNts(queryGeometry), s As Nts.Geometry = ToNts(shape)
+            Select Case relation
+                Case ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelEnvelopeIntersects, ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelIndexIntersects
+                    Return q.EnvelopeInternal.Intersects(s.EnvelopeInternal)
+                Case ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelTouches : Return Operate(q, s, Function(a, b) a.Touches(b))
+                Case ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelOverlaps : Return Operate(q, s, Function(a, b) a.Overlaps(b))
+                Case ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelCrosses : Return Operate(q, s, Function(a, b) a.Crosses(b))
+                Case ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelWithin : Return Operate(q, s, Function(a, b) a.Within(b))
+                Case ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelContains : Return Operate(q, s, Function(a, b) a.Contains(b))
+            End Select
+            Return Operate(q, s, Function(a, b) a.Intersects(b))
+        End Function
+
         ''' <summary>The stand-in kind of an NTS geometry.</summary>
         Public Function KindOf(ByVal g As Nts.Geometry) As esriGeometryType
             If TypeOf g Is Nts.Point Then Return esriGeometryType.esriGeometryPoint
