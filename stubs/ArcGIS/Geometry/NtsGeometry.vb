@@ -60,7 +60,7 @@ Namespace ESRI.ArcGIS.Geometry
                 Case Else
                     Dim multipatch As Boolean = (kind = esriGeometryType.esriGeometryMultiPatch)
                     Dim target As PointListGeometry = If(multipatch, CType(New MultiPatchClass(), PointListGeometry), New PolygonClass())
-                    target.ZAware = zAware
+                    target.ZAware = zAware OrElse multipatch
                     For Each x As Nts.Polygon In flat.OfType(Of Nts.Polygon)()
                         If x.IsEmpty Then Continue For
                         target.Parts.Add(RingOf(x.ExteriorRing, True, zAware, multipatch))
