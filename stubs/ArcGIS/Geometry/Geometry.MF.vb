@@ -1,6 +1,7 @@
 ' Stand-in for the host's geometry library (ESRI.ArcGIS.Geometry) as the MODFLOW tools call it
-' besides the common members: closing a polygon's ring and the spatial reference environment
-' that reads a projection file.
+' besides the common members: the contracts of closing a polygon's rings and of the spatial
+' reference environment that reads a projection file (the classes are in Polygon.vb and
+' SpatialReferences.vb).
 Namespace ESRI.ArcGIS.Geometry
 
     Partial Public Interface IPolygon
