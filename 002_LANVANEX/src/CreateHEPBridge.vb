@@ -152,8 +152,8 @@ Public Class CreateHEPBridge
     Public Overrides Sub OnClick()
         Dim bcb As ICommandBar
         Try
-            ' The HEP list is shown beside the map so the type can be chosen while the tool is used.
-            ApConfigLANVANEX.FRM_HELPLIST.Show()
+            ' The HEP type is chosen in the HEP list when the tool is activated.
+            ApConfigLANVANEX.FRM_HELPLIST.ChooseType()
             ' Non-bridge HEP types belong to the CreateHEP tool. It is added to a shortcut bar
             ' only to obtain its command item, which is then made the current tool.
             If Not IsToolHEPType(ApConfigLANVANEX.FRM_HELPLIST.cboHEP.Text) Then
@@ -165,6 +165,7 @@ Public Class CreateHEPBridge
                 uid = New UIDClass
                 uid.Value = OtherHEPToolProgID
                 bcbItems(0) = bcb.Add(uid)
+                ApConfigLANVANEX.FRM_HELPLIST.HandedOver = True
                 m_app.CurrentTool = bcbItems(0)
                 Exit Sub
             End If

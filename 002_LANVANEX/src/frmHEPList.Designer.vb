@@ -18,6 +18,7 @@ Partial Class frmHEPList
     Private Sub InitializeComponent()
         Me.lblHEP = New System.Windows.Forms.Label
         Me.cboHEP = New System.Windows.Forms.ComboBox
+        Me.btnOK = New System.Windows.Forms.Button
         Me.SuspendLayout()
         '
         'lblHEP
@@ -37,11 +38,21 @@ Partial Class frmHEPList
         Me.cboHEP.Size = New System.Drawing.Size(200, 21)
         Me.cboHEP.TabIndex = 1
         '
+        'btnOK
+        '
+        Me.btnOK.Location = New System.Drawing.Point(205, 45)
+        Me.btnOK.Name = "btnOK"
+        Me.btnOK.Size = New System.Drawing.Size(75, 23)
+        Me.btnOK.TabIndex = 2
+        Me.btnOK.Text = "OK"
+        '
         'frmHEPList
         '
-        Me.ClientSize = New System.Drawing.Size(292, 45)
+        Me.AcceptButton = Me.btnOK
+        Me.ClientSize = New System.Drawing.Size(292, 80)
         Me.Controls.Add(Me.lblHEP)
         Me.Controls.Add(Me.cboHEP)
+        Me.Controls.Add(Me.btnOK)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedToolWindow
         Me.Name = "frmHEPList"
         Me.ShowInTaskbar = False
@@ -53,4 +64,5 @@ Partial Class frmHEPList
     End Sub
     Friend WithEvents lblHEP As System.Windows.Forms.Label
     Friend WithEvents cboHEP As System.Windows.Forms.ComboBox
+    Friend WithEvents btnOK As System.Windows.Forms.Button
 End Class

@@ -1,8 +1,14 @@
 ''' <summary>
-''' The HEP types of the configuration (HEPDataEntry/HEPTypes/HEPType/@Name). The chosen type
-''' drives the HEP tools; the window stays open beside the map while they are used.
+''' The HEP types of the configuration (HEPDataEntry/HEPTypes/HEPType/@Name). The type chosen when
+''' a HEP tool is activated drives the tool; the list keeps it until the next choice.
 ''' </summary>
 Public Class frmHEPList
+
+    ''' <summary>
+    ''' Set when one HEP tool makes the other the current tool for the type just chosen, so that
+    ''' the other does not ask again.
+    ''' </summary>
+    Public HandedOver As Boolean
 
     Public Sub New()
         InitializeComponent()
@@ -24,6 +30,22 @@ Public Class frmHEPList
             End If
         Next
         If cboHEP.Items.Count > 0 Then cboHEP.SelectedIndex = 0
+    End Sub
+
+    ''' <summary>
+    ''' Lets the user choose the HEP type (OK or closing keeps the choice), unless the type was
+    ''' chosen for the tool that handed over.
+    ''' </summary>
+    Public Sub ChooseType()
+        If HandedOver Then
+            HandedOver = False
+        ElseIf Not Visible Then
+            ShowDialog()
+        End If
+    End Sub
+
+    Private Sub btnOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnOK.Click
+        Me.Hide()
     End Sub
 
     ''' <summary>
