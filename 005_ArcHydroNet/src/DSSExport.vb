@@ -455,15 +455,8 @@ Public Class DSSExport
                 ' D part, for example "05MAR2000". The month abbreviation comes from the current
                 ' culture and is upper-cased.
                 sFName = startTime.ToString("ddMMMyyyy").ToUpper
-                status = startTime.ToString("hhmm")
-                ' "hhmm" is 12-hour, so 1200 is added for afternoon times. 03:30 PM gives "0330",
-                ' then 1200 + 330 = "1530"; 09:30 AM stays "0930". The PM test reads the last two
-                ' characters of the culture's default date string.
-                If startTime.ToString().ToUpper.Substring(startTime.ToString.Length - 2) = "PM" Then
-                    tDataType = 1200 + status
-                Else
-                    tDataType = status
-                End If
+                ' 24-hour start time: 03:30 PM gives "1530", 09:30 AM "0930".
+                tDataType = startTime.ToString("HHmm")
             Else
                 MsgBox("Please specify a valid start date and time")
             End If

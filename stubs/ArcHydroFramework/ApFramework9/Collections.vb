@@ -49,6 +49,9 @@ Namespace ApFramework9
                 Return m_values(n)
             End If
             Dim k As Integer = IndexOfKey(CStr(key))
+            ' a position given as text ("0"), as callers also write it
+            Dim n2 As Integer
+            If k < 0 AndAlso Integer.TryParse(CStr(key), n2) Then Return GetValue(n2)
             If k < 0 Then Return Nothing
             Return m_values(k)
         End Function

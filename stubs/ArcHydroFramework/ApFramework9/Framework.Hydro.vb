@@ -1,5 +1,6 @@
 ' Stand-in for the ApFramework9 library (outside library of the same family): the members that
 ' the drainage parts (LANVANEX, MiviBex, ArcHydroNet) call beside those of ApUtilsNet9.
+Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.DataSourcesRaster
 Imports ESRI.ArcGIS.Framework
@@ -74,9 +75,10 @@ Namespace ApFramework9
             Return True
         End Function
 
-        ''' <summary>The host holds no Spatial Analyst licence: always False.</summary>
+        ''' <summary>Checks out the Spatial Analyst licence, failing when it cannot. The host holds
+        ''' no Spatial Analyst licence: it always fails, so the caller goes no further.</summary>
         Public Function CheckSpatialAnalystLicense() As Boolean
-            Return False
+            Throw New COMException("Spatial Analyst extension is not licensed.")
         End Function
 
         ''' <summary>The centre of the raster cell that holds the point.</summary>
