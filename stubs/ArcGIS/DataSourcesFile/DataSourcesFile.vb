@@ -1,5 +1,5 @@
 ' Stand-in for the host's file workspace factories (ESRI.ArcGIS.DataSourcesFile): shapefile
-' folders and coverages.
+' folders and coverages, any folder holding .tab files.
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geodatabase
 
@@ -14,16 +14,22 @@ Namespace ESRI.ArcGIS.DataSourcesFile
             End Get
         End Property
 
+        ''' <summary>The workspace of the folder.</summary>
         Public Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.OpenFromFile
-            Throw New NotImplementedException()
+            Return StandInWorkspace.Open(fileName)
         End Function
 
+        ''' <summary>The workspace of the folder named by the DATABASE property.</summary>
         Public Function Open(ByVal connectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.Open
-            Throw New NotImplementedException()
+            Dim db As Object = If(connectionProperties Is Nothing, Nothing, connectionProperties.GetProperty("DATABASE"))
+            If db Is Nothing Then Throw New Runtime.InteropServices.COMException("The connection properties name no DATABASE.", &H80040228)
+            Return StandInWorkspace.Open(CStr(db))
         End Function
 
+        ''' <summary>Makes the folder in the parent folder; its name.</summary>
         Public Function Create(ByVal parentDirectory As String, ByVal name As String, ByVal connectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspaceName Implements IWorkspaceFactory.Create
-            Throw New NotImplementedException()
+            Dim ws As StandInWorkspace = StandInWorkspace.Create(parentDirectory, name, StandInWorkspaceKind.Folder)
+            Return CType(CType(ws, IDataset).FullName, IWorkspaceName)
         End Function
     End Class
 

@@ -1,5 +1,7 @@
 ' Stand-in for the host's geodatabase workspace factories (ESRI.ArcGIS.DataSourcesGDB): file and
-' personal geodatabases, enterprise (SDE) connections and the scratch workspace.
+' personal geodatabases (folders ending .gdb / .mdb), enterprise (SDE) connections, which the
+' stand-in host cannot reach, and the scratch workspace (a personal geodatabase in the temporary
+' folder, one per process).
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geodatabase
 
@@ -12,22 +14,34 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
     Partial Public Class FileGDBWorkspaceFactory
         Implements IWorkspaceFactory
 
+        Protected Overridable ReadOnly Property Kind As StandInWorkspaceKind
+            Get
+                Return StandInWorkspaceKind.FileGeodatabase
+            End Get
+        End Property
+
         Public Overridable ReadOnly Property WorkspaceType As esriWorkspaceType Implements IWorkspaceFactory.WorkspaceType
             Get
                 Return esriWorkspaceType.esriLocalDatabaseWorkspace
             End Get
         End Property
 
-        Public Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.OpenFromFile
-            Throw New NotImplementedException()
+        ''' <summary>The workspace of the geodatabase folder.</summary>
+        Public Overridable Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.OpenFromFile
+            Return StandInWorkspace.Open(fileName)
         End Function
 
-        Public Function Open(ByVal connectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.Open
-            Throw New NotImplementedException()
+        ''' <summary>The workspace named by the DATABASE property.</summary>
+        Public Overridable Function Open(ByVal connectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.Open
+            Dim db As Object = If(connectionProperties Is Nothing, Nothing, connectionProperties.GetProperty("DATABASE"))
+            If db Is Nothing Then Throw New Runtime.InteropServices.COMException("The connection properties name no DATABASE.", &H80040228)
+            Return StandInWorkspace.Open(CStr(db))
         End Function
 
-        Public Function Create(ByVal parentDirectory As String, ByVal name As String, ByVal connectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspaceName Implements IWorkspaceFactory.Create
-            Throw New NotImplementedException()
+        ''' <summary>Makes the geodatabase folder in the parent folder; its name.</summary>
+        Public Overridable Function Create(ByVal parentDirectory As String, ByVal name As String, ByVal connectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspaceName Implements IWorkspaceFactory.Create
+            Dim ws As StandInWorkspace = StandInWorkspace.Create(parentDirectory, name, Kind)
+            Return CType(CType(ws, IDataset).FullName, IWorkspaceName)
         End Function
     End Class
 
@@ -37,6 +51,12 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
 
     Partial Public Class AccessWorkspaceFactory
         Inherits FileGDBWorkspaceFactory
+
+        Protected Overrides ReadOnly Property Kind As StandInWorkspaceKind
+            Get
+                Return StandInWorkspaceKind.PersonalGeodatabase
+            End Get
+        End Property
     End Class
 
     Partial Public Class AccessWorkspaceFactoryClass
@@ -52,14 +72,32 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
                 Return esriWorkspaceType.esriRemoteDatabaseWorkspace
             End Get
         End Property
+
+        Public Overrides Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace
+            Throw Refused()
+        End Function
+
+        Public Overrides Function Open(ByVal connectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspace
+            Throw Refused()
+        End Function
+
+        Public Overrides Function Create(ByVal parentDirectory As String, ByVal name As String, ByVal connectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspaceName
+            Throw Refused()
+        End Function
+
+        Private Shared Function Refused() As Exception
+            Return New Runtime.InteropServices.COMException("No enterprise geodatabase server is reachable from this host.", &H80041010)
+        End Function
     End Class
 
+    ''' <summary>The scratch workspace: a personal geodatabase in the temporary folder.</summary>
     Partial Public Class ScratchWorkspaceFactory
         Implements IScratchWorkspaceFactory
 
         Public ReadOnly Property DefaultScratchWorkspace As IWorkspace Implements IScratchWorkspaceFactory.DefaultScratchWorkspace
             Get
-                Throw New NotImplementedException()
+                Dim name As String = "scratch" & Diagnostics.Process.GetCurrentProcess().Id.ToString(Globalization.CultureInfo.InvariantCulture) & ".mdb"
+                Return StandInWorkspace.Create(IO.Path.GetTempPath(), name, StandInWorkspaceKind.PersonalGeodatabase)
             End Get
         End Property
     End Class

@@ -278,12 +278,20 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Property PathName As String = "" Implements IWorkspaceName.PathName
         Public Property WorkspaceFactoryProgID As String = "" Implements IWorkspaceName.WorkspaceFactoryProgID
 
+        ''' <summary>The workspace at the path.</summary>
         Public Function Open() As Object Implements IName.Open
-            Throw New NotImplementedException()
+            If WorkspaceFactoryProgID IsNot Nothing AndAlso WorkspaceFactoryProgID.IndexOf("Sde", StringComparison.OrdinalIgnoreCase) >= 0 Then
+                Return New ESRI.ArcGIS.DataSourcesGDB.SdeWorkspaceFactory().Open(Nothing, 0)
+            End If
+            Return StandInWorkspace.Open(PathName)
         End Function
     End Class
 
-    ''' <summary>The name of a feature class still to be made: plain state.</summary>
+    Partial Public Class WorkspaceNameClass
+        Inherits WorkspaceName
+    End Class
+
+    ''' <summary>The name of a feature class (made or still to be made).</summary>
     Partial Public Class FeatureClassName
         Implements IFeatureClassName
 
@@ -294,9 +302,48 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Property ShapeFieldName As String = "Shape" Implements IFeatureClassName.ShapeFieldName
         Public Property ShapeType As esriGeometryType Implements IFeatureClassName.ShapeType
 
+        ''' <summary>The feature class of that name in the workspace.</summary>
         Public Function Open() As Object Implements IName.Open
-            Throw New NotImplementedException()
+            Dim ws As IFeatureWorkspace = CType(WorkspaceName.Open(), IFeatureWorkspace)
+            If FeatureDatasetName IsNot Nothing Then Return ws.OpenFeatureClass(FeatureDatasetName.Name & "/" & Name)
+            Return ws.OpenFeatureClass(Name)
         End Function
+    End Class
+
+    Partial Public Class FeatureClassNameClass
+        Inherits FeatureClassName
+    End Class
+
+    ''' <summary>The name of a table.</summary>
+    Partial Public Class TableName
+        Implements IDatasetName
+
+        Public Property Name As String = "" Implements IDatasetName.Name
+        Public Property WorkspaceName As IWorkspaceName Implements IDatasetName.WorkspaceName
+
+        Public Function Open() As Object Implements IName.Open
+            Return CType(WorkspaceName.Open(), IFeatureWorkspace).OpenTable(Name)
+        End Function
+    End Class
+
+    Partial Public Class TableNameClass
+        Inherits TableName
+    End Class
+
+    ''' <summary>The name of a feature dataset.</summary>
+    Partial Public Class FeatureDatasetName
+        Implements IDatasetName, IFeatureDatasetName
+
+        Public Property Name As String = "" Implements IDatasetName.Name
+        Public Property WorkspaceName As IWorkspaceName Implements IDatasetName.WorkspaceName
+
+        Public Function Open() As Object Implements IName.Open
+            Return CType(WorkspaceName.Open(), IFeatureWorkspace).OpenFeatureDataset(Name)
+        End Function
+    End Class
+
+    Partial Public Class FeatureDatasetNameClass
+        Inherits FeatureDatasetName
     End Class
 
 End Namespace

@@ -9,14 +9,41 @@ Namespace ESRI.ArcGIS.StandIn
 
         ''' <summary>The table, feature class or raster dataset at a path: a workspace folder
         ''' (a name ending .gdb / .mdb, or any folder), an optional feature dataset subfolder and
-        ''' the dataset's name, with or without its file extension; `\` or `/` alike.</summary>
+        ''' the dataset's name, with or without its file extension; `\` or `/` alike. A folder
+        ''' gives its workspace (or feature dataset) as a dataset; Nothing when nothing is there.</summary>
         Public Function OpenDataset(ByVal path As String) As IDataset
-            Throw New NotImplementedException()
+            Dim p As String = StandInWorkspace.NormalizePath(path)
+            If p = "" Then Return Nothing
+            If IO.Directory.Exists(p) Then
+                Dim parent As String = IO.Path.GetDirectoryName(p)
+                If parent IsNot Nothing AndAlso StandInWorkspace.KindOf(parent) <> StandInWorkspaceKind.Folder AndAlso StandInWorkspace.KindOf(p) = StandInWorkspaceKind.Folder Then
+                    Return CType(StandInWorkspace.Open(parent).OpenFeatureDataset(IO.Path.GetFileName(p)), IDataset)
+                End If
+                Return StandInWorkspace.Open(p)
+            End If
+            Dim ext As String = IO.Path.GetExtension(p).ToLowerInvariant()
+            Dim bare As String = If(ext = ".tab" OrElse ext = ".asc" OrElse ext = ".shp" OrElse ext = ".dbf", p.Substring(0, p.Length - ext.Length), p)
+            Dim folder As String = IO.Path.GetDirectoryName(bare)
+            If folder Is Nothing OrElse Not IO.Directory.Exists(folder) Then Return Nothing
+            Dim name As String = IO.Path.GetFileName(bare)
+            ' the workspace: the geodatabase above a feature dataset folder, else the folder
+            Dim wsPath As String = folder
+            Dim up As String = IO.Path.GetDirectoryName(folder)
+            If up IsNot Nothing AndAlso StandInWorkspace.KindOf(up) <> StandInWorkspaceKind.Folder AndAlso StandInWorkspace.KindOf(folder) = StandInWorkspaceKind.Folder Then
+                wsPath = up
+                name = IO.Path.GetFileName(folder) & "/" & name
+            End If
+            Dim ws As StandInWorkspace = StandInWorkspace.Open(wsPath)
+            If IO.File.Exists(bare & ".tab") OrElse (wsPath = folder AndAlso ws.TableFile(name) IsNot Nothing) Then Return ws.FindTable(name)
+            If IO.File.Exists(bare & ".asc") Then Return TryCast(RasterFiles.Open(bare & ".asc"), IDataset)
+            Return Nothing
         End Function
 
         ''' <summary>Writes every table changed since it was loaded back to its file.</summary>
         Public Sub SaveAll()
-            Throw New NotImplementedException()
+            For Each t As StandInTable In StandInWorkspace.LoadedTables
+                If t.Dirty Then t.Save()
+            Next
         End Sub
 
         ''' <summary>Set by the host's editor: called with each object stored new, changed or
