@@ -56,8 +56,8 @@ Namespace ESRI.ArcGIS.Geodatabase
             EnsureWidth()
             Dim v As Object = Values(index)
             If TypeOf v Is String Then
-                Dim g As IGeometry = GeometryText.FromWkt(CStr(v))
                 Dim fc As StandInFeatureClass = TryCast(Owner, StandInFeatureClass)
+                Dim g As IGeometry = GeometryText.FromWkt(CStr(v), If(fc Is Nothing, esriGeometryType.esriGeometryAny, fc.ShapeType))
                 If g IsNot Nothing AndAlso fc IsNot Nothing AndAlso fc.SpatialReference IsNot Nothing Then g.SpatialReference = fc.SpatialReference
                 Values(index) = If(g Is Nothing, CObj(DBNull.Value), g)
                 Return g
@@ -98,7 +98,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         ''' <summary>Writes the values to the table (a new row when it was created).</summary>
         Public Sub Store() Implements IRow.Store
             If Id < 0 Then Throw New InvalidOperationException("A row buffer is inserted through a cursor.")
-            Owner.StoreValues(Id, Values, True)
+            Owner.StoreValues(Id, Values, True, Me)
         End Sub
 
         Public Sub Delete() Implements IRow.Delete
@@ -198,7 +198,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub UpdateRow(ByVal row As IRow) Implements ICursor.UpdateRow
             If Not m_canWrite Then Throw New InvalidOperationException("A search cursor does not update rows.")
             Dim r As StandInRow = CType(row, StandInRow)
-            m_table.StoreValues(r.Id, r.Values, True)
+            m_table.StoreValues(r.Id, r.Values, True, r)
         End Sub
 
         Public Sub DeleteRow() Implements ICursor.DeleteRow

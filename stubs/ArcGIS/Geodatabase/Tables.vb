@@ -309,7 +309,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
 
         ''' <summary>Stores the values under the object ID (a new row when it is not there yet).</summary>
-        Friend Sub StoreValues(ByVal oid As Integer, ByVal values() As Object, ByVal fire As Boolean)
+        Friend Sub StoreValues(ByVal oid As Integer, ByVal values() As Object, ByVal fire As Boolean, Optional ByVal source As StandInRow = Nothing)
             BeforeChange()
             Dim stored(FieldList.FieldCount - 1) As Object
             For i As Integer = 0 To stored.Length - 1
@@ -327,8 +327,13 @@ Namespace ESRI.ArcGIS.Geodatabase
             If oid >= NextOID Then NextOID = oid + 1
             Changed()
             If fire Then
+                ' the editor's handlers may set values on the object: they are stored with it
                 Dim hook As Action(Of IObject) = If(isNew, StandInData.ObjectCreated, StandInData.ObjectChanged)
-                If hook IsNot Nothing Then hook(GetRow(oid))
+                If hook IsNot Nothing Then
+                    Dim obj As StandInRow = If(source, GetRow(oid))
+                    hook(obj)
+                    If Rows.ContainsKey(oid) Then StoreValues(oid, obj.Values, False)
+                End If
             End If
         End Sub
 
@@ -401,7 +406,14 @@ Namespace ESRI.ArcGIS.Geodatabase
         ''' <summary>The value as the table keeps it: geometry as WKT text (a snapshot).</summary>
         Private Shared Function ForStorage(ByVal f As IField, ByVal value As Object) As Object
             If f.Type = esriFieldType.esriFieldTypeGeometry AndAlso TypeOf value Is IGeometry Then
-                Dim wkt As String = GeometryText.ToWkt(CType(value, IGeometry))
+                Dim g As IGeometry = CType(value, IGeometry)
+                Dim hasZ As Boolean = f.GeometryDef IsNot Nothing AndAlso f.GeometryDef.HasZ
+                ' the shape as the class keeps it: with Z (0 where it has none) exactly where the class has Z
+                If TypeOf g Is IZAware AndAlso CType(g, IZAware).ZAware <> hasZ AndAlso TypeOf g Is IClone Then
+                    g = CType(CType(g, IClone).Clone(), IGeometry)
+                    CType(g, IZAware).ZAware = hasZ
+                End If
+                Dim wkt As String = GeometryText.ToWkt(g)
                 Return If(String.IsNullOrEmpty(wkt), CObj(DBNull.Value), wkt)
             End If
             If f.Type = esriFieldType.esriFieldTypeBlob AndAlso TypeOf value Is MemoryBlobStreamClass Then
@@ -535,6 +547,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                 geomDef.GeometryType = ShapeNames(words(1))
                 geomDef.HasZ = words.Skip(2).Any(Function(w) w.Equals("Z", StringComparison.OrdinalIgnoreCase))
                 geomDef.HasM = words.Skip(2).Any(Function(w) w.Equals("M", StringComparison.OrdinalIgnoreCase))
+                geomDef.SpatialReference = MakeSpatialReference("", "")
                 t = New StandInFeatureClass(owner, path, dataset)
             Else
                 t = New StandInTable(owner, path, dataset)
@@ -701,7 +714,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         ''' <summary>The spatial reference a .tab file names (name and linear unit).</summary>
         Friend Shared Function MakeSpatialReference(ByVal name As String, ByVal unit As String) As ISpatialReference
-            Return Nothing
+            Return SpatialReferences.Create(name, If(unit = "", Nothing, unit))
         End Function
 
     End Class
@@ -837,13 +850,14 @@ Namespace ESRI.ArcGIS.Geodatabase
             If filter Is Nothing OrElse filter.Geometry Is Nothing Then Return Nothing
             Dim si As Integer = ShapeIndex
             If filter.GeometryField IsNot Nothing AndAlso filter.GeometryField <> "" AndAlso FindField(filter.GeometryField) >= 0 Then si = FindField(filter.GeometryField)
-            Dim query As NetTopologySuite.Geometries.Geometry = SpatialRelation.ToNts(filter.Geometry)
+            Dim query As IGeometry = filter.Geometry
             Dim rel As esriSpatialRelEnum = filter.SpatialRel
+            Dim kind As esriGeometryType = ShapeType
             Return Function(values)
                        Dim v As Object = values(si)
                        If v Is Nothing OrElse TypeOf v Is DBNull Then Return False
-                       Dim g As NetTopologySuite.Geometries.Geometry = If(TypeOf v Is String, SpatialRelation.Reader.Read(CStr(v)), SpatialRelation.ToNts(CType(v, IGeometry)))
-                       Return SpatialRelation.Test(query, g, rel)
+                       Dim g As IGeometry = If(TypeOf v Is String, GeometryText.FromWkt(CStr(v), kind), TryCast(v, IGeometry))
+                       Return g IsNot Nothing AndAlso NtsGeometry.Satisfies(query, g, rel)
                    End Function
         End Function
 
@@ -858,45 +872,13 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Select
             w.WriteLine("!features " & shape & If(d IsNot Nothing AndAlso d.HasZ, " Z", "") & If(d IsNot Nothing AndAlso d.HasM, " M", ""))
             Dim sr As ISpatialReference = SpatialReference
-            If sr IsNot Nothing AndAlso Not String.IsNullOrEmpty(sr.Name) Then
-                Dim unit As String = ""
-                If TypeOf sr Is IProjectedCoordinateSystem AndAlso CType(sr, IProjectedCoordinateSystem).CoordinateUnit IsNot Nothing Then unit = " " & CType(sr, IProjectedCoordinateSystem).CoordinateUnit.Name
+            If sr IsNot Nothing AndAlso Not String.IsNullOrEmpty(sr.Name) AndAlso Not TypeOf sr Is IUnknownCoordinateSystem Then
+                Dim pcs As IProjectedCoordinateSystem = TryCast(sr, IProjectedCoordinateSystem)
+                Dim unit As String = If(pcs IsNot Nothing AndAlso pcs.CoordinateUnit IsNot Nothing, " " & pcs.CoordinateUnit.Name.Replace(" ", "_"), "")
                 w.WriteLine("!spatialreference " & sr.Name.Replace(" ", "_") & unit)
             End If
         End Sub
 
     End Class
-
-    ''' <summary>The spatial relations of a spatial filter, worked out with NetTopologySuite on
-    ''' the geometries' well-known text.</summary>
-    Friend Module SpatialRelation
-
-        Friend ReadOnly Reader As New NetTopologySuite.IO.WKTReader()
-
-        Friend Function ToNts(ByVal g As IGeometry) As NetTopologySuite.Geometries.Geometry
-            If TypeOf g Is IEnvelope Then
-                Dim e As IEnvelope = CType(g, IEnvelope)
-                Dim f As New NetTopologySuite.Geometries.GeometryFactory()
-                Return f.ToGeometry(New NetTopologySuite.Geometries.Envelope(e.XMin, e.XMax, e.YMin, e.YMax))
-            End If
-            Return Reader.Read(GeometryText.ToWkt(g))
-        End Function
-
-        ''' <summary>The relation of the filter's geometry (a) to a row's shape (b), as the host
-        ''' reads esriSpatialRelEnum: "contains" means the query geometry contains the shape.</summary>
-        Friend Function Test(ByVal a As NetTopologySuite.Geometries.Geometry, ByVal b As NetTopologySuite.Geometries.Geometry, ByVal rel As esriSpatialRelEnum) As Boolean
-            Select Case rel
-                Case esriSpatialRelEnum.esriSpatialRelEnvelopeIntersects, esriSpatialRelEnum.esriSpatialRelIndexIntersects
-                    Return a.EnvelopeInternal.Intersects(b.EnvelopeInternal)
-                Case esriSpatialRelEnum.esriSpatialRelTouches : Return a.Touches(b)
-                Case esriSpatialRelEnum.esriSpatialRelOverlaps : Return a.Overlaps(b)
-                Case esriSpatialRelEnum.esriSpatialRelCrosses : Return a.Crosses(b)
-                Case esriSpatialRelEnum.esriSpatialRelWithin : Return a.Within(b)
-                Case esriSpatialRelEnum.esriSpatialRelContains : Return a.Contains(b)
-                Case Else : Return a.Intersects(b)
-            End Select
-        End Function
-
-    End Module
 
 End Namespace

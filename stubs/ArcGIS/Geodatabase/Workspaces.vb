@@ -355,9 +355,8 @@ Namespace ESRI.ArcGIS.Geodatabase
             If isFeatures Then
                 Dim sf As FieldClass = TryCast(t.FieldList.Field(CType(t, StandInFeatureClass).ShapeIndex), FieldClass)
                 If sf IsNot Nothing AndAlso sf.GeometryDef Is Nothing Then sf.GeometryDef_2 = New GeometryDefClass() With {.GeometryType = esriGeometryType.esriGeometryPoint}
-                If ds IsNot Nothing AndAlso sf IsNot Nothing AndAlso sf.GeometryDef IsNot Nothing AndAlso sf.GeometryDef.SpatialReference Is Nothing AndAlso TypeOf sf.GeometryDef Is GeometryDef Then
-                    CType(sf.GeometryDef, GeometryDef).SpatialReference = ds.SpatialReference
-                End If
+                Dim gd As GeometryDef = If(sf Is Nothing, Nothing, TryCast(sf.GeometryDef, GeometryDef))
+                If gd IsNot Nothing AndAlso gd.SpatialReference Is Nothing Then gd.SpatialReference = If(If(ds Is Nothing, Nothing, ds.SpatialReference), SpatialReferences.Create(""))
             End If
             For i As Integer = 0 To t.FieldList.FieldCount - 1
                 If t.FieldList.Field(i).Domain IsNot Nothing Then RegisterDomain(t.FieldList.Field(i).Domain)
