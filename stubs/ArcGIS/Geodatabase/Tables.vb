@@ -88,6 +88,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         ''' <summary>Adds the field at the end; every row gets its default value (or NULL).</summary>
         Public Sub AddField(ByVal field As IField) Implements IClass.AddField
             If FindField(field.Name) >= 0 Then Throw New Runtime.InteropServices.COMException("Field " & field.Name & " already exists.", &H80040655)
+            If TypeOf field Is IClone Then field = CType(CType(field, IClone).Clone(), IField)
+            If field.Domain IsNot Nothing Then Owner.RegisterDomain(field.Domain)
             FieldList.AddField(field)
             Dim def As Object = If(field.DefaultValue Is Nothing, DBNull.Value, Coerce(field, field.DefaultValue))
             For Each k As Integer In Rows.Keys.ToList()
@@ -380,6 +382,9 @@ Namespace ESRI.ArcGIS.Geodatabase
             If value Is Nothing OrElse TypeOf value Is DBNull Then Return DBNull.Value
             If TypeOf value Is String AndAlso CStr(value) = "" AndAlso f.Type <> esriFieldType.esriFieldTypeString Then Return DBNull.Value
             Dim inv As CultureInfo = CultureInfo.InvariantCulture
+            If TypeOf value Is String AndAlso (f.Type = esriFieldType.esriFieldTypeOID OrElse f.Type = esriFieldType.esriFieldTypeInteger OrElse f.Type = esriFieldType.esriFieldTypeSmallInteger) Then
+                value = Double.Parse(CStr(value), NumberStyles.Float, inv)
+            End If
             Select Case f.Type
                 Case esriFieldType.esriFieldTypeOID, esriFieldType.esriFieldTypeInteger
                     Return Convert.ToInt32(value, inv)

@@ -79,7 +79,7 @@ Namespace ESRI.ArcGIS.StandIn
         End Function
 
         ''' <summary>Compares two non-null values: numbers as numbers, dates as dates, booleans as
-        ''' booleans, otherwise as text without regard to case.</summary>
+        ''' booleans, otherwise as text without regard to case or trailing blanks.</summary>
         Friend Shared Function CompareValues(ByVal a As Object, ByVal b As Object) As Integer
             If TypeOf a Is Boolean OrElse TypeOf b Is Boolean Then
                 Return ToBool(a).CompareTo(ToBool(b))
@@ -92,7 +92,8 @@ Namespace ESRI.ArcGIS.StandIn
                 If Double.TryParse(Convert.ToString(a, CultureInfo.InvariantCulture), NumberStyles.Float, CultureInfo.InvariantCulture, x) AndAlso
                    Double.TryParse(Convert.ToString(b, CultureInfo.InvariantCulture), NumberStyles.Float, CultureInfo.InvariantCulture, y) Then Return x.CompareTo(y)
             End If
-            Return String.Compare(Convert.ToString(a, CultureInfo.InvariantCulture), Convert.ToString(b, CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase)
+            ' text as SQL compares it: trailing blanks do not count
+            Return String.Compare(Convert.ToString(a, CultureInfo.InvariantCulture).TrimEnd(" "c), Convert.ToString(b, CultureInfo.InvariantCulture).TrimEnd(" "c), StringComparison.OrdinalIgnoreCase)
         End Function
 
         Private Shared Function ToBool(ByVal v As Object) As Boolean

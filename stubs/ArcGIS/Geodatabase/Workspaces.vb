@@ -415,15 +415,16 @@ Namespace ESRI.ArcGIS.Geodatabase
         ' ---- IWorkspaceEdit ----
 
         Public Sub StartEditing(ByVal withUndoRedo As Boolean) Implements IWorkspaceEdit.StartEditing
-            If m_editing Then Throw New Runtime.InteropServices.COMException("The workspace is already being edited.", &H80040356)
+            If m_editing Then Return
             m_editing = True
             m_snapshots.Clear()
         End Sub
 
         ''' <summary>Ends the session: with save every table changed in it is written; without,
-        ''' the tables go back to what they held when the session started.</summary>
+        ''' the tables go back to what they held when the session started. Starting a session
+        ''' that runs, or stopping none, does nothing.</summary>
         Public Sub StopEditing(ByVal saveEdits As Boolean) Implements IWorkspaceEdit.StopEditing
-            If Not m_editing Then Throw New Runtime.InteropServices.COMException("The workspace is not being edited.", &H80040357)
+            If Not m_editing Then Return
             m_editing = False
             For Each kv As KeyValuePair(Of StandInTable, Snapshot) In m_snapshots
                 If saveEdits Then
