@@ -271,7 +271,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend Function Matching(ByVal filter As IQueryFilter, ByVal within As IEnumerable(Of Integer)) As List(Of Integer)
             Dim where As String = If(filter Is Nothing, "", filter.WhereClause)
             Dim clause As New WhereClause(where, AddressOf FindField)
-            Dim spatial As Func(Of Object(), Boolean) = SpatialTest(TryCast(filter, ISpatialFilter))
+            Dim spatial As Func(Of Integer, Object(), Boolean) = SpatialTest(TryCast(filter, ISpatialFilter))
             Dim result As New List(Of Integer)
             Dim oidIdx As Integer = OidIndex
             Dim keys As IEnumerable(Of Integer) = If(within, Rows.Keys)
@@ -280,7 +280,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                 If Not Rows.TryGetValue(oid, v) Then Continue For
                 Dim id As Integer = oid
                 Dim values() As Object = v
-                If clause.Matches(Function(i) If(i = oidIdx, CObj(id), values(i))) AndAlso (spatial Is Nothing OrElse spatial(values)) Then result.Add(oid)
+                If clause.Matches(Function(i) If(i = oidIdx, CObj(id), values(i))) AndAlso (spatial Is Nothing OrElse spatial(id, values)) Then result.Add(oid)
             Next
             If clause.OrderBy.Count > 0 Then
                 Dim order As New List(Of KeyValuePair(Of Integer, Boolean))
@@ -306,7 +306,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return result
         End Function
 
-        Friend Overridable Function SpatialTest(ByVal filter As ISpatialFilter) As Func(Of Object(), Boolean)
+        Friend Overridable Function SpatialTest(ByVal filter As ISpatialFilter) As Func(Of Integer, Object(), Boolean)
             Return Nothing
         End Function
 
@@ -850,19 +850,35 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return New StandInFeature(Me, oid, values, isNew)
         End Function
 
-        ''' <summary>The test of a spatial filter's relation on a row's shape.</summary>
-        Friend Overrides Function SpatialTest(ByVal filter As ISpatialFilter) As Func(Of Object(), Boolean)
+        ''' <summary>Shapes read for spatial filters, by object ID, with the text they were read
+        ''' from (a stored row gets new text) and their envelope.</summary>
+        Private ReadOnly m_shapes As New Dictionary(Of Integer, Tuple(Of String, IGeometry, Double()))
+
+        ''' <summary>The test of a spatial filter's relation on a row's shape (envelopes first).</summary>
+        Friend Overrides Function SpatialTest(ByVal filter As ISpatialFilter) As Func(Of Integer, Object(), Boolean)
             If filter Is Nothing OrElse filter.Geometry Is Nothing Then Return Nothing
             Dim si As Integer = ShapeIndex
             If filter.GeometryField IsNot Nothing AndAlso filter.GeometryField <> "" AndAlso FindField(filter.GeometryField) >= 0 Then si = FindField(filter.GeometryField)
             Dim query As IGeometry = filter.Geometry
             Dim rel As esriSpatialRelEnum = filter.SpatialRel
             Dim kind As esriGeometryType = ShapeType
-            Return Function(values)
+            If query.IsEmpty Then Return Function(oid, values) False
+            Dim qe As IEnvelope = query.Envelope
+            Return Function(oid, values)
                        Dim v As Object = values(si)
-                       If v Is Nothing OrElse TypeOf v Is DBNull Then Return False
-                       Dim g As IGeometry = If(TypeOf v Is String, GeometryText.FromWkt(CStr(v), kind), TryCast(v, IGeometry))
-                       Return g IsNot Nothing AndAlso NtsGeometry.Satisfies(query, g, rel)
+                       Dim text As String = TryCast(v, String)
+                       If text Is Nothing Then Return TypeOf v Is IGeometry AndAlso NtsGeometry.Satisfies(query, CType(v, IGeometry), rel)
+                       Dim c As Tuple(Of String, IGeometry, Double()) = Nothing
+                       If Not m_shapes.TryGetValue(oid, c) OrElse Not ReferenceEquals(c.Item1, text) Then
+                           Dim g As IGeometry = GeometryText.FromWkt(text, kind)
+                           Dim e As IEnvelope = If(g Is Nothing OrElse g.IsEmpty, Nothing, g.Envelope)
+                           c = Tuple.Create(text, g, If(e Is Nothing, Nothing, New Double() {e.XMin, e.YMin, e.XMax, e.YMax}))
+                           m_shapes(oid) = c
+                       End If
+                       If c.Item2 Is Nothing OrElse c.Item3 Is Nothing Then Return False
+                       Dim b() As Double = c.Item3
+                       If b(0) > qe.XMax OrElse b(2) < qe.XMin OrElse b(1) > qe.YMax OrElse b(3) < qe.YMin Then Return False
+                       Return NtsGeometry.Satisfies(query, c.Item2, rel)
                    End Function
         End Function
 
