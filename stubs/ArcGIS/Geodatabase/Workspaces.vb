@@ -51,7 +51,22 @@ Namespace ESRI.ArcGIS.Geodatabase
             While p.Length > 1 AndAlso p.EndsWith("/")
                 p = p.Substring(0, p.Length - 1)
             End While
-            Return p
+            Return OwnCase(p)
+        End Function
+
+        ''' <summary>The path with each existing part spelled as on disk (the code names files
+        ''' without regard to case).</summary>
+        Private Shared Function OwnCase(ByVal p As String) As String
+            If IO.Directory.Exists(p) OrElse IO.File.Exists(p) Then Return p
+            Dim parent As String = IO.Path.GetDirectoryName(p)
+            If String.IsNullOrEmpty(parent) OrElse parent = p Then Return p
+            parent = OwnCase(parent.Replace("\"c, "/"c))
+            Dim own As String = IO.Path.GetFileName(p)
+            If IO.Directory.Exists(parent) Then
+                Dim found As String = IO.Directory.GetFileSystemEntries(parent).Select(Function(e) IO.Path.GetFileName(e)).FirstOrDefault(Function(e) String.Equals(e, own, StringComparison.OrdinalIgnoreCase))
+                If found IsNot Nothing Then own = found
+            End If
+            Return If(parent.EndsWith("/"), parent, parent & "/") & own
         End Function
 
         Friend Shared Function KindOf(ByVal path As String) As StandInWorkspaceKind
@@ -124,16 +139,20 @@ Namespace ESRI.ArcGIS.Geodatabase
         ''' <summary>The .tab file of a table name: at the top, or in a feature dataset (a name
         ''' "dataset/name" looks there only); Nothing when there is none.</summary>
         Friend Function TableFile(ByVal name As String) As String
+            Return FindTableFile(name)
+        End Function
+
+        Private Function FindTableFile(ByVal name As String) As String
             Dim n As String = BareName(name)
             If n.Contains("/") Then
-                Dim f As String = m_path & "/" & n & ".tab"
+                Dim f As String = NormalizePath(m_path & "/" & n & ".tab")
                 Return If(IO.File.Exists(f), f, Nothing)
             End If
-            If n.Contains(".") AndAlso Not IO.File.Exists(m_path & "/" & n & ".tab") Then n = n.Substring(n.LastIndexOf("."c) + 1)
-            Dim top As String = m_path & "/" & n & ".tab"
+            If n.Contains(".") AndAlso Not IO.File.Exists(NormalizePath(m_path & "/" & n & ".tab")) Then n = n.Substring(n.LastIndexOf("."c) + 1)
+            Dim top As String = NormalizePath(m_path & "/" & n & ".tab")
             If IO.File.Exists(top) Then Return top
             For Each d As String In DatasetFolders()
-                Dim f As String = d.Replace("\"c, "/"c) & "/" & n & ".tab"
+                Dim f As String = NormalizePath(d.Replace("\"c, "/"c) & "/" & n & ".tab")
                 If IO.File.Exists(f) Then Return f
             Next
             Return Nothing
@@ -264,14 +283,14 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Dim n As String = BareName(name)
                 Select Case datasetType
                     Case esriDatasetType.esriDTFeatureDataset
-                        Return IsGeodatabase AndAlso IO.Directory.Exists(m_path & "/" & n)
+                        Return IsGeodatabase AndAlso IO.Directory.Exists(NormalizePath(m_path & "/" & n))
                     Case esriDatasetType.esriDTRasterDataset
                         Return RasterFiles.Names(m_path).Any(Function(r) String.Equals(r, n, StringComparison.OrdinalIgnoreCase))
                     Case esriDatasetType.esriDTTable, esriDatasetType.esriDTFeatureClass
                         ' table and feature class names share one name space
                         Return TableFile(n) IsNot Nothing
                     Case Else
-                        Return TableFile(n) IsNot Nothing OrElse (IsGeodatabase AndAlso IO.Directory.Exists(m_path & "/" & n)) OrElse
+                        Return TableFile(n) IsNot Nothing OrElse (IsGeodatabase AndAlso IO.Directory.Exists(NormalizePath(m_path & "/" & n))) OrElse
                             RasterFiles.Names(m_path).Any(Function(r) String.Equals(r, n, StringComparison.OrdinalIgnoreCase))
                 End Select
             End Get
@@ -293,8 +312,9 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         Public Function OpenFeatureDataset(ByVal name As String) As IFeatureDataset Implements IFeatureWorkspace.OpenFeatureDataset
             Dim n As String = BareName(name)
-            If Not IsGeodatabase OrElse Not IO.Directory.Exists(m_path & "/" & n) Then Throw New Runtime.InteropServices.COMException("The feature dataset " & name & " was not found.", &H80040351)
-            Return DatasetObject(IO.Path.GetFileName(m_path & "/" & n))
+            Dim own As String = DatasetFolders().Select(Function(d) IO.Path.GetFileName(d)).FirstOrDefault(Function(d) String.Equals(d, n, StringComparison.OrdinalIgnoreCase))
+            If own Is Nothing Then Throw New Runtime.InteropServices.COMException("The feature dataset " & name & " was not found.", &H80040351)
+            Return DatasetObject(own)
         End Function
 
         Public Function CreateTable(ByVal name As String, ByVal fields As IFields, ByVal CLSID As UID, ByVal EXTCLSID As UID, ByVal configKeyword As String) As ITable Implements IFeatureWorkspace.CreateTable
@@ -308,7 +328,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function CreateFeatureDataset(ByVal name As String, ByVal spatialReference As ISpatialReference) As IFeatureDataset Implements IFeatureWorkspace.CreateFeatureDataset
             If Not IsGeodatabase Then Throw New Runtime.InteropServices.COMException("Feature datasets are made in geodatabases only.", &H80040351)
             Dim n As String = BareName(name)
-            If IO.Directory.Exists(m_path & "/" & n) Then Throw New Runtime.InteropServices.COMException("The feature dataset " & name & " already exists.", &H80040352)
+            If IO.Directory.Exists(NormalizePath(m_path & "/" & n)) Then Throw New Runtime.InteropServices.COMException("The feature dataset " & name & " already exists.", &H80040352)
             IO.Directory.CreateDirectory(m_path & "/" & n)
             Dim d As StandInFeatureDataset = DatasetObject(n)
             d.SpatialRef = spatialReference

@@ -34,8 +34,11 @@ Namespace ESRI.ArcGIS.StandIn
                 name = IO.Path.GetFileName(folder) & "/" & name
             End If
             Dim ws As StandInWorkspace = StandInWorkspace.Open(wsPath)
-            If IO.File.Exists(bare & ".tab") OrElse (wsPath = folder AndAlso ws.TableFile(name) IsNot Nothing) Then Return ws.FindTable(name)
-            If IO.File.Exists(bare & ".asc") Then Return TryCast(RasterFiles.Open(bare & ".asc"), IDataset)
+            If ext <> ".asc" Then
+                Dim t As StandInTable = ws.FindTable(name)
+                If t IsNot Nothing Then Return t
+            End If
+            If IO.File.Exists(StandInWorkspace.NormalizePath(bare & ".asc")) Then Return TryCast(RasterFiles.Open(bare & ".asc"), IDataset)
             Return Nothing
         End Function
 
