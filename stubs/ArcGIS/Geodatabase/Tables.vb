@@ -325,6 +325,10 @@ Namespace ESRI.ArcGIS.Geodatabase
                 End If
             Next
             Dim isNew As Boolean = Not Rows.ContainsKey(oid)
+            For i As Integer = 0 To stored.Length - 1
+                ' a new row's global ID is made for it
+                If isNew AndAlso FieldList.Field(i).Type = esriFieldType.esriFieldTypeGlobalID AndAlso TypeOf stored(i) Is DBNull Then stored(i) = "{" & Guid.NewGuid().ToString().ToUpperInvariant() & "}"
+            Next
             Rows(oid) = stored
             If oid >= NextOID Then NextOID = oid + 1
             Changed()
