@@ -1,5 +1,5 @@
 ' Stand-in for the host's raster data sources (ESRI.ArcGIS.DataSourcesRaster): raster
-' workspaces and raster properties.
+' workspaces, raster properties and rasters by cell.
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
@@ -14,12 +14,22 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
     End Interface
 
     Partial Public Interface IRasterProps
-        Property Extent As IEnvelope
-        Property Height As Integer
-        Property Width As Integer
-        Property NoDataValue As Object
+        ReadOnly Property Extent As IEnvelope
+        ReadOnly Property Height As Integer
+        ReadOnly Property Width As Integer
+        ReadOnly Property NoDataValue As Object
         Function MeanCellSize() As IPnt
-        Property SpatialReference As ISpatialReference
+        ReadOnly Property SpatialReference As ISpatialReference
+    End Interface
+
+    ''' <summary>A raster's cells by column and row, and the conversions between cells and map
+    ''' coordinates.</summary>
+    Partial Public Interface IRaster2
+        Inherits IRaster
+        ReadOnly Property RasterDataset As IRasterDataset
+        Function GetPixelValue(ByVal iBand As Integer, ByVal iColumn As Integer, ByVal iRow As Integer) As Object
+        Sub MapToPixel(ByVal x As Double, ByVal y As Double, <Runtime.InteropServices.Out> ByRef pColumn As Integer, <Runtime.InteropServices.Out> ByRef pRow As Integer)
+        Sub PixelToMap(ByVal iColumn As Integer, ByVal iRow As Integer, <Runtime.InteropServices.Out> ByRef x As Double, <Runtime.InteropServices.Out> ByRef y As Double)
     End Interface
 
 End Namespace

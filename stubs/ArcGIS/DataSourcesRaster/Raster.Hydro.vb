@@ -5,7 +5,7 @@ Imports ESRI.ArcGIS.Geometry
 Namespace ESRI.ArcGIS.DataSourcesRaster
 
     Partial Public Interface IRasterProps
-        Property PixelType As rstPixelType
+        ReadOnly Property PixelType As rstPixelType
     End Interface
 
     Partial Public Interface IRasterStatistics
