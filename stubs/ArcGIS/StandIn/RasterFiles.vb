@@ -16,6 +16,12 @@ Namespace ESRI.ArcGIS.StandIn
         Public Function Open(ByVal path As String) As IRasterDataset
             Dim file As String = IO.Path.GetFullPath(path.Replace("\"c, IO.Path.DirectorySeparatorChar))
             If Not file.EndsWith(".asc", StringComparison.OrdinalIgnoreCase) Then file &= ".asc"
+            ' The file's own spelling (the dataset's name), whatever case the caller wrote.
+            Dim dir As String = IO.Path.GetDirectoryName(file)
+            If Directory.Exists(dir) Then
+                Dim own As String = IO.Path.GetFileName(file)
+                file = If(Directory.GetFiles(dir).FirstOrDefault(Function(f) String.Equals(IO.Path.GetFileName(f), own, StringComparison.OrdinalIgnoreCase)), file)
+            End If
             SyncLock s_datasets
                 Dim ds As RasterDataset = Nothing
                 If s_datasets.TryGetValue(file, ds) AndAlso IO.File.Exists(file) Then Return ds
