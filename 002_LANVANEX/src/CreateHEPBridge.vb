@@ -279,7 +279,8 @@ N0_Menu:
         Catch
 
         Finally
-            m_activeview.Refresh()
+            ' Left for the other HEP tool, this tool was never activated and has no view.
+            If Not m_activeview Is Nothing Then m_activeview.Refresh()
         End Try
     End Function
     Public Overrides Sub OnMouseDown(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
