@@ -154,12 +154,15 @@ Namespace ApFramework9
             Throw New NotImplementedException()
         End Function
 
+        ''' <summary>Opens a personal geodatabase (a .mdb folder).</summary>
         Public Function OpenAccessWorkSpace(ByVal sFile As String, Optional ByVal hWnd As Integer = 0) As IWorkspace
-            Throw New NotImplementedException()
+            Return New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass().OpenFromFile(sFile, hWnd)
         End Function
 
+        ''' <summary>Registers a dataset of a multi-user geodatabase as versioned; the datasets of
+        ''' folder workspaces cannot be, so nothing is done and False returned.</summary>
         Public Function Try2RegisterAsVersioned(ByVal pDataset As Object, Optional ByVal bVersioned As Boolean = True) As Boolean
-            Throw New NotImplementedException()
+            Return False
         End Function
 
         Public Function GetDatasetByName(ByVal nType As Integer, ByVal sPath As String, ByVal sFile As String, ByVal sName As String, _
