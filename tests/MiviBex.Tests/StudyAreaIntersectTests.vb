@@ -98,12 +98,15 @@ Public Class StudyAreaIntersectTests
     <PostgresFact>
     Public Sub SelectedStudyAreasGetOneRowPerCrossedCellWithItsFraction()
         Dim folder As String = WriteData()
-        Dim result = Run(folder, "--doc", "study.mxd", "--select", "StudyArea", "Name IN ('A', 'B')", "--answer", "OK",
-                         "run", "MiviBex.StudyAreaIntersect")
-        Assert.True(result.Code = 0, result.Output)
-        Assert.Contains("Intersect Study Area operation successfully completed.", result.Output)
-        Assert.Equal({"1 1 0.25", "1 2 0.5", "1 3 0.25", "1 4 0.5", "1 5 1", "1 6 0.5", "1 7 0.25", "1 8 0.5", "1 9 0.25",
-                      "2 9 0.36"}, IntersectRows().ToArray())
+        Dim expected = {"1 1 0.25", "1 2 0.5", "1 3 0.25", "1 4 0.5", "1 5 1", "1 6 0.5", "1 7 0.25", "1 8 0.5", "1 9 0.25", "2 9 0.36"}
+        ' a second run finds each cell and area there and adds no row
+        For runs As Integer = 1 To 2
+            Dim result = Run(folder, "--doc", "study.mxd", "--select", "StudyArea", "Name IN ('A', 'B')", "--answer", "OK",
+                             "run", "MiviBex.StudyAreaIntersect")
+            Assert.True(result.Code = 0, result.Output)
+            Assert.Contains("Intersect Study Area operation successfully completed.", result.Output)
+            Assert.Equal(expected, IntersectRows().ToArray())
+        Next
     End Sub
 
     <PostgresFact>
