@@ -732,10 +732,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 //delr and delc should be the same length - determined from DISVars table
                 double[] delr;
                 double[] delc;
-                // ncol comes before nrow here, matching the helper's parameter order. delr holds
-                // the widths along the columns and delc those along the rows, so swapping the two
-                // would mismatch the array lengths.
-                if (!SharedFeatures.GetDELRCValues(delrc_Tbl, idx_delr_Dir, idx_delr_NumDir, idx_delr_Width, ncol, nrow, out delr, out delc))
+                // nrow comes before ncol, the helper's parameter order: delr gets NCOL widths and
+                // delc NROW heights.
+                if (!SharedFeatures.GetDELRCValues(delrc_Tbl, idx_delr_Dir, idx_delr_NumDir, idx_delr_Width, nrow, ncol, out delr, out delc))
                 {
                     message.AddError(2, "Could not read DELRC table.");
                     return;
