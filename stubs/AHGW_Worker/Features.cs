@@ -353,11 +353,18 @@ namespace AHGW_Worker
             return true;
         }
 
-        /// <summary>Replaces the rows of DISVars (one row) and DELRC (NCOL rows "R", NROW rows "C").</summary>
+        /// <summary>Writes the one row of DISVars (its first row, keeping the fields not written
+        /// here such as the reference time, the others deleted) and replaces the rows of DELRC
+        /// (NCOL rows "R", NROW rows "C").</summary>
         static void WriteDIS(ITable dis, ITable delrc, int nlay, double[] delr, double[] delc, int itmuni, int lenuni)
         {
-            Data.Clear(dis);
-            IRow row = dis.CreateRow();
+            IRow row = null;
+            foreach (IRow existing in Data.Rows(dis))
+            {
+                if (row == null) row = existing;
+                else existing.Delete();
+            }
+            if (row == null) row = dis.CreateRow();
             Data.Set(row, Data.Field(dis, "NLAY"), nlay);
             Data.Set(row, Data.Field(dis, "NROW"), delc.Length);
             Data.Set(row, Data.Field(dis, "NCOL"), delr.Length);
