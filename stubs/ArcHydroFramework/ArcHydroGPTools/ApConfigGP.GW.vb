@@ -86,8 +86,72 @@ Namespace ESRI.APWR.ArcHydroGPTools
             Return New GPTableViewTypeClass()
         End Function
 
+        ''' <summary>
+        ''' Resolves the requested layers in place: a tag's dataset is the value given for it (a
+        ''' catalog path, or the name of a layer or table of the map), else the configured layer's
+        ''' dataset; the layer takes the dataset's Name and TargetLocation (the path holding it), and
+        ''' each requested field the configured name of its tag, else the tag. A required field
+        ''' (MustExist 1) that the dataset lacks is reported in message (empty when all resolve).
+        ''' </summary>
         Public Shared Function GetApLayersByGPValueCollection(ByRef workMgr As ApProgWorkMgr, ByVal configNode As String, ByVal projectName As String, ByVal layers As ApLayers, ByVal values As Hashtable, ByRef message As String) As ApLayers
-            Throw New NotImplementedException()
+            Dim problems As New List(Of String)
+            For Each layer As ApLayer In layers
+                Dim sName As String = ""
+                Dim configured As ApLayer = GetApLayer(workMgr, configNode, projectName, layer.TagName, sName)
+                Dim value As IGPValue = If(values IsNot Nothing AndAlso values.ContainsKey(layer.TagName), TryCast(values(layer.TagName), IGPValue), Nothing)
+                Dim sPath As String = If(value Is Nothing OrElse value.IsEmpty(), sName, value.GetAsText())
+                Dim dataset As IDataset = Nothing
+                If Not String.IsNullOrEmpty(sPath) Then
+                    If sPath.IndexOfAny({"\"c, "/"c}) < 0 Then dataset = MapDataset(sPath)
+                    If dataset IsNot Nothing Then
+                        sPath = CatalogPath(dataset)
+                    Else
+                        Try
+                            dataset = ESRI.ArcGIS.StandIn.StandInData.OpenDataset(sPath)
+                        Catch ex As Exception
+                            dataset = Nothing
+                        End Try
+                    End If
+                End If
+                sPath = If(sPath, "").Replace("/", "")
+                Dim cut As Integer = sPath.LastIndexOf("\"c)
+                layer.Name = If(cut >= 0, sPath.Substring(cut + 1), sPath)
+                layer.TargetLocation = If(cut >= 0, sPath.Substring(0, cut), "")
+                For Each field As ApField In layer.Fields
+                    Dim mapped As ApField = If(configured Is Nothing, Nothing, configured.Fields.GetApFieldByTagName(field.TagName))
+                    field.Name = If(mapped IsNot Nothing AndAlso Not String.IsNullOrEmpty(mapped.Name), mapped.Name, field.TagName)
+                    Dim cls As IClass = TryCast(dataset, IClass)
+                    If field.MustExist = 1 AndAlso cls IsNot Nothing AndAlso cls.FindField(field.Name) < 0 Then
+                        problems.Add("Field " & field.Name & " (" & field.TagName & ") not found in " & layer.Name)
+                    End If
+                Next
+            Next
+            message = String.Join("; ", problems)
+            Return layers
+        End Function
+
+        ''' <summary>The dataset of the focus map's layer or standalone table of that name.</summary>
+        Private Shared Function MapDataset(ByVal name As String) As IDataset
+            Dim map As ESRI.ArcGIS.Carto.IMap = TryCast(ESRI.ArcGIS.StandIn.StandInData.FocusMap, ESRI.ArcGIS.Carto.IMap)
+            If map Is Nothing Then Return Nothing
+            For i As Integer = 0 To map.LayerCount - 1
+                Dim fl As ESRI.ArcGIS.Carto.IFeatureLayer = TryCast(map.Layer(i), ESRI.ArcGIS.Carto.IFeatureLayer)
+                If fl IsNot Nothing AndAlso String.Equals(fl.Name, name, StringComparison.OrdinalIgnoreCase) Then Return TryCast(fl.FeatureClass, IDataset)
+            Next
+            Dim tables As ESRI.ArcGIS.Carto.IStandaloneTableCollection = TryCast(map, ESRI.ArcGIS.Carto.IStandaloneTableCollection)
+            If tables Is Nothing Then Return Nothing
+            For i As Integer = 0 To tables.StandaloneTableCount - 1
+                If String.Equals(tables.StandaloneTable(i).Name, name, StringComparison.OrdinalIgnoreCase) Then Return TryCast(tables.StandaloneTable(i).Table, IDataset)
+            Next
+            Return Nothing
+        End Function
+
+        ''' <summary>A dataset's catalog path: its workspace, its feature dataset where it has one, its name.</summary>
+        Private Shared Function CatalogPath(ByVal dataset As IDataset) As String
+            Dim fc As IFeatureClass = TryCast(dataset, IFeatureClass)
+            Dim sPath As String = dataset.Workspace.PathName
+            If fc IsNot Nothing AndAlso fc.FeatureDataset IsNot Nothing Then sPath &= "" & fc.FeatureDataset.Name
+            Return sPath & "" & dataset.Name
         End Function
     End Class
 
