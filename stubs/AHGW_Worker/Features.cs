@@ -176,7 +176,6 @@ namespace AHGW_Worker
             if (nrows < 1 || ncols < 1 || row_width == null || col_width == null || row_width.Length < ncols || col_width.Length < nrows)
                 return Data.Fail(message, "The grid sizes do not match the numbers of rows and columns.");
             var grid = new MfGrid(XOrigin, YOrigin, Angle, Take(row_width, ncols), Take(col_width, nrows));
-            bool z = Data.HasZ(pCell2D);
             int iIJ = Data.Field(pCell2D, "IJ"), iI = Data.Field(pCell2D, "I"), iJ = Data.Field(pCell2D, "J");
             Data.Clear((ITable)pCell2D);
             for (int i = 1; i <= nrows; i++)
@@ -185,7 +184,7 @@ namespace AHGW_Worker
                 {
                     if (ipTrackCancel != null && !ipTrackCancel.Continue()) return false;
                     IFeature f = pCell2D.CreateFeature();
-                    f.Shape = Data.Shape(Data.Polygon(grid.CellRing(i, j)), z);
+                    f.Shape = Data.Shape(Data.Polygon(grid.CellRing(i, j)), pCell2D);
                     Data.Set(f, iIJ, MfGrid.IJ(i, j, ncols));
                     Data.Set(f, iI, i);
                     Data.Set(f, iJ, j);
@@ -249,7 +248,7 @@ namespace AHGW_Worker
             {
                 if (ipTrackCancel != null && !ipTrackCancel.Continue()) return false;
                 IFeature f = ipCell3D.CreateFeature();
-                f.Shape = Data.Shape(Solid(grid.CellRing((int)c[0], (int)c[1]), c[3], c[4]), true);
+                f.Shape = Data.Shape(Solid(grid.CellRing((int)c[0], (int)c[1]), c[3], c[4]), ipCell3D);
                 Data.Set(f, iIJK, MfGrid.IJK((int)c[0], (int)c[1], (int)c[2], nrows, ncols));
                 f.Store();
             }
@@ -280,7 +279,7 @@ namespace AHGW_Worker
                 Coordinate centre = grid.CellCentre((int)c[0], (int)c[1]);
                 centre.Z = (c[3] + c[4]) / 2;
                 IFeature f = ipNode3D.CreateFeature();
-                f.Shape = Data.Shape(Data.Point(centre), true);
+                f.Shape = Data.Shape(Data.Point(centre), ipNode3D);
                 Data.Set(f, iIJK, MfGrid.IJK((int)c[0], (int)c[1], (int)c[2], nrows, ncols));
                 f.Store();
             }
@@ -300,7 +299,6 @@ namespace AHGW_Worker
         {
             int iCellIJ = Data.Field(ipCell2D, "IJ"), iNodeIJ = Data.Field(ipNode, "IJ");
             if (iCellIJ < 0) return Data.Fail(messages, "Cell2D has no IJ field.");
-            bool z = Data.HasZ(ipNode);
             var centres = new List<KeyValuePair<object, Coordinate>>();
             foreach (IFeature cell in Data.Features(ipCell2D))
             {
@@ -314,7 +312,7 @@ namespace AHGW_Worker
             {
                 if (ipTrackCancel != null && !ipTrackCancel.Continue()) return false;
                 IFeature f = ipNode.CreateFeature();
-                f.Shape = Data.Shape(Data.Point(centre.Value), z);
+                f.Shape = Data.Shape(Data.Point(centre.Value), ipNode);
                 Data.Set(f, iNodeIJ, centre.Key);
                 f.Store();
             }
@@ -406,7 +404,7 @@ namespace AHGW_Worker
         {
             var grid = new MfGrid(x0, y0, angle, new double[0], new double[0]);
             IFeature f = fc.CreateFeature();
-            f.Shape = Data.Shape(Data.Polygon(grid.Ring(0, width, 0, height)), Data.HasZ(fc));
+            f.Shape = Data.Shape(Data.Polygon(grid.Ring(0, width, 0, height)), fc);
             Data.Set(f, Data.Field(fc, "ORIGINX"), x0);
             Data.Set(f, Data.Field(fc, "ORIGINY"), y0);
             Data.Set(f, Data.Field(fc, "ANGLE"), angle);

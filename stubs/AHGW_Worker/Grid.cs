@@ -6,7 +6,6 @@ using System;
 using System.Collections.Generic;
 using ESRI.ArcGIS.Geodatabase;
 using NetTopologySuite.Geometries;
-using NetTopologySuite.IO;
 using IGeometry = ESRI.ArcGIS.Geometry.IGeometry;
 
 namespace AHGW_Worker
@@ -156,17 +155,14 @@ namespace AHGW_Worker
         internal static Geometry Nts(IGeometry g)
         {
             if (g == null || g.IsEmpty) return null;
-            string wkt = ESRI.ArcGIS.Geometry.GeometryText.ToWkt(g);
-            if (string.IsNullOrEmpty(wkt)) return null;
-            return new WKTReader().Read(wkt);
+            return ESRI.ArcGIS.Geometry.NtsGeometry.ToNts(g);
         }
 
-        /// <summary>The stand-in geometry of a computed one (built of CoordinateZ), with Z where
-        /// asked.</summary>
-        internal static IGeometry Shape(Geometry g, bool z)
+        /// <summary>The stand-in shape of a computed geometry for a feature class: of its shape
+        /// type, with Z where it has Z (the computed geometries are built of CoordinateZ).</summary>
+        internal static IGeometry Shape(Geometry g, IFeatureClass fc)
         {
-            string wkt = new WKTWriter(z ? 3 : 2).Write(g);
-            return ESRI.ArcGIS.Geometry.GeometryText.FromWkt(wkt);
+            return ESRI.ArcGIS.Geometry.NtsGeometry.FromNts(g, fc.ShapeType, HasZ(fc));
         }
 
         internal static Polygon Polygon(Coordinate[] ring)
