@@ -113,7 +113,7 @@ Namespace ESRI.APWR.ArcHydroGPTools
                         End Try
                     End If
                 End If
-                sPath = If(sPath, "").Replace("/", "")
+                sPath = If(sPath, "").Replace("/", "\")
                 Dim cut As Integer = sPath.LastIndexOf("\"c)
                 layer.Name = If(cut >= 0, sPath.Substring(cut + 1), sPath)
                 layer.TargetLocation = If(cut >= 0, sPath.Substring(0, cut), "")
@@ -150,8 +150,8 @@ Namespace ESRI.APWR.ArcHydroGPTools
         Private Shared Function CatalogPath(ByVal dataset As IDataset) As String
             Dim fc As IFeatureClass = TryCast(dataset, IFeatureClass)
             Dim sPath As String = dataset.Workspace.PathName
-            If fc IsNot Nothing AndAlso fc.FeatureDataset IsNot Nothing Then sPath &= "" & fc.FeatureDataset.Name
-            Return sPath & "" & dataset.Name
+            If fc IsNot Nothing AndAlso fc.FeatureDataset IsNot Nothing Then sPath &= "\" & fc.FeatureDataset.Name
+            Return sPath & "\" & dataset.Name
         End Function
     End Class
 
