@@ -44,8 +44,10 @@ namespace AHGW_Worker
             if (nRows < 1 || nCols < 1) return Data.Fail(message, "The numbers of rows and columns must be at least 1.");
             var delr = new double[nCols];
             var delc = new double[nRows];
-            for (int j = 0; j < nCols; j++) delr[j] = (umax - umin) / nCols;
-            for (int i = 0; i < nRows; i++) delc[i] = (vmax - vmin) / nRows;
+            // The sizes are rounded to a nanometre: the extent in the turned frame carries the
+            // rounding of the turn.
+            for (int j = 0; j < nCols; j++) delr[j] = Math.Round((umax - umin) / nCols, 9);
+            for (int i = 0; i < nRows; i++) delc[i] = Math.Round((vmax - vmin) / nRows, 9);
             WriteDIS(ipDISVarsTable, ipDELRCTable, nLayers, delr, delc, nTimeUnit, nLengthUnit);
             Data.Message(message, string.Format("Grid of {0} rows, {1} columns, {2} layers written.", nRows, nCols, nLayers));
             return true;
@@ -426,7 +428,8 @@ namespace AHGW_Worker
         static double[] Refine(double a, double b, List<double[]> points, int axis)
         {
             var sizes = new List<double>();
-            double x = a;
+            double x = a, cap = double.MaxValue;
+            foreach (double[] p in points) cap = Math.Min(cap, p[4]);
             while (b - x > 1e-9 * (b - a))
             {
                 double s = double.MaxValue;
@@ -436,7 +439,15 @@ namespace AHGW_Worker
                     double h = x >= pos ? size + (bias - 1) * (x - pos) : Math.Max(size, (size + (bias - 1) * (pos - x)) / bias);
                     s = Math.Min(s, Math.Min(limit, h));
                 }
-                if (x + s > b || b - (x + s) < 0.25 * s) s = b - x;
+                if (x + s > b)
+                {
+                    // The last cell takes what is left; a sliver joins the cell before it where
+                    // that stays within the limit.
+                    double rest = b - x;
+                    if (sizes.Count > 0 && rest < 0.5 * sizes[sizes.Count - 1] && sizes[sizes.Count - 1] + rest <= cap) sizes[sizes.Count - 1] += rest;
+                    else sizes.Add(rest);
+                    break;
+                }
                 sizes.Add(s);
                 x += s;
             }
