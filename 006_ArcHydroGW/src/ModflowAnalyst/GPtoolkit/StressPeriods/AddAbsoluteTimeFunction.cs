@@ -300,9 +300,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.StressPeriods
                 return;
             }
 
-            // These casts assume ITMUNI is stored as a short integer field and REFTIME as a date
-            // field; any other field type throws InvalidCastException.
-            Int16 sITime = (Int16)pRow_Disvars.get_Value(iTimeUnitsCol);
+            // ITMUNI is converted from whichever integer field holds it; REFTIME must be a date
+            // field, any other field type throws InvalidCastException.
+            Int16 sITime = Convert.ToInt16(pRow_Disvars.get_Value(iTimeUnitsCol));
             DateTime dtMfRefTime = (DateTime)pRow_Disvars.get_Value(iRefTimeCol);
             ICursor searchCursor;
             IQueryFilter pQueryFilter = new QueryFilter();
