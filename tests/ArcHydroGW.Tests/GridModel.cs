@@ -25,20 +25,26 @@ namespace ArcHydroGW.Tests
         internal const double RasterX = 900, RasterY = 1990, RasterCell = 25;
         internal const int RasterCols = 18, RasterRows = 14;
 
-        internal readonly string Folder, Gdb, Fds, Doc;
+        internal readonly string Folder, Gdb, Fds, Doc, Ahd;
+        /// <summary>Whether the host's geoprocessing has opened the model's groundwater document.</summary>
+        internal bool ConfigOpen;
 
-        internal GridModel(string name)
+        readonly int m_itmuni;
+
+        internal GridModel(string name, int itmuni = 4)
         {
+            m_itmuni = itmuni;
             Folder = Path.Combine(Path.GetTempPath(), "gridtest-" + name + "-" + Guid.NewGuid().ToString("N").Substring(0, 8));
             Gdb = Path.Combine(Folder, "model.gdb");
             Fds = Path.Combine(Gdb, "Grid");
             Doc = Path.Combine(Folder, "model.mxd");
+            Ahd = Path.Combine(Folder, "model.ahd");
             Directory.CreateDirectory(Fds);
             Directory.CreateDirectory(Path.Combine(Folder, "rasters"));
             Write();
         }
 
-        static string F(double v) { return v.ToString("R", CultureInfo.InvariantCulture); }
+        static string Num(double v) { return v.ToString("R", CultureInfo.InvariantCulture); }
 
         /// <summary>The map point of (u, v) in the grid frame.</summary>
         internal static double[] Map(double u, double v)
@@ -50,7 +56,7 @@ namespace ArcHydroGW.Tests
         internal static string Xy(double u, double v)
         {
             double[] p = Map(u, v);
-            return F(p[0]) + " " + F(p[1]);
+            return Num(p[0]) + " " + Num(p[1]);
         }
 
         /// <summary>The centre of cell (i, j) in the grid frame (rows from the top).</summary>
@@ -66,8 +72,9 @@ namespace ArcHydroGW.Tests
             return "POLYGON ((" + Xy(u0, v0) + ", " + Xy(u0, v1) + ", " + Xy(u1, v1) + ", " + Xy(u1, v0) + ", " + Xy(u0, v0) + "))";
         }
 
-        internal string Path_(string dataset) { return Path.Combine(Gdb, dataset); }
-        internal string FdsPath(string dataset) { return Path.Combine(Fds, dataset); }
+        /// <summary>The path of a table of the geodatabase / of a feature class of its feature dataset.</summary>
+        internal string T(string dataset) { return Path.Combine(Gdb, dataset); }
+        internal string F(string dataset) { return Path.Combine(Fds, dataset); }
 
         void Tab(string folder, string name, params string[] lines)
         {
@@ -76,7 +83,7 @@ namespace ArcHydroGW.Tests
 
         static string Row(params object[] cells)
         {
-            return string.Join("\t", cells.Select(c => c is double ? F((double)c) : Convert.ToString(c, CultureInfo.InvariantCulture)));
+            return string.Join("\t", cells.Select(c => c is double ? Num((double)c) : Convert.ToString(c, CultureInfo.InvariantCulture)));
         }
 
         void Write()
@@ -98,7 +105,7 @@ namespace ArcHydroGW.Tests
                 Row(1, Rect(Recharge[0], Recharge[1], Recharge[2], Recharge[3]), 3, RechargeRate));
 
             Tab(Gdb, "DISVars", "!table", "OBJECTID:oid\tNLAY:integer\tNROW:integer\tNCOL:integer\tITMUNI:integer\tLENUNI:integer\tRefTime:date",
-                Row(1, 1, 1, 1, 4, 2, "2020-01-01 00:00:00"));
+                Row(1, 1, 1, 1, m_itmuni, 2, "2020-01-01 00:00:00"));
             Tab(Gdb, "DELRC", "!table", "OBJECTID:oid\tDirection:string(1)\tNum:integer\tWidth:double");
             Tab(Gdb, "DISVars2", "!table", "OBJECTID:oid\tNLAY:integer\tNROW:integer\tNCOL:integer\tITMUNI:integer\tLENUNI:integer\tRefTime:date");
             Tab(Gdb, "DELRC2", "!table", "OBJECTID:oid\tDirection:string(1)\tNum:integer\tWidth:double");
@@ -130,11 +137,13 @@ namespace ArcHydroGW.Tests
                 Row(1, 1, 1, 1, 1.5, 1.5, ""), Row(2, 2, 2, 1, 12.0, 2.0, ""));
 
             var asc = new StringBuilder();
-            asc.Append("ncols " + RasterCols + "\nnrows " + RasterRows + "\nxllcorner " + F(RasterX) + "\nyllcorner " + F(RasterY) + "\ncellsize " + F(RasterCell) + "\nNODATA_value -9999\n");
+            asc.Append("ncols " + RasterCols + "\nnrows " + RasterRows + "\nxllcorner " + Num(RasterX) + "\nyllcorner " + Num(RasterY) + "\ncellsize " + Num(RasterCell) + "\nNODATA_value -9999\n");
             for (int r = 0; r < RasterRows; r++)
                 asc.Append(string.Join(" ", Enumerable.Range(0, RasterCols).Select(c => (100 * r + c).ToString(CultureInfo.InvariantCulture)))).Append('\n');
             File.WriteAllText(Path.Combine(Folder, "rasters", "top.asc"), asc.ToString());
 
+            // The model's groundwater document: a copy of the installed configuration.
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GroundwaterTools.xml"), Ahd);
             File.WriteAllText(Doc, string.Join("\n",
                 "layer model.gdb/Grid/Boundary", "layer model.gdb/Grid/Cell2D", "layer model.gdb/Grid/Node2D",
                 "layer model.gdb/Grid/Wells", "layer model.gdb/Grid/Rivers", "layer model.gdb/Grid/Recharge",
