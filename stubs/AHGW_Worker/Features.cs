@@ -103,9 +103,9 @@ namespace AHGW_Worker
         }
 
         /// <summary>
-        /// DIS to Boundary: inserts into the boundary feature class the rectangle of the grid,
-        /// sum of DELR by sum of DELC, at the origin and turned by the angle, and fills its
-        /// ORIGINX, ORIGINY and ANGLE fields.
+        /// DIS to Boundary: the boundary feature class gets the rectangle of the grid (in place of
+        /// the features it held), sum of DELR by sum of DELC, at the origin and turned by the
+        /// angle, with its ORIGINX, ORIGINY and ANGLE fields (and WIDTH, HEIGHT where it has them).
         /// </summary>
         /// <param name="ipDISVarsTable">DISVars table (NLAY, NROW, NCOL).</param>
         /// <param name="ipDELRCTable">DELRC table (Direction, Num, Width).</param>
@@ -138,9 +138,10 @@ namespace AHGW_Worker
         }
 
         /// <summary>
-        /// Build Boundary Rectangle: inserts one rectangle polygon into the boundary feature
-        /// class, lower-left corner at the origin, turned counter-clockwise by the angle, and
-        /// fills its ORIGINX, ORIGINY, ANGLE, WIDTH and HEIGHT fields.
+        /// Build Boundary Rectangle: the boundary feature class gets one rectangle polygon (in
+        /// place of the features it held: a model has one boundary), lower-left corner at the
+        /// origin, turned counter-clockwise by the angle, with its ORIGINX, ORIGINY, ANGLE, WIDTH
+        /// and HEIGHT fields.
         /// </summary>
         /// <param name="ipBoundaryFC">The boundary feature class written.</param>
         /// <param name="ipTrackCancel">Cancel tracker of the run.</param>
@@ -159,8 +160,8 @@ namespace AHGW_Worker
         }
 
         /// <summary>
-        /// Create MODFLOW Cell2D: inserts one polygon per cell of a layer (NROW*NCOL) into the
-        /// Cell2D feature class and sets its IJ.
+        /// Create MODFLOW Cell2D: the Cell2D feature class gets one polygon per cell of a layer
+        /// (NROW*NCOL, in place of the cells it held) with its IJ (and I, J where it has them).
         /// </summary>
         /// <param name="pCell2D">The Cell2D feature class written.</param>
         /// <param name="ipTrackCancel">Cancel tracker of the run.</param>
@@ -203,7 +204,8 @@ namespace AHGW_Worker
         /// lower layer is the bottom of the one above (BotmElevCBD when that layer has a
         /// confining bed, LAYCBD not 0); the bottom is BotmElev. Each elevation is multiplied by
         /// its layer's multiplier in DISLayers; a cell is active where IBOUND times the layer's
-        /// AM_IBOUND is not 0. The idx_ arguments are the field indexes in the tables passed.
+        /// AM_IBOUND is not 0. The idx_ arguments are the field indexes in the tables passed. The
+        /// cells replace the features the class held.
         /// </summary>
         /// <param name="ipCell3D">The Cell3D feature class written (Z-aware).</param>
         /// <param name="ipTopElevTable">TopElev table (IJK, TopElev).</param>
@@ -291,7 +293,7 @@ namespace AHGW_Worker
 
         /// <summary>
         /// Create MODFLOW Node2D: one point per Cell2D polygon, at its centre, copying the
-        /// cell's IJ.
+        /// cell's IJ (in place of the nodes the class held).
         /// </summary>
         /// <param name="ipCell2D">The Cell2D feature class read.</param>
         /// <param name="ipNode">The Node2D feature class written.</param>

@@ -17,8 +17,8 @@ namespace AHGW_Worker
     public static partial class Worker
     {
         /// <summary>
-        /// Create Cell Index Table: inserts one row per cell, NLAY*NROW*NCOL rows, with I, J, K,
-        /// IJ and IJK.
+        /// Create Cell Index Table: one row per cell, NLAY*NROW*NCOL rows (in place of the rows
+        /// the table held), with I, J, K, IJ and IJK.
         /// </summary>
         /// <param name="pCellIndexT">The CellIndex table written.</param>
         /// <param name="pTrackCancel">Cancel tracker of the run.</param>
@@ -108,8 +108,9 @@ namespace AHGW_Worker
         /// <summary>
         /// MODFLOW Array from Polygons: for each Node2D point inside a polygon of the cursor,
         /// copies the polygon's source value into the target field of the MODFLOW table's rows of
-        /// that cell (by IJ, or by IJK of layer nLayerID through the CellIndex table), in stress
-        /// period nSPID when given.
+        /// that cell (by IJ, or by IJK of layer nLayerID through the CellIndex table, of every
+        /// layer when 0), in stress period nSPID when given; a cell the table has no row for gets
+        /// one.
         /// </summary>
         /// <param name="ipPolygonCursor">Cursor over the polygons of the layer's filter (IFeatureCursor).</param>
         /// <param name="ipPolygonFC">The polygon feature class (IFeatureClass).</param>
