@@ -14,14 +14,9 @@ Namespace ESRI.ArcGIS.StandIn
 
         ''' <summary>The raster dataset of an ASCII grid file (full path, with or without .asc).</summary>
         Public Function Open(ByVal path As String) As IRasterDataset
-            Dim file As String = IO.Path.GetFullPath(path.Replace("\"c, IO.Path.DirectorySeparatorChar))
-            If Not file.EndsWith(".asc", StringComparison.OrdinalIgnoreCase) Then file &= ".asc"
-            ' The file's own spelling (the dataset's name), whatever case the caller wrote.
-            Dim dir As String = IO.Path.GetDirectoryName(file)
-            If Directory.Exists(dir) Then
-                Dim own As String = IO.Path.GetFileName(file)
-                file = If(Directory.GetFiles(dir).FirstOrDefault(Function(f) String.Equals(IO.Path.GetFileName(f), own, StringComparison.OrdinalIgnoreCase)), file)
-            End If
+            ' The path as the workspaces write it, each part spelled as on disk.
+            Dim file As String = StandInWorkspace.NormalizePath(path)
+            If Not file.EndsWith(".asc", StringComparison.OrdinalIgnoreCase) Then file = StandInWorkspace.NormalizePath(file & ".asc")
             SyncLock s_datasets
                 Dim ds As RasterDataset = Nothing
                 If s_datasets.TryGetValue(file, ds) AndAlso IO.File.Exists(file) Then Return ds
@@ -36,7 +31,7 @@ Namespace ESRI.ArcGIS.StandIn
 
         ''' <summary>The names of the rasters (without .asc) in a workspace folder.</summary>
         Public Function Names(ByVal folder As String) As IList(Of String)
-            Dim dir As String = folder.Replace("\"c, IO.Path.DirectorySeparatorChar)
+            Dim dir As String = StandInWorkspace.NormalizePath(folder)
             If Not Directory.Exists(dir) Then Return New List(Of String)
             Return (From f In Directory.GetFiles(dir)
                     Where f.EndsWith(".asc", StringComparison.OrdinalIgnoreCase)
@@ -82,26 +77,27 @@ Namespace ESRI.ArcGIS.StandIn
                 noData = num("nodata_value")
                 If header("nodata_value").IndexOfAny(New Char() {"."c, "e"c, "E"c}) >= 0 Then isFloat = True
             End If
+            ' The .prj: a projection file's text, or a name and linear unit as a .tab file's
+            ' !spatialreference gives them; unknown without one.
             Dim prj As String = IO.Path.ChangeExtension(file, ".prj")
-            Dim sr As Geometry.ISpatialReference = Nothing
-            If IO.File.Exists(prj) Then sr = New Geometry.SpatialReferenceEnvironmentClass().CreateESRISpatialReferenceFromPRJFile(prj)
+            Dim sr As Geometry.ISpatialReference = Geometry.SpatialReferences.Create("")
+            If IO.File.Exists(prj) Then
+                Dim text As String = IO.File.ReadAllText(prj).Trim()
+                If text.StartsWith("PROJCS", StringComparison.OrdinalIgnoreCase) OrElse text.StartsWith("GEOGCS", StringComparison.OrdinalIgnoreCase) Then
+                    sr = New Geometry.SpatialReferenceEnvironmentClass().CreateESRISpatialReferenceFromPRJFile(prj)
+                ElseIf text <> "" Then
+                    Dim w As String() = text.Split(New Char() {" "c, ChrW(9), ChrW(13), ChrW(10)}, StringSplitOptions.RemoveEmptyEntries)
+                    sr = Geometry.SpatialReferences.Create(w(0), If(w.Length > 1, w(1), Nothing))
+                End If
+            End If
             Return New RasterDataset(file, values, xMin, yMin, cell, noData,
                                      If(isFloat, rstPixelType.PT_FLOAT, rstPixelType.PT_LONG), sr)
         End Function
 
-        ''' <summary>The workspace of the folder that holds a raster file, opened with the factory
-        ''' its name calls for (the same workspace object as every other opener of the folder).</summary>
+        ''' <summary>The workspace of the folder that holds a raster file (the same object as every
+        ''' other opener of the folder has).</summary>
         Friend Function WorkspaceOf(ByVal file As String) As IWorkspace
-            Dim folder As String = IO.Path.GetDirectoryName(file)
-            Dim factory As IWorkspaceFactory
-            If folder.EndsWith(".gdb", StringComparison.OrdinalIgnoreCase) Then
-                factory = New DataSourcesGDB.FileGDBWorkspaceFactoryClass()
-            ElseIf folder.EndsWith(".mdb", StringComparison.OrdinalIgnoreCase) Then
-                factory = New DataSourcesGDB.AccessWorkspaceFactoryClass()
-            Else
-                factory = New RasterWorkspaceFactoryClass()
-            End If
-            Return factory.OpenFromFile(folder, 0)
+            Return StandInWorkspace.Open(IO.Path.GetDirectoryName(file))
         End Function
 
         ''' <summary>Drops a deleted raster's files and its cached dataset.</summary>
