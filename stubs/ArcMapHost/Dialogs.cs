@@ -1,6 +1,6 @@
 // The host program's handling of the windows a command opens when it runs unattended: each
-// dialog is written down (title and the text of its controls) and closed after a delay, so that
-// scripted runs and tests go on.
+// dialog is filled as told, written down (title and the text of its controls) and answered or
+// closed after a delay, so that scripted runs and tests go on.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -12,8 +12,12 @@ namespace ArcMapHost
     {
         /// <summary>Seconds a dialog stays open before it is closed; below 0 dialogs stay open.</summary>
         public static double CloseAfter = -1;
-        /// <summary>The button pressed to close a dialog that has it (else the dialog is closed).</summary>
-        public static string Answer = "";
+        /// <summary>The buttons pressed to close the dialogs, one per dialog in order (a dialog
+        /// without its button, or with none left, is closed).</summary>
+        public static readonly Queue<string> Answers = new Queue<string>();
+        /// <summary>Controls to fill (name, value), each in the next dialog that has a control of
+        /// that name, before its button is pressed.</summary>
+        public static readonly List<KeyValuePair<string, string>> Fills = new List<KeyValuePair<string, string>>();
         /// <summary>What each closed dialog showed.</summary>
         public static readonly List<string> Seen = new List<string>();
 
@@ -39,13 +43,39 @@ namespace ArcMapHost
                 if (!s_opened.ContainsKey(f)) s_opened[f] = DateTime.Now;
                 if ((DateTime.Now - s_opened[f]).TotalSeconds < CloseAfter) continue;
                 s_opened.Remove(f);
+                Fill(f);
                 string text = Describe(f);
                 lock (Seen) Seen.Add(text);
                 Console.WriteLine("dialog: " + text);
+                string wanted = Answers.Count > 0 ? Answers.Dequeue() : "";
                 Button answer = AllControls(f).OfType<Button>()
-                    .FirstOrDefault(b => b.Visible && Answer != "" && b.Text.Replace("&", "") == Answer);
+                    .FirstOrDefault(b => b.Visible && wanted != "" && b.Text.Replace("&", "") == wanted);
                 if (answer != null) answer.PerformClick();
                 else f.Close();
+            }
+        }
+
+        /// <summary>Fills the controls of the form that the pending fills name: a text box's
+        /// text, a combo or list box item by its text, a check box with true/false.</summary>
+        static void Fill(Form f)
+        {
+            foreach (var fill in Fills.ToList())
+            {
+                Control c = AllControls(f).FirstOrDefault(x => x.Name == fill.Key);
+                if (c == null) continue;
+                Fills.Remove(fill);
+                if (c is CheckBox check) check.Checked = bool.Parse(fill.Value);
+                else if (c is ListControl list)
+                {
+                    System.Collections.IList items = c is ComboBox cb ? (System.Collections.IList)cb.Items : ((ListBox)c).Items;
+                    int index = -1;
+                    for (int i = 0; i < items.Count && index < 0; i++)
+                        if (list.GetItemText(items[i]) == fill.Value) index = i;
+                    if (index < 0 && c is ComboBox combo && combo.DropDownStyle != ComboBoxStyle.DropDownList) combo.Text = fill.Value;
+                    else if (index < 0) Console.Error.WriteLine("fill: {0} of dialog [{1}] has no item {2}", fill.Key, f.Text, fill.Value);
+                    else list.SelectedIndex = index;
+                }
+                else c.Text = fill.Value;
             }
         }
 

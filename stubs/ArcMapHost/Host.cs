@@ -8,6 +8,7 @@ using System.Runtime.InteropServices;
 using ESRI.ArcGIS.ADF;
 using ESRI.ArcGIS.ADF.CATIDs;
 using ESRI.ArcGIS.ArcMapUI;
+using ESRI.ArcGIS.Carto;
 using ESRI.ArcGIS.Framework;
 using ESRI.ArcGIS.SystemUI;
 
@@ -27,12 +28,18 @@ namespace ArcMapHost
             {
                 if (!s_registered) { Register(); s_registered = true; }
             }
+            ESRI.ArcGIS.StandIn.StandInData.Application = Application;
+            ESRI.ArcGIS.StandIn.StandInData.FocusMap = Application.Document is IMxDocument doc ? doc.FocusMap : null;
+            ESRI.ArcGIS.Geoprocessing.GPToolCommandHelperClass.ShowDialog = ShowToolDialog;
         }
 
         /// <summary>Loads each part, adds its classes to the class registry and calls each
         /// class's COM registration function with its CLSID key.</summary>
         static void Register()
         {
+            // The host's own extensions: the editor and the toolbox.
+            ComClasses.Add(typeof(ESRI.ArcGIS.Editor.EditorClass));
+            ComClasses.Add(typeof(ArcToolboxExtension));
             foreach (string part in Parts)
             {
                 Assembly asm = Assembly.Load(part);
@@ -125,23 +132,36 @@ namespace ArcMapHost
         }
 
         /// <summary>Creates the command of a ProgID through the host's command bars (OnCreate with
-        /// the application) and clicks it; a tool then gets a mouse click at the given map
-        /// coordinates.</summary>
-        public ICommand Run(string progId, double[] click = null)
+        /// the application) and clicks it; a tool becomes the current tool and then gets the mouse
+        /// clicks at the given map coordinates (x, y, and 1 for the left button or 2 for the right
+        /// one, which also opens the tool's context menu).</summary>
+        public ICommand Run(string progId, double[] click = null, IList<double[]> clicks = null)
         {
             ICommandItem item = Application.Document.CommandBars.Find(progId);
             if (item == null) throw new ArgumentException("no command for ProgID " + progId);
             ICommand cmd = ((CommandItemClass)item).Command;
             Dialogs.Watch();
             item.Execute();
-            if (cmd is ITool tool && click != null)
+            var all = new List<double[]>();
+            if (click != null) all.Add(new[] { click[0], click[1], 1 });
+            if (clicks != null) all.AddRange(clicks);
+            if (cmd is ITool tool && all.Count > 0)
             {
                 Application.CurrentTool = item;
-                int x = (int)Math.Round(click[0]), y = (int)Math.Round(click[1]);
-                tool.OnMouseDown(1, 0, x, y);
-                tool.OnMouseUp(1, 0, x, y);
+                foreach (double[] c in all) Click(tool, c[0], c[1], c.Length > 2 ? (int)c[2] : 1);
             }
             return cmd;
+        }
+
+        /// <summary>A mouse click of a tool at map coordinates, through the display transformation.</summary>
+        void Click(ITool tool, double mapX, double mapY, int button)
+        {
+            var view = (IActiveView)((IMxDocument)Application.Document).FocusMap;
+            var t = (ESRI.ArcGIS.Display.DisplayTransformationClass)view.ScreenDisplay.DisplayTransformation;
+            int x = (int)Math.Round((mapX - t.OriginX) / t.Resolution), y = (int)Math.Round((mapY - t.OriginY) / t.Resolution);
+            tool.OnMouseDown(button, 0, x, y);
+            tool.OnMouseUp(button, 0, x, y);
+            if (button == 2) tool.OnContextMenu(x, y);
         }
 
         /// <summary>The classes registered in a component category.</summary>

@@ -12,11 +12,10 @@ Namespace ESRI.ArcGIS.ArcMapUI
     End Interface
 
     Partial Public Class MxApplicationClass
-        Private ReadOnly m_display As New AppDisplayClass()
-
+        ''' <summary>The display of the focus map's view.</summary>
         Public ReadOnly Property Display As IAppDisplay Implements IMxApplication.Display
             Get
-                Return m_display
+                Return TryCast(m_document.ActiveView.ScreenDisplay, IAppDisplay)
             End Get
         End Property
     End Class
@@ -46,8 +45,8 @@ Namespace ESRI.ArcGIS.ArcMapUI
         End Function
     End Class
 
-    ''' <summary>A command bar lists its command items; a shortcut menu's popup is recorded (the
-    ''' host shows no menu).</summary>
+    ''' <summary>A command bar lists its command items; a shortcut menu's popup takes the item the
+    ''' host was told to choose.</summary>
     Partial Public Class CommandBarClass
         Implements ICommandBar
 
@@ -72,10 +71,23 @@ Namespace ESRI.ArcGIS.ArcMapUI
             Return item
         End Function
 
-        ''' <summary>Counts the popup; nobody chooses an item here.</summary>
+        ''' <summary>The captions of the items chosen in the popup menus to come, in order (the
+        ''' host fills it); a popup with none left is dismissed.</summary>
+        Public Shared ReadOnly PopupChoices As New Queue(Of String)
+
+        ''' <summary>Shows the menu: the next chosen caption picks its item, which is clicked and
+        ''' returned; Nothing when the menu is dismissed.</summary>
         Public Function Popup(Optional ByVal X As Integer = 0, Optional ByVal Y As Integer = 0) As ICommandItem Implements ICommandBar.Popup
             PopupCount += 1
-            Return Nothing
+            If PopupChoices.Count = 0 Then Return Nothing
+            Dim caption As String = PopupChoices.Dequeue()
+            Dim item As ICommandItem = Items.FirstOrDefault(Function(i) String.Equals(i.Caption.Replace("&", ""), caption, StringComparison.OrdinalIgnoreCase))
+            If item Is Nothing Then
+                Console.Error.WriteLine("popup menu " & Name & " has no item '" & caption & "': dismissed")
+                Return Nothing
+            End If
+            item.Execute()
+            Return item
         End Function
     End Class
 

@@ -182,12 +182,16 @@ Namespace ESRI.ArcGIS.Geoprocessing
     ''' <summary>Opens a tool's dialog: the host shows the tool it was given.</summary>
     Partial Public Class GPToolCommandHelperClass
         Implements IGPToolCommandHelper
+        ''' <summary>Set by the host program: shows a tool's dialog (with the values set on its
+        ''' parameters) and runs it when the user presses OK.</summary>
+        Public Shared Property ShowDialog As Action(Of IGPTool)
         Public Property Tool As IGPTool
         Public Sub SetTool(ByVal tool As IGPTool) Implements IGPToolCommandHelper.SetTool
             Me.Tool = tool
         End Sub
         Public Sub Invoke(ByVal parameters As IArray) Implements IGPToolCommandHelper.Invoke
-            Throw New NotImplementedException()
+            If ShowDialog Is Nothing Then Throw New InvalidOperationException("no host shows tool dialogs")
+            ShowDialog.Invoke(Tool)
         End Sub
     End Class
 
@@ -211,7 +215,7 @@ Namespace ESRI.ArcGIS.Carto
         Public Property RendererPropertyPageClassID As UID Implements IGeoFeatureLayer.RendererPropertyPageClassID
 
         Public Function Search(ByVal QueryFilter As ESRI.ArcGIS.Geodatabase.IQueryFilter, ByVal Recycling As Boolean) As ESRI.ArcGIS.Geodatabase.IFeatureCursor Implements IFeatureLayer.Search
-            Return FeatureClass.Search(QueryFilter, Recycling)
+            Return FeatureClass.Search(WithDefinition(QueryFilter), Recycling)
         End Function
     End Class
 

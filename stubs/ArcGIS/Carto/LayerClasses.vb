@@ -8,7 +8,7 @@ Imports ESRI.ArcGIS.Geometry
 Namespace ESRI.ArcGIS.Carto
 
     Partial Public Class FeatureLayer
-        Implements IGeoFeatureLayer, IFeatureSelection, ILegendInfo
+        Implements IGeoFeatureLayer, IFeatureSelection, ILegendInfo, IFeatureLayerDefinition
 
         Private m_name As String
         Private m_selection As ISelectionSet
@@ -58,9 +58,72 @@ Namespace ESRI.ArcGIS.Carto
             m_selection = Nothing
         End Sub
 
+        ''' <summary>Selects the features of the layer (within its definition) that the filter
+        ''' finds, combined with the current selection as the method says.</summary>
         Public Sub SelectFeatures(ByVal filter As IQueryFilter, ByVal method As esriSelectionResultEnum, ByVal justOne As Boolean) Implements IFeatureSelection.SelectFeatures
-            m_selection = FeatureClass.Select(filter, esriSelectionType.esriSelectionTypeIDSet, If(justOne, esriSelectionOption.esriSelectionOptionOnlyOne, esriSelectionOption.esriSelectionOptionNormal), Nothing)
+            Dim found As ISelectionSet = FeatureClass.Select(WithDefinition(filter), esriSelectionType.esriSelectionTypeIDSet, If(justOne, esriSelectionOption.esriSelectionOptionOnlyOne, esriSelectionOption.esriSelectionOptionNormal), Nothing)
+            If method = esriSelectionResultEnum.esriSelectionResultNew OrElse m_selection Is Nothing Then
+                If method = esriSelectionResultEnum.esriSelectionResultNew OrElse method = esriSelectionResultEnum.esriSelectionResultAdd OrElse method = esriSelectionResultEnum.esriSelectionResultXOR Then
+                    m_selection = found
+                Else
+                    m_selection = Nothing
+                End If
+                Return
+            End If
+            Dim before As List(Of Integer) = IDs(m_selection), added As List(Of Integer) = IDs(found)
+            Dim result As New List(Of Integer)
+            Select Case method
+                Case esriSelectionResultEnum.esriSelectionResultAdd
+                    result.AddRange(before) : result.AddRange(added.Where(Function(i) Not before.Contains(i)))
+                Case esriSelectionResultEnum.esriSelectionResultSubtract
+                    result.AddRange(before.Where(Function(i) Not added.Contains(i)))
+                Case esriSelectionResultEnum.esriSelectionResultAnd
+                    result.AddRange(before.Where(Function(i) added.Contains(i)))
+                Case Else
+                    result.AddRange(before.Where(Function(i) Not added.Contains(i))) : result.AddRange(added.Where(Function(i) Not before.Contains(i)))
+            End Select
+            m_selection = FeatureClass.Select(Nothing, esriSelectionType.esriSelectionTypeIDSet, esriSelectionOption.esriSelectionOptionEmpty, Nothing)
+            For Each id As Integer In result
+                m_selection.Add(id)
+            Next
         End Sub
+
+        Private Shared Function IDs(ByVal sel As ISelectionSet) As List(Of Integer)
+            Dim list As New List(Of Integer)
+            Dim cursor As ICursor = Nothing
+            sel.Search(Nothing, False, cursor)
+            Dim row As IRow = cursor.NextRow()
+            Do While row IsNot Nothing
+                list.Add(row.OID)
+                row = cursor.NextRow()
+            Loop
+            Return list
+        End Function
+
+        ''' <summary>The layer's definition query; searches and selections through the layer see
+        ''' only the features it lets through.</summary>
+        Public Property DefinitionExpression As String = "" Implements IFeatureLayerDefinition.DefinitionExpression
+
+        ''' <summary>The filter with the definition query joined to its where clause (a trailing
+        ''' ORDER BY stays at the end).</summary>
+        Friend Function WithDefinition(ByVal filter As IQueryFilter) As IQueryFilter
+            If String.IsNullOrWhiteSpace(DefinitionExpression) Then Return filter
+            Dim where As String = If(filter Is Nothing, "", If(filter.WhereClause, ""))
+            Dim orderBy As String = ""
+            Dim pos As Integer = where.ToUpperInvariant().LastIndexOf("ORDER BY")
+            If pos >= 0 Then
+                orderBy = " " & where.Substring(pos)
+                where = where.Substring(0, pos)
+            End If
+            Dim combined As String = "(" & DefinitionExpression & ")"
+            If where.Trim() <> "" Then combined &= " AND (" & where.Trim() & ")"
+            combined &= orderBy
+            Dim spatial As ISpatialFilter = TryCast(filter, ISpatialFilter)
+            If spatial IsNot Nothing Then
+                Return New SpatialFilter() With {.WhereClause = combined, .SubFields = spatial.SubFields, .Geometry = spatial.Geometry, .GeometryField = spatial.GeometryField, .SpatialRel = spatial.SpatialRel}
+            End If
+            Return New QueryFilter() With {.WhereClause = combined, .SubFields = If(filter Is Nothing, "*", filter.SubFields)}
+        End Function
 
         Public ReadOnly Property LegendGroupCount As Integer Implements ILegendInfo.LegendGroupCount
             Get

@@ -115,34 +115,27 @@ Namespace ESRI.ArcGIS.Carto
         Public Sub SelectionChanged() Implements ISelectionEvents.SelectionChanged
         End Sub
 
-        Private ReadOnly m_elements As New List(Of IElement)
-        Private m_elementPos As Integer
+        ' The map's own graphics are those of its basic graphics layer.
+        Private ReadOnly m_basicGraphics As New CompositeGraphicsLayerClass()
 
         Public Function NextElement() As IElement Implements IGraphicsContainer.Next
-            If m_elementPos >= m_elements.Count Then Return Nothing
-            m_elementPos += 1
-            Return m_elements(m_elementPos - 1)
+            Return m_basicGraphics.NextElement()
         End Function
 
         Public Sub ResetElements() Implements IGraphicsContainer.Reset
-            m_elementPos = 0
+            m_basicGraphics.ResetElements()
         End Sub
 
         Public Sub AddElement(ByVal element As IElement, ByVal zorder As Integer) Implements IGraphicsContainer.AddElement
-            m_elements.Add(element)
+            m_basicGraphics.AddElement(element, zorder)
         End Sub
 
         Public Sub DeleteElement(ByVal element As IElement) Implements IGraphicsContainer.DeleteElement
-            Dim n As Integer = m_elements.IndexOf(element)
-            If n >= 0 Then
-                m_elements.RemoveAt(n)
-                If n < m_elementPos Then m_elementPos -= 1
-            End If
+            m_basicGraphics.DeleteElement(element)
         End Sub
 
         Public Sub DeleteAllElements() Implements IGraphicsContainer.DeleteAllElements
-            m_elements.Clear()
-            m_elementPos = 0
+            m_basicGraphics.DeleteAllElements()
         End Sub
     End Class
 

@@ -111,8 +111,8 @@ Namespace ESRI.ArcGIS.Display
         Public Sub TransformRect(ByVal rect As IEnvelope, ByRef deviceRect As tagRECT, ByVal options As Integer) Implements IDisplayTransformation.TransformRect
             deviceRect.left = CInt((rect.XMin - OriginX) / Resolution)
             deviceRect.right = CInt((rect.XMax - OriginX) / Resolution)
-            deviceRect.top = CInt((OriginY - rect.YMax) / Resolution)
-            deviceRect.bottom = CInt((OriginY - rect.YMin) / Resolution)
+            deviceRect.top = CInt((rect.YMin - OriginY) / Resolution)
+            deviceRect.bottom = CInt((rect.YMax - OriginY) / Resolution)
         End Sub
     End Class
 

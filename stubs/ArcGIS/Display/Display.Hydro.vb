@@ -18,7 +18,8 @@ Namespace ESRI.ArcGIS.Display
         ReadOnly Property FocusScreen As IScreenDisplay
     End Interface
 
-    ''' <summary>Map units per pixel and the map position of pixel (0, 0).</summary>
+    ''' <summary>Map units per pixel and the map position of pixel (0, 0); unless they are set,
+    ''' a pixel's map coordinates are its own (x, y).</summary>
     Partial Public Class DisplayTransformationClass
         Implements IDisplayTransformation
 
@@ -28,7 +29,7 @@ Namespace ESRI.ArcGIS.Display
 
         Public Function ToMapPoint(ByVal X As Integer, ByVal Y As Integer) As IPoint Implements IDisplayTransformation.ToMapPoint
             Dim p As New PointClass()
-            p.PutCoords(OriginX + X * Resolution, OriginY - Y * Resolution)
+            p.PutCoords(OriginX + X * Resolution, OriginY + Y * Resolution)
             Return p
         End Function
     End Class

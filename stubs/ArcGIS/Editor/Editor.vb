@@ -1,5 +1,6 @@
 ' Stand-in for the host's editor (ESRI.ArcGIS.Editor): edit sessions, operations and the
 ' editor's events.
+Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geodatabase
 
 Namespace ESRI.ArcGIS.Editor
@@ -19,10 +20,135 @@ Namespace ESRI.ArcGIS.Editor
     End Interface
 
     Public Delegate Sub IEditEvents_OnCreateFeatureEventHandler(ByVal obj As IObject)
+    Public Delegate Sub IEditEvents_OnChangeFeatureEventHandler(ByVal obj As IObject)
+    Public Delegate Sub IEditEvents_OnDeleteFeatureEventHandler(ByVal obj As IObject)
 
     ''' <summary>The editor's events as .NET events.</summary>
     Partial Public Interface IEditEvents_Event
         Event OnCreateFeature As IEditEvents_OnCreateFeatureEventHandler
+        Event OnChangeFeature As IEditEvents_OnChangeFeatureEventHandler
+        Event OnDeleteFeature As IEditEvents_OnDeleteFeatureEventHandler
     End Interface
+
+    ''' <summary>The host's editor, an extension of the application (ProgID esriCore.Editor): an
+    ''' edit session is the edit session of its workspace (IWorkspaceEdit); while it lasts, each
+    ''' object stored new, changed or deleted in that workspace raises the editor's event, and the
+    ''' editor extensions (category EditorExtensions) start with the first session. It has no
+    ''' snap agents: SnapPoint leaves the point where it is.</summary>
+    <Runtime.InteropServices.ProgId("esriCore.Editor")>
+    Partial Public Class EditorClass
+        Implements IEditor, IEditEvents_Event, ISnapEnvironment, IExtension
+
+        Private m_workspace As IWorkspace
+        Private m_operation As Boolean
+        Private ReadOnly m_extensions As New List(Of IExtension)
+        Private m_extensionsStarted As Boolean
+
+        Public Event OnCreateFeature As IEditEvents_OnCreateFeatureEventHandler Implements IEditEvents_Event.OnCreateFeature
+        Public Event OnChangeFeature As IEditEvents_OnChangeFeatureEventHandler Implements IEditEvents_Event.OnChangeFeature
+        Public Event OnDeleteFeature As IEditEvents_OnDeleteFeatureEventHandler Implements IEditEvents_Event.OnDeleteFeature
+
+        ''' <summary>The application the editor was started with.</summary>
+        Public Property Application As Object
+
+        Public ReadOnly Property Name As String Implements IExtension.Name
+            Get
+                Return "ESRI Object Editor"
+            End Get
+        End Property
+
+        Public Sub Startup(ByRef initializationData As Object) Implements IExtension.Startup
+            Application = initializationData
+        End Sub
+
+        Public Sub Shutdown() Implements IExtension.Shutdown
+            For Each ext As IExtension In m_extensions
+                ext.Shutdown()
+            Next
+            m_extensions.Clear()
+        End Sub
+
+        Public ReadOnly Property EditState As esriEditState Implements IEditor.EditState
+            Get
+                Return If(m_workspace Is Nothing, esriEditState.esriStateNotEditing, esriEditState.esriStateEditing)
+            End Get
+        End Property
+
+        ''' <summary>The workspace being edited, or Nothing.</summary>
+        Public ReadOnly Property EditWorkspace As IWorkspace
+            Get
+                Return m_workspace
+            End Get
+        End Property
+
+        ''' <summary>The editor extensions started with the first edit session.</summary>
+        Public ReadOnly Property Extensions As IList(Of IExtension)
+            Get
+                Return m_extensions
+            End Get
+        End Property
+
+        Public Sub StartEditing(ByVal workspace As IWorkspace) Implements IEditor.StartEditing
+            If workspace Is Nothing Then Throw New ArgumentNullException("workspace")
+            If m_workspace IsNot Nothing Then Throw New InvalidOperationException("The editor is already editing.")
+            Dim wsEdit As IWorkspaceEdit = CType(workspace, IWorkspaceEdit)
+            If Not wsEdit.IsBeingEdited() Then wsEdit.StartEditing(True)
+            m_workspace = workspace
+            m_operation = False
+            StandIn.StandInData.ObjectCreated = Sub(o) Raise(o, 0)
+            StandIn.StandInData.ObjectChanged = Sub(o) Raise(o, 1)
+            StandIn.StandInData.ObjectDeleted = Sub(o) Raise(o, 2)
+            If Not m_extensionsStarted Then
+                m_extensionsStarted = True
+                For Each id As Guid In ESRI.ArcGIS.ADF.CATIDs.ComponentCategories.Members("EditorExtensions")
+                    Dim t As Type = ESRI.ArcGIS.ADF.ComClasses.Resolve(id)
+                    If t Is Nothing OrElse Not GetType(IExtension).IsAssignableFrom(t) Then Continue For
+                    Dim ext As IExtension = CType(Activator.CreateInstance(t), IExtension)
+                    Dim data As Object = Me
+                    ext.Startup(data)
+                    m_extensions.Add(ext)
+                Next
+            End If
+        End Sub
+
+        Public Sub StopEditing(ByVal saveChanges As Boolean) Implements IEditor.StopEditing
+            If m_workspace Is Nothing Then Return
+            Dim wsEdit As IWorkspaceEdit = CType(m_workspace, IWorkspaceEdit)
+            m_workspace = Nothing
+            m_operation = False
+            StandIn.StandInData.ObjectCreated = Nothing
+            StandIn.StandInData.ObjectChanged = Nothing
+            StandIn.StandInData.ObjectDeleted = Nothing
+            If wsEdit.IsBeingEdited() Then wsEdit.StopEditing(saveChanges)
+        End Sub
+
+        Public Sub StartOperation() Implements IEditor.StartOperation
+            If m_workspace Is Nothing Then Throw New InvalidOperationException("The editor is not editing.")
+            CType(m_workspace, IWorkspaceEdit).StartEditOperation()
+            m_operation = True
+        End Sub
+
+        Public Sub StopOperation(ByVal menuText As String) Implements IEditor.StopOperation
+            If m_workspace Is Nothing OrElse Not m_operation Then Return
+            m_operation = False
+            CType(m_workspace, IWorkspaceEdit).StopEditOperation()
+        End Sub
+
+        ''' <summary>Raises the event of a stored object when it belongs to the edited workspace.</summary>
+        Private Sub Raise(ByVal obj As IObject, ByVal kind As Integer)
+            If m_workspace Is Nothing OrElse obj Is Nothing Then Return
+            Dim ds As IDataset = TryCast(obj.Class, IDataset)
+            If ds Is Nothing OrElse ds.Workspace IsNot m_workspace Then Return
+            Select Case kind
+                Case 0 : RaiseEvent OnCreateFeature(obj)
+                Case 1 : RaiseEvent OnChangeFeature(obj)
+                Case Else : RaiseEvent OnDeleteFeature(obj)
+            End Select
+        End Sub
+
+        Public Function SnapPoint(ByVal point As ESRI.ArcGIS.Geometry.IPoint) As Boolean Implements ISnapEnvironment.SnapPoint
+            Return False
+        End Function
+    End Class
 
 End Namespace
