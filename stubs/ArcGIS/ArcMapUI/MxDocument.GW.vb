@@ -112,3 +112,43 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Interface
 
 End Namespace
+
+Namespace ESRI.ArcGIS.ArcMapUI
+
+    ''' <summary>The document's data graphs.</summary>
+    Partial Public Class MxDocumentClass
+        Implements IDataGraphCollection
+
+        Private ReadOnly m_graphs As New List(Of IDataGraphBase)
+
+        Public ReadOnly Property DataGraphCount As Integer Implements IDataGraphCollection.DataGraphCount
+            Get
+                Return m_graphs.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property DataGraph(ByVal index As Integer) As IDataGraphBase Implements IDataGraphCollection.DataGraph
+            Get
+                Return m_graphs(index)
+            End Get
+        End Property
+
+        Public Sub AddDataGraph(ByVal dataGraph As IDataGraphBase) Implements IDataGraphCollection.AddDataGraph
+            m_graphs.Add(dataGraph)
+        End Sub
+    End Class
+
+    ''' <summary>The application's open data windows.</summary>
+    Partial Public Class MxApplicationClass
+        Implements IApplicationWindows
+
+        Private ReadOnly m_dataWindows As New SetClass()
+
+        Public ReadOnly Property DataWindows As ISet Implements IApplicationWindows.DataWindows
+            Get
+                Return m_dataWindows
+            End Get
+        End Property
+    End Class
+
+End Namespace

@@ -75,36 +75,67 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
     End Class
 
+    ''' <summary>A data graph as plain state: its titles, axes, template file and series; an
+    ''' update reads nothing and draws nothing.</summary>
     Partial Public Class DataGraphTClass
         Implements IDataGraphT
+        Private ReadOnly m_axes As New Dictionary(Of Integer, DataGraphTitles)
+        Public ReadOnly Series As New List(Of SeriesPropertiesClass)
+        Public Property TemplateFile As String = ""
+        Public Property UpdateCount As Integer
         Public Property Name As String = "" Implements IDataGraphBase.Name
         Public Property UseSelectedSet As Boolean Implements IDataGraphBase.UseSelectedSet
-        Public ReadOnly Property GeneralProperties As IDataGraphTGeneralProperties Implements IDataGraphT.GeneralProperties
-            Get
-                Throw New NotImplementedException()
-            End Get
-        End Property
-        Public ReadOnly Property LegendProperties As IDataGraphTLegendProperties Implements IDataGraphT.LegendProperties
-            Get
-                Throw New NotImplementedException()
-            End Get
-        End Property
+        Public ReadOnly Property GeneralProperties As IDataGraphTGeneralProperties = New DataGraphTitles() Implements IDataGraphT.GeneralProperties
+        Public ReadOnly Property LegendProperties As IDataGraphTLegendProperties = New DataGraphTitles() Implements IDataGraphT.LegendProperties
         Public ReadOnly Property AxisProperties(ByVal index As Integer) As IDataGraphTAxisProperties Implements IDataGraphT.AxisProperties
             Get
-                Throw New NotImplementedException()
+                If Not m_axes.ContainsKey(index) Then m_axes(index) = New DataGraphTitles()
+                Return m_axes(index)
             End Get
         End Property
         Public Sub LoadTemplate(ByVal fileName As String) Implements IDataGraphT.LoadTemplate
-            Throw New NotImplementedException()
+            If Not IO.File.Exists(fileName.Replace("\"c, IO.Path.DirectorySeparatorChar)) Then Throw New IO.FileNotFoundException("no graph template", fileName)
+            TemplateFile = fileName
         End Sub
         Public Function AddSeries(ByVal seriesType As String) As ISeriesProperties Implements IDataGraphT.AddSeries
-            Throw New NotImplementedException()
+            Dim ser As New SeriesPropertiesClass() With {.SeriesType = seriesType}
+            Series.Add(ser)
+            Return ser
         End Function
         Public Sub Update(ByVal trackCancel As ITrackCancel) Implements IDataGraphT.Update
-            Throw New NotImplementedException()
+            UpdateCount += 1
         End Sub
     End Class
 
+    ''' <summary>The titles of a graph, its legend or one of its axes.</summary>
+    Partial Public Class DataGraphTitles
+        Implements IDataGraphTGeneralProperties, IDataGraphTLegendProperties, IDataGraphTAxisProperties
+        Public Property Title As String = "" Implements IDataGraphTGeneralProperties.Title, IDataGraphTLegendProperties.Title, IDataGraphTAxisProperties.Title
+        Public Property Logarithmic As Boolean Implements IDataGraphTAxisProperties.Logarithmic
+    End Class
+
+    ''' <summary>A series of a graph: its source table, where clause, fields and sorting.</summary>
+    Partial Public Class SeriesPropertiesClass
+        Implements ISeriesProperties, IDataSortSeriesProperties
+        Public Property SeriesType As String = ""
+        Public ReadOnly Fields As New Dictionary(Of Integer, String)
+        Public ReadOnly SortFields As New List(Of KeyValuePair(Of String, Boolean))
+        Public Property Name As String = "" Implements ISeriesProperties.Name
+        Public Property SourceData As Object Implements ISeriesProperties.SourceData
+        Public Property WhereClause As String = "" Implements ISeriesProperties.WhereClause
+        Public Property InLegend As Boolean Implements ISeriesProperties.InLegend
+        Public Property ColorType As ESRI.ArcGIS.CartoUI.esriGraphColorType Implements ISeriesProperties.ColorType
+        Public Property CustomColor As Integer Implements ISeriesProperties.CustomColor
+        Public Sub SetField(ByVal index As Integer, ByVal fieldName As String) Implements ISeriesProperties.SetField
+            Fields(index) = fieldName
+        End Sub
+        Public Sub AddSortingField(ByVal fieldName As String, ByVal ascending As Boolean, ByRef index As Integer) Implements IDataSortSeriesProperties.AddSortingField
+            SortFields.Add(New KeyValuePair(Of String, Boolean)(fieldName, ascending))
+            index = SortFields.Count - 1
+        End Sub
+    End Class
+
+    ''' <summary>A graph's window: shown, it is one of the application's data windows.</summary>
     Partial Public Class DataGraphWindowClass
         Implements IDataGraphWindow2
         Public Property DataGraphBase As IDataGraphBase Implements IDataGraphWindow2.DataGraphBase
@@ -112,6 +143,10 @@ Namespace ESRI.ArcGIS.Carto
         Public Property Visible As Boolean
         Public Sub Show(ByVal visible As Boolean) Implements IDataGraphWindow2.Show
             Me.Visible = visible
+            Dim windows As ESRI.ArcGIS.Framework.IApplicationWindows = TryCast(Application, ESRI.ArcGIS.Framework.IApplicationWindows)
+            If windows Is Nothing Then Return
+            If visible AndAlso Not windows.DataWindows.Find(Me) Then windows.DataWindows.Add(Me)
+            If Not visible Then windows.DataWindows.Remove(Me)
         End Sub
     End Class
 
