@@ -95,7 +95,7 @@ Namespace ESRI.ArcGIS.ArcMapUI
     End Class
 
     Partial Public Class MxDocumentClass
-        Implements IDocument, IMxDocument, IDocumentInfo2
+        Implements IDocument, IMxDocument, IDocumentInfo2, IBasicDocument
 
         Private ReadOnly m_app As IApplication
         Friend ReadOnly StatusBar As New StatusBarClass()

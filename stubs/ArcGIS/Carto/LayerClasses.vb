@@ -35,7 +35,6 @@ Namespace ESRI.ArcGIS.Carto
 
         Public Property FeatureClass As IFeatureClass Implements IFeatureLayer.FeatureClass
         Public Property DataSourceType As String = "" Implements IFeatureLayer.DataSourceType
-        Public Property Renderer As IFeatureRenderer Implements IGeoFeatureLayer.Renderer
         Public Property AnnotationProperties As IAnnotateLayerPropertiesCollection Implements IGeoFeatureLayer.AnnotationProperties
         Public Property DisplayAnnotation As Boolean Implements IGeoFeatureLayer.DisplayAnnotation
         Public Property DisplayField As String = "" Implements IGeoFeatureLayer.DisplayField

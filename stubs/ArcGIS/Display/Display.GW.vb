@@ -107,8 +107,15 @@ Namespace ESRI.ArcGIS.Display
     End Interface
 
     Partial Public Class DisplayTransformationClass
-        ''' <summary>The pixel rectangle of a map envelope (the inverse of ToMapPoint).</summary>
+        ''' <summary>The pixel rectangle of a map envelope (the inverse of ToMapPoint), or with
+        ''' option 4 (to map) the map envelope of the pixel rectangle.</summary>
         Public Sub TransformRect(ByVal rect As IEnvelope, ByRef deviceRect As tagRECT, ByVal options As Integer) Implements IDisplayTransformation.TransformRect
+            If (options And 4) <> 0 Then
+                Dim x1 As Double = OriginX + deviceRect.left * Resolution, x2 As Double = OriginX + deviceRect.right * Resolution
+                Dim y1 As Double = OriginY + deviceRect.top * Resolution, y2 As Double = OriginY + deviceRect.bottom * Resolution
+                rect.PutCoords(Math.Min(x1, x2), Math.Min(y1, y2), Math.Max(x1, x2), Math.Max(y1, y2))
+                Return
+            End If
             deviceRect.left = CInt((rect.XMin - OriginX) / Resolution)
             deviceRect.right = CInt((rect.XMax - OriginX) / Resolution)
             deviceRect.top = CInt((rect.YMin - OriginY) / Resolution)
