@@ -191,22 +191,46 @@ End Namespace
 
 Namespace ESRI.ArcGIS.Analyst3D
 
+    ''' <summary>Builds a multipatch from Z points set by index: one part of the first patch's
+    ''' type holding the points in index order (the list grows to the highest index set).</summary>
     Partial Public Class GeneralMultiPatchCreatorClass
         Implements IGeneralMultiPatchCreator
+        Private ReadOnly m_points As New List(Of WKSPointZ)
+        Private ReadOnly m_types As New Dictionary(Of Integer, esriPatchType)
         Public Sub Init(ByVal numPoints As Integer, ByVal numParts As Integer, ByVal hasZs As Boolean, ByVal hasMs As Boolean, ByVal hasIDs As Boolean, ByVal numTextureCoordinates As Integer, ByVal textureMappingStrategy As Object) Implements IGeneralMultiPatchCreator.Init
-            Throw New NotImplementedException()
+            m_points.Clear()
+            m_types.Clear()
+            For i As Integer = 1 To numPoints
+                m_points.Add(New WKSPointZ())
+            Next
         End Sub
         Public Sub SetPatchType(ByVal patchIndex As Integer, ByVal patchType As esriPatchType) Implements IGeneralMultiPatchCreator.SetPatchType
-            Throw New NotImplementedException()
+            m_types(patchIndex) = patchType
         End Sub
         Public Sub SetWKSPointZ(ByVal pointIndex As Integer, ByRef point As WKSPointZ) Implements IGeneralMultiPatchCreator.SetWKSPointZ
-            Throw New NotImplementedException()
+            Do While m_points.Count <= pointIndex
+                m_points.Add(New WKSPointZ())
+            Loop
+            m_points(pointIndex) = point
         End Sub
+        ''' <summary>Point IDs are not kept.</summary>
         Public Sub SetID(ByVal pointIndex As Integer, ByVal id As Integer) Implements IGeneralMultiPatchCreator.SetID
-            Throw New NotImplementedException()
         End Sub
         Public Function CreateMultiPatch() As IGeometry Implements IGeneralMultiPatchCreator.CreateMultiPatch
-            Throw New NotImplementedException()
+            Dim type As esriPatchType = If(m_types.ContainsKey(0), m_types(0), esriPatchType.esriPatchTypeRing)
+            Dim part As IPointCollection
+            If type = esriPatchType.esriPatchTypeTriangleStrip Then part = New TriangleStripClass() Else part = New RingClass()
+            CType(part, IZAware).ZAware = True
+            For Each w As WKSPointZ In m_points
+                Dim p As New PointClass()
+                p.PutCoords(w.X, w.Y)
+                CType(p, IZAware).ZAware = True
+                p.Z = w.Z
+                part.AddPoint(p)
+            Next
+            Dim mp As New MultiPatchClass()
+            CType(mp, IGeometryCollection).AddGeometry(CType(part, IGeometry))
+            Return mp
         End Function
     End Class
 
