@@ -64,6 +64,18 @@ namespace ArcMapHost
             StandInData.FocusMap = map;
         }
 
+        /// <summary>The graphics of the focus map as lines: the count of elements of the map and
+        /// of each named graphics layer that holds any.</summary>
+        public List<string> Graphics()
+        {
+            var lines = new List<string>();
+            var basic = (CompositeGraphicsLayerClass)Map.BasicGraphicsLayer;
+            if (basic.Elements.Count > 0) lines.Add(string.Format("graphics: {0} element(s)", basic.Elements.Count));
+            foreach (GraphicsSubLayer l in basic.Layers)
+                if (l.Elements.Count > 0) lines.Add(string.Format("graphics layer {0}: {1} element(s)", l.Name, l.Elements.Count));
+            return lines;
+        }
+
         /// <summary>The layer of the focus map (group layers opened up) with that name.</summary>
         public ILayer FindLayer(string name)
         {
@@ -73,14 +85,15 @@ namespace ArcMapHost
         }
 
         /// <summary>Selects the features of a layer that the where clause finds (a new selection)
-        /// and makes the layer the selected item of the table of contents.</summary>
+        /// and makes the layer the selected item of the table of contents (a layer without
+        /// features, such as a raster layer, only becomes the selected item).</summary>
         public int Select(string layerName, string where)
         {
-            var layer = FindLayer(layerName) as IFeatureSelection;
-            if (layer == null) throw new ArgumentException(layerName + " is not a feature layer");
-            layer.SelectFeatures(new QueryFilterClass { WhereClause = where }, esriSelectionResultEnum.esriSelectionResultNew, false);
+            ILayer layer = FindLayer(layerName);
             Document.SelectedItem = layer;
-            return layer.SelectionSet.Count;
+            if (!(layer is IFeatureSelection selection)) return 0;
+            selection.SelectFeatures(new QueryFilterClass { WhereClause = where }, esriSelectionResultEnum.esriSelectionResultNew, false);
+            return selection.SelectionSet.Count;
         }
     }
 }

@@ -25,8 +25,20 @@ namespace ArcMapHost
                 if (Editor.EditWorkspace == ws) return;
                 throw new InvalidOperationException("the editor is already editing another workspace");
             }
+            if (!m_editorWatched)
+            {
+                // The host writes down the editor's events.
+                m_editorWatched = true;
+                Editor.OnCreateFeature += o => Console.WriteLine("editor: created {0} {1}", ((IDataset)o.Class).Name, o.OID);
+                Editor.OnChangeFeature += o => Console.WriteLine("editor: changed {0} {1}", ((IDataset)o.Class).Name, o.OID);
+                Editor.OnDeleteFeature += o => Console.WriteLine("editor: deleted {0} {1}", ((IDataset)o.Class).Name, o.OID);
+            }
             Editor.StartEditing(ws);
+            Console.WriteLine("editing {0}", ws.PathName);
+            foreach (var ext in Editor.Extensions) Console.WriteLine("editor extension: {0}", ext.GetType().FullName);
         }
+
+        bool m_editorWatched;
 
         /// <summary>Ends the edit session, saving its edits.</summary>
         public void StopEditing()

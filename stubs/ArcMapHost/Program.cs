@@ -103,6 +103,7 @@ verbs:
                         var cmd = host.Run(args[1], click, clicks);
                         Host.WaitForWindows();
                         Console.WriteLine("ran {0} \"{1}\"", args[1], cmd.Caption);
+                        foreach (string line in host.Graphics()) Console.WriteLine(line);
                         return 0;
                     }
                 case "tools":

@@ -134,17 +134,27 @@ Namespace ESRI.ArcGIS.Editor
             CType(m_workspace, IWorkspaceEdit).StopEditOperation()
         End Sub
 
-        ''' <summary>Raises the event of a stored object when it belongs to the edited workspace.</summary>
+        ''' <summary>Raises the event of a stored object when it belongs to the edited workspace;
+        ''' what the handlers set on a created or changed object is stored with it, as the host
+        ''' keeps it (without raising the events again).</summary>
         Private Sub Raise(ByVal obj As IObject, ByVal kind As Integer)
-            If m_workspace Is Nothing OrElse obj Is Nothing Then Return
+            If m_raising OrElse m_workspace Is Nothing OrElse obj Is Nothing Then Return
             Dim ds As IDataset = TryCast(obj.Class, IDataset)
             If ds Is Nothing OrElse ds.Workspace IsNot m_workspace Then Return
-            Select Case kind
-                Case 0 : RaiseEvent OnCreateFeature(obj)
-                Case 1 : RaiseEvent OnChangeFeature(obj)
-                Case Else : RaiseEvent OnDeleteFeature(obj)
-            End Select
+            m_raising = True
+            Try
+                Select Case kind
+                    Case 0 : RaiseEvent OnCreateFeature(obj)
+                    Case 1 : RaiseEvent OnChangeFeature(obj)
+                    Case Else : RaiseEvent OnDeleteFeature(obj)
+                End Select
+                If kind <> 2 Then obj.Store()
+            Finally
+                m_raising = False
+            End Try
         End Sub
+
+        Private m_raising As Boolean
 
         Public Function SnapPoint(ByVal point As ESRI.ArcGIS.Geometry.IPoint) As Boolean Implements ISnapEnvironment.SnapPoint
             Return False
