@@ -42,6 +42,9 @@ namespace ArcMapHost
                 string datasetPath = Path.Combine(folder, rest.Replace('\\', '/'));
                 IDataset ds = StandInData.OpenDataset(datasetPath);
                 if (ds == null) throw new FileNotFoundException(string.Format("{0}:{1}: no dataset {2}", file, lineNo, rest));
+                // The map takes the spatial reference of its first layer that has one.
+                if (kind == "layer" && map.SpatialReference == null && ds is IGeoDataset geo && geo.SpatialReference != null)
+                    map.SpatialReference = geo.SpatialReference;
                 if (kind == "table")
                     map.AddStandaloneTable(new StandaloneTable { Name = ds.Name, Table = (ITable)ds });
                 else if (ds is IFeatureClass fc)
