@@ -40,7 +40,7 @@ namespace ArcMapHost
             foreach (Form f in Application.OpenForms.Cast<Form>().ToList())
             {
                 if (!f.Visible || f.InvokeRequired) continue;
-                if (!s_opened.ContainsKey(f)) s_opened[f] = DateTime.Now;
+                if (!s_opened.ContainsKey(f)) { s_opened[f] = DateTime.Now; Fill(f); }
                 if ((DateTime.Now - s_opened[f]).TotalSeconds < CloseAfter) continue;
                 s_opened.Remove(f);
                 Fill(f);
@@ -53,6 +53,14 @@ namespace ArcMapHost
                 if (answer != null) answer.PerformClick();
                 else f.Close();
             }
+        }
+
+        /// <summary>Fills the pending fills in the windows open now (a window a command left open
+        /// before the tool gets its clicks).</summary>
+        public static void FillOpen()
+        {
+            foreach (Form f in Application.OpenForms.Cast<Form>().ToList())
+                if (f.Visible && !f.InvokeRequired) Fill(f);
         }
 
         /// <summary>Fills the controls of the form that the pending fills name: a text box's

@@ -141,13 +141,15 @@ namespace ArcMapHost
             if (item == null) throw new ArgumentException("no command for ProgID " + progId);
             ICommand cmd = ((CommandItemClass)item).Command;
             Dialogs.Watch();
+            // A tool's button makes it the current tool; its click may choose another one.
+            if (cmd is ITool) Application.CurrentTool = item;
             item.Execute();
             var all = new List<double[]>();
             if (click != null) all.Add(new[] { click[0], click[1], 1 });
             if (clicks != null) all.AddRange(clicks);
-            if (cmd is ITool tool && all.Count > 0)
+            if (all.Count > 0 && (Application.CurrentTool as CommandItemClass)?.Command is ITool tool)
             {
-                Application.CurrentTool = item;
+                Dialogs.FillOpen();
                 foreach (double[] c in all) Click(tool, c[0], c[1], c.Length > 2 ? (int)c[2] : 1);
             }
             return cmd;
