@@ -69,7 +69,9 @@ namespace ArcMapHost
         {
             foreach (var fill in Fills.ToList())
             {
-                Control c = AllControls(f).FirstOrDefault(x => x.Name == fill.Key);
+                // A control by its Name, else by the form's field that holds it.
+                Control c = AllControls(f).FirstOrDefault(x => x.Name == fill.Key)
+                    ?? f.GetType().GetField(fill.Key, System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic)?.GetValue(f) as Control;
                 if (c == null) continue;
                 Fills.Remove(fill);
                 if (c is CheckBox check) check.Checked = bool.Parse(fill.Value);
