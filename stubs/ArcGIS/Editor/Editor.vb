@@ -134,9 +134,8 @@ Namespace ESRI.ArcGIS.Editor
             CType(m_workspace, IWorkspaceEdit).StopEditOperation()
         End Sub
 
-        ''' <summary>Raises the event of a stored object when it belongs to the edited workspace;
-        ''' what the handlers set on a created or changed object is stored with it, as the host
-        ''' keeps it (without raising the events again).</summary>
+        ''' <summary>Raises the event of a stored object when it belongs to the edited workspace
+        ''' (a handler storing an object raises no event again).</summary>
         Private Sub Raise(ByVal obj As IObject, ByVal kind As Integer)
             If m_raising OrElse m_workspace Is Nothing OrElse obj Is Nothing Then Return
             Dim ds As IDataset = TryCast(obj.Class, IDataset)
@@ -148,7 +147,6 @@ Namespace ESRI.ArcGIS.Editor
                     Case 1 : RaiseEvent OnChangeFeature(obj)
                     Case Else : RaiseEvent OnDeleteFeature(obj)
                 End Select
-                If kind <> 2 Then obj.Store()
             Finally
                 m_raising = False
             End Try
