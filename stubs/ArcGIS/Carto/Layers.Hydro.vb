@@ -33,8 +33,8 @@ Namespace ESRI.ArcGIS.Carto
         Public ReadOnly Property SelectionCount As Integer Implements IMap.SelectionCount
             Get
                 Dim n As Integer = 0
-                For i As Integer = 0 To LayerCount - 1
-                    Dim sel As IFeatureSelection = TryCast(Layer(i), IFeatureSelection)
+                For Each l As ILayer In AllLayers(Me)
+                    Dim sel As IFeatureSelection = TryCast(l, IFeatureSelection)
                     If sel IsNot Nothing AndAlso sel.SelectionSet IsNot Nothing Then n += sel.SelectionSet.Count
                 Next
                 Return n

@@ -68,7 +68,7 @@ Namespace ESRI.ArcGIS.Carto
 
         ''' <summary>Clears the selection of every feature layer.</summary>
         Public Sub ClearSelection() Implements IMap.ClearSelection
-            For Each l As ILayer In m_layers
+            For Each l As ILayer In AllLayers(Me)
                 If TypeOf l Is IFeatureSelection Then CType(l, IFeatureSelection).Clear()
             Next
         End Sub
