@@ -75,36 +75,67 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
     End Class
 
+    ''' <summary>A data graph as plain state: its titles, axes, template file and series; an
+    ''' update reads nothing and draws nothing.</summary>
     Partial Public Class DataGraphTClass
         Implements IDataGraphT
+        Private ReadOnly m_axes As New Dictionary(Of Integer, DataGraphTitles)
+        Public ReadOnly Series As New List(Of SeriesPropertiesClass)
+        Public Property TemplateFile As String = ""
+        Public Property UpdateCount As Integer
         Public Property Name As String = "" Implements IDataGraphBase.Name
         Public Property UseSelectedSet As Boolean Implements IDataGraphBase.UseSelectedSet
-        Public ReadOnly Property GeneralProperties As IDataGraphTGeneralProperties Implements IDataGraphT.GeneralProperties
-            Get
-                Throw New NotImplementedException()
-            End Get
-        End Property
-        Public ReadOnly Property LegendProperties As IDataGraphTLegendProperties Implements IDataGraphT.LegendProperties
-            Get
-                Throw New NotImplementedException()
-            End Get
-        End Property
+        Public ReadOnly Property GeneralProperties As IDataGraphTGeneralProperties = New DataGraphTitles() Implements IDataGraphT.GeneralProperties
+        Public ReadOnly Property LegendProperties As IDataGraphTLegendProperties = New DataGraphTitles() Implements IDataGraphT.LegendProperties
         Public ReadOnly Property AxisProperties(ByVal index As Integer) As IDataGraphTAxisProperties Implements IDataGraphT.AxisProperties
             Get
-                Throw New NotImplementedException()
+                If Not m_axes.ContainsKey(index) Then m_axes(index) = New DataGraphTitles()
+                Return m_axes(index)
             End Get
         End Property
         Public Sub LoadTemplate(ByVal fileName As String) Implements IDataGraphT.LoadTemplate
-            Throw New NotImplementedException()
+            If Not IO.File.Exists(fileName.Replace("\"c, IO.Path.DirectorySeparatorChar)) Then Throw New IO.FileNotFoundException("no graph template", fileName)
+            TemplateFile = fileName
         End Sub
         Public Function AddSeries(ByVal seriesType As String) As ISeriesProperties Implements IDataGraphT.AddSeries
-            Throw New NotImplementedException()
+            Dim ser As New SeriesPropertiesClass() With {.SeriesType = seriesType}
+            Series.Add(ser)
+            Return ser
         End Function
         Public Sub Update(ByVal trackCancel As ITrackCancel) Implements IDataGraphT.Update
-            Throw New NotImplementedException()
+            UpdateCount += 1
         End Sub
     End Class
 
+    ''' <summary>The titles of a graph, its legend or one of its axes.</summary>
+    Partial Public Class DataGraphTitles
+        Implements IDataGraphTGeneralProperties, IDataGraphTLegendProperties, IDataGraphTAxisProperties
+        Public Property Title As String = "" Implements IDataGraphTGeneralProperties.Title, IDataGraphTLegendProperties.Title, IDataGraphTAxisProperties.Title
+        Public Property Logarithmic As Boolean Implements IDataGraphTAxisProperties.Logarithmic
+    End Class
+
+    ''' <summary>A series of a graph: its source table, where clause, fields and sorting.</summary>
+    Partial Public Class SeriesPropertiesClass
+        Implements ISeriesProperties, IDataSortSeriesProperties
+        Public Property SeriesType As String = ""
+        Public ReadOnly Fields As New Dictionary(Of Integer, String)
+        Public ReadOnly SortFields As New List(Of KeyValuePair(Of String, Boolean))
+        Public Property Name As String = "" Implements ISeriesProperties.Name
+        Public Property SourceData As Object Implements ISeriesProperties.SourceData
+        Public Property WhereClause As String = "" Implements ISeriesProperties.WhereClause
+        Public Property InLegend As Boolean Implements ISeriesProperties.InLegend
+        Public Property ColorType As ESRI.ArcGIS.CartoUI.esriGraphColorType Implements ISeriesProperties.ColorType
+        Public Property CustomColor As Integer Implements ISeriesProperties.CustomColor
+        Public Sub SetField(ByVal index As Integer, ByVal fieldName As String) Implements ISeriesProperties.SetField
+            Fields(index) = fieldName
+        End Sub
+        Public Sub AddSortingField(ByVal fieldName As String, ByVal ascending As Boolean, ByRef index As Integer) Implements IDataSortSeriesProperties.AddSortingField
+            SortFields.Add(New KeyValuePair(Of String, Boolean)(fieldName, ascending))
+            index = SortFields.Count - 1
+        End Sub
+    End Class
+
+    ''' <summary>A graph's window: shown, it is one of the application's data windows.</summary>
     Partial Public Class DataGraphWindowClass
         Implements IDataGraphWindow2
         Public Property DataGraphBase As IDataGraphBase Implements IDataGraphWindow2.DataGraphBase
@@ -112,6 +143,10 @@ Namespace ESRI.ArcGIS.Carto
         Public Property Visible As Boolean
         Public Sub Show(ByVal visible As Boolean) Implements IDataGraphWindow2.Show
             Me.Visible = visible
+            Dim windows As ESRI.ArcGIS.Framework.IApplicationWindows = TryCast(Application, ESRI.ArcGIS.Framework.IApplicationWindows)
+            If windows Is Nothing Then Return
+            If visible AndAlso Not windows.DataWindows.Find(Me) Then windows.DataWindows.Add(Me)
+            If Not visible Then windows.DataWindows.Remove(Me)
         End Sub
     End Class
 
@@ -156,22 +191,46 @@ End Namespace
 
 Namespace ESRI.ArcGIS.Analyst3D
 
+    ''' <summary>Builds a multipatch from Z points set by index: one part of the first patch's
+    ''' type holding the points in index order (the list grows to the highest index set).</summary>
     Partial Public Class GeneralMultiPatchCreatorClass
         Implements IGeneralMultiPatchCreator
+        Private ReadOnly m_points As New List(Of WKSPointZ)
+        Private ReadOnly m_types As New Dictionary(Of Integer, esriPatchType)
         Public Sub Init(ByVal numPoints As Integer, ByVal numParts As Integer, ByVal hasZs As Boolean, ByVal hasMs As Boolean, ByVal hasIDs As Boolean, ByVal numTextureCoordinates As Integer, ByVal textureMappingStrategy As Object) Implements IGeneralMultiPatchCreator.Init
-            Throw New NotImplementedException()
+            m_points.Clear()
+            m_types.Clear()
+            For i As Integer = 1 To numPoints
+                m_points.Add(New WKSPointZ())
+            Next
         End Sub
         Public Sub SetPatchType(ByVal patchIndex As Integer, ByVal patchType As esriPatchType) Implements IGeneralMultiPatchCreator.SetPatchType
-            Throw New NotImplementedException()
+            m_types(patchIndex) = patchType
         End Sub
         Public Sub SetWKSPointZ(ByVal pointIndex As Integer, ByRef point As WKSPointZ) Implements IGeneralMultiPatchCreator.SetWKSPointZ
-            Throw New NotImplementedException()
+            Do While m_points.Count <= pointIndex
+                m_points.Add(New WKSPointZ())
+            Loop
+            m_points(pointIndex) = point
         End Sub
+        ''' <summary>Point IDs are not kept.</summary>
         Public Sub SetID(ByVal pointIndex As Integer, ByVal id As Integer) Implements IGeneralMultiPatchCreator.SetID
-            Throw New NotImplementedException()
         End Sub
         Public Function CreateMultiPatch() As IGeometry Implements IGeneralMultiPatchCreator.CreateMultiPatch
-            Throw New NotImplementedException()
+            Dim type As esriPatchType = If(m_types.ContainsKey(0), m_types(0), esriPatchType.esriPatchTypeRing)
+            Dim part As IPointCollection
+            If type = esriPatchType.esriPatchTypeTriangleStrip Then part = New TriangleStripClass() Else part = New RingClass()
+            CType(part, IZAware).ZAware = True
+            For Each w As WKSPointZ In m_points
+                Dim p As New PointClass()
+                p.PutCoords(w.X, w.Y)
+                CType(p, IZAware).ZAware = True
+                p.Z = w.Z
+                part.AddPoint(p)
+            Next
+            Dim mp As New MultiPatchClass()
+            CType(mp, IGeometryCollection).AddGeometry(CType(part, IGeometry))
+            Return mp
         End Function
     End Class
 
@@ -182,12 +241,16 @@ Namespace ESRI.ArcGIS.Geoprocessing
     ''' <summary>Opens a tool's dialog: the host shows the tool it was given.</summary>
     Partial Public Class GPToolCommandHelperClass
         Implements IGPToolCommandHelper
+        ''' <summary>Set by the host program: shows a tool's dialog (with the values set on its
+        ''' parameters) and runs it when the user presses OK.</summary>
+        Public Shared Property ShowDialog As Action(Of IGPTool)
         Public Property Tool As IGPTool
         Public Sub SetTool(ByVal tool As IGPTool) Implements IGPToolCommandHelper.SetTool
             Me.Tool = tool
         End Sub
         Public Sub Invoke(ByVal parameters As IArray) Implements IGPToolCommandHelper.Invoke
-            Throw New NotImplementedException()
+            If ShowDialog Is Nothing Then Throw New InvalidOperationException("no host shows tool dialogs")
+            ShowDialog.Invoke(Tool)
         End Sub
     End Class
 
@@ -211,7 +274,7 @@ Namespace ESRI.ArcGIS.Carto
         Public Property RendererPropertyPageClassID As UID Implements IGeoFeatureLayer.RendererPropertyPageClassID
 
         Public Function Search(ByVal QueryFilter As ESRI.ArcGIS.Geodatabase.IQueryFilter, ByVal Recycling As Boolean) As ESRI.ArcGIS.Geodatabase.IFeatureCursor Implements IFeatureLayer.Search
-            Return FeatureClass.Search(QueryFilter, Recycling)
+            Return FeatureClass.Search(WithDefinition(QueryFilter), Recycling)
         End Function
     End Class
 
