@@ -29,7 +29,16 @@ Namespace ESRI.ArcGIS.Geoprocessor
             End SyncLock
         End Sub
 
+        ''' <summary>The session's value of an environment, else the default that its factory
+        ''' gives it (as text), else Nothing.</summary>
         Public Function GetEnvironmentValue(ByVal environmentName As String) As Object
+            Dim v As Object = SessionValue(environmentName)
+            If v IsNot Nothing Then Return v
+            Return GPToolRunner.DefaultEnvironmentValue(environmentName)
+        End Function
+
+        ''' <summary>The value set in the session for an environment, or Nothing.</summary>
+        Public Shared Function SessionValue(ByVal environmentName As String) As Object
             SyncLock Environments
                 Dim v As Object = Nothing
                 If Environments.TryGetValue(environmentName, v) Then Return v
