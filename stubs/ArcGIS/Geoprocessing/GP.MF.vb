@@ -166,11 +166,26 @@ Namespace ESRI.ArcGIS.Geoprocessing
     Partial Public Class GPTableView
         Implements IGPTableView
 
+        ''' <summary>The fields of the view's data, found by name.</summary>
         Public ReadOnly Property FieldInfo As IGPFieldInfo Implements IGPTableView.FieldInfo
             Get
-                Throw New NotImplementedException()
+                Return New GPFieldInfo(Fields)
             End Get
         End Property
+    End Class
+
+    Friend Class GPFieldInfo
+        Implements IGPFieldInfo
+
+        Private ReadOnly m_fields As IFields
+
+        Public Sub New(ByVal fields As IFields)
+            m_fields = fields
+        End Sub
+
+        Public Function FindFieldByName(ByVal name As String) As Integer Implements IGPFieldInfo.FindFieldByName
+            Return m_fields.FindField(name)
+        End Function
     End Class
 
     ''' <summary>The tables and layers a table parameter may take; hiding joined layers is plain state.</summary>
@@ -219,28 +234,80 @@ Namespace ESRI.ArcGIS.Geoprocessing
             DecodeFeatureLayer(CType(value, IGPValue), featureClass, queryFilter)
         End Sub
 
+        ''' <summary>The table at a catalog path (or of a layer, table or view of that name).</summary>
         Public Function OpenTableFromString(ByVal catalogPath As String) As ITable Implements IGPUtilities.OpenTableFromString
-            Throw New NotImplementedException()
+            Dim t As ITable = TryCast(GPData.OpenByText(catalogPath), ITable)
+            If t Is Nothing Then Throw New Runtime.InteropServices.COMException("Cannot open table " & catalogPath)
+            Return t
         End Function
 
+        ''' <summary>The feature class at a catalog path (or of a layer of that name).</summary>
         Public Function OpenFeatureClassFromString(ByVal catalogPath As String) As IFeatureClass Implements IGPUtilities.OpenFeatureClassFromString
-            Throw New NotImplementedException()
+            Dim fc As IFeatureClass = TryCast(GPData.OpenByText(catalogPath), IFeatureClass)
+            If fc Is Nothing Then Throw New Runtime.InteropServices.COMException("Cannot open feature class " & catalogPath)
+            Return fc
         End Function
 
+        ''' <summary>The raster dataset a raster layer or raster path value names.</summary>
         Public Sub DecodeRasterLayer(ByVal value As IGPValue, <Runtime.InteropServices.Out> ByRef rasterDataset As IRasterDataset) Implements IGPUtilities.DecodeRasterLayer
-            Throw New NotImplementedException()
+            rasterDataset = Nothing
+            If value Is Nothing OrElse value.IsEmpty() Then Return
+            rasterDataset = TryCast(GPData.OpenByText(value.GetAsText()), IRasterDataset)
+            If rasterDataset Is Nothing Then
+                Try
+                    rasterDataset = ESRI.ArcGIS.StandIn.RasterFiles.Open(value.GetAsText())
+                Catch ex As Exception
+                    rasterDataset = Nothing
+                End Try
+            End If
         End Sub
 
+        ''' <summary>The raster of a raster layer or raster path value.</summary>
         Public Function DecodeRaster(ByVal value As IGPValue) As IRaster Implements IGPUtilities.DecodeRaster
-            Throw New NotImplementedException()
+            If value IsNot Nothing Then
+                Dim layer As ESRI.ArcGIS.Carto.IRasterLayer = TryCast(GPData.Resolve(value.GetAsText()), ESRI.ArcGIS.Carto.IRasterLayer)
+                If layer IsNot Nothing Then Return layer.Raster
+            End If
+            Dim ds As IRasterDataset = Nothing
+            DecodeRasterLayer(value, ds)
+            Return If(ds Is Nothing, Nothing, ds.CreateDefaultRaster())
         End Function
 
+        ''' <summary>Outputs can be added when the host has a focus map.</summary>
         Public Function CanAddToMap() As Boolean Implements IGPUtilities.CanAddToMap
-            Throw New NotImplementedException()
+            Return TypeOf ESRI.ArcGIS.StandIn.StandInData.FocusMap Is ESRI.ArcGIS.Carto.IMap
         End Function
 
+        ''' <summary>Adds the data a value names to the focus map under the name: a feature class
+        ''' as a feature layer, a raster as a raster layer, a table as a standalone table; a layer
+        ''' or table of that name already there is given the new data.</summary>
         Public Sub AddToMap(ByVal value As IGPValue, ByVal name As String, ByVal addToTop As Boolean, ByVal layerFile As Object) Implements IGPUtilities.AddToMap
-            Throw New NotImplementedException()
+            Dim map As ESRI.ArcGIS.Carto.IMap = TryCast(ESRI.ArcGIS.StandIn.StandInData.FocusMap, ESRI.ArcGIS.Carto.IMap)
+            If map Is Nothing OrElse value Is Nothing Then Return
+            Dim ds As IDataset = GPData.OpenByText(value.GetAsText())
+            If ds Is Nothing Then Return
+            If String.IsNullOrEmpty(name) Then name = ds.Name
+            If TypeOf ds Is IFeatureClass Then
+                Dim existing As ESRI.ArcGIS.Carto.IFeatureLayer = TryCast(GPData.FindMapLayer(name), ESRI.ArcGIS.Carto.IFeatureLayer)
+                If existing IsNot Nothing Then
+                    existing.FeatureClass = CType(ds, IFeatureClass)
+                Else
+                    map.AddLayer(New ESRI.ArcGIS.Carto.FeatureLayerClass() With {.FeatureClass = CType(ds, IFeatureClass), .Name = name})
+                End If
+            ElseIf TypeOf ds Is IRasterDataset Then
+                If GPData.FindMapLayer(name) Is Nothing Then
+                    Dim rl As New ESRI.ArcGIS.Carto.RasterLayerClass() With {.Name = name}
+                    rl.CreateFromDataset(CType(ds, IRasterDataset))
+                    map.AddLayer(rl)
+                End If
+            ElseIf TypeOf ds Is ITable Then
+                Dim existing As ESRI.ArcGIS.Carto.IStandaloneTable = GPData.FindMapTable(name)
+                If existing IsNot Nothing Then
+                    existing.Table = CType(ds, ITable)
+                ElseIf TypeOf map Is ESRI.ArcGIS.Carto.IStandaloneTableCollection Then
+                    CType(map, ESRI.ArcGIS.Carto.IStandaloneTableCollection).AddStandaloneTable(New ESRI.ArcGIS.Carto.StandaloneTable() With {.Table = CType(ds, ITable), .Name = name})
+                End If
+            End If
         End Sub
 
         ''' <summary>The host draws nothing, so a refresh of the view has nothing to do.</summary>

@@ -58,20 +58,44 @@ Namespace ESRI.ArcGIS.Geoprocessing
             Return dataType.CreateValue(text)
         End Function
 
+        ''' <summary>The feature class a feature layer or feature class value names, and a
+        ''' filter of the layer's definition query and selected features (Nothing when the value
+        ''' names the whole class).</summary>
         Public Sub DecodeFeatureLayer(ByVal value As IGPValue, <Runtime.InteropServices.Out> ByRef featureClass As IFeatureClass, <Runtime.InteropServices.Out> ByRef queryFilter As IQueryFilter) Implements IGPUtilities.DecodeFeatureLayer
-            Throw New NotImplementedException()
+            featureClass = Nothing
+            queryFilter = Nothing
+            If value Is Nothing Then Return
+            Dim o As Object = GPData.Resolve(value.GetAsText())
+            If TypeOf o Is ESRI.ArcGIS.Carto.IFeatureLayer Then
+                featureClass = CType(o, ESRI.ArcGIS.Carto.IFeatureLayer).FeatureClass
+                Dim where As String = GPData.LayerWhereClause(CType(o, ESRI.ArcGIS.Carto.ILayer))
+                If where <> "" Then queryFilter = New QueryFilterClass() With {.WhereClause = where}
+            Else
+                featureClass = TryCast(o, IFeatureClass)
+            End If
         End Sub
 
+        ''' <summary>The data element of a table, feature class or layer value: the value itself,
+        ''' with its dataset's schema; Nothing when it names no data.</summary>
         Public Function DecodeDETable(ByVal value As IGPValue) As IDETable Implements IGPUtilities.DecodeDETable
-            Throw New NotImplementedException()
+            If value Is Nothing OrElse value.IsEmpty() Then Return Nothing
+            Return TryCast(value, IDETable)
         End Function
 
+        ''' <summary>The field of that name in the schema of a table, feature class or layer
+        ''' value, or Nothing.</summary>
         Public Function FindField(ByVal value As IGPValue, ByVal fieldName As String) As IField Implements IGPUtilities.FindField
-            Throw New NotImplementedException()
+            Dim de As IDETable = DecodeDETable(value)
+            If de Is Nothing OrElse String.IsNullOrEmpty(fieldName) Then Return Nothing
+            Dim i As Integer = de.Fields.FindField(fieldName)
+            Return If(i < 0, Nothing, de.Fields.Field(i))
         End Function
 
+        ''' <summary>The dataset a value names: a layer's or table view's data, a view of the
+        ''' session, or the dataset at its catalog path; Nothing when there is none.</summary>
         Public Function OpenDataset(ByVal value As IGPValue) As IDataset Implements IGPUtilities.OpenDataset
-            Throw New NotImplementedException()
+            If value Is Nothing Then Return Nothing
+            Return GPData.OpenByText(value.GetAsText())
         End Function
 
         ''' <summary>Whether the file or folder a value names exists.</summary>

@@ -7,9 +7,28 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     ''' <summary>What every value does: hold its text, give its data type, clone itself.</summary>
     Partial Public MustInherit Class GPValueBase
-        Implements IGPValue, IClone
+        Implements IGPValue, IClone, IDETable, IDEGeoDataset
 
         Protected m_text As String = ""
+        Private m_fields As IFields
+
+        ''' <summary>The schema the value describes: a copy of its dataset's fields, taken the
+        ''' first time it is read, that a tool may change to describe its output.</summary>
+        Public Property Fields As IFields Implements IDETable.Fields
+            Get
+                If m_fields Is Nothing Then
+                    Dim c As IClass = TryCast(GPData.OpenByText(GetAsText()), IClass)
+                    m_fields = If(c Is Nothing OrElse c.Fields Is Nothing, New FieldsClass(), CType(CType(c.Fields, IClone).Clone(), IFields))
+                End If
+                Return m_fields
+            End Get
+            Set(ByVal value As IFields)
+                m_fields = value
+            End Set
+        End Property
+
+        Public Property Extent As ESRI.ArcGIS.Geometry.IEnvelope Implements IDEGeoDataset.Extent
+        Public Property SpatialReference As ESRI.ArcGIS.Geometry.ISpatialReference Implements IDEGeoDataset.SpatialReference
 
         Protected MustOverride Function NewDataType() As IGPDataType
 
@@ -25,6 +44,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
         Public Overridable Function SetAsText(ByVal text As String) As IGPMessage Implements IGPValue.SetAsText
             m_text = If(text, "")
+            m_fields = Nothing
             Return New GPMessageClass()
         End Function
 
@@ -37,7 +57,9 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Sub
 
         Public Overridable Function Clone() As IClone Implements IClone.Clone
-            Return CType(MemberwiseClone(), IClone)
+            Dim c As GPValueBase = CType(MemberwiseClone(), GPValueBase)
+            If m_fields IsNot Nothing Then c.m_fields = CType(CType(m_fields, IClone).Clone(), IFields)
+            Return c
         End Function
 
         Public Overrides Function ToString() As String

@@ -178,8 +178,15 @@ Namespace ESRI.ArcGIS.esriSystem
             m_files.Add(fileName)
         End Sub
 
+        ''' <summary>Writes the archive: each file added, under its own name.</summary>
         Public Sub CloseArchive() Implements IZipArchive.CloseArchive
-            Throw New NotImplementedException("zip archives")
+            If String.IsNullOrEmpty(m_name) Then Return
+            Using zip As System.IO.Compression.ZipArchive = System.IO.Compression.ZipFile.Open(m_name, If(System.IO.File.Exists(m_name), System.IO.Compression.ZipArchiveMode.Update, System.IO.Compression.ZipArchiveMode.Create))
+                For Each f As String In m_files
+                    System.IO.Compression.ZipFileExtensions.CreateEntryFromFile(zip, f, System.IO.Path.GetFileName(f))
+                Next
+            End Using
+            m_files.Clear()
         End Sub
     End Class
 
