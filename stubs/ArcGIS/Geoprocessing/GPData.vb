@@ -13,6 +13,10 @@ Namespace ESRI.ArcGIS.Geoprocessing
         ''' usable as a table or feature class by the next tool.</summary>
         Public ReadOnly Views As New Dictionary(Of String, ITable)(StringComparer.OrdinalIgnoreCase)
 
+        ''' <summary>Outputs of the session's tools by their bare name (as the host adds them to
+        ''' the map), to their catalog path.</summary>
+        Public ReadOnly Outputs As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+
         Private Function Map() As IMap
             Return TryCast(StandInData.FocusMap, IMap)
         End Function
@@ -78,6 +82,10 @@ Namespace ESRI.ArcGIS.Geoprocessing
             If layer IsNot Nothing Then Return layer
             Dim table As IStandaloneTable = FindMapTable(text)
             If table IsNot Nothing Then Return table
+            Dim path As String = Nothing
+            SyncLock Outputs
+                If Outputs.TryGetValue(text, path) Then text = path
+            End SyncLock
             Return OpenPath(text)
         End Function
 

@@ -137,12 +137,19 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Public Function Run(ByVal toolName As String, ByVal values As IList(Of String), ByVal messages As IGPMessages) As Boolean
             Dim tool As IGPFunction = Find(toolName)
             If tool Is Nothing Then
-                messages.AddError(1, "ERROR 000816: The tool is not valid: " & toolName)
+                messages.AddError(816, "ERROR 000816: The tool is not valid: " & toolName)
                 Return False
             End If
-            Dim params As IArray = tool.ParameterInfo
+            Dim params As IArray = Nothing
+            Return Run(tool, values, messages, params)
+        End Function
+
+        ''' <summary>Runs a tool with its values as text; params receives the parameters with
+        ''' their values (derived outputs as the tool set them).</summary>
+        Public Function Run(ByVal tool As IGPFunction, ByVal values As IList(Of String), ByVal messages As IGPMessages, ByRef params As IArray) As Boolean
+            params = tool.ParameterInfo
             If params Is Nothing Then
-                messages.AddError(1, "The tool " & toolName & " has no parameters (its configuration was not found).")
+                messages.AddError(1, "The tool " & tool.Name & " has no parameters (its configuration was not found).")
                 Return False
             End If
             For i As Integer = 0 To params.Count - 1

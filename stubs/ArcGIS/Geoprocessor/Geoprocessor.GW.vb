@@ -93,27 +93,72 @@ Namespace ESRI.ArcGIS.Geoprocessor
             Return IO.File.Exists(path) OrElse IO.Directory.Exists(path)
         End Function
 
-        ''' <summary>Runs a system tool by name with its values; an unknown tool, or a tool that
-        ''' fails, is a geoprocessing error.</summary>
+        ''' <summary>Runs a tool by name ("Tool_toolbox") with its values (objects or text): a
+        ''' system tool of the registry, else a tool of the registered function factories. The
+        ''' result (IGeoProcessorResult) holds the output and the messages; an unknown tool, or a
+        ''' tool that fails, is a geoprocessing error (an error message and a COMException).</summary>
         Public Function Execute(ByVal name As String, ByVal parameters As IVariantArray, ByVal trackCancel As ITrackCancel) As Object
             m_messages.Clear()
             Dim tool As Func(Of IVariantArray, Object) = Nothing
             SyncLock SystemTools
                 SystemTools.TryGetValue(name, tool)
             End SyncLock
-            If tool Is Nothing Then
-                m_messages.AddError(1, "ERROR 000816: The tool is not valid: " & name)
+            Dim fn As IGPFunction = Nothing
+            If tool Is Nothing Then fn = GPToolRunner.Find(name)
+            If tool Is Nothing AndAlso fn Is Nothing Then
+                m_messages.AddError(816, "ERROR 000816: The tool is not valid: " & name)
                 Throw New System.Runtime.InteropServices.COMException("ERROR 000816: The tool is not valid: " & name)
             End If
             m_messages.AddMessage("Executing: " & name)
+            Dim result As Object
             Try
-                Dim result As Object = tool(parameters)
-                m_messages.AddMessage("Succeeded: " & name)
-                Return result
+                If tool IsNot Nothing Then
+                    result = tool(parameters)
+                Else
+                    result = RunFunction(fn, parameters, trackCancel)
+                End If
             Catch e As Exception
                 m_messages.AddError(1, e.Message)
+                m_messages.AddError(1, "Failed to execute (" & name & ").")
                 Throw New System.Runtime.InteropServices.COMException(e.Message, e)
             End Try
+            m_messages.AddMessage("Succeeded: " & name)
+            Dim texts As New List(Of String)
+            For i As Integer = 0 To m_messages.Count - 1
+                texts.Add(m_messages.GetMessage(i).Description)
+            Next
+            Return New GeoProcessorResultClass(result, texts)
+        End Function
+
+        ''' <summary>Runs a tool of the factories as the tool dialog does, with the values given
+        ''' as objects (datasets and workspaces by their path) or text; its messages join the
+        ''' geoprocessor's; the first output parameter's value is the result.</summary>
+        Private Function RunFunction(ByVal fn As IGPFunction, ByVal parameters As IVariantArray, ByVal trackCancel As ITrackCancel) As Object
+            Dim texts As New List(Of String)
+            If parameters IsNot Nothing Then
+                For i As Integer = 0 To parameters.Count - 1
+                    Dim o As Object = parameters.Element(i)
+                    texts.Add(If(o Is Nothing, "#", GPSystemTools.TextOf(o)))
+                Next
+            End If
+            Dim messages As New GPMessagesClass()
+            Dim params As IArray = Nothing
+            Dim ok As Boolean = GPToolRunner.Run(fn, texts, messages, params)
+            For i As Integer = 0 To messages.Count - 1
+                m_messages.Add(messages.GetMessage(i))
+            Next
+            If Not ok Then
+                Dim firstError As String = ""
+                For i As Integer = 0 To messages.Count - 1
+                    If messages.GetMessage(i).IsError() Then firstError = messages.GetMessage(i).Description : Exit For
+                Next
+                Throw New InvalidOperationException(firstError)
+            End If
+            For i As Integer = 0 To params.Count - 1
+                Dim p As IGPParameter = CType(params.Element(i), IGPParameter)
+                If p.Direction = esriGPParameterDirection.esriGPParameterDirectionOutput Then Return p.Value
+            Next
+            Return Nothing
         End Function
 
         Public ReadOnly Property MessageCount As Integer
@@ -157,12 +202,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Private ReadOnly m_gp As New ESRI.ArcGIS.Geoprocessor.Geoprocessor()
 
         Public Function Execute(ByVal name As String, ByVal values As IVariantArray, ByVal trackCancel As ITrackCancel) As IGeoProcessorResult Implements IGeoProcessor.Execute
-            Dim result As Object = m_gp.Execute(name, values, trackCancel)
-            Dim messages As New List(Of String)
-            For i As Integer = 0 To m_gp.MessageCount - 1
-                messages.Add(m_gp.GetMessage(i))
-            Next
-            Return New GeoProcessorResultClass(result, messages)
+            Return CType(m_gp.Execute(name, values, trackCancel), IGeoProcessorResult)
         End Function
 
         Public Sub SetEnvironmentValue(ByVal environmentName As String, ByVal value As Object) Implements IGeoProcessor.SetEnvironmentValue
