@@ -136,6 +136,7 @@ namespace ArcHydroGW.ArcHydro.GPtoolkit
                 args.Add(szQueryTable);
                 args.Add("NO_KEY_FIELD");
                 args.Add("");
+                args.Add("");
                 args.Add(query);
                 gp.Execute("MakeQueryTable_management", args, null);
                 message.AddMessage("Joined the time series to the features: " + query);
