@@ -98,15 +98,35 @@ Namespace ESRI.ArcGIS.Geoprocessing
             Return GPData.OpenByText(value.GetAsText())
         End Function
 
-        ''' <summary>Whether the file or folder a value names exists.</summary>
+        ''' <summary>Whether what a value names exists: a layer, table or view of that name, a
+        ''' dataset at its path, or a file or folder.</summary>
         Public Function Exists(ByVal value As IGPValue) As Boolean Implements IGPUtilities.Exists
+            If value Is Nothing OrElse value.IsEmpty() Then Return False
             Dim path As String = value.GetAsText()
-            Return IO.File.Exists(path) OrElse IO.Directory.Exists(path)
+            Return GPData.Resolve(path) IsNot Nothing OrElse IO.File.Exists(path) OrElse IO.Directory.Exists(path)
         End Function
 
+        ''' <summary>Deletes what a value names: a view of the session, a dataset at its path, or
+        ''' a file or folder.</summary>
         Public Sub Delete(ByVal value As IGPValue) Implements IGPUtilities.Delete
+            If value Is Nothing OrElse value.IsEmpty() Then Return
             Dim path As String = value.GetAsText()
-            If IO.File.Exists(path) Then IO.File.Delete(path) Else If IO.Directory.Exists(path) Then IO.Directory.Delete(path, True)
+            SyncLock GPData.Views
+                Dim view As ITable = Nothing
+                If GPData.Views.TryGetValue(path, view) Then
+                    GPData.Views.Remove(path)
+                    CType(view, IDataset).Delete()
+                    Return
+                End If
+            End SyncLock
+            Dim ds As IDataset = GPData.OpenPath(path)
+            If ds IsNot Nothing Then
+                ds.Delete()
+            ElseIf IO.File.Exists(path) Then
+                IO.File.Delete(path)
+            ElseIf IO.Directory.Exists(path) Then
+                IO.Directory.Delete(path, True)
+            End If
         End Sub
     End Class
 

@@ -90,7 +90,8 @@ Namespace ESRI.ArcGIS.Geoprocessor
 
         Public Function Exists(ByVal inputValue As Object, ByRef dataType As Object) As Boolean
             Dim path As String = If(TypeOf inputValue Is IGPValue, CType(inputValue, IGPValue).GetAsText(), Convert.ToString(inputValue))
-            Return IO.File.Exists(path) OrElse IO.Directory.Exists(path)
+            If String.IsNullOrEmpty(path) Then Return False
+            Return GPData.Resolve(path) IsNot Nothing OrElse IO.File.Exists(path) OrElse IO.Directory.Exists(path)
         End Function
 
         ''' <summary>Runs a tool by name ("Tool_toolbox") with its values (objects or text): a
