@@ -119,7 +119,7 @@ Namespace ESRI.ArcGIS.Geoprocessor
                     result = RunFunction(fn, parameters, trackCancel)
                 End If
             Catch e As Exception
-                m_messages.AddError(1, e.Message)
+                If Not TypeOf e Is ToolFailedException Then m_messages.AddError(1, e.Message)
                 m_messages.AddError(1, "Failed to execute (" & name & ").")
                 Throw New System.Runtime.InteropServices.COMException(e.Message, e)
             End Try
@@ -130,6 +130,15 @@ Namespace ESRI.ArcGIS.Geoprocessor
             Next
             Return New GeoProcessorResultClass(result, texts)
         End Function
+
+        ''' <summary>A tool of the factories that ended with an error message (already among
+        ''' the geoprocessor's messages).</summary>
+        Private Class ToolFailedException
+            Inherits Exception
+            Public Sub New(ByVal message As String)
+                MyBase.New(message)
+            End Sub
+        End Class
 
         ''' <summary>Runs a tool of the factories as the tool dialog does, with the values given
         ''' as objects (datasets and workspaces by their path) or text; its messages join the
@@ -153,7 +162,7 @@ Namespace ESRI.ArcGIS.Geoprocessor
                 For i As Integer = 0 To messages.Count - 1
                     If messages.GetMessage(i).IsError() Then firstError = messages.GetMessage(i).Description : Exit For
                 Next
-                Throw New InvalidOperationException(firstError)
+                Throw New ToolFailedException(firstError)
             End If
             For i As Integer = 0 To params.Count - 1
                 Dim p As IGPParameter = CType(params.Element(i), IGPParameter)
