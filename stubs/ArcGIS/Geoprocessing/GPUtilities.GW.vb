@@ -34,7 +34,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
                 If info.ParameterType = esriGPParameterType.esriGPParameterTypeRequired AndAlso info.Direction = esriGPParameterDirection.esriGPParameterDirectionInput AndAlso (value Is Nothing OrElse value.IsEmpty()) Then
                     msg.Type = esriGPMessageType.esriGPMessageTypeError
                     msg.ErrorCode = 735
-                    msg.Description = "Value is required for " & info.Name
+                    msg.Description = "Value is required"
                 ElseIf value IsNot Nothing AndAlso Not value.IsEmpty() AndAlso info.Domain IsNot Nothing Then
                     Dim m As IGPMessage = info.Domain.MemberOf(value)
                     If m IsNot Nothing AndAlso m.IsError() Then msg.Type = m.Type : msg.ErrorCode = m.ErrorCode : msg.Description = m.Description

@@ -677,19 +677,33 @@ Namespace ESRI.ArcGIS.Geoprocessor
 
         ' ---- RasterToGeodatabase(in_rasters, out_location) ----
 
-        ''' <summary>Copies each raster's grid file (and its .prj) into the output location (a
-        ''' folder, or the workspace of a catalog path).</summary>
+        ''' <summary>Copies each raster's grid file (and its .prj) into the output geodatabase or
+        ''' folder; into a raster catalog (a table at the output path) the file goes to the
+        ''' catalog's workspace and the catalog gets a row with the raster's Name.</summary>
         Function RasterToGeodatabase(ByVal values As IVariantArray) As Object
             Dim outLocation As String = ArgText(values, 1).Replace("\"c, "/"c).TrimEnd("/"c)
-            Dim folder As String = If(IO.Directory.Exists(outLocation), outLocation, IO.Path.GetDirectoryName(outLocation))
-            If String.IsNullOrEmpty(folder) OrElse Not IO.Directory.Exists(folder) Then Throw New ArgumentException("ERROR 000732: Output Geodatabase: " & outLocation & " does not exist")
+            Dim catalog As ITable = Nothing
+            Dim folder As String = outLocation
+            If Not IO.Directory.Exists(outLocation) OrElse GPData.OpenPath(outLocation) IsNot Nothing Then
+                catalog = TryCast(GPData.OpenPath(outLocation), ITable)
+                If catalog Is Nothing Then Throw New ArgumentException("ERROR 000732: Output Geodatabase: Dataset " & outLocation & " does not exist or is not supported")
+                folder = CType(catalog, IDataset).Workspace.PathName
+            End If
             For Each r As String In SplitList(ArgText(values, 0))
                 Dim file As String = r.Replace("\"c, "/"c)
                 If Not file.EndsWith(".asc", StringComparison.OrdinalIgnoreCase) Then file &= ".asc"
-                If Not IO.File.Exists(file) Then Throw New ArgumentException("ERROR 000732: Input Rasters: " & r & " does not exist")
-                IO.File.Copy(file, IO.Path.Combine(folder, IO.Path.GetFileName(file)), True)
-                Dim prj As String = IO.Path.ChangeExtension(file, ".prj")
-                If IO.File.Exists(prj) Then IO.File.Copy(prj, IO.Path.Combine(folder, IO.Path.GetFileName(prj)), True)
+                If Not IO.File.Exists(file) Then Throw New ArgumentException("ERROR 000732: Input Rasters: Dataset " & r & " does not exist or is not supported")
+                Dim target As String = IO.Path.Combine(folder, IO.Path.GetFileName(file))
+                If Not String.Equals(IO.Path.GetFullPath(target), IO.Path.GetFullPath(file), StringComparison.Ordinal) Then
+                    IO.File.Copy(file, target, True)
+                    Dim prj As String = IO.Path.ChangeExtension(file, ".prj")
+                    If IO.File.Exists(prj) Then IO.File.Copy(prj, IO.Path.ChangeExtension(target, ".prj"), True)
+                End If
+                If catalog IsNot Nothing Then
+                    Dim nameIndex As Integer = catalog.Fields.FindField("Name")
+                    If nameIndex < 0 Then Throw New ArgumentException("ERROR 000728: Field Name does not exist within table")
+                    InsertRows(catalog, {New Dictionary(Of Integer, Object) From {{nameIndex, IO.Path.GetFileNameWithoutExtension(file)}}})
+                End If
             Next
             Dim v As New DEWorkspaceClass()
             v.SetAsText(outLocation)
