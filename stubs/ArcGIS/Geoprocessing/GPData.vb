@@ -102,6 +102,8 @@ Namespace ESRI.ArcGIS.Geoprocessing
         ''' <summary>The raster dataset a raster layer shows.</summary>
         Friend Function RasterDatasetOf(ByVal layer As IRasterLayer) As IRasterDataset
             If layer.Raster Is Nothing Then Return Nothing
+            Dim r2 As ESRI.ArcGIS.DataSourcesRaster.IRaster2 = TryCast(layer.Raster, ESRI.ArcGIS.DataSourcesRaster.IRaster2)
+            If r2 IsNot Nothing Then Return r2.RasterDataset
             Return TryCast(layer.Raster, IRasterDataset)
         End Function
 

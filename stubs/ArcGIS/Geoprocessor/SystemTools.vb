@@ -28,15 +28,6 @@ Namespace ESRI.ArcGIS.Geoprocessor
 
     End Class
 
-    ''' <summary>The geometry description of a new feature class's shape field.</summary>
-    Friend Class GPGeometryDef
-        Implements IGeometryDef
-        Public Property GeometryType As esriGeometryType Implements IGeometryDef.GeometryType
-        Public Property SpatialReference As ISpatialReference Implements IGeometryDef.SpatialReference
-        Public Property HasZ As Boolean Implements IGeometryDef.HasZ
-        Public Property HasM As Boolean Implements IGeometryDef.HasM
-    End Class
-
     Friend Module GPSystemTools
 
         ' ---- values given to the tools: text, GP values, datasets, workspaces ----
@@ -605,7 +596,7 @@ Namespace ESRI.ArcGIS.Geoprocessor
             Dim fields As New FieldsClass()
             fields.AddField(NewField("OBJECTID", esriFieldType.esriFieldTypeOID))
             Dim shape As IField = NewField("SHAPE", esriFieldType.esriFieldTypeGeometry)
-            CType(shape, IFieldEdit).GeometryDef_2 = New GPGeometryDef() With {
+            CType(shape, IFieldEdit).GeometryDef_2 = New GeometryDefClass() With {
                 .GeometryType = type,
                 .SpatialReference = TryCast(Arg(values, 6), ISpatialReference),
                 .HasM = String.Equals(ArgText(values, 4), "ENABLED", StringComparison.OrdinalIgnoreCase),
