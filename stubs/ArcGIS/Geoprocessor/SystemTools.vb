@@ -7,6 +7,7 @@ Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Geoprocessing
+Imports ESRI.ArcGIS.StandIn
 
 Namespace ESRI.ArcGIS.Geoprocessor
 
@@ -228,96 +229,92 @@ Namespace ESRI.ArcGIS.Geoprocessor
             Dim outName As String = ArgText(values, 1)
             If outName = "" Then Throw New ArgumentException("ERROR 000735: Table Name: Value is required")
             Dim wanted As List(Of String) = SplitList(ArgText(values, 4)).Select(Function(s) s.Split(" "c)(0)).ToList()
-            Dim where As WhereNode = WhereParser.Parse(ArgText(values, 5))
             Dim qualify As Boolean = inputs.Count > 1
 
-            ' Which field of which table a name in the clause reads.
-            Dim locate As Func(Of String, Tuple(Of Integer, Integer)) =
+            ' A name in the clause ("table.field" or "field") as one index over all the tables:
+            ' table * Stride + field.
+            Const Stride As Integer = 100000
+            Dim locate As Func(Of String, Integer) =
                 Function(name As String)
+                    name = name.Trim("["c, "]"c, """"c)
                     Dim dot As Integer = name.LastIndexOf("."c)
                     For t As Integer = 0 To inputs.Count - 1
                         If dot > 0 AndAlso Not String.Equals(name.Substring(0, dot), inputs(t).Name, StringComparison.OrdinalIgnoreCase) Then Continue For
                         Dim i As Integer = inputs(t).Table.Fields.FindField(name.Substring(dot + 1))
-                        If i >= 0 Then Return Tuple.Create(t, i)
+                        If i >= 0 Then Return t * Stride + i
                     Next
-                    Throw New ArgumentException("ERROR 000339: Input " & name & " does not exist")
+                    Return -1
                 End Function
 
-            ' Join: one table after the other, on an equality with the tables already joined where
-            ' there is one, each clause applied as soon as its tables are there.
-            Dim conjuncts As List(Of WhereNode) = WhereParser.Conjuncts(where)
+            ' The clauses joined by AND at the top, each with the tables it reads; an equality of
+            ' two fields is also kept as a join key.
+            Dim conjuncts As New List(Of WhereClause)
             Dim tablesOf As New List(Of HashSet(Of Integer))
-            For Each c As WhereNode In conjuncts
-                Dim names As New List(Of String)
-                c.CollectFields(names)
-                tablesOf.Add(New HashSet(Of Integer)(names.Select(Function(n) locate(n).Item1)))
+            Dim keys As New List(Of Integer())
+            For Each text As String In TopLevelConjuncts(ArgText(values, 5))
+                Dim used As New HashSet(Of Integer)
+                conjuncts.Add(New WhereClause(text, Function(n)
+                                                         Dim at As Integer = locate(n)
+                                                         If at >= 0 Then used.Add(at \ Stride)
+                                                         Return at
+                                                     End Function))
+                tablesOf.Add(used)
+                Dim m As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(text, "^\s*([\w\.\[\]""]+)\s*=\s*([\w\.\[\]""]+)\s*$")
+                Dim a As Integer = If(m.Success, locate(m.Groups(1).Value), -1)
+                Dim b As Integer = If(m.Success, locate(m.Groups(2).Value), -1)
+                keys.Add(If(a >= 0 AndAlso b >= 0 AndAlso a \ Stride <> b \ Stride, New Integer() {a, b}, Nothing))
             Next
+            Dim valueOf As Func(Of IRow(), Func(Of Integer, Object)) =
+                Function(tuple As IRow()) Function(at As Integer)
+                                               Dim t As Integer = at \ Stride
+                                               If t >= tuple.Length OrElse tuple(t) Is Nothing Then Return Nothing
+                                               Return tuple(t).Value(at Mod Stride)
+                                           End Function
+
+            ' Join: one table after the other, on a key with the tables already joined where there
+            ' is one, each clause applied as soon as its tables are there.
             Dim applied(conjuncts.Count - 1) As Boolean
             Dim tuples As New List(Of IRow())
             For Each r As IRow In inputs(0).Rows
                 tuples.Add(New IRow() {r})
             Next
-            Dim valueOf As Func(Of IRow(), Func(Of String, Object)) =
-                Function(tuple As IRow()) Function(name As String)
-                                               Dim at As Tuple(Of Integer, Integer) = locate(name)
-                                               If at.Item1 >= tuple.Length OrElse tuple(at.Item1) Is Nothing Then Return Nothing
-                                               Return tuple(at.Item1).Value(at.Item2)
-                                           End Function
             Dim applyReady As Action(Of Integer) =
                 Sub(joined As Integer)
                     For c As Integer = 0 To conjuncts.Count - 1
                         If applied(c) OrElse tablesOf(c).Any(Function(t) t >= joined) Then Continue For
                         applied(c) = True
-                        Dim node As WhereNode = conjuncts(c)
-                        tuples = tuples.Where(Function(tp) CBool(node.Evaluate(valueOf(tp)))).ToList()
+                        Dim clause As WhereClause = conjuncts(c)
+                        tuples = tuples.Where(Function(tp) clause.Matches(valueOf(tp))).ToList()
                     Next
                 End Sub
             applyReady(1)
             For t As Integer = 1 To inputs.Count - 1
-                Dim tt As Integer = t
-                ' An equality between a field of this table and one of the tables already joined.
-                Dim keyHere As WhereNode = Nothing, keyThere As WhereNode = Nothing
+                Dim keyHere As Integer = -1, keyThere As Integer = -1
                 For c As Integer = 0 To conjuncts.Count - 1
-                    Dim op As WhereOp = TryCast(conjuncts(c), WhereOp)
-                    If applied(c) OrElse op Is Nothing OrElse op.Op <> "=" OrElse Not TypeOf op.Args(0) Is WhereField OrElse Not TypeOf op.Args(1) Is WhereField Then Continue For
-                    Dim a As Integer = locate(CType(op.Args(0), WhereField).Name).Item1
-                    Dim b As Integer = locate(CType(op.Args(1), WhereField).Name).Item1
-                    If a = t AndAlso b < t Then keyHere = op.Args(0) : keyThere = op.Args(1) : Exit For
-                    If b = t AndAlso a < t Then keyHere = op.Args(1) : keyThere = op.Args(0) : Exit For
+                    If applied(c) OrElse keys(c) Is Nothing Then Continue For
+                    Dim a As Integer = keys(c)(0), b As Integer = keys(c)(1)
+                    If a \ Stride = t AndAlso b \ Stride < t Then keyHere = a : keyThere = b : Exit For
+                    If b \ Stride = t AndAlso a \ Stride < t Then keyHere = b : keyThere = a : Exit For
                 Next
                 Dim joinedTuples As New List(Of IRow())
-                If keyHere IsNot Nothing Then
-                    Dim index As New Dictionary(Of String, List(Of IRow))
-                    Dim kh As WhereNode = keyHere
-                    For Each r As IRow In inputs(t).Rows
-                        Dim probe(t) As IRow
-                        probe(t) = r
-                        Dim k As String = KeyText(kh.Evaluate(valueOf(probe)))
-                        If k Is Nothing Then Continue For
-                        If Not index.ContainsKey(k) Then index(k) = New List(Of IRow)
-                        index(k).Add(r)
+                Dim index As New Dictionary(Of String, List(Of IRow))
+                For Each r As IRow In inputs(t).Rows
+                    Dim k As String = If(keyHere < 0, "", KeyText(r.Value(keyHere Mod Stride)))
+                    If k Is Nothing Then Continue For
+                    If Not index.ContainsKey(k) Then index(k) = New List(Of IRow)
+                    index(k).Add(r)
+                Next
+                For Each tp As IRow() In tuples
+                    Dim k As String = If(keyThere < 0, "", KeyText(valueOf(tp)(keyThere)))
+                    Dim matches As List(Of IRow) = Nothing
+                    If k Is Nothing OrElse Not index.TryGetValue(k, matches) Then Continue For
+                    For Each r As IRow In matches
+                        Dim n(t) As IRow
+                        System.Array.Copy(tp, n, t)
+                        n(t) = r
+                        joinedTuples.Add(n)
                     Next
-                    For Each tp As IRow() In tuples
-                        Dim k As String = KeyText(keyThere.Evaluate(valueOf(tp)))
-                        Dim matches As List(Of IRow) = Nothing
-                        If k Is Nothing OrElse Not index.TryGetValue(k, matches) Then Continue For
-                        For Each r As IRow In matches
-                            Dim n(t) As IRow
-                            System.Array.Copy(tp, n, t)
-                            n(t) = r
-                            joinedTuples.Add(n)
-                        Next
-                    Next
-                Else
-                    For Each tp As IRow() In tuples
-                        For Each r As IRow In inputs(t).Rows
-                            Dim n(t) As IRow
-                            System.Array.Copy(tp, n, t)
-                            n(t) = r
-                            joinedTuples.Add(n)
-                        Next
-                    Next
-                End If
+                Next
                 tuples = joinedTuples
                 applyReady(t + 1)
             Next
@@ -368,10 +365,39 @@ Namespace ESRI.ArcGIS.Geoprocessor
             Return result
         End Function
 
+        ''' <summary>The clauses of a where clause joined by AND outside parentheses and quotes.</summary>
+        Private Function TopLevelConjuncts(ByVal text As String) As List(Of String)
+            Dim parts As New List(Of String)
+            Dim depth As Integer = 0, quoted As Boolean = False, start As Integer = 0
+            For i As Integer = 0 To text.Length - 1
+                Dim c As Char = text(i)
+                If c = "'"c Then quoted = Not quoted
+                If quoted Then Continue For
+                If c = "("c Then depth += 1
+                If c = ")"c Then depth -= 1
+                If depth = 0 AndAlso i + 5 <= text.Length AndAlso String.Compare(text, i, " AND ", 0, 5, StringComparison.OrdinalIgnoreCase) = 0 Then
+                    parts.Add(text.Substring(start, i - start))
+                    start = i + 5
+                End If
+            Next
+            parts.Add(text.Substring(start))
+            Return parts.Select(Function(p) p.Trim()).Where(Function(p) p <> "").ToList()
+        End Function
+
+        Private Function IsNull(ByVal v As Object) As Boolean
+            Return v Is Nothing OrElse TypeOf v Is DBNull
+        End Function
+
+        Private Function AsNumber(ByVal v As Object, ByRef d As Double) As Boolean
+            If IsNull(v) OrElse TypeOf v Is Boolean OrElse TypeOf v Is Date Then Return False
+            Return Double.TryParse(Convert.ToString(v, CultureInfo.InvariantCulture), NumberStyles.Float, CultureInfo.InvariantCulture, d)
+        End Function
+
+        ''' <summary>A value as a join or group key: numbers by value, else their text.</summary>
         Private Function KeyText(ByVal v As Object) As String
-            If WhereOp.IsNull(v) Then Return Nothing
+            If IsNull(v) Then Return Nothing
             Dim d As Double
-            If WhereOp.AsNumber(v, d) Then Return d.ToString("R", CultureInfo.InvariantCulture)
+            If AsNumber(v, d) Then Return d.ToString("R", CultureInfo.InvariantCulture)
             Return Convert.ToString(v, CultureInfo.InvariantCulture)
         End Function
 
@@ -444,7 +470,7 @@ Namespace ESRI.ArcGIS.Geoprocessor
         End Function
 
         Private Function Statistic(ByVal stat As String, ByVal all As List(Of Object)) As Object
-            Dim present As List(Of Object) = all.Where(Function(v) Not WhereOp.IsNull(v)).ToList()
+            Dim present As List(Of Object) = all.Where(Function(v) Not IsNull(v)).ToList()
             Select Case stat
                 Case "COUNT" : Return present.Count
                 Case "FIRST" : Return If(all.Count > 0, all(0), Nothing)
@@ -454,11 +480,11 @@ Namespace ESRI.ArcGIS.Geoprocessor
             Dim nums As New List(Of Double)
             For Each v As Object In present
                 Dim d As Double
-                If WhereOp.AsNumber(v, d) Then nums.Add(d)
+                If AsNumber(v, d) Then nums.Add(d)
             Next
             If nums.Count = 0 Then
-                If stat = "MIN" Then Return present.OrderBy(Function(v) v, Comparer(Of Object).Create(AddressOf WhereOp.Compare)).First()
-                If stat = "MAX" Then Return present.OrderBy(Function(v) v, Comparer(Of Object).Create(AddressOf WhereOp.Compare)).Last()
+                If stat = "MIN" Then Return present.OrderBy(Function(v) v, Comparer(Of Object).Create(AddressOf WhereClause.CompareValues)).First()
+                If stat = "MAX" Then Return present.OrderBy(Function(v) v, Comparer(Of Object).Create(AddressOf WhereClause.CompareValues)).Last()
                 Return Nothing
             End If
             Select Case stat
@@ -723,11 +749,11 @@ Namespace ESRI.ArcGIS.Geoprocessor
             Dim nextId As Double = 0
             For Each r As IRow In all
                 Dim d As Double
-                If WhereOp.AsNumber(r.Value(idx), d) AndAlso d > nextId Then nextId = d
+                If AsNumber(r.Value(idx), d) AndAlso d > nextId Then nextId = d
             Next
             For Each r As IRow In Rows(table, filter)
                 Dim d As Double
-                If WhereOp.AsNumber(r.Value(idx), d) AndAlso d > 0 Then Continue For
+                If AsNumber(r.Value(idx), d) AndAlso d > 0 Then Continue For
                 nextId += 1
                 r.Value(idx) = CInt(nextId)
                 r.Store()
