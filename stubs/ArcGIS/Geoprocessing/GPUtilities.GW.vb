@@ -35,6 +35,14 @@ Namespace ESRI.ArcGIS.Geoprocessing
                     msg.Type = esriGPMessageType.esriGPMessageTypeError
                     msg.ErrorCode = 735
                     msg.Description = "Value is required"
+                ElseIf value IsNot Nothing AndAlso Not value.IsEmpty() AndAlso checkExistence AndAlso info.Direction = esriGPParameterDirection.esriGPParameterDirectionInput AndAlso NamesData(value) AndAlso Not Exists(value) Then
+                    msg.Type = esriGPMessageType.esriGPMessageTypeError
+                    msg.ErrorCode = 732
+                    msg.Description = "Dataset " & value.GetAsText() & " does not exist or is not supported"
+                ElseIf value IsNot Nothing AndAlso Not value.IsEmpty() AndAlso TypeOf value Is IField AndAlso Not FieldFound(paramValues, info, value.GetAsText()) Then
+                    msg.Type = esriGPMessageType.esriGPMessageTypeError
+                    msg.ErrorCode = 728
+                    msg.Description = "Field " & value.GetAsText() & " does not exist within table"
                 ElseIf value IsNot Nothing AndAlso Not value.IsEmpty() AndAlso info.Domain IsNot Nothing Then
                     Dim m As IGPMessage = info.Domain.MemberOf(value)
                     If m IsNot Nothing AndAlso m.IsError() Then msg.Type = m.Type : msg.ErrorCode = m.ErrorCode : msg.Description = m.Description
@@ -42,6 +50,26 @@ Namespace ESRI.ArcGIS.Geoprocessing
                 messages.Add(msg)
             Next
             Return messages
+        End Function
+
+        ''' <summary>Whether a value names data that must exist as an input: a dataset, layer,
+        ''' table view, file or folder.</summary>
+        Private Shared Function NamesData(ByVal value As IGPValue) As Boolean
+            Return TypeOf value Is DataElementBase OrElse TypeOf value Is GPFeatureLayer OrElse TypeOf value Is GPTableView OrElse TypeOf value Is GPRasterLayerClass
+        End Function
+
+        ''' <summary>Whether a field parameter's field is in the table its dependency names (true
+        ''' when there is no such table to look in).</summary>
+        Private Function FieldFound(ByVal paramValues As IArray, ByVal info As IGPParameter, ByVal fieldName As String) As Boolean
+            If info.Dependencies Is Nothing OrElse info.Dependencies.Count = 0 Then Return True
+            Dim dependency As String = CStr(info.Dependencies.Element(0))
+            For j As Integer = 0 To paramValues.Count - 1
+                Dim p As IGPParameter = TryCast(paramValues.Element(j), IGPParameter)
+                If p Is Nothing OrElse Not String.Equals(p.Name, dependency, StringComparison.OrdinalIgnoreCase) Then Continue For
+                If p.Value Is Nothing OrElse p.Value.IsEmpty() OrElse OpenDataset(p.Value) Is Nothing Then Return True
+                Return FindField(p.Value, fieldName) IsNot Nothing
+            Next
+            Return True
         End Function
 
         ''' <summary>The value of a parameter, or the value itself when given one.</summary>

@@ -12,15 +12,13 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Protected m_text As String = ""
         Private m_fields As IFields
 
-        ''' <summary>The schema the value describes: a copy of its dataset's fields, taken the
-        ''' first time it is read, that a tool may change to describe its output.</summary>
+        ''' <summary>The schema the value describes: the fields a tool set to describe its
+        ''' output, else a copy of its dataset's fields.</summary>
         Public Property Fields As IFields Implements IDETable.Fields
             Get
-                If m_fields Is Nothing Then
-                    Dim c As IClass = TryCast(GPData.OpenByText(GetAsText()), IClass)
-                    m_fields = If(c Is Nothing OrElse c.Fields Is Nothing, New FieldsClass(), CType(CType(c.Fields, IClone).Clone(), IFields))
-                End If
-                Return m_fields
+                If m_fields IsNot Nothing Then Return m_fields
+                Dim c As IClass = TryCast(GPData.OpenByText(GetAsText()), IClass)
+                Return If(c Is Nothing OrElse c.Fields Is Nothing, New FieldsClass(), CType(CType(c.Fields, IClone).Clone(), IFields))
             End Get
             Set(ByVal value As IFields)
                 m_fields = value
