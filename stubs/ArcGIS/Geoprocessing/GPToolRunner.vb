@@ -162,7 +162,13 @@ Namespace ESRI.ArcGIS.Geoprocessing
                 SetParameterText(p, text)
             Next
             Dim envMgr As GPEnvironmentManagerClass = NewEnvironmentManager()
-            Dim validation As IGPMessages = tool.Validate(params, True, envMgr)
+            Dim validation As IGPMessages
+            Try
+                validation = tool.Validate(params, True, envMgr)
+            Catch ex As Exception
+                messages.AddError(1, "Validate: " & ex.GetType().Name & ": " & ex.Message)
+                Return False
+            End Try
             Dim failed As Boolean = False
             If validation IsNot Nothing Then
                 For i As Integer = 0 To validation.Count - 1
