@@ -141,12 +141,12 @@ Namespace ESRI.ArcGIS.Geoprocessing
                 Return False
             End If
             Dim params As IArray = Nothing
-            Return Run(tool, values, messages, params)
+            Return RunFunction(tool, values, messages, params)
         End Function
 
         ''' <summary>Runs a tool with its values as text; params receives the parameters with
         ''' their values (derived outputs as the tool set them).</summary>
-        Public Function Run(ByVal tool As IGPFunction, ByVal values As IList(Of String), ByVal messages As IGPMessages, ByRef params As IArray) As Boolean
+        Public Function RunFunction(ByVal tool As IGPFunction, ByVal values As IList(Of String), ByVal messages As IGPMessages, ByRef params As IArray) As Boolean
             params = tool.ParameterInfo
             If params Is Nothing Then
                 messages.AddError(1, "The tool " & tool.Name & " has no parameters (its configuration was not found).")

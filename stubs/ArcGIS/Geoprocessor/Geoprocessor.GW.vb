@@ -153,7 +153,7 @@ Namespace ESRI.ArcGIS.Geoprocessor
             End If
             Dim messages As New GPMessagesClass()
             Dim params As IArray = Nothing
-            Dim ok As Boolean = GPToolRunner.Run(fn, texts, messages, params)
+            Dim ok As Boolean = GPToolRunner.RunFunction(fn, texts, messages, params)
             For i As Integer = 0 To messages.Count - 1
                 m_messages.Add(messages.GetMessage(i))
             Next
