@@ -121,7 +121,9 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Public Sub SetParameterText(ByVal parameter As IGPParameter, ByVal text As String)
             If text Is Nothing OrElse text = "#" Then text = ""
             Dim value As IGPValue = parameter.Value
-            If value Is Nothing Then
+            If value Is Nothing AndAlso parameter.DataType Is Nothing Then
+                value = New GPStringClass() With {.Value = text}
+            ElseIf value Is Nothing Then
                 value = New GPUtilitiesClass().CreateParameterValue(text, parameter.DataType, parameter.Direction)
             Else
                 value.SetAsText(text)
