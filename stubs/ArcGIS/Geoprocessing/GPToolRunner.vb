@@ -179,7 +179,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
                     If m.IsError() Then
                         failed = True
                         Dim name As String = If(i < params.Count, CType(params.Element(i), IGPParameter).Name, "")
-                        messages.AddError(m.ErrorCode, name & ": " & m.Description)
+                        messages.AddError(m.ErrorCode, If(name = "", "", name & ": ") & m.Description)
                     Else
                         messages.Add(m)
                     End If
