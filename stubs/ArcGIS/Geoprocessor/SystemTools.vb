@@ -699,13 +699,9 @@ Namespace ESRI.ArcGIS.Geoprocessor
         ''' catalog's workspace and the catalog gets a row with the raster's Name.</summary>
         Function RasterToGeodatabase(ByVal values As IVariantArray) As Object
             Dim outLocation As String = ArgText(values, 1).Replace("\"c, "/"c).TrimEnd("/"c)
-            Dim catalog As ITable = Nothing
-            Dim folder As String = outLocation
-            If Not IO.Directory.Exists(outLocation) OrElse GPData.OpenPath(outLocation) IsNot Nothing Then
-                catalog = TryCast(GPData.OpenPath(outLocation), ITable)
-                If catalog Is Nothing Then Throw New ArgumentException("ERROR 000732: Output Geodatabase: Dataset " & outLocation & " does not exist or is not supported")
-                folder = CType(catalog, IDataset).Workspace.PathName
-            End If
+            Dim catalog As ITable = TryCast(GPData.OpenPath(outLocation), ITable)
+            Dim folder As String = If(catalog Is Nothing, outLocation, CType(catalog, IDataset).Workspace.PathName)
+            If catalog Is Nothing AndAlso Not IO.Directory.Exists(outLocation) Then Throw New ArgumentException("ERROR 000732: Output Geodatabase: Dataset " & outLocation & " does not exist or is not supported")
             For Each r As String In SplitList(ArgText(values, 0))
                 Dim file As String = r.Replace("\"c, "/"c)
                 If Not file.EndsWith(".asc", StringComparison.OrdinalIgnoreCase) Then file &= ".asc"
