@@ -190,7 +190,14 @@ namespace ArcHydroGW.Tests
             }
             var nodes = Rows(m.F("Node3D"));
             Assert.Equal(active, nodes.Select(c => Int(c["IJK"])).OrderBy(x => x));
-            Assert.All(nodes, n => Assert.Equal(Int(n["IJK"]) <= 12 ? 90 : 65, Shape(n).Coordinate.Z));
+            foreach (var node in nodes)
+            {
+                int ij = (Int(node["IJK"]) - 1) % 12 + 1;
+                double[] uv = GridModel.CentreUV((ij - 1) / 4 + 1, (ij - 1) % 4 + 1), p = GridModel.Map(uv[0], uv[1]);
+                var c = Shape(node).Coordinate;
+                Assert.True(Math.Abs(c.X - p[0]) < 1e-6 && Math.Abs(c.Y - p[1]) < 1e-6, "node of IJK " + node["IJK"]);
+                Assert.Equal(Int(node["IJK"]) <= 12 ? 90 : 65, c.Z);
+            }
         }
 
         [Fact]
