@@ -10,12 +10,13 @@ namespace AHGW_Worker
     public static partial class Worker
     {
         /// <summary>
-        /// Import MODFLOW Tables: reads the MODFLOW-2000 model of a name file (through the bundled
-        /// MODFLOW executable) and creates and fills the MODFLOW input tables of the geodatabase
+        /// Import MODFLOW Tables: reads the MODFLOW-2000 model of a name file and creates and fills the MODFLOW input tables of the geodatabase
         /// (CellIndex, MDFGlobals, NameFile, DISVars, DELRC, TopElev, BotmElev, DISLayers,
         /// StressPeriods, BASVars, Basic, BasicArrayMult, OCVars, OCTS, CBFlags, the package,
         /// solver, parameter, zone, multiplier and observation tables). The caller has deleted the
-        /// old MODFLOW tables of the geodatabase first.
+        /// old MODFLOW tables of the geodatabase first. The bundled MODFLOW executable is not run:
+        /// the name file and the package files it lists are read here as MODFLOW reads them
+        /// (ImportTables.cs); a package that can't be read stops the import with an error naming it.
         /// </summary>
         /// <param name="szMf2kexe">Path of the MODFLOW-2000 executable (default: the install's MF2K\mf2k_ahgw.exe).</param>
         /// <param name="szNameFile">Path of the model's name file (.mfn, .mfs, .nam).</param>
@@ -28,7 +29,16 @@ namespace AHGW_Worker
         /// <returns>False on failure (the caller then stops without an error of its own).</returns>
         public static bool fnImportModflowTables(string szMf2kexe, string szNameFile, string szGDBName, int nType, IGPMessages ipMessage, ITrackCancel ipTrackCancel, IGPEnvironmentManager ipEnvMgr, IGPParameter ipOutputParameter)
         {
-            throw new NotImplementedException();
+            try
+            {
+                var ws = ESRI.ArcGIS.StandIn.StandInData.OpenDataset(szGDBName) as IFeatureWorkspace;
+                if (ws == null) return Data.Fail(ipMessage, "Could not open the geodatabase " + szGDBName + ".");
+                return new MfImport(ws, ipMessage).Run(szNameFile);
+            }
+            catch (Exception e)
+            {
+                return Data.Fail(ipMessage, "The MODFLOW model could not be imported: " + e.Message);
+            }
         }
     }
 }
