@@ -105,6 +105,7 @@ namespace AHGW_Worker
                 case 'i': f.Type_2 = esriFieldType.esriFieldTypeInteger; break;
                 case 'd': f.Type_2 = esriFieldType.esriFieldTypeDouble; break;
                 case 't': f.Type_2 = esriFieldType.esriFieldTypeDate; break;
+                case 'b': f.Type_2 = esriFieldType.esriFieldTypeBlob; break;
                 default:
                     f.Type_2 = esriFieldType.esriFieldTypeString;
                     f.Length_2 = int.Parse(type.Substring(1), CultureInfo.InvariantCulture);
@@ -184,6 +185,12 @@ namespace AHGW_Worker
                     for (int j = 1; j <= m_ncol; j++)
                         index.Add(i, j, k, MfGrid.IJ(i, j, m_ncol), MfGrid.IJK(i, j, k, m_nrow, m_ncol));
             index.Done();
+            // the output tables of the model, empty until its output is added and read
+            Table("OutputFiles", "FileType:s50 Description:s100 Format:s50 Compress:s10 File:b Path:s255");
+            Table("OutputTime", "TimeID:i SPNum:i TSNum:i TotalTime:d PeriodTime:d AbsoluteTime:t");
+            Table("OutputHead", "TimeID:i IJK:i Head:d");
+            Table("OutputDrawdown", "TimeID:i IJK:i Drawdown:d");
+            Table("OutputFlow", "TimeID:i IJK:i FlowType:i Flow:d");
             Message("MODFLOW tables written for " + m_nlay + " layers, " + m_nrow + " rows, " + m_ncol + " columns and " + m_nper + " stress periods.");
             return true;
         }

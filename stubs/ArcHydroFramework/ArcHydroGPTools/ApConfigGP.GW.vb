@@ -113,6 +113,7 @@ Namespace ESRI.APWR.ArcHydroGPTools
                         End Try
                     End If
                 End If
+                If dataset Is Nothing AndAlso Not layer.ForInput AndAlso Not String.IsNullOrEmpty(sPath) Then dataset = CreateOutput(layer, configured, sPath)
                 sPath = If(sPath, "").Replace("/", "\")
                 Dim cut As Integer = sPath.LastIndexOf("\"c)
                 layer.Name = If(cut >= 0, sPath.Substring(cut + 1), sPath)

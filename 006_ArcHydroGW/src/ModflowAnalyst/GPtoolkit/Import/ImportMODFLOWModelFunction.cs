@@ -284,7 +284,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                         fdarray.Add(modelcell2dfc_full);
                         fdarray.Add(modelnode2dfc_full);
 
-                        IGeoProcessorResult results5 = (IGeoProcessorResult)geoproc.Execute("CreateMODFLOWNode2D_Groundwater", fdarray, null);
+                        IGeoProcessorResult results5 = (IGeoProcessorResult)geoproc.Execute("CreateModflowNode2D_Groundwater", fdarray, null);
                         if (results5 == null)
                         {
                             message.AddError(2, "Error creating Node2D features");
