@@ -119,17 +119,32 @@ Namespace ApFramework9
         End Function
 
         ''' <summary>
-        ''' Lets the user pick a workspace folder (a .gdb / .mdb or any folder) and opens it; Nothing
-        ''' when cancelled.
+        ''' Lets the user name a workspace folder (a .gdb / .mdb or any folder) in a plain form: the
+        ''' title above the text box "txtWorkspace" that holds the path (starting at sStartPath),
+        ''' OK and Cancel. Opens the named workspace; Nothing when cancelled or left empty.
         ''' </summary>
         Public Function BrowseForWorkSpace(ByVal hWnd As Integer, Optional ByVal sStartPath As String = "", Optional ByVal sTitle As String = "", _
                                            Optional ByVal bAllowNew As Boolean = False, Optional ByVal sCaption As String = "") As IWorkspace
-            Using dlg As New FolderBrowserDialog
-                dlg.Description = If(sTitle <> "", sTitle, sCaption)
-                dlg.ShowNewFolderButton = bAllowNew
-                If Not String.IsNullOrEmpty(sStartPath) AndAlso IO.Directory.Exists(sStartPath) Then dlg.SelectedPath = sStartPath
-                If dlg.ShowDialog() <> DialogResult.OK Then Return Nothing
-                Return OpenWorkspace(dlg.SelectedPath)
+            Using dlg As New Form, lbl As New Label, box As New TextBox, ok As New Button, cancel As New Button
+                dlg.Text = If(sCaption <> "", sCaption, sTitle)
+                dlg.ClientSize = New Drawing.Size(420, 90)
+                dlg.FormBorderStyle = FormBorderStyle.FixedDialog
+                lbl.Text = sTitle
+                lbl.SetBounds(8, 8, 404, 18)
+                box.Name = "txtWorkspace"
+                box.Text = sStartPath
+                box.SetBounds(8, 28, 404, 20)
+                ok.Text = "OK"
+                ok.DialogResult = DialogResult.OK
+                ok.SetBounds(256, 58, 75, 24)
+                cancel.Text = "Cancel"
+                cancel.DialogResult = DialogResult.Cancel
+                cancel.SetBounds(337, 58, 75, 24)
+                dlg.Controls.AddRange(New Control() {lbl, box, ok, cancel})
+                dlg.AcceptButton = ok
+                dlg.CancelButton = cancel
+                If dlg.ShowDialog() <> DialogResult.OK OrElse box.Text.Trim() = "" Then Return Nothing
+                Return OpenWorkspace(box.Text.Trim())
             End Using
         End Function
 
