@@ -80,7 +80,11 @@ Partial Public Class ApConfig
         End Select
     End Function
 
-    Public Declare Function MakeSureDirectoryPathExists Lib "IMAGEHLP.DLL" (ByRef Dirpath As String) As Long
+    ' IMAGEHLP.DLL's function, which only Windows has, in managed code: creates every folder of
+    ' the path up to its last backslash; nonzero when they exist afterwards.
+    Public Shared Function MakeSureDirectoryPathExists(ByRef Dirpath As String) As Long
+        Return If(ApConfigBasic.makeSureDirExist(Left(Dirpath, InStrRev(Dirpath, ""))), 1, 0)
+    End Function
 
     ' ----------------------------------------------------------------
     '     all classes derived from ApConfig have to define following functions and methods

@@ -2,8 +2,9 @@
 ' CreateObject("Excel.Application"): a plain stand-in with workbooks, sheets and cells in memory.
 ' A workbook file is tab-separated text: each sheet starts with a line "[<sheet name>]" and
 ' holds one line per row, its cells separated by tabs (in a cell \t, \n and \\ stand for a tab,
-' a line break and a backslash). SaveAs writes every sheet so; Open reads it back (lines before
-' the first sheet line belong to "Sheet1"). Run does not run the macro and says so on the console.
+' a line break and a backslash). SaveAs writes every sheet so, Save writes it to its file again;
+' Open reads it back (lines before the first sheet line belong to "Sheet1"). Run does not run
+' the macro and says so on the console.
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.Text
@@ -87,6 +88,11 @@ Namespace Excel
                 Return wks
             End Get
         End Property
+
+        ''' <summary>Writes the workbook to the file it was opened from or last saved to.</summary>
+        Public Sub Save()
+            SaveAs(FullName)
+        End Sub
 
         ''' <summary>Writes every sheet to the file as tab-separated text.</summary>
         Public Sub SaveAs(ByVal Filename As Object)

@@ -36,6 +36,7 @@ Namespace ESRI.ArcGIS.Framework
                 frm.Text = title
                 frm.FormBorderStyle = FormBorderStyle.FixedDialog
                 frm.ClientSize = New Drawing.Size(300, 240)
+                list.Name = "lstChoices"
                 list.SetBounds(8, 8, 284, 192)
                 list.Items.AddRange(m_items.ToArray())
                 If defaultChoice >= 0 AndAlso defaultChoice < m_items.Count Then list.SelectedIndex = defaultChoice
