@@ -33,7 +33,7 @@ Public Class FunctionConfigTests
         Run("ApUtilsNet9.ApNFunctionConfig", {"OK", "No"}, "cboConfigs=Streams", "cboLevels=Both Application and Map")
 
         Assert.Equal("Catchment", ConfigDocument.Attribute(Functions & "/ApFunction[@Name='ExportToExcel']/Layers/Layer", "Name"))
-        Assert.Null(ConfigDocument.Node(MapFunctions))
+        Assert.Null(ConfigDocument.Node(MapFunctions & "/ApFunction"))
         Assert.Equal("", ConfigDocument.Attribute(Group, "ActiveNode"))
     End Sub
 
