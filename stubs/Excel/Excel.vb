@@ -66,7 +66,7 @@ Namespace Excel
         Private ReadOnly m_sheets As New List(Of Worksheet)
 
         ''' <summary>The file the workbook was opened from or last saved to ("" when new).</summary>
-        Public Property FullName As String = ""
+        Friend Property FullName As String = ""
 
         Friend Function AddSheet(ByVal sName As String) As Worksheet
             Dim wks As New Worksheet With {.Name = sName}
