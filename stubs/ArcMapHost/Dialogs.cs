@@ -30,16 +30,19 @@ namespace ArcMapHost
         {
             if (CloseAfter < 0 || s_timer != null) return;
             s_opened = new Dictionary<Form, DateTime>();
+            s_pressed = new HashSet<Form>();
             s_timer = new Timer { Interval = 200 };
             s_timer.Tick += (s, e) => Check();
             s_timer.Start();
         }
 
+        [ThreadStatic] static HashSet<Form> s_pressed;
+
         static void Check()
         {
             foreach (Form f in Application.OpenForms.Cast<Form>().ToList())
             {
-                if (!f.Visible || f.InvokeRequired) continue;
+                if (!f.Visible || f.InvokeRequired || s_pressed.Contains(f)) continue;
                 if (!s_opened.ContainsKey(f)) { s_opened[f] = DateTime.Now; Fill(f); }
                 if ((DateTime.Now - s_opened[f]).TotalSeconds < CloseAfter) continue;
                 s_opened.Remove(f);
@@ -50,8 +53,10 @@ namespace ArcMapHost
                 string wanted = Answers.Count > 0 ? Answers.Dequeue() : "";
                 Button answer = AllControls(f).OfType<Button>()
                     .FirstOrDefault(b => b.Visible && wanted != "" && b.Text.Replace("&", "") == wanted);
-                if (answer != null) answer.PerformClick();
-                else f.Close();
+                // Pressed after this tick returns: a dialog the button opens is then watched too
+                // (the timer does not tick inside its own handler). The form waits for it.
+                s_pressed.Add(f);
+                f.BeginInvoke((Action)(() => { if (answer != null) answer.PerformClick(); else f.Close(); s_pressed.Remove(f); }));
             }
         }
 
