@@ -420,7 +420,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                     out nIdxRIV_ITMP, out nIdxWEL_ITMP, out nIdxDRN_ITMP, out nIdxGHB_ITMP,
                     out nIdxCHD_ITMP, out nIdxRCH_INRECH, out nIdxRCH_INIRCH);
 
-                if (nIdxSP_SPID == -1 || nIdxRIV_ITMP == -1)
+                if (nIdxSP_SPID == -1 || nIdxCHD_ITMP == -1)
                 {
                     message.AddError(2, "Could not find StressPeriods table fields.");
                     return;
@@ -436,7 +436,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                     pTableStressPeriods, nIdxSP_SPID,
                     message, trackcancel)) 
                 {
-                    message.AddError(2, "Could not write RIV file.");
+                    message.AddError(2, "Could not write CHD file.");
                     return;
                 }
                 // Save XML node to XML file

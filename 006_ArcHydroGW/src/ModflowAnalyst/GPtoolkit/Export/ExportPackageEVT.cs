@@ -294,11 +294,11 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 ApField pApField;
                 string tmpStr = "";
 
-                // LPFVARS
+                // EVTVARS
                 pApLayer = new ApLayerClass();
                 // This tag is also the key paired with the EVTVars GP value in pHashTable, and it
                 // is the name under which the NEVTOP field index is later looked up.
-                pApLayer.TagName = "LPFVARS";
+                pApLayer.TagName = "EVTVARS";
                 pApLayer.ForInput = true;
                 pApFields = pApLayer.Fields;
                 tmpStr = "NEVTOP";

@@ -427,12 +427,11 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                     message.AddError(2, "Could not find WEL table fields.");
                     return;
                 }
-                // These are the primary value columns in the order the worker writes them: the
-                // rate first, then its factor. Their indexes come from the well table itself.
-                int nNumPrimaryFields = 2;
+                // The primary value column the worker writes: the rate (a well record has no
+                // other value before its auxiliary ones). Its index comes from the well table itself.
+                int nNumPrimaryFields = 1;
                 int[] nPrimaryFields = new int[nNumPrimaryFields];
                 nPrimaryFields[0] = nQ;
-                nPrimaryFields[1] = nQFACT;
                 //
                 int nNumAuxFields = 0;
                 // nNumAuxFields is returned through ref and must match the length of the array

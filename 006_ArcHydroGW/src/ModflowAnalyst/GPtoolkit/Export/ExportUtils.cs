@@ -14,9 +14,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
     public class ExportUtils
     {
         /// <summary>
-        /// Returns one field index per entry in the semicolon list, in list order. FindField gives
-        /// -1 for a name the table lacks, so callers must check for it. For example, "'A';'B'"
-        /// yields two indices.
+        /// Returns one field index per entry in the semicolon list, in list order; an empty list
+        /// gives none. FindField gives -1 for a name the table lacks, so callers must check for it.
+        /// For example, "'A';'B'" yields two indices.
         /// </summary>
         public static int[] GetAuxFields(ITable pTable, string szAuxFields, ref int numFields)
         {
@@ -27,7 +27,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
             try
             {
                 // trim leading and trailing quotes and split the list
-                string[] fields = SplitAndTrimStrings(szAuxFields);
+                string[] fields = Array.FindAll(SplitAndTrimStrings(szAuxFields), f => f.Length > 0);
                 numFields = fields.Length;
                 auxFields = new int[numFields];
                 for (i = 0; i < numFields; i++)

@@ -415,7 +415,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
                 //in_evtvars_table
                 apLayer = new ApLayerClass();
-                apLayer.TagName = "LPFVARS";
+                apLayer.TagName = "EVTVARS";
                 apLayer.ForInput = true;
                 ApFields apFields = apLayer.Fields;
 
