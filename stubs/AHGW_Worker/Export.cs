@@ -844,7 +844,8 @@ namespace AHGW_Worker
             List<IRow> periods = OrderBy(Rows(a_StressPeriods), idx_spd_spid);
             using (var file = new ModflowFile(szFilename, szComments))
             {
-                List<Parameter> parameters = writeParameters == null ? null : writeParameters(file, false);
+                List<Parameter> parameters = writeParameters?.Invoke(file, false);
+                if (parameters != null && parameters.Count == 0) parameters = null;
                 if (parameters != null) file.Line("PARAMETER", parameters.Count);
                 file.Line(nNEVTOP, nIEVTCB);
                 if (parameters != null) writeParameters(file, true);
@@ -884,7 +885,8 @@ namespace AHGW_Worker
             List<IRow> periods = OrderBy(Rows(a_StressPeriods), idx_spd_spid);
             using (var file = new ModflowFile(szFilename, szComments))
             {
-                List<Parameter> parameters = writeParameters == null ? null : writeParameters(file, false);
+                List<Parameter> parameters = writeParameters?.Invoke(file, false);
+                if (parameters != null && parameters.Count == 0) parameters = null;
                 if (parameters != null) file.Line("PARAMETER", parameters.Count);
                 file.Line(nNRCHOP, nIRCHCB);
                 if (parameters != null) writeParameters(file, true);
