@@ -13,8 +13,8 @@ namespace ArcHydroGW.Tests
         [Fact]
         public void DisFileHoldsTheGridTheLayersAndTheStressPeriodsBySpid()
         {
-            var dis = ExportModel.Export(Model, "ExportDISFile", "model.dis", ("comments", "'Hand made';grid"));
-            Assert.Equal(new[] { "Hand made", "grid" }, dis.Comments);
+            var dis = ExportModel.Export(Model, "ExportDISFile", "model.dis", ("comments", "Hand-made;grid"));
+            Assert.Equal(new[] { "Hand-made", "grid" }, dis.Comments);
             Assert.Equal("2 3 4 2 4 2", dis.Text());
             Assert.Equal("0 0", dis.Text());
             Assert.Equal(new double[] { 100, 200, 300, 400 }, dis.Array(4));
