@@ -7,6 +7,10 @@ using System.IO;
 using System.Linq;
 using Xunit;
 
+// The host runs one tool at a time, as the desktop program does: each export rewrites the
+// groundwater document that every tool reads its configuration from.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace ArcHydroGW.Tests
 {
     internal static class ExportModel
