@@ -45,7 +45,7 @@ Namespace ESRI.ArcGIS.StandIn
             Dim header As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             Dim tokens As New List(Of String)
             For Each line As String In IO.File.ReadLines(file)
-                Dim parts As String() = line.Split(New Char() {" "c, ChrW(9), ","c}, StringSplitOptions.RemoveEmptyEntries)
+                Dim parts As String() = line.Split(New Char() {" "c, ChrW(9)}, StringSplitOptions.RemoveEmptyEntries)
                 If parts.Length = 0 Then Continue For
                 If tokens.Count = 0 AndAlso Char.IsLetter(parts(0)(0)) Then
                     If parts.Length > 1 Then header(parts(0)) = parts(1)
