@@ -182,14 +182,13 @@ namespace AHGW_Worker
                         if (row < height && col < width) values[row, col] = block.GetVal(0, c, r);
                     }
             } while (cursor.Next());
-            object nodata = props.NoDataValue;
             return UpdateArray((ITable)ipTargetTable, szTargetField, (IFeatureClass)ipNode2D, (ITable)ipCellIndexTable, nLayerID, nSPID,
                 ipTrackCancel as ITrackCancel, messages, node =>
                 {
                     int col = (int)Math.Floor((node.X - extent.XMin) / cw), row = (int)Math.Floor((extent.YMax - node.Y) / ch);
                     if (col < 0 || row < 0 || col >= width || row >= height) return null;
                     object v = values[row, col];
-                    if (Data.IsNull(v) || (!Data.IsNull(nodata) && Data.Dbl(v) == Data.Dbl(nodata))) return null;
+                    if (Data.IsNull(v)) return null;
                     return v;
                 });
         }
