@@ -58,6 +58,18 @@ namespace AHGW_Worker
             return null;
         }
 
+        /// <summary>The next line that is not a comment, blank or not (a line of options may be
+        /// blank); null at the end of the file.</summary>
+        internal string TextLine()
+        {
+            while (m_next < m_lines.Length)
+            {
+                string line = m_lines[m_next++];
+                if (!line.TrimStart().StartsWith("#")) return line;
+            }
+            return null;
+        }
+
         /// <summary>Whether a data line follows.</summary>
         internal bool More
         {

@@ -319,13 +319,13 @@ namespace AHGW_Worker
         void ReadBas(MfFile f)
         {
             RequireGrid("BAS6");
-            string options = (f.Line() ?? "").Trim();
+            string options = (f.TextLine() ?? "").Trim();
             var ibound = new MfArray[m_nlay];
             for (int k = 0; k < m_nlay; k++) ibound[k] = f.Array(Cells, "IBOUND of layer " + (k + 1));
             double hnoflo = f.Values(1, "HNOFLO")[0];
             var strt = new MfArray[m_nlay];
             for (int k = 0; k < m_nlay; k++) strt[k] = f.Array(Cells, "STRT of layer " + (k + 1));
-            One("BASVars", "OPTIONS:s100 HNOFLO:d HEADNG1:s80 HEADNG2:s80", options, hnoflo,
+            One("BASVars", "OPTIONS:s100 HNOFLO:d HEADNG1:s80 HEADNG2:s80", options.Length == 0 ? null : options, hnoflo,
                 f.Comments.Count > 0 ? f.Comments[0] : null, f.Comments.Count > 1 ? f.Comments[1] : null);
             var cells = new MfRows(Table("Basic", "IJK:i IBOUND:i STRT:d"), "IJK", "IBOUND", "STRT");
             var mult = new MfRows(Table("BasicArrayMult", "Layer:i AM_IBOUND:i AM_STRT:d"), "Layer", "AM_IBOUND", "AM_STRT");
