@@ -39,7 +39,7 @@ namespace ArcHydroGW.Tests
             File.WriteAllText(Exe, "");
             Write("m.nam", nameFile.Length > 0 ? nameFile : new[] {
                 "# the hand-made model", "LIST 6 m.lst", "DIS 11 m.dis", "BAS6 12 m.bas", "LPF 13 m.lpf", "WEL 14 m.wel",
-                "RIV 15 m.riv", "RCH 16 m.rch", "OC 17 m.oc", "PCG 18 m.pcg", "DATA(BINARY) 30 m.hds", "DATA(BINARY) 50 m.cbb", "#DRN 19 m.drn" });
+                "RIV 15 m.riv", "RCH 16 m.rch", "OC 17 m.oc", "PCG 18 m.pcg", "DATA(BINARY) 30 m.hed", "DATA(BINARY) 50 m.ccf", "DATA(BINARY) 51 m.wel.ccf", "#DRN 19 m.drn" });
             Write("m.dis", "# DIS", "2 3 4 2 4 2", "0 0", "CONSTANT 100.0", "INTERNAL 1.0 (FREE) -1", "50 60", "70",
                 "CONSTANT 100.0", "CONSTANT 80.0", "INTERNAL 1.0 (FREE) -1", "50 51 52 53", "54 55 56 57", "58 59 60 61", "10.0 1 1.0 SS", "5.0 2 1.2 TR");
             Write("m.bas", "# heading one", "# heading two", "FREE", "INTERNAL 1 (FREE) -1", "0 1 1 1", "1 1 1 1", "1 1 1 1", "CONSTANT 1",
@@ -52,8 +52,9 @@ namespace ArcHydroGW.Tests
             Write("m.rch", "1 50", "1 -1", "CONSTANT 0.002", "-1 -1");
             Write("m.oc", "HEAD SAVE UNIT 30", "PERIOD 1 STEP 1", "SAVE HEAD", "SAVE BUDGET", "PERIOD 2 STEP 2", "SAVE HEAD", "SAVE BUDGET");
             Write("m.pcg", "50 30 1", "0.001 0.01 1.0 2 1 0 1.0");
-            WriteHeads("m.hds");
-            WriteBudget("m.cbb", true);
+            WriteHeads("m.hed");
+            WriteBudget("m.ccf", true, false, false);
+            WriteBudget("m.wel.ccf", false, true, true);
         }
 
         internal string File_(string name) { return Path.Combine(Model, name); }
@@ -80,8 +81,9 @@ namespace ArcHydroGW.Tests
         }
 
         /// <summary>A budget file of sequential records (each between two length marks): per time
-        /// step the full-grid FLOW RIGHT FACE record and, with wells, a compact WELLS list record.</summary>
-        internal void WriteBudget(string name, bool rightFace, bool wells = false)
+        /// step the FLOW RIGHT FACE record of the whole grid (in full or compact form) and, with
+        /// wells, a compact WELLS list record.</summary>
+        internal void WriteBudget(string name, bool rightFace, bool wells, bool compact)
         {
             using (var w = new BinaryWriter(File.Create(File_(name))))
             {
@@ -96,7 +98,8 @@ namespace ArcHydroGW.Tests
                     int kstp = ts == 1 ? 1 : 2, kper = ts;
                     if (rightFace)
                     {
-                        record(b => { b.Write(kstp); b.Write(kper); b.Write(Encoding.ASCII.GetBytes("FLOW RIGHT FACE ")); b.Write(NCol); b.Write(NRow); b.Write(NLay); });
+                        record(b => { b.Write(kstp); b.Write(kper); b.Write(Encoding.ASCII.GetBytes("FLOW RIGHT FACE ")); b.Write(NCol); b.Write(NRow); b.Write(compact ? -NLay : NLay); });
+                        if (compact) record(b => { b.Write(1); b.Write(1f); b.Write(5f); b.Write(ts == 1 ? 10f : 15f); });
                         record(b => { for (int n = 1; n <= NRow * NCol * NLay; n++) b.Write(Flow(ts, n)); });
                     }
                     if (wells)

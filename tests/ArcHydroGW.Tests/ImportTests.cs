@@ -49,7 +49,7 @@ namespace ArcHydroGW.Tests
             var m = new ImportModel("namefile");
             m.ImportTables();
             var names = ImportModel.Text(m.T("NameFile"), "FileType", "Nunit", "Fname", "Use");
-            Assert.Contains("DATA(BINARY) 30 m.hds 1", names);
+            Assert.Contains("DATA(BINARY) 30 m.hed 1", names);
             Assert.Contains("DRN 19 m.drn 0", names);
             Assert.False(File.Exists(m.T("DRN") + ".tab"));
         }

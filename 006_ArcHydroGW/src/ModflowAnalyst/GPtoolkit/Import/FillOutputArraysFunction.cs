@@ -228,7 +228,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
 
         /// <summary>
         /// A blob stored in the File field wins. It is written to a new temporary file and that
-        /// path is returned. The Path field is used only when there is no File field, the blob is
+        /// path is returned (of the file taken out of it when the row's Compress is set). The Path field is used only when there is no File field, the blob is
         /// null, or the save failed. An empty result makes the readers return false.
         /// </summary>
         private string GetFileName(IRow a_row)
@@ -246,6 +246,15 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                         fileName = ""; // failed
                     }
                 }
+            }
+            idx = a_row.Fields.FindField("Compress");
+            if ("" != fileName && -1 != idx && !(a_row.get_Value(idx) is DBNull) && Convert.ToBoolean(a_row.get_Value(idx)))
+            { // a compressed BLOB holds a zip archive of the file (AddOutputFile): the file is taken out of it
+                IZipArchive zip = new ZipArchiveClass();
+                zip.OpenArchive(fileName);
+                zip.ExtractFiles(fileName + ".files");
+                zip.CloseArchive();
+                fileName = System.IO.Directory.GetFiles(fileName + ".files")[0];
             }
             idx = a_row.Fields.FindField("Path");
             if ("" == fileName && -1 != idx)

@@ -220,9 +220,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
             // up to 8 individual files
             else if (nUniqueCcfFiles > 1)
             {
-                // ibcfcb,ilpfcb,iriver,iwelcb,
+                // one file of each unique unit of ibcfcb,ilpfcb,iriver,iwelcb,
                 // idrncb,ighbcb,ircbcb,ievtcb
-                nCountOutputFiles += (int)CCF_IUNIT_ENUM.CIE_LAST;
+                nCountOutputFiles += nUniqueCcfFiles;
             }
 
             return nCountOutputFiles;
@@ -269,10 +269,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
             }
             else if (a_nUniqueCcfFiles > 1)
             {
-                // All eight per-package names are copied even when some packages have no unit, so
-                // entries can be empty strings or names of unused files; a_useCcf and a_useCcfs
-                // are not consulted here.
-                for (int ci = 0; ci < (int)CCF_IUNIT_ENUM.CIE_LAST; ++ci)
+                // The name of each unique unit is copied, even of an unused file; a_useCcf and
+                // a_useCcfs are not consulted here.
+                for (int ci = 0; ci < a_nUniqueCcfFiles; ++ci)
                 {
                     a_fileNames[currentFileIndex] = a_fnamesCcfs[ci];
                     a_fileTypes[currentFileIndex] = "CCF";
@@ -293,7 +292,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
             nUniqueCcfFiles = 0;
             for (int i = 0; i < (int)CCF_IUNIT_ENUM.CIE_LAST; ++i)
             {
-                if (nunitsCcfs[i] != ArcHydroGW.DataClasses.Constants.NODATA)
+                // a unit of 0 (no budget saved) or NODATA (no package) is no file
+                if (nunitsCcfs[i] > 0)
                 {
                     // check if the same as one of previous ones
                     bool bFound = false;
@@ -888,8 +888,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                 fmtsCcfs = new int[(int)CCF_IUNIT_ENUM.CIE_LAST];
                 bool[] ccfUseArray = new bool[(int)CCF_IUNIT_ENUM.CIE_LAST];
 
-                // With zero unique units the else branch still runs and queries all eight NODATA
-                // units; those lookups normally find no row, so the names stay null.
+                // With zero unique units the else branch still runs and queries no unit, so the
+                // names stay null.
                 if (bImportFlowFile)
                 {
                     // look for single combined CCF file first
@@ -909,15 +909,15 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                     else
                     {
                         int i;
-                        for (i = 0; i < (int)CCF_IUNIT_ENUM.CIE_LAST; ++i)
+                        for (i = 0; i < nUnique; ++i)
                         {
-                            GetNameFileInfo(ccfIUNITs[i], ref fnamesCcfs[i], ref fmtsCcfs[i],
+                            GetNameFileInfo(ccfUniqueIUNITs[i], ref fnamesCcfs[i], ref fmtsCcfs[i],
                                 ref ccfUseArray[i]);
                             if (fmtsCcfs[i] == 0)
                             {
                                 message.AddError(2, "Arc Hydro Groundwater currently only reads solution files in binary format. Please change your Ccf file to be in binary format.");
                             }
-                            // Path.IsPathRooted and Path.Combine receive null for packages with no
+                            // Path.IsPathRooted and Path.Combine receive null for a unit with no
                             // NameFile row.
                             if (!System.IO.Path.IsPathRooted(fnamesCcfs[i]))
                             {

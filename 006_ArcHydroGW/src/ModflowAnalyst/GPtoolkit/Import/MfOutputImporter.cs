@@ -136,7 +136,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                                 a_tblOutputTimes, a_tblOutputDrawdown);
                             break;
                         case OFT_CCF:
-                            GPUtils.ClearTable(a_tblOutputFlow);
+                            // The flow table is not cleared here: each budget file (one per unit)
+                            // adds its flows to those of the files before it.
                             FieldIndices_OutputFlow fi_flow = new FieldIndices_OutputFlow();
                             GetFieldIndices_OutputFlow(a_tblOutputFlow, out fi_flow);
                             AddMissingFieldsToTable_OutputFlow(a_tblOutputFlow, fi_flow);
