@@ -521,7 +521,8 @@ Namespace ESRI.ArcGIS.Geoprocessing
             m_rows.Clear()
             For Each line As String In If(text, "").Split(";"c)
                 If line.Trim() = "" Then Continue For
-                Dim parts As String() = line.Trim().Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+                ' Values are separated by blanks; a value holding blanks stands in single quotes.
+                Dim parts As String() = System.Text.RegularExpressions.Regex.Matches(line, "'[^']*'|\S+").Cast(Of System.Text.RegularExpressions.Match)().Select(Function(m) m.Value.Trim("'"c)).ToArray()
                 Dim rec As New ArrayClass()
                 For i As Integer = 0 To Math.Max(m_types.Count, 1) - 1
                     Dim v As IGPValue = If(i < m_types.Count, m_types(i).CreateValue(Nothing), New GPStringClass())
