@@ -19,6 +19,7 @@ options:
   --answer <button>        close the next such dialog by pressing this button (repeatable)
   --fill <control>=<value> fill the control of that name in the next dialog that has it (repeatable)
   --popup <item caption>   the item chosen in the next popup menu a tool shows (repeatable)
+  --overwrite-output       the geoprocessing option: tools may overwrite their outputs
 verbs:
   bars                     list the registered toolbars and menus, every item resolved
   run <ProgID> [x y] [--click x y] [--right-click x y] ...
@@ -57,6 +58,7 @@ verbs:
                         Dialogs.Fills.Add(new KeyValuePair<string, string>(rest[1].Substring(0, eq), rest[1].Substring(eq + 1)));
                         break;
                     case "--popup": CommandBarClass.PopupChoices.Enqueue(rest[1]); break;
+                    case "--overwrite-output": ESRI.ArcGIS.Geoprocessing.GPToolRunner.OverwriteOutput = true; used = 1; break;
                     default: Console.WriteLine(Usage); return 2;
                 }
                 rest.RemoveRange(0, used);

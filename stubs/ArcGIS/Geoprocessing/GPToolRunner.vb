@@ -58,11 +58,15 @@ Namespace ESRI.ArcGIS.Geoprocessing
             End Try
         End Function
 
+        ''' <summary>The host's geoprocessing option "overwrite the outputs of geoprocessing
+        ''' operations", handed to each run's settings.</summary>
+        Public Property OverwriteOutput As Boolean
+
         ''' <summary>The environments of a run: those the factories offer and the host's own
         ''' (output coordinate system, extent), each holding the session's value where a tool or
         ''' the geoprocessor has set one.</summary>
         Public Function NewEnvironmentManager() As GPEnvironmentManagerClass
-            Dim mgr As New GPEnvironmentManagerClass()
+            Dim mgr As New GPEnvironmentManagerClass() With {.OverwriteOutput = OverwriteOutput}
             For Each f As IGPFunctionFactory In Factories()
                 Dim envs As IEnumGPEnvironment = Nothing
                 Try
