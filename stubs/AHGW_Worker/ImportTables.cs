@@ -47,6 +47,11 @@ namespace AHGW_Worker
         int m_nlay, m_nrow, m_ncol, m_nper;
         int[] m_laycbd;
         bool m_transient;
+        readonly Dictionary<string, int> m_multIds = new Dictionary<string, int>(StringComparer.OrdinalIgnoreCase);
+        readonly Dictionary<string, int> m_zoneIds = new Dictionary<string, int>(StringComparer.OrdinalIgnoreCase);
+        int m_paramId, m_instanceId, m_clusterId, m_flobId;
+        readonly Dictionary<string, object> m_obsVars = new Dictionary<string, object>();
+        static readonly string[] ObsVarNames = { "OUTNAM", "ISCALS", "TOMULTH", "EVH", "TOMULTGB", "EVFGB", "TOMULTDR", "EVFDR", "TOMULTRV", "EVFRV", "TOMULTCH", "EVFCH" };
         int[] m_nstp;
         readonly Dictionary<string, int?[]> m_spFlags = new Dictionary<string, int?[]>();
         readonly Dictionary<string, int?> m_cbFlags = new Dictionary<string, int?>();
@@ -59,7 +64,7 @@ namespace AHGW_Worker
         static readonly string[] DataTypes = { "LIST", "DATA", "DATA(BINARY)", "DATAGLO", "DATAGLO(BINARY)", "GLOBAL" };
 
         /// <summary>The packages read, in the order they are read (DIS first: it gives the grid).</summary>
-        static readonly string[] Packages = { "DIS", "BAS6", "BCF6", "LPF", "WEL", "RIV", "DRN", "GHB", "CHD", "RCH", "EVT", "OC", "HFB6", "MULT", "ZONE", "SIP", "SOR", "PCG", "DE4", "GMG", "LMG" };
+        static readonly string[] Packages = { "DIS", "BAS6", "MULT", "ZONE", "BCF6", "LPF", "WEL", "RIV", "DRN", "GHB", "CHD", "RCH", "EVT", "OC", "HFB6", "SIP", "SOR", "PCG", "DE4", "GMG", "LMG", "OBS", "CHOB", "DROB", "RVOB", "PES" };
 
         internal MfImport(IFeatureWorkspace ws, IGPMessages msg)
         {
@@ -178,6 +183,8 @@ namespace AHGW_Worker
             }
 
             WriteStressPeriods();
+            if (m_obsVars.Count > 0)
+                One("OBSVars", "OUTNAM:s20 ISCALS:i " + string.Join(" ", ObsVarNames.Skip(2).Select(n => n + ":d")), ObsVarNames.Select(n => m_obsVars.ContainsKey(n) ? m_obsVars[n] : null).ToArray());
             One("CBFlags", string.Join(" ", CbFlagNames.Select(n => n + ":i")), CbFlagNames.Select(n => m_cbFlags.ContainsKey(n) ? Obj(m_cbFlags[n]) : null).ToArray());
             var index = new MfRows(Table("CellIndex", "I:i J:i K:i IJ:i IJK:i"), "I", "J", "K", "IJ", "IJK");
             for (int k = 1; k <= m_nlay; k++)
@@ -220,6 +227,15 @@ namespace AHGW_Worker
                 case "DE4": ReadSolver(f, "DE4", "ITMX:i MXUP:i MXLOW:i MXBW:i", "IFREQ:i MUTD4:i ACCL:d HCLOSE:d IPRD4:i"); break;
                 case "GMG": ReadSolver(f, "GMG", "RCLOSE:d IITER:i HCLOSE:d MXITER:i", "DAMP:d IADAMP:i IOUTGMG:i IUNITMHC:i", "ISM:i ISC:i DUP:d DLOW:d CHGLIMIT:d", "RELAX:d"); break;
                 case "LMG": ReadSolver(f, "LMG", "STOR1:d STOR2:d STOR3:d ICG:i", "MXITER:i MXCYC:i BCLOSE:d DAMP:d IOUTAMG:i", "DUP:d DLOW:d"); break;
+                case "OBS":
+                    string[] o = f.Tokens("OUTNAM ISCALS");
+                    m_obsVars["OUTNAM"] = o[0];
+                    if (o.Length > 1) m_obsVars["ISCALS"] = MfFile.Integer(o[1], "ISCALS");
+                    break;
+                case "CHOB": ReadFlowObservations(f, "CHD", "TOMULTCH", "EVFCH"); break;
+                case "DROB": ReadFlowObservations(f, "DRN", "TOMULTDR", "EVFDR"); break;
+                case "RVOB": ReadFlowObservations(f, "RIV", "TOMULTRV", "EVFRV"); break;
+                case "PES": ReadSolver(f, "PES", "MAXITER:i MAXCHANGE:d TOL:d SOSC:d", "IBEFLG:i IYCFLG:i IOSTAR:i NOPT:i NFIT:i SOSR:d RMAR:d RMARM:d IAP:i", "IPRCOV:i IPRINT:i LPRINT:i", "CSA:d FCONV:d LASTX:i"); break;
             }
         }
 
@@ -379,7 +395,7 @@ namespace AHGW_Worker
             string[] t = f.Tokens("item 1");
             if (t.Length < 3) throw new MfReadException("item 1 needs ILPFCB HDRY NPLPF");
             m_cbFlags["ILPFCB"] = MfFile.Integer(t[0], "ILPFCB");
-            if (MfFile.Integer(t[2], "NPLPF") > 0) throw new MfReadException("LPF parameters (NPLPF > 0) are not read");
+            int nplpf = MfFile.Integer(t[2], "NPLPF");
             int[] laytyp = f.Values(m_nlay, "LAYTYP").Select(v => (int)v).ToArray();
             int[] layavg = f.Values(m_nlay, "LAYAVG").Select(v => (int)v).ToArray();
             double[] chani = f.Values(m_nlay, "CHANI");
@@ -394,6 +410,14 @@ namespace AHGW_Worker
                 ihdwet = MfFile.Integer(w[2], "IHDWET");
             }
             One("LPFVars", "HDRY:d WETFCT:d IWETIT:i IHDWET:i", MfFile.Number(t[1], "HDRY"), wetfct, iwetit, ihdwet);
+            var defined = ReadParameters(f, nplpf, true);
+            // an array that parameters define in a layer is given by its print code only
+            Func<string[], int, string, MfArray> array = (types, k, what) =>
+            {
+                if (!defined.Any(d => types.Contains(d.Item1) && d.Item2 == k + 1)) return f.Array(Cells, what);
+                f.Tokens("the print code of " + what);
+                return null;
+            };
             string[] names = { "HK", "HANI", "VKA", "SS", "SY", "VKCB", "WETDRY" };
             var props = new MfRows(Table("LPFProperties", "IJK:i HK:d HANI:d VKA:d SS:d SY:d WETDRY:d VKCB:d"), new[] { "IJK" }.Concat(names).ToArray());
             var lays = new MfRows(Table("LPFLayers", "Layer:i LAYTYP:i LAYAVG:i CHANI:d LAYVKA:i LAYWET:i AM_HK:d AM_HANI:d AM_VKA:d AM_SS:d AM_SY:d AM_WETDRY:d AM_VKCB:d"),
@@ -402,12 +426,12 @@ namespace AHGW_Worker
             {
                 string l = " of layer " + (k + 1);
                 var a = new MfArray[7];
-                a[0] = f.Array(Cells, "HK" + l);
-                if (chani[k] <= 0) a[1] = f.Array(Cells, "HANI" + l);
-                a[2] = f.Array(Cells, "VKA" + l);
-                if (m_transient) a[3] = f.Array(Cells, "Ss" + l);
-                if (m_transient && laytyp[k] != 0) a[4] = f.Array(Cells, "Sy" + l);
-                if (m_laycbd[k] != 0) a[5] = f.Array(Cells, "VKCB" + l);
+                a[0] = array(new[] { "HK" }, k, "HK" + l);
+                if (chani[k] <= 0) a[1] = array(new[] { "HANI" }, k, "HANI" + l);
+                a[2] = array(new[] { "VK", "VANI" }, k, "VKA" + l);
+                if (m_transient) a[3] = array(new[] { "SS" }, k, "Ss" + l);
+                if (m_transient && laytyp[k] != 0) a[4] = array(new[] { "SY" }, k, "Sy" + l);
+                if (m_laycbd[k] != 0) a[5] = array(new[] { "VKCB" }, k, "VKCB" + l);
                 if (laywet[k] != 0 && laytyp[k] != 0) a[6] = f.Array(Cells, "WETDRY" + l);
                 for (int n = 0; n < Cells; n++)
                     props.Add(new object[] { k * Cells + n + 1 }.Concat(a.Select(x => x == null ? null : (object)x.Values[n])).ToArray());
@@ -475,13 +499,15 @@ namespace AHGW_Worker
         {
             RequireGrid("RCH");
             string[] t = f.Tokens("item 2");
+            int np = 0;
             if (t[0].Equals("PARAMETER", StringComparison.OrdinalIgnoreCase))
             {
-                if (t.Length > 1 && MfFile.Integer(t[1], "NPRCH") > 0) throw new MfReadException("RCH parameters are not read");
+                np = t.Length > 1 ? MfFile.Integer(t[1], "NPRCH") : 0;
                 t = f.Tokens("item 2");
             }
             int nrchop = MfFile.Integer(t[0], "NRCHOP");
             m_cbFlags["IRCHCB"] = t.Length > 1 ? MfFile.Integer(t[1], "IRCHCB") : 0;
+            ReadParameters(f, np, false);
             One("RCHVars", "NRCHOP:i", nrchop);
             var arrays = new MfRows(Table("RCHArrays", "IJ:i SPID:i RECH:d IRCH:i"), "IJ", "SPID", "RECH", "IRCH");
             var mult = new MfRows(Table("RCHArrayMult", "SPID:i AM_RECH:d AM_IRCH:i"), "SPID", "AM_RECH", "AM_IRCH");
@@ -492,7 +518,9 @@ namespace AHGW_Worker
                 int inrech = MfFile.Integer(s[0], "INRECH"), inirch = s.Length > 1 ? MfFile.Integer(s[1], "INIRCH") : -1;
                 SpFlag("RCH_INRECH", p, inrech);
                 SpFlag("RCH_INIRCH", p, inirch);
-                MfArray rech = inrech >= 0 ? f.Array(Cells, "RECH of stress period " + (p + 1)) : null;
+                MfArray rech = inrech >= 0 && np == 0 ? f.Array(Cells, "RECH of stress period " + (p + 1)) : null;
+                // with parameters, the names of the INRECH parameters of the period
+                for (int n = 0; np > 0 && n < inrech; n++) f.Tokens("parameter " + (n + 1) + " of stress period " + (p + 1));
                 MfArray irch = nrchop == 2 && inirch >= 0 ? f.Array(Cells, "IRCH of stress period " + (p + 1)) : null;
                 if (rech == null && irch == null) continue;
                 for (int n = 0; n < Cells; n++)
@@ -509,13 +537,15 @@ namespace AHGW_Worker
         {
             RequireGrid("EVT");
             string[] t = f.Tokens("item 2");
+            int np = 0;
             if (t[0].Equals("PARAMETER", StringComparison.OrdinalIgnoreCase))
             {
-                if (t.Length > 1 && MfFile.Integer(t[1], "NPEVT") > 0) throw new MfReadException("EVT parameters are not read");
+                np = t.Length > 1 ? MfFile.Integer(t[1], "NPEVT") : 0;
                 t = f.Tokens("item 2");
             }
             int nevtop = MfFile.Integer(t[0], "NEVTOP");
             m_cbFlags["IEVTCB"] = t.Length > 1 ? MfFile.Integer(t[1], "IEVTCB") : 0;
+            ReadParameters(f, np, false);
             One("EVTVars", "NEVTOP:i", nevtop);
             var arrays = new MfRows(Table("EVTArrays", "IJ:i SPID:i SURF:d EVTR:d EXPD:d IEVT:i"), "IJ", "SPID", "SURF", "EVTR", "EXPD", "IEVT");
             var mult = new MfRows(Table("EVTArrayMult", "SPID:i AM_SURF:d AM_EVTR:d AM_EXPD:d AM_IEVT:i"), "SPID", "AM_SURF", "AM_EVTR", "AM_EXPD", "AM_IEVT");
@@ -529,7 +559,10 @@ namespace AHGW_Worker
                 {
                     int flag = v < s.Length ? MfFile.Integer(s[v], flags[v]) : -1;
                     SpFlag(flags[v], p, flag);
-                    if (flag >= 0 && (v < 3 || nevtop == 2)) a[v] = f.Array(Cells, flags[v].Substring(6) + " of stress period " + (p + 1));
+                    // with parameters, EVTR is given by the names of the INEVTR parameters of the period
+                    if (v == 1 && np > 0)
+                        for (int n = 0; n < flag; n++) f.Tokens("parameter " + (n + 1) + " of stress period " + (p + 1));
+                    else if (flag >= 0 && (v < 3 || nevtop == 2)) a[v] = f.Array(Cells, flags[v].Substring(6) + " of stress period " + (p + 1));
                 }
                 if (a.All(x => x == null)) continue;
                 for (int n = 0; n < Cells; n++)
@@ -643,10 +676,12 @@ namespace AHGW_Worker
                 if (t.Length > 1 && t[1].Equals("FUNCTION", StringComparison.OrdinalIgnoreCase))
                 {
                     names.Add(m, t[0], null, (f.Line() ?? "").Trim());
+                    m_multIds[t[0]] = m;
                     continue;
                 }
                 MfArray a = f.Array(Cells, "multiplier " + t[0]);
                 names.Add(m, t[0], a.Mult, null);
+                m_multIds[t[0]] = m;
                 for (int n = 0; n < Cells; n++) cells.Add(m, n + 1, a.Values[n]);
             }
             names.Done();
@@ -665,10 +700,92 @@ namespace AHGW_Worker
                 string name = f.Tokens("zone " + z)[0];
                 MfArray a = f.Array(Cells, "zone " + name);
                 names.Add(z, name, a.Mult);
+                m_zoneIds[name] = z;
                 for (int n = 0; n < Cells; n++) cells.Add(z, n + 1, (int)a.Values[n]);
             }
             names.Done();
             cells.Done();
+        }
+
+        /// <summary>Appends one row to a table (made with the spec when new).</summary>
+        void Add(string name, string spec, params object[] values)
+        {
+            var rows = new MfRows(Table(name, spec), spec.Split(' ').Select(x => x.Split(':')[0]).ToArray());
+            rows.Add(values);
+            rows.Done();
+        }
+
+        /// <summary>The np parameter definitions of a package: PARNAM PARTYP Parval NCLU
+        /// [INSTANCES n], the instance names, and per instance NCLU clusters [Layer] Mltarr Zonarr
+        /// [IZ...], into Params, ParInstances, Clusters and IZ (the multiplier and zone arrays by
+        /// the ids the MULT and ZONE files gave them). Returns the type and layer of each cluster.</summary>
+        List<Tuple<string, int>> ReadParameters(MfFile f, int np, bool withLayer)
+        {
+            var layers = new List<Tuple<string, int>>();
+            for (int n = 0; n < np; n++)
+            {
+                string[] t = f.Tokens("parameter " + (n + 1));
+                if (t.Length < 4) throw new MfReadException("parameter " + (n + 1) + " needs PARNAM PARTYP Parval NCLU");
+                string type = t[1].ToUpperInvariant();
+                int nclu = MfFile.Integer(t[3], "NCLU");
+                int ninst = t.Length > 5 && t[4].Equals("INSTANCES", StringComparison.OrdinalIgnoreCase) ? MfFile.Integer(t[5], "NUMINST") : 0;
+                Add("Params", "PARAMID:i PARNAM:s10 PARTYPE:s10 TABLECODE:i FIELDCODE:i PARVAL:d B:d KEYVAL:d BL:d BU:d BSCAL:d LN:i ISENS:i LOGINTERP:i LOGMINVAL:d TIED:i SOURCE:i",
+                    ++m_paramId, t[0], type, null, null, MfFile.Number(t[2], "Parval"));
+                for (int i = 0; i < Math.Max(1, ninst); i++)
+                {
+                    string instance = ninst > 0 ? f.Tokens("instance " + (i + 1) + " of " + t[0])[0] : null;
+                    Add("ParInstances", "PARINSTID:i INSTNAME:s10 PARAMID:i", ++m_instanceId, instance, m_paramId);
+                    for (int c = 0; c < nclu; c++)
+                    {
+                        string[] cl = f.Tokens("cluster " + (c + 1) + " of " + t[0]);
+                        int at = withLayer ? 1 : 0;
+                        if (cl.Length < at + 2) throw new MfReadException("cluster " + (c + 1) + " of " + t[0] + " is short");
+                        int? layer = withLayer ? MfFile.Integer(cl[0], "Layer") : (int?)null;
+                        int id;
+                        object mult = m_multIds.TryGetValue(cl[at], out id) ? (object)id : null;
+                        object zone = m_zoneIds.TryGetValue(cl[at + 1], out id) ? (object)id : null;
+                        Add("Clusters", "CLUSTERID:i PARINSTID:i LAYER:i ZONEID:i MULTID:i", ++m_clusterId, m_instanceId, Obj(layer), zone, mult);
+                        if (zone != null)
+                            foreach (string iz in cl.Skip(at + 2))
+                                Add("IZ", "CLUSTERID:i IZ:i", m_clusterId, MfFile.Integer(iz, "IZ"));
+                        if (layer.HasValue) layers.Add(Tuple.Create(type, layer.Value));
+                    }
+                }
+            }
+            return layers;
+        }
+
+        // CHOB, DROB, RVOB (MODFLOW-2000): NQ NQC NQT [IUOBSV] / TOMULT EVF / per group NQOB NQCL,
+        // its observations OBSNAM IREFSP TOFFSET HOBS STATISTIC STAT-FLAG PLOT-SYMBOL and its
+        // cells Layer Row Column Factor
+        void ReadFlowObservations(MfFile f, string type, string tomult, string evf)
+        {
+            RequireGrid(type + " observations");
+            int nq = MfFile.Integer(f.Tokens("item 1")[0], "NQ");
+            string[] t = f.Tokens(tomult);
+            m_obsVars[tomult] = MfFile.Number(t[0], tomult);
+            if (t.Length > 1) m_obsVars[evf] = MfFile.Number(t[1], evf);
+            for (int g = 0; g < nq; g++)
+            {
+                string[] n = f.Tokens("group " + (g + 1));
+                int nqob = MfFile.Integer(n[0], "NQOB"), nqcl = Math.Abs(MfFile.Integer(n[1], "NQCL"));
+                m_flobId++;
+                for (int o = 0; o < nqob; o++)
+                {
+                    string[] ob = f.Tokens("observation " + (o + 1) + " of group " + (g + 1));
+                    if (ob.Length < 4) throw new MfReadException("observation " + (o + 1) + " of group " + (g + 1) + " is short");
+                    Func<int, object> num = i => i < ob.Length ? (object)MfFile.Number(ob[i], "observation") : null;
+                    Func<int, object> integer = i => i < ob.Length ? (object)MfFile.Integer(ob[i], "observation") : null;
+                    Add("FLOB", "FLOBID:i FLOBTYPE:s4 OBSNAM:s12 IREFSP:i TOFFSET:d HOBS:d HSIM:d STATISTIC:d STATFLAG:i PLOTSYMBOL:i",
+                        m_flobId, type, ob[0], integer(1), num(2), num(3), null, num(4), integer(5), integer(6));
+                }
+                for (int c = 0; c < nqcl; c++)
+                {
+                    string[] cell = f.Tokens("cell " + (c + 1) + " of group " + (g + 1));
+                    int k = MfFile.Integer(cell[0], "Layer"), i = MfFile.Integer(cell[1], "Row"), j = MfFile.Integer(cell[2], "Column");
+                    Add("FLOBFactors", "FLOBID:i IJK:i FACTOR:d", m_flobId, MfGrid.IJK(i, j, k, m_nrow, m_ncol), MfFile.Number(cell[3], "Factor"));
+                }
+            }
         }
 
         /// <summary>A solver file: one line per group of fields, each line holding as many of

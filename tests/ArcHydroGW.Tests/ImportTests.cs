@@ -124,8 +124,8 @@ namespace ArcHydroGW.Tests
             File.WriteAllText(doc, "");
             ImportModel.Gp(doc, true, "ImportMODFLOWModel", gdb, exe, Path.Combine(folder, "model.nam"), "Grid", Prj, "1000", "2000", "30", "Boundary", "Cell2D", "Node2D");
 
-            string Before(string t) => Path.Combine(folder, "model.gdb", t);
-            string After(string t) => Path.Combine(gdb, t);
+            Func<string, string> Before = t => Path.Combine(folder, "model.gdb", t);
+            Func<string, string> After = t => Path.Combine(gdb, t);
             Action<string, string, string[]> same = (before, after, fields) =>
                 Assert.Equal(ImportModel.Text(Before(before), fields).OrderBy(r => r), ImportModel.Text(After(after), fields).OrderBy(r => r));
             same("DISVARS", "DISVars", new[] { "NLAY", "NROW", "NCOL", "ITMUNI", "LENUNI" });
@@ -156,6 +156,24 @@ namespace ArcHydroGW.Tests
             same("OCVARS", "OCVars", new[] { "IHEDUN", "IBDOPT" });
             same("CBFlags", "CBFlags", new[] { "ILPFCB", "IRIVCB", "IWELCB", "IRCHCB" });
             CheckGrid(gdb, new[] { 100.0, 200, 300, 400 }, new[] { 50.0, 50, 50 });
+
+            // the packages with parameters, the flow observations and the parameter estimation
+            string nam2 = Path.Combine(folder, "model2.nam"), gdb2 = Path.Combine(folder, "back2.gdb");
+            File.WriteAllLines(nam2, File.ReadAllLines(Path.Combine(folder, "model.nam"))
+                .Select(l => l.Replace("model.lpf", "model.lpfp").Replace("model.rch", "model.rchp").Replace("model.evt", "model.evtp"))
+                .Concat(new[] { "CHOB 40 model.chob", "DROB 41 model.drob", "RVOB 42 model.rvob", "PES 43 model.pes" }));
+            Directory.CreateDirectory(gdb2);
+            ImportModel.Gp(doc, true, "ImportMODFLOWTables", exe, nam2, gdb2);
+            After = t => Path.Combine(gdb2, t);
+            same("Params", "Params", new[] { "PARAMID", "PARNAM", "PARTYPE", "PARVAL" });
+            same("PARINSTANCES", "ParInstances", new[] { "PARINSTID", "INSTNAME", "PARAMID" });
+            same("CLUSTERS", "Clusters", new[] { "CLUSTERID", "PARINSTID", "LAYER", "ZONEID", "MULTID" });
+            same("IZ", "IZ", new[] { "CLUSTERID", "IZ" });
+            same("FLOB", "FLOB", new[] { "FLOBID", "FLOBTYPE", "OBSNAM", "IREFSP", "TOFFSET", "HOBS", "STATISTIC", "STATFLAG", "PLOTSYMBOL" });
+            same("FLOBFACTORS", "FLOBFactors", new[] { "FLOBID", "IJK", "FACTOR" });
+            same("OBSVARS", "OBSVars", new[] { "TOMULTCH", "EVFCH", "TOMULTDR", "EVFDR", "TOMULTRV", "EVFRV" });
+            same("PES", "PES", new[] { "MAXITER", "MAXCHANGE", "TOL", "SOSC", "IBEFLG", "IYCFLG", "IOSTAR", "NOPT", "NFIT", "SOSR", "RMAR", "RMARM", "IAP", "IPRCOV", "IPRINT", "LPRINT", "CSA", "FCONV", "LASTX" });
+            same("LPFLAYERS", "LPFLayers", new[] { "LAYER", "LAYTYP", "CHANI" });
         }
     }
 }
