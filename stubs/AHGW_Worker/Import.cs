@@ -16,9 +16,17 @@ namespace AHGW_Worker
         /// solver, parameter, zone, multiplier and observation tables). The caller has deleted the
         /// old MODFLOW tables of the geodatabase first. The bundled MODFLOW executable is not run:
         /// the name file and the package files it lists are read here as MODFLOW reads them
-        /// (ImportTables.cs); a package that can't be read stops the import with an error naming it.
+        /// (ImportFiles.cs, ImportTables.cs): DIS, BAS6, MULT, ZONE, BCF6, LPF (with parameters),
+        /// WEL, RIV, DRN, GHB, CHD, RCH and EVT (with parameters), OC (in words or numbers), HFB6,
+        /// the solvers SIP, SOR, PCG, DE4, GMG and LMG, OBS, CHOB, DROB, RVOB and PES. A name-file
+        /// entry commented out ("#Ftype Nunit Fname") is a NameFile row not used (Use 0) and is not
+        /// read; output and list files (LIST, DATA, DATA(BINARY), GLOBAL...) are rows only. Any
+        /// other package, or one that can't be read (parameters of the list packages and HFB6,
+        /// binary arrays, a short or broken item), stops the import with an error naming it. The
+        /// empty output tables (OutputFiles, OutputTime, OutputHead, OutputDrawdown, OutputFlow)
+        /// and CellIndex are made too.
         /// </summary>
-        /// <param name="szMf2kexe">Path of the MODFLOW-2000 executable (default: the install's MF2K\mf2k_ahgw.exe).</param>
+        /// <param name="szMf2kexe">Path of the MODFLOW-2000 executable (default: the install's MF2K\mf2k_ahgw.exe); not run.</param>
         /// <param name="szNameFile">Path of the model's name file (.mfn, .mfs, .nam).</param>
         /// <param name="szGDBName">Path of the geodatabase written.</param>
         /// <param name="nType">What to import: 0 (the import of the tables).</param>

@@ -21,7 +21,10 @@ namespace ArcHydroGW.Tests
         public void ImportTablesReadsTheModelFiles()
         {
             var m = new ImportModel("tables");
+            // a table of an earlier import, of a package this model lacks: deleted first
+            File.WriteAllText(m.T("GHB.tab"), "!table\nOBJECTID:oid\tIJK:integer\n1\t5\n");
             m.ImportTables();
+            Assert.False(File.Exists(m.T("GHB.tab")));
             var dis = ImportModel.Rows(m.T("DISVars")).Single();
             Assert.Equal(new[] { 2, 3, 4, 4, 2 }, new[] { "NLAY", "NROW", "NCOL", "ITMUNI", "LENUNI" }.Select(f => Int(dis[f])));
             Assert.Equal(new[] { "R 1 100", "R 2 100", "R 3 100", "R 4 100", "C 1 50", "C 2 60", "C 3 70" }, ImportModel.Text(m.T("DELRC"), "Direction", "Num", "Width"));
