@@ -21,7 +21,7 @@ namespace AHGW_Worker
         /// the solvers SIP, SOR, PCG, DE4, GMG and LMG, OBS, CHOB, DROB, RVOB and PES. A name-file
         /// entry commented out ("#Ftype Nunit Fname") is a NameFile row not used (Use 0) and is not
         /// read; output and list files (LIST, DATA, DATA(BINARY), GLOBAL...) are rows only. Any
-        /// other package, or one that can't be read (parameters of the list packages and HFB6,
+        /// other package, or one that can't be read (parameters of the list packages,
         /// binary arrays, a short or broken item), stops the import with an error naming it. The
         /// empty output tables (OutputFiles, OutputTime, OutputHead, OutputDrawdown, OutputFlow)
         /// and CellIndex are made too.

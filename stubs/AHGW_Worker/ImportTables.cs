@@ -651,15 +651,31 @@ namespace AHGW_Worker
         {
             RequireGrid("HFB6");
             string[] t = f.Tokens("item 1");
-            if (MfFile.Integer(t[0], "NPHFB") > 0) throw new MfReadException("HFB parameters are not read");
+            int np = MfFile.Integer(t[0], "NPHFB");
             int n = MfFile.Integer(t.Length > 2 ? t[2] : "0", "NHFBNP");
-            var rows = new MfRows(Table("HFB6", "IJK1:i IJK2:i HYDCHR:d FACTOR:d SOURCEID:i"), "IJK1", "IJK2", "HYDCHR");
-            for (int b = 0; b < n; b++)
+            var barriers = new List<object[]>();
+            Func<string, object, object[]> barrier = (what, key) =>
             {
-                string[] c = f.Tokens("barrier " + (b + 1));
+                string[] c = f.Tokens(what);
+                if (c.Length < 6) throw new MfReadException(what + " is short");
                 int[] v = c.Take(5).Select(x => MfFile.Integer(x, "barrier cell")).ToArray();
-                rows.Add(MfGrid.IJK(v[1], v[2], v[0], m_nrow, m_ncol), MfGrid.IJK(v[3], v[4], v[0], m_nrow, m_ncol), MfFile.Number(c[5], "Hydchr"));
+                double value = MfFile.Number(c[5], "Hydchr");
+                // a barrier of a parameter has the parameter's key value as HYDCHR and its factor
+                return new object[] { MfGrid.IJK(v[1], v[2], v[0], m_nrow, m_ncol), MfGrid.IJK(v[3], v[4], v[0], m_nrow, m_ncol), key ?? value, key == null ? null : (object)value };
+            };
+            // parameters: PARNAM HFB Parval NLST and their NLST barriers Layer IROW1 ICOL1 IROW2 ICOL2 Factor
+            for (int p = 0; p < np; p++)
+            {
+                string[] d = f.Tokens("parameter " + (p + 1));
+                if (d.Length < 4) throw new MfReadException("parameter " + (p + 1) + " needs PARNAM PARTYP Parval NLST");
+                Add("Params", "PARAMID:i PARNAM:s10 PARTYPE:s10 TABLECODE:i FIELDCODE:i PARVAL:d B:d KEYVAL:d BL:d BU:d BSCAL:d LN:i ISENS:i LOGINTERP:i LOGMINVAL:d TIED:i SOURCE:i",
+                    ++m_paramId, d[0], d[1].ToUpperInvariant(), null, null, MfFile.Number(d[2], "Parval"), null, (double)m_paramId);
+                int nlst = MfFile.Integer(d[3], "NLST");
+                for (int b = 0; b < nlst; b++) barriers.Add(barrier("barrier " + (b + 1) + " of " + d[0], (double)m_paramId));
             }
+            for (int b = 0; b < n; b++) barriers.Add(barrier("barrier " + (b + 1), null));
+            var rows = new MfRows(Table("HFB6", "IJK1:i IJK2:i HYDCHR:d FACTOR:d SOURCEID:i"), "IJK1", "IJK2", "HYDCHR", "FACTOR");
+            foreach (object[] r in barriers) rows.Add(r);
             rows.Done();
         }
 

@@ -23,6 +23,9 @@ namespace ArcHydroGW.Tests
             var m = new ImportModel("tables");
             // a table of an earlier import, of a package this model lacks: deleted first
             File.WriteAllText(m.T("GHB.tab"), "!table\nOBJECTID:oid\tIJK:integer\n1\t5\n");
+            // a barrier of parameter BARRIER and one of its own
+            File.AppendAllText(m.File_("m.nam"), "HFB6 20 m.hfb\n");
+            m.Write("m.hfb", "1 1 1", "BARRIER HFB 0.002 1", "1 2 2 2 3 0.5", "1 1 1 2 1 0.001", "1", "BARRIER");
             m.ImportTables();
             Assert.False(File.Exists(m.T("GHB.tab")));
             var dis = ImportModel.Rows(m.T("DISVars")).Single();
@@ -42,6 +45,8 @@ namespace ArcHydroGW.Tests
             Assert.Equal("50 30 1 0.001 0.01", ImportModel.Text(m.T("PCG"), "MXITER", "ITER1", "NPCOND", "HCLOSE", "RCLOSE").Single());
             Assert.Equal(" 50 50 51   50 ", ImportModel.Text(m.T("CBFlags"), "IBCFCB", "ILPFCB", "IRIVCB", "IWELCB", "IDRNCB", "IGHBCB", "IRCHCB", "IEVTCB").Single());
             Assert.Equal("0 0 30 0 1", ImportModel.Text(m.T("OCVars"), "IHEDFM", "IDDNFM", "IHEDUN", "IDDNUN", "IBDOPT").Single());
+            Assert.Equal(new[] { "6 7 1 0.5", "1 5 0.001 " }, ImportModel.Text(m.T("HFB6"), "IJK1", "IJK2", "HYDCHR", "FACTOR"));
+            Assert.Equal("1 BARRIER HFB 0.002 1", ImportModel.Text(m.T("Params"), "PARAMID", "PARNAM", "PARTYPE", "PARVAL", "KEYVAL").Single());
             Assert.Equal(24, ImportModel.Rows(m.T("CellIndex")).Count);
             Assert.Equal(Path.Combine(m.Model, "m.nam"), ImportModel.Rows(m.T("MDFGlobals")).Single()["NameFilePath"]);
         }
