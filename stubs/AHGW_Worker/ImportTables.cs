@@ -177,7 +177,10 @@ namespace AHGW_Worker
                     catch (IOException ex) { return Fail("The package " + package + " file " + e.Item3 + " can't be read: " + ex.Message); }
                     try { Read(package, f); }
                     catch (MfReadException ex) { return Fail("The package " + package + " (" + e.Item3 + ") can't be read: " + ex.Message + "."); }
-                    catch (FormatException ex) { return Fail("The package " + package + " (" + e.Item3 + ") can't be read: " + ex.Message); }
+                    catch (Exception ex) when (ex is FormatException || ex is IOException || ex is IndexOutOfRangeException)
+                    {
+                        return Fail("The package " + package + " (" + e.Item3 + ") can't be read: " + ex.Message);
+                    }
                     Message("Read " + package + " from " + e.Item3 + ".");
                 }
             }
