@@ -228,8 +228,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
 
         /// <summary>
         /// A blob stored in the File field wins. It is written to a new temporary file and that
-        /// path is returned (of the file taken out of it when the row's Compress is set). The Path field is used only when there is no File field, the blob is
-        /// null, or the save failed. An empty result makes the readers return false.
+        /// path is returned (the file's own when Compress says the blob is a zip archive). The
+        /// Path field is used only when there is no File field, the blob is null, or the save
+        /// failed. An empty result makes the readers return false.
         /// </summary>
         private string GetFileName(IRow a_row)
         {
