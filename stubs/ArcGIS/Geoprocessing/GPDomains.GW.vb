@@ -86,7 +86,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
         Public Overrides Function MemberOf(ByVal value As IGPValue) As IGPMessage
             Dim ext As String = IO.Path.GetExtension(value.GetAsText()).TrimStart("."c)
-            If FileTypes.Count = 0 OrElse FileTypes.Any(Function(t) String.Equals(t, ext, StringComparison.OrdinalIgnoreCase)) Then Return New GPMessageClass()
+            If FileTypes.Count = 0 OrElse FileTypes.Any(Function(t) t = "*" OrElse String.Equals(t, ext, StringComparison.OrdinalIgnoreCase)) Then Return New GPMessageClass()
             Return Refuse("The file type is not one of: " & String.Join(", ", FileTypes))
         End Function
     End Class
