@@ -26,10 +26,9 @@ namespace ArcMapHost
         /// COMException.</summary>
         public IGPTool GetToolbyNameString(string name)
         {
-            foreach (IGPFunctionFactory factory in Host.Factories())
-                if (factory.GetFunctionName(name) != null)
-                    return new FactoryTool(name, factory.GetFunction(name));
-            throw new COMException("no tool named " + name);
+            IGPFunction function = GPToolRunner.Find(name);
+            if (function == null) throw new COMException("no tool named " + name);
+            return new FactoryTool(name, function);
         }
     }
 
@@ -64,7 +63,7 @@ namespace ArcMapHost
         public static bool RunTool(string toolName, IList<string> values)
         {
             IGPMessages messages = new GPMessagesClass();
-            bool ok = RunnerRun(toolName, values, messages);
+            bool ok = GPToolRunner.Run(toolName, values, messages);
             for (int i = 0; i < messages.Count; i++)
             {
                 IGPMessage m = messages.GetMessage(i);
@@ -72,22 +71,6 @@ namespace ArcMapHost
                 Console.WriteLine((m.IsError() ? "error: " : m.IsWarning() ? "warning: " : "") + m.Description);
             }
             return ok;
-        }
-
-        /// <summary>ESRI.ArcGIS.Geoprocessing.GPToolRunner.Run, looked up in the stand-in's
-        /// libraries.</summary>
-        static bool RunnerRun(string toolName, IList<string> values, IGPMessages messages)
-        {
-            Type runner = typeof(IGPMessages).Assembly.GetType("ESRI.ArcGIS.Geoprocessing.GPToolRunner");
-            if (runner == null) throw new InvalidOperationException("the geoprocessing runner is not part of this build");
-            try
-            {
-                return (bool)runner.GetMethod("Run").Invoke(null, new object[] { toolName, values, messages });
-            }
-            catch (System.Reflection.TargetInvocationException e)
-            {
-                throw e.InnerException;
-            }
         }
 
         /// <summary>The host's tool dialog: a text box per parameter (named after it, holding the
