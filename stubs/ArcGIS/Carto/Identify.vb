@@ -116,3 +116,71 @@ Namespace ESRI.ArcGIS.Carto
     End Class
 
 End Namespace
+
+Namespace ESRI.ArcGIS.Carto
+
+    ''' <summary>A standalone table is also the table it shows: every table call goes to it.</summary>
+    Partial Public Class StandaloneTable
+        Implements ITable
+
+        Private ReadOnly Property Fields As IFields Implements IClass.Fields
+            Get
+                Return Table.Fields
+            End Get
+        End Property
+        Private ReadOnly Property CLSID As ESRI.ArcGIS.esriSystem.UID Implements IClass.CLSID
+            Get
+                Return Table.CLSID
+            End Get
+        End Property
+        Private ReadOnly Property EXTCLSID As ESRI.ArcGIS.esriSystem.UID Implements IClass.EXTCLSID
+            Get
+                Return Table.EXTCLSID
+            End Get
+        End Property
+        Private ReadOnly Property OIDFieldName As String Implements IClass.OIDFieldName
+            Get
+                Return Table.OIDFieldName
+            End Get
+        End Property
+        Private ReadOnly Property HasOID As Boolean Implements IClass.HasOID
+            Get
+                Return Table.HasOID
+            End Get
+        End Property
+        Private Function FindField(ByVal name As String) As Integer Implements IClass.FindField
+            Return Table.FindField(name)
+        End Function
+        Private Sub AddField(ByVal field As IField) Implements IClass.AddField
+            Table.AddField(field)
+        End Sub
+        Private Sub DeleteField(ByVal field As IField) Implements IClass.DeleteField
+            Table.DeleteField(field)
+        End Sub
+        Private Function CreateRow() As IRow Implements ITable.CreateRow
+            Return Table.CreateRow()
+        End Function
+        Private Function Search(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As ICursor Implements ITable.Search
+            Return Table.Search(filter, Recycling)
+        End Function
+        Private Function Update(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As ICursor Implements ITable.Update
+            Return Table.Update(filter, Recycling)
+        End Function
+        Private Function Insert(ByVal useBuffering As Boolean) As ICursor Implements ITable.Insert
+            Return Table.Insert(useBuffering)
+        End Function
+        Private Function CreateRowBuffer() As IRowBuffer Implements ITable.CreateRowBuffer
+            Return Table.CreateRowBuffer()
+        End Function
+        Private Function RowCount(ByVal filter As IQueryFilter) As Integer Implements ITable.RowCount
+            Return Table.RowCount(filter)
+        End Function
+        Private Sub DeleteSearchedRows(ByVal filter As IQueryFilter) Implements ITable.DeleteSearchedRows
+            Table.DeleteSearchedRows(filter)
+        End Sub
+        Private Function SelectRows(ByVal filter As IQueryFilter, ByVal selType As esriSelectionType, ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet Implements ITable.Select
+            Return Table.Select(filter, selType, selOption, selectionContainer)
+        End Function
+    End Class
+
+End Namespace
