@@ -62,6 +62,7 @@ namespace ArcMapHost
             // The map puts each added layer on top: add the bottom one first.
             for (int i = layers.Count - 1; i >= 0; i--) map.AddLayer(layers[i]);
             Document.FocusMap = map;
+            Document.SelectedItem = null;
             Document.Title = Path.GetFileName(path);
             Document.Path = path;
             StandInData.FocusMap = map;
