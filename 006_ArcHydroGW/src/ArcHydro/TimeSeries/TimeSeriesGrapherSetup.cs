@@ -82,6 +82,7 @@ namespace ArcHydroGW.ArcHydro.TimeSeries
 			string a_TSTableTypeFld,
 			string a_TSTableTypeValue)
 		{
+			m_application = a_application;
 			FormTimeSeriesGrapher frmForm = new FormTimeSeriesGrapher(
 				a_application, 
 				a_SourceLayer,

@@ -188,22 +188,20 @@ namespace ArcHydroGW.ArcHydro.TimeSeries
         {
             // Passes the settings kept from the last accepted dialog so the form can be prefilled;
             // on first use these are all null or false.
-            m_tsSetup.OpenTimeSeriesGrapherForm(m_application, m_SourceLayer, m_TSTable, m_SourceLayerUniqueIDFld, m_TSTableUniqueIDFld, m_TSTableDateTimeFld, m_TSTableValueFld, m_TSTableTypeEnabled, m_TSTableTypeFld, m_TSTableTypeValue);
-
-            // Relies on frm having been assigned elsewhere; it is not set in this class.
-            if (frm.ShowDialog() == DialogResult.OK)
+            // The choices of the form the setup opens are read back from the setup.
+            if (m_tsSetup.OpenTimeSeriesGrapherForm(m_application, m_SourceLayer, m_TSTable, m_SourceLayerUniqueIDFld, m_TSTableUniqueIDFld, m_TSTableDateTimeFld, m_TSTableValueFld, m_TSTableTypeEnabled, m_TSTableTypeFld, m_TSTableTypeValue) == DialogResult.OK)
             {
                 // get the time series info
-                m_TSTable = frm.TimeSeriesTable;
-                m_SourceLayer = frm.SourceLayer;
-                m_SourceLayerUniqueIDFld = frm.SourceUniqueIDFldText;
-                m_TSTableUniqueIDFld = frm.TimeSeriesUniqueIDFld;
-                m_TSTableDateTimeFld = frm.TimeSeriesDateTimeFld;
-                m_TSTableValueFld = frm.TimeSeriesValueFld;
-                m_TSTableName = frm.TimeSeriesTableText;
-                m_TSTableTypeFld = frm.TimeSeriesTypeFld;
-                m_TSTableTypeValue = frm.TimeSeriesTypeValue;
-                m_TSTableTypeEnabled = frm.TimeSeriesTypeEnabled;
+                m_TSTable = m_tsSetup.TimeSeriesTable;
+                m_SourceLayer = m_tsSetup.SourceLayer;
+                m_SourceLayerUniqueIDFld = m_tsSetup.SourceUniqueIDFldText;
+                m_TSTableUniqueIDFld = m_tsSetup.TimeSeriesUniqueIDFld;
+                m_TSTableDateTimeFld = m_tsSetup.TimeSeriesDateTimeFld;
+                m_TSTableValueFld = m_tsSetup.TimeSeriesValueFld;
+                m_TSTableName = m_tsSetup.TimeSeriesTableText;
+                m_TSTableTypeFld = m_tsSetup.TimeSeriesTypeFld;
+                m_TSTableTypeValue = m_tsSetup.TimeSeriesTypeValue;
+                m_TSTableTypeEnabled = m_tsSetup.TimeSeriesTypeEnabled;
 
                 // The setup object keeps its own copy of each value, so every new field above
                 // needs a matching assignment here to reach the grapher.
