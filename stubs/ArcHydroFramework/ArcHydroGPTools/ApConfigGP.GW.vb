@@ -28,8 +28,11 @@ Namespace ESRI.APWR.ArcHydroGPTools
             m_logFileHeader = logFileHeader
         End Sub
 
+        ''' <summary>A new element of that name, appended as the parent's last child.</summary>
         Public Shared Function CreateAndInsertNode(ByVal parent As IXMLDOMNode, ByVal name As String) As IXMLDOMNode
-            Throw New NotImplementedException()
+            Dim node As System.Xml.XmlNode = MSXML2.DOMNodeClass.Unwrap(parent)
+            Dim doc As System.Xml.XmlDocument = If(TypeOf node Is System.Xml.XmlDocument, CType(node, System.Xml.XmlDocument), node.OwnerDocument)
+            Return MSXML2.DOMNodeClass.Wrap(node.AppendChild(doc.CreateElement(name)))
         End Function
 
         ''' <summary>
