@@ -489,9 +489,8 @@ namespace ArcHydroGW.ModflowAnalyst.Toolbar
                 pDStat.Field = a_fieldname;
                 pDStat.Cursor = pCursor as ICursor;
 
-                // The array is first sized to the unique count and then grows by one for each
-                // value, so the first values fill indexes 0..n-1 and the extra slots end up null.
-                retvalues = new string[pDStat.UniqueValueCount];
+                // The array starts empty and grows by one for each value.
+                retvalues = new string[0];
 
                 IEnumerator uvenum = pDStat.UniqueValues;
                 uvenum.Reset();
