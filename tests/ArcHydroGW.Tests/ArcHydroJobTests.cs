@@ -60,15 +60,116 @@ namespace ArcHydroGW.Tests
             return list.ToArray();
         }
 
-        internal static void Fill(string control, string value) =>
-            Dialogs.Fills.Add(new System.Collections.Generic.KeyValuePair<string, string>(control, value));
+    }
 
-        internal static void Answer(params string[] buttons) { foreach (string b in buttons) Dialogs.Answers.Enqueue(b); }
+    /// <summary>The user before the host's windows: each step acts on the dialog with that title
+    /// when it is the window on top (filling its controls, pressing its buttons); a dialog no step
+    /// expects is written down and closed after a second, and every dialog after 30 seconds.</summary>
+    internal sealed class User
+    {
+        readonly System.Collections.Generic.List<System.Collections.Generic.KeyValuePair<string, Action<Form>>> m_steps =
+            new System.Collections.Generic.List<System.Collections.Generic.KeyValuePair<string, Action<Form>>>();
+        internal readonly System.Collections.Generic.List<string> Seen = new System.Collections.Generic.List<string>();
+        const System.Reflection.BindingFlags Members = System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic;
+
+        internal User On(string title, Action<Form> act)
+        {
+            m_steps.Add(new System.Collections.Generic.KeyValuePair<string, Action<Form>>(title, act));
+            return this;
+        }
+
+        /// <summary>Fills the dialog's controls (name=value) and presses a button.</summary>
+        internal User On(string title, string button, params string[] fills) => On(title, f =>
+        {
+            foreach (string fill in fills) Fill(f, fill.Substring(0, fill.IndexOf('=')), fill.Substring(fill.IndexOf('=') + 1));
+            if (button != null) Press(f, button);
+        });
+
+        internal static T Get<T>(Control f, string name) where T : class =>
+            f.Controls.Find(name, true).OfType<T>().FirstOrDefault() ?? f.GetType().GetField(name, Members)?.GetValue(f) as T;
+
+        /// <summary>A text box's text, a combo box's item, a check box as a click sets it.</summary>
+        internal static void Fill(Form f, string name, string value)
+        {
+            Control c = Get<Control>(f, name);
+            if (c == null) throw new ArgumentException(f.Text + " has no control " + name);
+            if (c is CheckBox check)
+            {
+                if (check.Checked != bool.Parse(value))
+                    typeof(Control).GetMethod("OnClick", Members).Invoke(check, new object[] { EventArgs.Empty });
+            }
+            else if (c is ComboBox box && box.Items.Cast<object>().Any(i => box.GetItemText(i) == value))
+            {
+                // Picked as a user picks it: the choice is also committed.
+                box.SelectedItem = box.Items.Cast<object>().First(i => box.GetItemText(i) == value);
+                typeof(ComboBox).GetMethod("OnSelectionChangeCommitted", Members).Invoke(box, new object[] { EventArgs.Empty });
+            }
+            else if (c is NumericUpDown number) number.Value = decimal.Parse(value, System.Globalization.CultureInfo.InvariantCulture);
+            else c.Text = value;
+        }
+
+        internal static void Press(Form f, string button) =>
+            All(f).OfType<Button>().First(b => b.Visible && b.Text.Replace("&", "") == button).PerformClick();
+
+        static System.Collections.Generic.IEnumerable<Control> All(Control c)
+        {
+            foreach (Control child in c.Controls)
+            {
+                yield return child;
+                foreach (Control d in All(child)) yield return d;
+            }
+        }
+
+        /// <summary>Chooses a file in the file dialog.</summary>
+        internal User ChooseFile(string file) => On("Open", f =>
+        {
+            All(f).OfType<ComboBox>().First(b => b.DropDownStyle == ComboBoxStyle.DropDown).Text = file;
+            Press(f, "Open");
+        });
+
+        internal void Run(Action run)
+        {
+            double wait = Dialogs.CloseAfter;
+            // The host leaves the dialogs to the user (it would close them after that many seconds).
+            Dialogs.CloseAfter = 3600;
+            int step = 0;
+            bool busy = false;
+            DateTime start = DateTime.Now;
+            var since = new System.Collections.Generic.Dictionary<Form, DateTime>();
+            var timer = new Timer { Interval = 50 };
+            timer.Tick += (s, e) =>
+            {
+                var forms = Application.OpenForms.Cast<Form>().Where(x => x.Visible).ToList();
+                Form top = forms.LastOrDefault(x => x.Modal) ?? forms.LastOrDefault();
+                if (top == null || busy) return;
+                if (!since.ContainsKey(top)) since[top] = DateTime.Now;
+                if (step < m_steps.Count && top.Text.StartsWith(m_steps[step].Key) && (DateTime.Now - start).TotalSeconds < 30)
+                {
+                    Action<Form> act = m_steps[step++].Value;
+                    Seen.Add(Dialogs.Describe(top));
+                    busy = true;
+                    top.BeginInvoke(new Action(() => { busy = false; act(top); }));
+                }
+                else if ((DateTime.Now - since[top]).TotalSeconds > 1 || (DateTime.Now - start).TotalSeconds > 30)
+                {
+                    Seen.Add(Dialogs.Describe(top));
+                    since.Remove(top);
+                    top.BeginInvoke(new Action(top.Close));
+                }
+            };
+            timer.Start();
+            try { run(); }
+            finally { timer.Stop(); Dialogs.CloseAfter = wait; }
+            Assert.True(step == m_steps.Count, "dialogs seen: " + string.Join("\n", Seen));
+        }
     }
 
     public class ArcHydroJobTests
     {
         static Host Host => TestHost.Host;
+
+        static readonly string[] GrapherSetup = { "cbxSourceLayer=Well", "cbxSourceIDFld=HydroID", "cbxTSTable=TimeSeries",
+            "cbxTSIDFld=FeatureID", "cbxTSDateFld=TSDateTime", "cbxTSValueFld=TSValue" };
 
         [Fact]
         public void TextImportInsertsEachCsvLineAsAPointWithItsAttributesAndHydroID()
@@ -76,18 +177,32 @@ namespace ArcHydroGW.Tests
             var data = new GwData();
             string csv = Path.Combine(data.Folder, "pts.csv");
             File.WriteAllText(csv, "X,Y,Elev,Name\n1000.5,2000.25,10.5,A\n1100,2100,11,B\n1200,2200,12.75,C\n");
-            GwData.Fill("FileName", csv);
-            GwData.Answer("Open");
-            GwData.Fill("m_togHeadingRow", "true");
-            GwData.Answer("Next >");
-            GwData.Fill("m_togHydroID", "true");
-            GwData.Answer("Finish");
-            Host.Run("ArcHydroGW.ArcHydro.Import.TextImportCommand");
+            var user = new User().ChooseFile(csv)
+                .On("File Import Wizard - Step 1", "Next >", "m_togHeadingRow=true")
+                .On("File Import Wizard - Step 2", "Finish", "m_togHydroID=true")
+                .On("Text Import", "OK");
+            user.Run(() => Host.Run("ArcHydroGW.ArcHydro.Import.TextImportCommand"));
+            Assert.Contains("3 features created.", user.Seen.Last());
             Assert.Equal(new[] { "A", "B", "C" }, data.Rows("Well", "Name", "OBJECTID > 2"));
             Assert.Equal(new[] { "10.5", "11", "12.75" }, data.Rows("Well", "Elev", "OBJECTID > 2"));
             Assert.Equal(new[] { "13", "14", "15" }, data.Rows("Well", "HydroID", "OBJECTID > 2"));
-            var shapes = data.Rows("Well", "Shape", "OBJECTID > 2");
-            Assert.Equal("POINT Z (1000.5 2000.25 0)", shapes[0]);
+            // The point class has Z: its points are made Z aware with Z 0.
+            Assert.Equal(new[] { "POINT Z (1000.5 2000.25 0)", "POINT Z (1100 2100 0)", "POINT Z (1200 2200 0)" }, data.Rows("Well", "Shape", "OBJECTID > 2"));
+        }
+
+        [Fact]
+        public void TextImportIntoATableAddsRows()
+        {
+            var data = new GwData();
+            string csv = Path.Combine(data.Folder, "hgu.csv");
+            File.WriteAllText(csv, "HGUID,HGUName\n4,Silt\n5,Till\n");
+            new User().ChooseFile(csv)
+                .On("File Import Wizard - Step 1", "Next >", "m_togHeadingRow=true")
+                .On("File Import Wizard - Step 2", "Finish", "m_cbxLayer=HGU")
+                .On("Text Import", "OK")
+                .Run(() => Host.Run("ArcHydroGW.ArcHydro.Import.TextImportCommand"));
+            Assert.Equal(new[] { "Sand", "Clay", "Gravel", "Silt", "Till" }, data.Rows("HGU", "HGUName"));
+            Assert.Equal(new[] { "4", "5" }, data.Rows("HGU", "HGUID", "OBJECTID > 3"));
         }
 
         [Fact]
@@ -95,13 +210,12 @@ namespace ArcHydroGW.Tests
         {
             new GwData();
             Host.Select("dem", "");
-            GwData.Fill("spinArrowSpacing", "2");
-            GwData.Answer("Generate", "Quit");
-            Host.Run("ArcHydroGW.ArcHydro.FlowDirection.FlowDirection");
+            new User().On("Flow Direction Editor", "Generate", "spinArrowSpacing=2").On("Flow Direction Editor", "Quit")
+                .Run(() => Host.Run("ArcHydroGW.ArcHydro.FlowDirection.FlowDirection"));
             // 3 x 3 arrows on the 6 x 6 grid, each a line and a head.
             Assert.Contains("graphics layer AHGW_FlowDirection: 18 element(s)", Host.Graphics());
-            GwData.Answer("Clear", "Quit");
-            Host.Run("ArcHydroGW.ArcHydro.FlowDirection.FlowDirection");
+            new User().On("Flow Direction Editor", "Clear").On("Flow Direction Editor", "Quit")
+                .Run(() => Host.Run("ArcHydroGW.ArcHydro.FlowDirection.FlowDirection"));
             Assert.DoesNotContain(Host.Graphics(), l => l.Contains("AHGW_FlowDirection"));
         }
 
@@ -109,46 +223,30 @@ namespace ArcHydroGW.Tests
         public void HGUColorManagerSetsAUniqueValueRendererOnHGUIDAndKeepsItsSettings()
         {
             new GwData();
-            GwData.Answer("Setup");
-            GwData.Fill("cbxTable", "HGU");
-            GwData.Fill("cbxIDField", "HGUID");
-            GwData.Fill("cbxNameField", "HGUName");
-            GwData.Answer("OK", "Apply");
-            Host.Run("ArcHydroGW.ArcHydro.HGUManager.HGUManagerCommand");
+            new User().On("HGU Color Manager", "Setup")
+                .On("HGU Setup", "OK", "cbxTable=HGU", "cbxIDField=HGUID", "cbxNameField=HGUName")
+                .On("HGU Color Manager", "Apply")
+                .Run(() => Host.Run("ArcHydroGW.ArcHydro.HGUManager.HGUManagerCommand"));
             var zone = (IGeoFeatureLayer)Host.FindLayer("Zone");
             var renderer = Assert.IsAssignableFrom<IUniqueValueRenderer>(zone.Renderer);
             Assert.Equal("HGUID", renderer.get_Field(0));
-            Assert.Equal(3, renderer.ValueCount);
+            Assert.Equal(new[] { "1", "2", "3" }, Enumerable.Range(0, renderer.ValueCount).Select(i => renderer.get_Value(i)));
             // A second click applies the kept table and fields without a setup.
             zone.Renderer = null;
-            GwData.Answer("Apply");
-            Host.Run("ArcHydroGW.ArcHydro.HGUManager.HGUManagerCommand");
+            new User().On("HGU Color Manager", "Apply").Run(() => Host.Run("ArcHydroGW.ArcHydro.HGUManager.HGUManagerCommand"));
             Assert.Equal(3, ((IUniqueValueRenderer)zone.Renderer).ValueCount);
         }
 
-        /// <summary>Runs the borehole editor, choosing the first well of the tree and pressing the
-        /// given buttons in turn.</summary>
-        static void RunBoreholeEditor(params string[] buttons)
-        {
-            var timer = new Timer { Interval = 50 };
-            timer.Tick += (s, e) =>
+        /// <summary>The borehole editor with the log table and the first well of the tree chosen,
+        /// and the buttons pressed in turn.</summary>
+        static void RunBoreholeEditor(params string[] buttons) =>
+            new User().On("Borehole Editor", f =>
             {
-                Form f = Application.OpenForms.Cast<Form>().FirstOrDefault(x => x.Visible && x.GetType().Name == "FormBoreholeEditor");
-                if (f == null) return;
-                timer.Stop();
-                var flags = System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic;
-                ((ComboBox)f.GetType().GetField("cbxBorelines", flags).GetValue(f)).SelectedItem = "BoreholeLog";
-                var tree = (TreeView)f.GetType().GetField("treBoreholes", flags).GetValue(f);
+                User.Fill(f, "cbxBorelines", "BoreholeLog");
+                var tree = User.Get<TreeView>(f, "treBoreholes");
                 tree.SelectedNode = tree.Nodes[0].Nodes[0];
-                foreach (string b in buttons)
-                    f.Controls.Find("btn" + b, true).OfType<Button>().Single().PerformClick();
-            };
-            timer.Start();
-            double wait = Dialogs.CloseAfter;
-            Dialogs.CloseAfter = 2;
-            try { Host.Run("ArcHydroGW.SubsurfaceAnalyst.Wells.BoreholeEditorCommand"); }
-            finally { Dialogs.CloseAfter = wait; timer.Stop(); }
-        }
+                foreach (string b in buttons) User.Press(f, b);
+            }).Run(() => Host.Run("ArcHydroGW.SubsurfaceAnalyst.Wells.BoreholeEditorCommand"));
 
         [Fact]
         public void BoreholeEditorStoresAnInsertedLogRowOnOKAndDiscardsItOnCancel()
@@ -158,19 +256,16 @@ namespace ArcHydroGW.Tests
             Assert.Equal(3, data.Table("BoreholeLog").RowCount(null));
             RunBoreholeEditor("Insert", "OK");
             Assert.Equal(new[] { "11", "11", "11" }, data.Rows("BoreholeLog", "WellID", "WellID = 11"));
+            Assert.Equal(new[] { "50", "40", "0" }, data.Rows("BoreholeLog", "TopElev", "WellID = 11"));
         }
 
         [Fact]
         public void AssignRelatedIdCopiesTheSourceFieldIntoTheSelectedTarget()
         {
             var data = new GwData();
-            GwData.Fill("cbxSourceLayer", "Well");
-            GwData.Fill("cbxSourceField", "HydroID");
-            GwData.Fill("cbxTargetLayer", "Zone");
-            GwData.Fill("cbxTargetField", "WellID");
-            GwData.Answer("OK");
             ESRI.ArcGIS.ArcMapUI.CommandBarClass.PopupChoices.Enqueue("Assign Attribute");
-            Host.Run("ArcHydroGW.ArcHydro.General.AssignRelatedId", new[] { 15.0, 5.0 }, new[] { new[] { 300.0, 400.0, 2 } });
+            new User().On("Assign Related Identifier", "OK", "cbxSourceLayer=Well", "cbxSourceField=HydroID", "cbxTargetLayer=Zone", "cbxTargetField=WellID")
+                .Run(() => Host.Run("ArcHydroGW.ArcHydro.General.AssignRelatedId", new[] { 15.0, 5.0 }, new[] { new[] { 300.0, 400.0, 2 } }));
             Assert.Equal(new[] { "", "12" }, data.Rows("Zone", "WellID"));
         }
 
@@ -178,63 +273,26 @@ namespace ArcHydroGW.Tests
         public void TimeSeriesGrapherGraphsTheClickedFeaturesSeriesSortedByDate()
         {
             new GwData();
-            foreach (var f in new[] { "cbxSourceLayer=Well", "cbxSourceIDFld=HydroID", "cbxTSTable=TimeSeries", "cbxTSIDFld=FeatureID", "cbxTSDateFld=TSDateTime", "cbxTSValueFld=TSValue" })
-                GwData.Fill(f.Split('=')[0], f.Split('=')[1]);
-            GwData.Answer("OK");
-            Host.Run("ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapher", new[] { 300.0, 400.0 });
-            var graphs = (ESRI.ArcGIS.Carto.IDataGraphCollection)Host.Document;
+            new User().On("Time Series Grapher Setup", "OK", GrapherSetup)
+                .Run(() => Host.Run("ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapher", new[] { 300.0, 400.0 }));
+            var graphs = (IDataGraphCollection)Host.Document;
             Assert.Equal(1, graphs.DataGraphCount);
-            var graph = (DataGraphTClass)graphs.get_DataGraph(0);
-            var series = Assert.Single(graph.Series);
-            Assert.Contains("FeatureID", series.WhereClause);
-            Assert.Contains("12", series.WhereClause);
+            var series = Assert.Single(((DataGraphTClass)graphs.get_DataGraph(0)).Series);
+            Assert.Equal("FeatureID=12", series.WhereClause.Replace(" ", ""));
             Assert.Equal("TSDateTime", series.SortFields.Single().Key);
-            Assert.True(((ESRI.ArcGIS.Framework.IApplicationWindows)Host.Application).DataWindows.Count > 0);
+            Assert.Equal(1, ((ESRI.ArcGIS.Framework.IApplicationWindows)Host.Application).DataWindows.Count);
         }
 
         [Fact]
         public void TimeSeriesGrapherSetupCommandKeepsTheChoicesOfItsForm()
         {
             new GwData();
-            foreach (var f in new[] { "cbxSourceLayer=Well", "cbxSourceIDFld=HydroID", "cbxTSTable=TimeSeries", "cbxTSIDFld=FeatureID", "cbxTSDateFld=TSDateTime", "cbxTSValueFld=TSValue" })
-                GwData.Fill(f.Split('=')[0], f.Split('=')[1]);
-            GwData.Answer("OK");
-            var cmd = (ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapherSetupCommand)Host.Run("ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapherSetupCommand");
+            ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapherSetupCommand cmd = null;
+            new User().On("Time Series Grapher Setup", "OK", GrapherSetup)
+                .Run(() => cmd = (ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapherSetupCommand)Host.Run("ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapherSetupCommand"));
             Assert.Equal("Well", cmd.m_SourceLayer.Name);
+            Assert.Equal("TimeSeries", cmd.m_TSTableName);
             Assert.Equal("TSValue", cmd.m_TSTableValueFld);
-        }
-
-        [Fact]
-        public void AboutShowsItsFormAndRegisterRunsTheRefusingRegistrationProgram()
-        {
-            new GwData();
-            int seen = Dialogs.Seen.Count;
-            Host.Run("ArcHydroGW.ArcHydro.Toolbar.AboutCommand");
-            Host.WaitForWindows();
-            Assert.Contains(Dialogs.Seen.Skip(seen), d => d.StartsWith("[About Arc Hydro Groundwater]"));
-            string cwd = Environment.CurrentDirectory;
-            Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory;
-            try { Host.Run("ArcHydroGW.ArcHydro.Toolbar.RegisterCommand"); }
-            finally { Environment.CurrentDirectory = cwd; }
-        }
-
-        [Fact]
-        public void GPLaunchersOpenTheToolDialogAndTheToolRunsFromIt()
-        {
-            var data = new GwData();
-            foreach (var f in new[] { "in_points=Well", "point_id=HydroID", "in_borelines=BoreLine", "boreline_relatedid=WellID", "boreline_groupid=HGUID",
-                "in_table=BoreholeLog", "table_relatedid=WellID", "table_groupid=HGUID", "table_top=TopElev", "table_bottom=BotElev" })
-                GwData.Fill(f.Split('=')[0], f.Split('=')[1]);
-            GwData.Answer("OK");
-            Host.Run("ArcHydroGW.ArcHydro.Toolbar.GP_Commands.GPCommand_Borelines");
-            Assert.Equal(3, data.Table("BoreLine").RowCount(null));
-            int seen = Dialogs.Seen.Count;
-            foreach (string launcher in new[] { "RasterSeries", "TsStats", "GeoSection", "GeoVolume", "CreateGWConfig", "OpenGWConfig" })
-                Host.Run("ArcHydroGW.ArcHydro.Toolbar.GP_Commands.GPCommand_" + launcher);
-            Host.Run("ArcHydroGW.ModflowAnalyst.Toolbar.GP_Commands.GPCommand_ImportModflowModel");
-            Assert.Equal(new[] { "AddToRasterSeries", "MakeTimeSeriesStatistics", "ImportGeoSectionFromXML", "ImportGeoVolumeFromXML",
-                "CreateGroundwaterConfig", "OpenGroundwaterConfig", "ImportMODFLOWModel" },
-                Dialogs.Seen.Skip(seen).Select(d => d.Substring(1, d.IndexOf(']') - 1)));
         }
 
         /// <summary>The combo box of a tool control's window, as a user drops it down and picks an item.</summary>
@@ -281,18 +339,69 @@ namespace ArcHydroGW.Tests
         }
 
         [Fact]
+        public void AboutShowsItsFormRegisterRunsTheRefusingProgramAndHelpStartsItsAddress()
+        {
+            new GwData();
+            var user = new User().On("About Arc Hydro Groundwater", "OK");
+            user.Run(() => { Host.Run("ArcHydroGW.ArcHydro.Toolbar.AboutCommand"); Application.DoEvents(); System.Threading.Thread.Sleep(300); Application.DoEvents(); });
+            Assert.StartsWith("[About Arc Hydro Groundwater] Arc Hydro Groundwater Toolkit", user.Seen.Single());
+            // The registration program is found in the install folder, the host's own.
+            string cwd = Environment.CurrentDirectory;
+            Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory;
+            try { Host.Run("ArcHydroGW.ArcHydro.Toolbar.RegisterCommand"); }
+            finally { Environment.CurrentDirectory = cwd; }
+        }
+
+        [Fact]
+        public void GPLaunchersOpenTheToolDialogAndTheToolRunsFromIt()
+        {
+            var data = new GwData();
+            new User().On("CreateBoreLines", "OK", "in_points=Well", "point_id=HydroID", "in_borelines=BoreLine", "boreline_relatedid=WellID",
+                "boreline_groupid=HGUID", "in_table=BoreholeLog", "table_relatedid=WellID", "table_groupid=HGUID", "table_top=TopElev", "table_bottom=BotElev")
+                .Run(() => Host.Run("ArcHydroGW.ArcHydro.Toolbar.GP_Commands.GPCommand_Borelines"));
+            Assert.Equal(3, data.Table("BoreLine").RowCount(null));
+            var tools = new[] { "AddToRasterSeries", "MakeTimeSeriesStatistics", "ImportGeoSectionFromXML", "ImportGeoVolumeFromXML",
+                "CreateGroundwaterConfig", "OpenGroundwaterConfig", "ImportMODFLOWModel" };
+            var user = new User();
+            foreach (string tool in tools) user.On(tool, "Cancel");
+            user.Run(() =>
+            {
+                foreach (string launcher in new[] { "RasterSeries", "TsStats", "GeoSection", "GeoVolume", "CreateGWConfig", "OpenGWConfig" })
+                    Host.Run("ArcHydroGW.ArcHydro.Toolbar.GP_Commands.GPCommand_" + launcher);
+                Host.Run("ArcHydroGW.ModflowAnalyst.Toolbar.GP_Commands.GPCommand_ImportModflowModel");
+            });
+            Assert.Equal(tools, user.Seen.Select(d => d.Substring(1, d.IndexOf(']') - 1)));
+        }
+
+        [Fact]
         public void TextImportStopsAtALineWithAnUnreadableCoordinate()
         {
             var data = new GwData();
             string csv = Path.Combine(data.Folder, "bad.csv");
             File.WriteAllText(csv, "X,Y,Name\n1,2,A\nx,3,B\n4,5,C\n");
-            GwData.Fill("FileName", csv);
-            GwData.Answer("Open");
-            GwData.Fill("m_togHeadingRow", "true");
-            GwData.Answer("Next >", "Finish");
-            int seen = Dialogs.Seen.Count;
-            Host.Run("ArcHydroGW.ArcHydro.Import.TextImportCommand");
-            Assert.Contains(Dialogs.Seen.Skip(seen), d => d.Contains("An error occurred in line 2."));
+            var user = new User().ChooseFile(csv)
+                .On("File Import Wizard - Step 1", "Next >", "m_togHeadingRow=true")
+                .On("File Import Wizard - Step 2", "Finish")
+                .On("", "OK");
+            user.Run(() => Host.Run("ArcHydroGW.ArcHydro.Import.TextImportCommand"));
+            Assert.Contains("An error occurred in line 2.", user.Seen.Last());
+            // The line before it is in; it and the lines after it are not.
+            Assert.Equal(new[] { "A" }, data.Rows("Well", "Name", "OBJECTID > 2"));
+        }
+
+        [Fact]
+        public void TextImportLeavesTheMissingColumnsOfAShortLineEmpty()
+        {
+            var data = new GwData();
+            string csv = Path.Combine(data.Folder, "short.csv");
+            File.WriteAllText(csv, "X,Y,Elev,Name\n1,2,7.5,A\n3,4\n");
+            new User().ChooseFile(csv)
+                .On("File Import Wizard - Step 1", "Next >", "m_togHeadingRow=true")
+                .On("File Import Wizard - Step 2", "Finish")
+                .On("Text Import", "OK")
+                .Run(() => Host.Run("ArcHydroGW.ArcHydro.Import.TextImportCommand"));
+            Assert.Equal(new[] { "A", "" }, data.Rows("Well", "Name", "OBJECTID > 2"));
+            Assert.Equal(new[] { "POINT Z (1 2 0)", "POINT Z (3 4 0)" }, data.Rows("Well", "Shape", "OBJECTID > 2"));
         }
     }
 }
