@@ -77,9 +77,14 @@ namespace ArcMapHost
                 // A control by its Name, else by the form's field that holds it.
                 Control c = AllControls(f).FirstOrDefault(x => x.Name == fill.Key)
                     ?? f.GetType().GetField(fill.Key, System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic)?.GetValue(f) as Control;
+                // The file name box of a file dialog (whose controls have no names) as FileName.
+                if (c == null && fill.Key == "FileName" && AllControls(f).Any(x => x is Label && x.Text == "File name:"))
+                    c = AllControls(f).OfType<ComboBox>().FirstOrDefault(x => x.DropDownStyle == ComboBoxStyle.DropDown);
                 if (c == null) continue;
                 Fills.Remove(fill);
-                if (c is CheckBox check) check.Checked = bool.Parse(fill.Value);
+                // A check box is toggled as a click toggles it, so that its Click handlers run.
+                if (c is CheckBox check && check.Checked != bool.Parse(fill.Value)) Raise(check, typeof(Control), "OnClick");
+                if (c is CheckBox) continue;
                 else if (c is ListControl list)
                 {
                     System.Collections.IList items = c is ComboBox cb ? (System.Collections.IList)cb.Items : ((ListBox)c).Items;
@@ -88,11 +93,19 @@ namespace ArcMapHost
                         if (list.GetItemText(items[i]) == fill.Value) index = i;
                     if (index < 0 && c is ComboBox combo && combo.DropDownStyle != ComboBoxStyle.DropDownList) combo.Text = fill.Value;
                     else if (index < 0) Console.Error.WriteLine("fill: {0} of dialog [{1}] has no item {2}", fill.Key, f.Text, fill.Value);
-                    else list.SelectedIndex = index;
+                    else
+                    {
+                        // Chosen as a user chooses it: the choice is also committed.
+                        list.SelectedIndex = index;
+                        if (c is ComboBox) Raise(c, typeof(ComboBox), "OnSelectionChangeCommitted");
+                    }
                 }
                 else c.Text = fill.Value;
             }
         }
+
+        static void Raise(Control c, Type type, string method) =>
+            type.GetMethod(method, System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(c, new object[] { EventArgs.Empty });
 
         static IEnumerable<Control> AllControls(Control c)
         {
