@@ -1,5 +1,5 @@
 // The Arc Hydro Groundwater toolbar's jobs run through the host on a document and data each test
-// writes: the user's choices are the host's fills, answers, popups and clicks.
+// writes: a user's steps fill and answer the dialogs the commands open; tools get the host's clicks.
 using System;
 using System.IO;
 using System.Linq;
@@ -8,8 +8,6 @@ using ArcMapHost;
 using ESRI.ArcGIS.Carto;
 using ESRI.ArcGIS.Geodatabase;
 using Xunit;
-
-[assembly: CollectionBehavior(DisableTestParallelization = true)]
 
 namespace ArcHydroGW.Tests
 {
