@@ -100,7 +100,23 @@ namespace ArcMapHost
                         if (c is ComboBox) Raise(c, typeof(ComboBox), "OnSelectionChangeCommitted");
                     }
                 }
+                else if (c is TreeView tree)
+                {
+                    // The node of that text is selected, as a user's click selects it.
+                    TreeNode node = AllNodes(tree.Nodes).FirstOrDefault(n => n.Text == fill.Value);
+                    if (node == null) Console.Error.WriteLine("fill: {0} of dialog [{1}] has no node {2}", fill.Key, f.Text, fill.Value);
+                    else tree.SelectedNode = node;
+                }
                 else c.Text = fill.Value;
+            }
+        }
+
+        static IEnumerable<TreeNode> AllNodes(TreeNodeCollection nodes)
+        {
+            foreach (TreeNode n in nodes)
+            {
+                yield return n;
+                foreach (TreeNode d in AllNodes(n.Nodes)) yield return d;
             }
         }
 
