@@ -223,12 +223,17 @@ namespace ArcHydroGW.Tests
             new GwData();
             new User().On("HGU Color Manager", "Setup")
                 .On("HGU Setup", "OK", "cbxTable=HGU", "cbxIDField=HGUID", "cbxNameField=HGUName")
+                // The colour of the second ID: its button, then red in the palette.
+                .On("HGU Color Manager", f => User.Get<SourceGrid.Grid>(f, "m_gridData").Controls.OfType<ArcHydroGW.Controls.HGUColorButton>().ElementAt(1).PerformClick())
+                .On("Color", f => f.Controls.OfType<Button>().First(b => b.BackColor == System.Drawing.Color.Red).PerformClick())
                 .On("HGU Color Manager", "Apply")
                 .Run(() => Host.Run("ArcHydroGW.ArcHydro.HGUManager.HGUManagerCommand"));
             var zone = (IGeoFeatureLayer)Host.FindLayer("Zone");
             var renderer = Assert.IsAssignableFrom<IUniqueValueRenderer>(zone.Renderer);
             Assert.Equal("HGUID", renderer.get_Field(0));
             Assert.Equal(new[] { "1", "2", "3" }, Enumerable.Range(0, renderer.ValueCount).Select(i => renderer.get_Value(i)));
+            var red = (ESRI.ArcGIS.Display.IRgbColor)((ESRI.ArcGIS.Display.ISimpleFillSymbol)renderer.get_Symbol("2")).Color;
+            Assert.Equal(new[] { 255, 0, 0 }, new[] { red.Red, red.Green, red.Blue });
             // A second click applies the kept table and fields without a setup.
             zone.Renderer = null;
             new User().On("HGU Color Manager", "Apply").Run(() => Host.Run("ArcHydroGW.ArcHydro.HGUManager.HGUManagerCommand"));
