@@ -106,6 +106,7 @@ verbs:
                         Host.WaitForWindows();
                         Console.WriteLine("ran {0} \"{1}\"", args[1], cmd.Caption);
                         foreach (string line in host.Graphics()) Console.WriteLine(line);
+                        foreach (string line in host.MapState()) Console.WriteLine(line);
                         return 0;
                     }
                 case "tools":
