@@ -85,8 +85,11 @@ namespace ArcMapHost
                 // A check box is toggled as a click toggles it, so that its Click handlers run.
                 if (c is CheckBox check && check.Checked != bool.Parse(fill.Value)) Raise(check, typeof(Control), "OnClick");
                 if (c is CheckBox) continue;
+                else if (c is NumericUpDown number) number.Value = decimal.Parse(fill.Value, System.Globalization.CultureInfo.InvariantCulture);
                 else if (c is ListControl list)
                 {
+                    // A combo box's list is opened first, as a user opens it to choose.
+                    if (c is ComboBox) Raise(c, typeof(ComboBox), "OnDropDown");
                     System.Collections.IList items = c is ComboBox cb ? (System.Collections.IList)cb.Items : ((ListBox)c).Items;
                     int index = -1;
                     for (int i = 0; i < items.Count && index < 0; i++)

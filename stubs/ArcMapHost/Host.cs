@@ -144,6 +144,7 @@ namespace ArcMapHost
             // A tool's button makes it the current tool; its click may choose another one.
             if (cmd is ITool) Application.CurrentTool = item;
             item.Execute();
+            ShowToolControl(cmd);
             var all = new List<double[]>();
             if (click != null) all.Add(new[] { click[0], click[1], 1 });
             if (clicks != null) all.AddRange(clicks);

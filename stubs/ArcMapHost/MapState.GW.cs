@@ -1,6 +1,6 @@
 // The host program writes down the state a command leaves in the map besides its graphics: the
-// unique-value renderers of the layers (field, values and their colours) and the document's data
-// graphs with their series and the graph windows shown.
+// layers' definition queries and unique-value renderers (field, values and their colours) and the
+// document's data graphs with their series and the graph windows shown.
 using System.Collections.Generic;
 using System.Linq;
 using ESRI.ArcGIS.Carto;
@@ -16,6 +16,8 @@ namespace ArcMapHost
             var lines = new List<string>();
             foreach (ILayer l in MapClass.AllLayers(Map))
             {
+                if (l is IFeatureLayerDefinition def && !string.IsNullOrEmpty(def.DefinitionExpression))
+                    lines.Add(string.Format("layer {0}: definition query {1}", l.Name, def.DefinitionExpression));
                 if (!(l is IGeoFeatureLayer geo) || !(geo.Renderer is IUniqueValueRenderer u) || u.FieldCount == 0) continue;
                 var values = Enumerable.Range(0, u.ValueCount).Select(i => u.get_Value(i)).Select(v => v + " " + ColorText(u.get_Symbol(v)));
                 lines.Add(string.Format("layer {0}: unique values of {1}: {2}", l.Name, u.get_Field(0), string.Join(", ", values)));
