@@ -141,9 +141,10 @@ namespace ArcMapHost
             if (item == null) throw new ArgumentException("no command for ProgID " + progId);
             ICommand cmd = ((CommandItemClass)item).Command;
             Dialogs.Watch();
-            // A tool's button makes it the current tool; its click may choose another one.
+            // A tool's button makes it the current tool, which activates it (its click); the click
+            // may choose another one.
             if (cmd is ITool) Application.CurrentTool = item;
-            item.Execute();
+            else item.Execute();
             ShowToolControl(cmd);
             var all = new List<double[]>();
             if (click != null) all.Add(new[] { click[0], click[1], 1 });

@@ -57,8 +57,6 @@ Namespace ESRI.ArcGIS.ArcMapUI
             End Get
         End Property
 
-        Public Property CurrentTool As ICommandItem Implements IApplication.CurrentTool
-
         ''' <summary>The running extension of the class that the UID names, started on first use.</summary>
         Public Function FindExtensionByCLSID(ByVal extensionCLSID As UID) As IExtension Implements IApplication.FindExtensionByCLSID
             If extensionCLSID Is Nothing Then Return Nothing
