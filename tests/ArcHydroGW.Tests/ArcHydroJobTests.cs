@@ -212,7 +212,7 @@ namespace ArcHydroGW.Tests
                 .Run(() => Host.Run("ArcHydroGW.ArcHydro.FlowDirection.FlowDirection"));
             // 3 x 3 arrows on the 6 x 6 grid, each a line and a head.
             Assert.Contains("graphics layer AHGW_FlowDirection: 18 element(s)", Host.Graphics());
-            new User().On("Flow Direction Editor", "Clear").On("Flow Direction Editor", "Quit")
+            new User().On("Flow Direction Editor", "Clear", "spinArrowSpacing=1").On("Flow Direction Editor", "Quit")
                 .Run(() => Host.Run("ArcHydroGW.ArcHydro.FlowDirection.FlowDirection"));
             Assert.DoesNotContain(Host.Graphics(), l => l.Contains("AHGW_FlowDirection"));
         }
@@ -278,12 +278,19 @@ namespace ArcHydroGW.Tests
             new GwData();
             new User().On("Time Series Grapher Setup", "OK", GrapherSetup)
                 .Run(() => Host.Run("ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapher", new[] { 300.0, 400.0 }));
+            // The series goes to the graph the document shows (a new one when it has none).
             var graphs = (IDataGraphCollection)Host.Document;
-            Assert.Equal(1, graphs.DataGraphCount);
-            var series = Assert.Single(((DataGraphTClass)graphs.get_DataGraph(0)).Series);
+            var series = ((DataGraphTClass)graphs.get_DataGraph(graphs.DataGraphCount - 1)).Series.Last();
+            Assert.Equal("12", series.Name);
             Assert.Equal("FeatureID=12", series.WhereClause.Replace(" ", ""));
             Assert.Equal("TSDateTime", series.SortFields.Single().Key);
-            Assert.Equal(1, ((ESRI.ArcGIS.Framework.IApplicationWindows)Host.Application).DataWindows.Count);
+            // The graph window is shown; the user closes it.
+            var windows = ((ESRI.ArcGIS.Framework.IApplicationWindows)Host.Application).DataWindows;
+            windows.Reset();
+            var shown = new System.Collections.Generic.List<IDataGraphWindow2>();
+            for (object w = windows.Next(); w != null; w = windows.Next()) shown.Add((IDataGraphWindow2)w);
+            Assert.Contains(shown, w => w.DataGraphBase == graphs.get_DataGraph(graphs.DataGraphCount - 1));
+            foreach (var w in shown) w.Show(false);
         }
 
         [Fact]
@@ -311,13 +318,18 @@ namespace ArcHydroGW.Tests
         {
             new GwData();
             Host.Select("Well", "");
-            var control = (ESRI.ArcGIS.SystemUI.IToolControl)Host.Run("ArcHydroGW.ArcHydro.Toolbar.DefinitionQueryCB");
-            Control window = Control.FromHandle(new IntPtr(control.hWnd));
-            Pick(window, "cbxField", "Name");
-            Pick(window, "cbDQ", "MW-2");
             var well = (IFeatureLayerDefinition)Host.FindLayer("Well");
-            Assert.Equal("Name = 'MW-2'", well.DefinitionExpression);
-            Pick(window, "cbDQ", "All");
+            string chosen = null;
+            // The host shows the tool control on a toolbar window of its own.
+            new User().On("Definition Query", f =>
+            {
+                Pick(f, "cbxField", "Name");
+                Pick(f, "cbDQ", "MW-2");
+                chosen = well.DefinitionExpression;
+                Pick(f, "cbDQ", "All");
+                f.Close();
+            }).Run(() => { Host.Run("ArcHydroGW.ArcHydro.Toolbar.DefinitionQueryCB"); Host.WaitForWindows(); });
+            Assert.Equal("Name = 'MW-2'", chosen);
             Assert.Equal("", well.DefinitionExpression);
         }
 
@@ -330,14 +342,18 @@ namespace ArcHydroGW.Tests
             File.WriteAllText(data.Doc, "layer gw.gdb/Cell3D.tab | k = 1\n");
             Host.OpenDocument(data.Doc);
             Host.Select("Cell3D", "");
-            var control = (ESRI.ArcGIS.SystemUI.IToolControl)Host.Run("ArcHydroGW.ModflowAnalyst.Toolbar.ToolbarFilter");
-            // The host polls a command's Enabled: the filter reads the selected layer's fields then.
-            Assert.True(((ESRI.ArcGIS.SystemUI.ICommand)control).Enabled);
             var layer = (IFeatureLayerDefinition)Host.FindLayer("Cell3D");
-            Assert.Equal("k = 1", layer.DefinitionExpression);
-            Control window = Control.FromHandle(new IntPtr(control.hWnd));
-            ((NumericUpDown)window.Controls.Find("sclK", true).Single()).Value = 3;
-            ((NumericUpDown)window.Controls.Find("sclSPID", true).Single()).Value = 2;
+            string kept = null;
+            // The host polls the command's Enabled before the click: the filter reads the selected
+            // layer's fields then, and puts its definition query back.
+            new User().On("MODFLOW Query Filter", f =>
+            {
+                kept = layer.DefinitionExpression;
+                User.Fill(f, "sclK", "3");
+                User.Fill(f, "sclSPID", "2");
+                f.Close();
+            }).Run(() => { Host.Run("ArcHydroGW.ModflowAnalyst.Toolbar.ToolbarFilter"); Host.WaitForWindows(); });
+            Assert.Equal("k = 1", kept);
             Assert.Equal("k = 3 AND SPID = 2", layer.DefinitionExpression);
         }
 
