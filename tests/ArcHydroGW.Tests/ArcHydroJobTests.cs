@@ -358,7 +358,7 @@ namespace ArcHydroGW.Tests
         }
 
         [Fact]
-        public void AboutShowsItsFormRegisterRunsTheRefusingProgramAndHelpStartsItsAddress()
+        public void AboutShowsItsFormAndRegisterRunsTheRefusingRegistrationProgram()
         {
             new GwData();
             var user = new User().On("About Arc Hydro Groundwater", "OK");
