@@ -77,9 +77,17 @@ namespace ArcMapHost
                 // A control by its Name, else by the form's field that holds it.
                 Control c = AllControls(f).FirstOrDefault(x => x.Name == fill.Key)
                     ?? f.GetType().GetField(fill.Key, System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic)?.GetValue(f) as Control;
-                // The file name box of a file dialog (whose controls have no names) as FileName.
+                // The file name box of a file dialog (whose controls have no names) as FileName: the
+                // dialog goes to the file's folder first (it may start in a folder this machine lacks).
                 if (c == null && fill.Key == "FileName" && AllControls(f).Any(x => x is Label && x.Text == "File name:"))
-                    c = AllControls(f).OfType<ComboBox>().FirstOrDefault(x => x.DropDownStyle == ComboBoxStyle.DropDown);
+                {
+                    var name = AllControls(f).OfType<ComboBox>().First(x => x.DropDownStyle == ComboBoxStyle.DropDown);
+                    Fills.Remove(fill);
+                    name.Text = System.IO.Path.GetDirectoryName(fill.Value);
+                    AllControls(f).OfType<Button>().First(b => b.Text == "Open" || b.Text == "Save").PerformClick();
+                    name.Text = System.IO.Path.GetFileName(fill.Value);
+                    continue;
+                }
                 if (c == null) continue;
                 Fills.Remove(fill);
                 // A check box is toggled as a click toggles it, so that its Click handlers run.

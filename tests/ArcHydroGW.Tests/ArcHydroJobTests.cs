@@ -65,14 +65,16 @@ namespace ArcHydroGW.Tests
     /// expects is written down and closed after a second, and every dialog after 30 seconds.</summary>
     internal sealed class User
     {
-        readonly System.Collections.Generic.List<System.Collections.Generic.KeyValuePair<string, Action<Form>>> m_steps =
-            new System.Collections.Generic.List<System.Collections.Generic.KeyValuePair<string, Action<Form>>>();
+        readonly System.Collections.Generic.List<Tuple<Func<Form, bool>, Action<Form>>> m_steps =
+            new System.Collections.Generic.List<Tuple<Func<Form, bool>, Action<Form>>>();
         internal readonly System.Collections.Generic.List<string> Seen = new System.Collections.Generic.List<string>();
         const System.Reflection.BindingFlags Members = System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic;
 
-        internal User On(string title, Action<Form> act)
+        internal User On(string title, Action<Form> act) => On(f => f.Text.StartsWith(title), act);
+
+        internal User On(Func<Form, bool> dialog, Action<Form> act)
         {
-            m_steps.Add(new System.Collections.Generic.KeyValuePair<string, Action<Form>>(title, act));
+            m_steps.Add(Tuple.Create(dialog, act));
             return this;
         }
 
@@ -119,9 +121,13 @@ namespace ArcHydroGW.Tests
         }
 
         /// <summary>Chooses a file in the file dialog.</summary>
-        internal User ChooseFile(string file) => On("Open", f =>
+        internal User ChooseFile(string file) => On(f => f.Text == "Open" && All(f).Any(c => c is Label && c.Text == "File name:"), f =>
         {
-            All(f).OfType<ComboBox>().First(b => b.DropDownStyle == ComboBoxStyle.DropDown).Text = file;
+            ComboBox name = All(f).OfType<ComboBox>().First(b => b.DropDownStyle == ComboBoxStyle.DropDown);
+            // The file's folder first (the dialog may start in a folder this machine lacks), then the file.
+            name.Text = Path.GetDirectoryName(file);
+            Press(f, "Open");
+            name.Text = Path.GetFileName(file);
             Press(f, "Open");
         });
 
@@ -141,9 +147,9 @@ namespace ArcHydroGW.Tests
                 Form top = forms.LastOrDefault(x => x.Modal) ?? forms.LastOrDefault();
                 if (top == null || busy) return;
                 if (!since.ContainsKey(top)) since[top] = DateTime.Now;
-                if (step < m_steps.Count && top.Text.StartsWith(m_steps[step].Key) && (DateTime.Now - start).TotalSeconds < 30)
+                if (step < m_steps.Count && m_steps[step].Item1(top) && (DateTime.Now - start).TotalSeconds < 30)
                 {
-                    Action<Form> act = m_steps[step++].Value;
+                    Action<Form> act = m_steps[step++].Item2;
                     Seen.Add(Dialogs.Describe(top));
                     busy = true;
                     top.BeginInvoke(new Action(() => { busy = false; act(top); }));
