@@ -247,25 +247,42 @@ namespace ArcHydroGW.Tests
         }
 
         /// <summary>The borehole editor with the log table and the first well of the tree chosen,
-        /// and the buttons pressed in turn.</summary>
-        static void RunBoreholeEditor(params string[] buttons) =>
+        /// then the user's edits and the closing button.</summary>
+        static void RunBoreholeEditor(Action<Form, SourceGrid.Grid> edit, string button) =>
             new User().On("Borehole Editor", f =>
             {
                 User.Fill(f, "cbxBorelines", "BoreholeLog");
                 var tree = User.Get<TreeView>(f, "treBoreholes");
                 tree.SelectedNode = tree.Nodes[0].Nodes[0];
-                foreach (string b in buttons) User.Press(f, b);
+                edit(f, User.Get<SourceGrid.Grid>(f, "m_gridData"));
+                User.Press(f, button);
             }).Run(() => Host.Run("ArcHydroGW.SubsurfaceAnalyst.Wells.BoreholeEditorCommand"));
 
+        /// <summary>A click on a row of the grid, which selects it.</summary>
+        static void ClickRow(SourceGrid.Grid grid, int row)
+        {
+            var flags = System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Public;
+            var cell = (System.Drawing.Rectangle)typeof(SourceGrid.Grid).GetMethod("CellBounds", flags).Invoke(grid, new object[] { row, 1 });
+            typeof(Control).GetMethod("OnMouseDown", flags).Invoke(grid, new object[] { new MouseEventArgs(MouseButtons.Left, 1, cell.X + 2, cell.Y + 2, 0) });
+        }
+
         [Fact]
-        public void BoreholeEditorStoresAnInsertedLogRowOnOKAndDiscardsItOnCancel()
+        public void BoreholeEditorStoresInsertedEditedAndDeletedLogRowsOnOKAndDiscardsThemOnCancel()
         {
             var data = new GwData();
-            RunBoreholeEditor("Insert", "Cancel");
+            RunBoreholeEditor((f, grid) => User.Press(f, "Insert"), "Cancel");
             Assert.Equal(3, data.Table("BoreholeLog").RowCount(null));
-            RunBoreholeEditor("Insert", "OK");
+            RunBoreholeEditor((f, grid) => User.Press(f, "Insert"), "OK");
             Assert.Equal(new[] { "11", "11", "11" }, data.Rows("BoreholeLog", "WellID", "WellID = 11"));
             Assert.Equal(new[] { "50", "40", "0" }, data.Rows("BoreholeLog", "TopElev", "WellID = 11"));
+            // The first log row's top edited, the inserted row selected and deleted.
+            RunBoreholeEditor((f, grid) =>
+            {
+                grid[1, 1].Value = 52.5;
+                ClickRow(grid, 3);
+                User.Press(f, "Delete");
+            }, "OK");
+            Assert.Equal(new[] { "52.5", "40" }, data.Rows("BoreholeLog", "TopElev", "WellID = 11"));
         }
 
         [Fact]

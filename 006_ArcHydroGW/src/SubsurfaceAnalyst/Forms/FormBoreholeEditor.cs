@@ -768,8 +768,8 @@ namespace ArcHydroGW.SubsurfaceAnalyst.Forms
             m_gridData[0, 2] = new SourceGrid.Cells.ColumnHeader("BotElev");
             m_gridData[0, 3] = new SourceGrid.Cells.ColumnHeader("HGUID");
 
-            // This replaces the row selection mode set in the designer.
-            m_gridData.SelectionMode = GridSelectionMode.Column;
+            // Rows are selected, as the designer sets and as Delete reads them.
+            m_gridData.SelectionMode = GridSelectionMode.Row;
 
             m_gridData.Columns[1].AutoSizeMode = SourceGrid.AutoSizeMode.MinimumSize;
             m_gridData.Columns[2].AutoSizeMode = SourceGrid.AutoSizeMode.MinimumSize;
