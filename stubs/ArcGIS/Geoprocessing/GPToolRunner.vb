@@ -167,6 +167,11 @@ Namespace ESRI.ArcGIS.Geoprocessing
                 End If
                 SetParameterText(p, text)
             Next
+            ' As the host does, a tool whose licence is not to be had does not run.
+            If Not tool.IsLicensed() Then
+                messages.AddError(824, "ERROR 000824: The tool is not licensed.")
+                Return False
+            End If
             Dim envMgr As GPEnvironmentManagerClass = NewEnvironmentManager()
             Dim validation As IGPMessages
             Try
