@@ -23,6 +23,7 @@ namespace ArcMapHost
 
         [ThreadStatic] static Timer s_timer;
         [ThreadStatic] static Dictionary<Form, DateTime> s_opened;
+        [ThreadStatic] static HashSet<Form> s_refused;
 
         /// <summary>Starts watching the open forms of this thread (a form's timer ticks only on
         /// the thread that runs its message loop).</summary>
@@ -30,6 +31,7 @@ namespace ArcMapHost
         {
             if (CloseAfter < 0 || s_timer != null) return;
             s_opened = new Dictionary<Form, DateTime>();
+            s_refused = new HashSet<Form>();
             s_timer = new Timer { Interval = 200 };
             s_timer.Tick += (s, e) => Check();
             s_timer.Start();
@@ -51,7 +53,8 @@ namespace ArcMapHost
                 Button answer = AllControls(f).OfType<Button>()
                     .FirstOrDefault(b => b.Visible && wanted != "" && b.Text.Replace("&", "") == wanted);
                 if (answer != null) answer.PerformClick();
-                else f.Close();
+                else if (s_refused.Contains(f)) f.Hide();  // a window that would not close ends its modal loop
+                else { s_refused.Add(f); f.Close(); }
             }
         }
 
