@@ -23,7 +23,6 @@ namespace ArcMapHost
 
         [ThreadStatic] static Timer s_timer;
         [ThreadStatic] static Dictionary<Form, DateTime> s_opened;
-        [ThreadStatic] static HashSet<Form> s_refused;
 
         /// <summary>Starts watching the open forms of this thread (a form's timer ticks only on
         /// the thread that runs its message loop).</summary>
@@ -31,17 +30,21 @@ namespace ArcMapHost
         {
             if (CloseAfter < 0 || s_timer != null) return;
             s_opened = new Dictionary<Form, DateTime>();
+            s_pressed = new HashSet<Form>();
             s_refused = new HashSet<Form>();
             s_timer = new Timer { Interval = 200 };
             s_timer.Tick += (s, e) => Check();
             s_timer.Start();
         }
 
+        [ThreadStatic] static HashSet<Form> s_pressed;
+        [ThreadStatic] static HashSet<Form> s_refused;
+
         static void Check()
         {
             foreach (Form f in Application.OpenForms.Cast<Form>().ToList())
             {
-                if (!f.Visible || f.InvokeRequired) continue;
+                if (!f.Visible || f.InvokeRequired || s_pressed.Contains(f)) continue;
                 if (!s_opened.ContainsKey(f)) { s_opened[f] = DateTime.Now; Fill(f); }
                 if ((DateTime.Now - s_opened[f]).TotalSeconds < CloseAfter) continue;
                 s_opened.Remove(f);
@@ -52,9 +55,12 @@ namespace ArcMapHost
                 string wanted = Answers.Count > 0 ? Answers.Dequeue() : "";
                 Button answer = AllControls(f).OfType<Button>()
                     .FirstOrDefault(b => b.Visible && wanted != "" && b.Text.Replace("&", "") == wanted);
-                if (answer != null) answer.PerformClick();
-                else if (s_refused.Contains(f)) f.Hide();  // a window that would not close ends its modal loop
-                else { s_refused.Add(f); f.Close(); }
+                // Pressed after this tick returns: a dialog the button opens is then watched too
+                // (the timer does not tick inside its own handler). The form waits for it.
+                s_pressed.Add(f);
+                // A window that would not close is hidden the second time: its modal loop ends.
+                bool refused = answer == null && !s_refused.Add(f);
+                f.BeginInvoke((Action)(() => { if (answer != null) answer.PerformClick(); else if (refused) f.Hide(); else f.Close(); s_pressed.Remove(f); }));
             }
         }
 
@@ -75,22 +81,54 @@ namespace ArcMapHost
                 // A control by its Name, else by the form's field that holds it.
                 Control c = AllControls(f).FirstOrDefault(x => x.Name == fill.Key)
                     ?? f.GetType().GetField(fill.Key, System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic)?.GetValue(f) as Control;
+                // The file name box of a file dialog (whose controls have no names) as FileName.
+                if (c == null && fill.Key == "FileName" && AllControls(f).Any(x => x is Label && x.Text == "File name:"))
+                    c = AllControls(f).OfType<ComboBox>().FirstOrDefault(x => x.DropDownStyle == ComboBoxStyle.DropDown);
                 if (c == null) continue;
                 Fills.Remove(fill);
-                if (c is CheckBox check) check.Checked = bool.Parse(fill.Value);
+                // A check box is toggled as a click toggles it, so that its Click handlers run.
+                if (c is CheckBox check && check.Checked != bool.Parse(fill.Value)) Raise(check, typeof(Control), "OnClick");
+                if (c is CheckBox) continue;
+                else if (c is NumericUpDown number) number.Value = decimal.Parse(fill.Value, System.Globalization.CultureInfo.InvariantCulture);
                 else if (c is ListControl list)
                 {
+                    // A combo box's list is opened first, as a user opens it to choose.
+                    if (c is ComboBox) Raise(c, typeof(ComboBox), "OnDropDown");
                     System.Collections.IList items = c is ComboBox cb ? (System.Collections.IList)cb.Items : ((ListBox)c).Items;
                     int index = -1;
                     for (int i = 0; i < items.Count && index < 0; i++)
                         if (list.GetItemText(items[i]) == fill.Value) index = i;
                     if (index < 0 && c is ComboBox combo && combo.DropDownStyle != ComboBoxStyle.DropDownList) combo.Text = fill.Value;
                     else if (index < 0) Console.Error.WriteLine("fill: {0} of dialog [{1}] has no item {2}", fill.Key, f.Text, fill.Value);
-                    else list.SelectedIndex = index;
+                    else
+                    {
+                        // Chosen as a user chooses it: the choice is also committed.
+                        list.SelectedIndex = index;
+                        if (c is ComboBox) Raise(c, typeof(ComboBox), "OnSelectionChangeCommitted");
+                    }
+                }
+                else if (c is TreeView tree)
+                {
+                    // The node of that text is selected, as a user's click selects it.
+                    TreeNode node = AllNodes(tree.Nodes).FirstOrDefault(n => n.Text == fill.Value);
+                    if (node == null) Console.Error.WriteLine("fill: {0} of dialog [{1}] has no node {2}", fill.Key, f.Text, fill.Value);
+                    else tree.SelectedNode = node;
                 }
                 else c.Text = fill.Value;
             }
         }
+
+        static IEnumerable<TreeNode> AllNodes(TreeNodeCollection nodes)
+        {
+            foreach (TreeNode n in nodes)
+            {
+                yield return n;
+                foreach (TreeNode d in AllNodes(n.Nodes)) yield return d;
+            }
+        }
+
+        static void Raise(Control c, Type type, string method) =>
+            type.GetMethod(method, System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(c, new object[] { EventArgs.Empty });
 
         static IEnumerable<Control> AllControls(Control c)
         {
