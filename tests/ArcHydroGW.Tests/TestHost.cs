@@ -1,6 +1,3 @@
-// The tests share one host, its document and its dialogs: they run one after another.
-[assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
-
 namespace ArcHydroGW.Tests
 {
     /// <summary>One host for the whole test run, as the desktop program holds one application.
