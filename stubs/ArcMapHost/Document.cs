@@ -69,7 +69,7 @@ namespace ArcMapHost
         }
 
         /// <summary>The graphics of the focus map as lines: the count of elements of the map and
-        /// of each named graphics layer that holds any, and the document's data graphs.</summary>
+        /// of each named graphics layer that holds any.</summary>
         public List<string> Graphics()
         {
             var lines = new List<string>();
@@ -77,9 +77,6 @@ namespace ArcMapHost
             if (basic.Elements.Count > 0) lines.Add(string.Format("graphics: {0} element(s)", basic.Elements.Count));
             foreach (GraphicsSubLayer l in basic.Layers)
                 if (l.Elements.Count > 0) lines.Add(string.Format("graphics layer {0}: {1} element(s)", l.Name, l.Elements.Count));
-            for (int i = 0; i < Document.DataGraphCount; i++)
-                if (Document.get_DataGraph(i) is DataGraphTClass g)
-                    lines.Add(string.Format("data graph: {0} series ({1})", g.Series.Count, string.Join("; ", g.Series.Select(s => s.Name + " where " + s.WhereClause))));
             return lines;
         }
 
