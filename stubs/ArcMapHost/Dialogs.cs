@@ -31,12 +31,14 @@ namespace ArcMapHost
             if (CloseAfter < 0 || s_timer != null) return;
             s_opened = new Dictionary<Form, DateTime>();
             s_pressed = new HashSet<Form>();
+            s_refused = new HashSet<Form>();
             s_timer = new Timer { Interval = 200 };
             s_timer.Tick += (s, e) => Check();
             s_timer.Start();
         }
 
         [ThreadStatic] static HashSet<Form> s_pressed;
+        [ThreadStatic] static HashSet<Form> s_refused;
 
         static void Check()
         {
@@ -56,7 +58,9 @@ namespace ArcMapHost
                 // Pressed after this tick returns: a dialog the button opens is then watched too
                 // (the timer does not tick inside its own handler). The form waits for it.
                 s_pressed.Add(f);
-                f.BeginInvoke((Action)(() => { if (answer != null) answer.PerformClick(); else f.Close(); s_pressed.Remove(f); }));
+                // A window that would not close is hidden the second time: its modal loop ends.
+                bool refused = answer == null && !s_refused.Add(f);
+                f.BeginInvoke((Action)(() => { if (answer != null) answer.PerformClick(); else if (refused) f.Hide(); else f.Close(); s_pressed.Remove(f); }));
             }
         }
 
