@@ -65,14 +65,16 @@ namespace ArcHydroGW.Tests
     /// expects is written down and closed after a second, and every dialog after 30 seconds.</summary>
     internal sealed class User
     {
-        readonly System.Collections.Generic.List<System.Collections.Generic.KeyValuePair<string, Action<Form>>> m_steps =
-            new System.Collections.Generic.List<System.Collections.Generic.KeyValuePair<string, Action<Form>>>();
+        readonly System.Collections.Generic.List<Tuple<Func<Form, bool>, Action<Form>>> m_steps =
+            new System.Collections.Generic.List<Tuple<Func<Form, bool>, Action<Form>>>();
         internal readonly System.Collections.Generic.List<string> Seen = new System.Collections.Generic.List<string>();
         const System.Reflection.BindingFlags Members = System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic;
 
-        internal User On(string title, Action<Form> act)
+        internal User On(string title, Action<Form> act) => On(f => f.Text.StartsWith(title), act);
+
+        internal User On(Func<Form, bool> dialog, Action<Form> act)
         {
-            m_steps.Add(new System.Collections.Generic.KeyValuePair<string, Action<Form>>(title, act));
+            m_steps.Add(Tuple.Create(dialog, act));
             return this;
         }
 
@@ -119,9 +121,13 @@ namespace ArcHydroGW.Tests
         }
 
         /// <summary>Chooses a file in the file dialog.</summary>
-        internal User ChooseFile(string file) => On("Open", f =>
+        internal User ChooseFile(string file) => On(f => f.Text == "Open" && All(f).Any(c => c is Label && c.Text == "File name:"), f =>
         {
-            All(f).OfType<ComboBox>().First(b => b.DropDownStyle == ComboBoxStyle.DropDown).Text = file;
+            ComboBox name = All(f).OfType<ComboBox>().First(b => b.DropDownStyle == ComboBoxStyle.DropDown);
+            // The file's folder first (the dialog may start in a folder this machine lacks), then the file.
+            name.Text = Path.GetDirectoryName(file);
+            Press(f, "Open");
+            name.Text = Path.GetFileName(file);
             Press(f, "Open");
         });
 
@@ -141,9 +147,9 @@ namespace ArcHydroGW.Tests
                 Form top = forms.LastOrDefault(x => x.Modal) ?? forms.LastOrDefault();
                 if (top == null || busy) return;
                 if (!since.ContainsKey(top)) since[top] = DateTime.Now;
-                if (step < m_steps.Count && top.Text.StartsWith(m_steps[step].Key) && (DateTime.Now - start).TotalSeconds < 30)
+                if (step < m_steps.Count && m_steps[step].Item1(top) && (DateTime.Now - start).TotalSeconds < 30)
                 {
-                    Action<Form> act = m_steps[step++].Value;
+                    Action<Form> act = m_steps[step++].Item2;
                     Seen.Add(Dialogs.Describe(top));
                     busy = true;
                     top.BeginInvoke(new Action(() => { busy = false; act(top); }));
@@ -212,7 +218,7 @@ namespace ArcHydroGW.Tests
                 .Run(() => Host.Run("ArcHydroGW.ArcHydro.FlowDirection.FlowDirection"));
             // 3 x 3 arrows on the 6 x 6 grid, each a line and a head.
             Assert.Contains("graphics layer AHGW_FlowDirection: 18 element(s)", Host.Graphics());
-            new User().On("Flow Direction Editor", "Clear").On("Flow Direction Editor", "Quit")
+            new User().On("Flow Direction Editor", "Clear", "spinArrowSpacing=1").On("Flow Direction Editor", "Quit")
                 .Run(() => Host.Run("ArcHydroGW.ArcHydro.FlowDirection.FlowDirection"));
             Assert.DoesNotContain(Host.Graphics(), l => l.Contains("AHGW_FlowDirection"));
         }
@@ -241,25 +247,42 @@ namespace ArcHydroGW.Tests
         }
 
         /// <summary>The borehole editor with the log table and the first well of the tree chosen,
-        /// and the buttons pressed in turn.</summary>
-        static void RunBoreholeEditor(params string[] buttons) =>
+        /// then the user's edits and the closing button.</summary>
+        static void RunBoreholeEditor(Action<Form, SourceGrid.Grid> edit, string button) =>
             new User().On("Borehole Editor", f =>
             {
                 User.Fill(f, "cbxBorelines", "BoreholeLog");
                 var tree = User.Get<TreeView>(f, "treBoreholes");
                 tree.SelectedNode = tree.Nodes[0].Nodes[0];
-                foreach (string b in buttons) User.Press(f, b);
+                edit(f, User.Get<SourceGrid.Grid>(f, "m_gridData"));
+                User.Press(f, button);
             }).Run(() => Host.Run("ArcHydroGW.SubsurfaceAnalyst.Wells.BoreholeEditorCommand"));
 
+        /// <summary>A click on a row of the grid, which selects it.</summary>
+        static void ClickRow(SourceGrid.Grid grid, int row)
+        {
+            var flags = System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Public;
+            var cell = (System.Drawing.Rectangle)typeof(SourceGrid.Grid).GetMethod("CellBounds", flags).Invoke(grid, new object[] { row, 1 });
+            typeof(Control).GetMethod("OnMouseDown", flags).Invoke(grid, new object[] { new MouseEventArgs(MouseButtons.Left, 1, cell.X + 2, cell.Y + 2, 0) });
+        }
+
         [Fact]
-        public void BoreholeEditorStoresAnInsertedLogRowOnOKAndDiscardsItOnCancel()
+        public void BoreholeEditorStoresInsertedEditedAndDeletedLogRowsOnOKAndDiscardsThemOnCancel()
         {
             var data = new GwData();
-            RunBoreholeEditor("Insert", "Cancel");
+            RunBoreholeEditor((f, grid) => User.Press(f, "Insert"), "Cancel");
             Assert.Equal(3, data.Table("BoreholeLog").RowCount(null));
-            RunBoreholeEditor("Insert", "OK");
+            RunBoreholeEditor((f, grid) => User.Press(f, "Insert"), "OK");
             Assert.Equal(new[] { "11", "11", "11" }, data.Rows("BoreholeLog", "WellID", "WellID = 11"));
             Assert.Equal(new[] { "50", "40", "0" }, data.Rows("BoreholeLog", "TopElev", "WellID = 11"));
+            // The first log row's top edited, the inserted row selected and deleted.
+            RunBoreholeEditor((f, grid) =>
+            {
+                grid[1, 1].Value = 52.5;
+                ClickRow(grid, 3);
+                User.Press(f, "Delete");
+            }, "OK");
+            Assert.Equal(new[] { "52.5", "40" }, data.Rows("BoreholeLog", "TopElev", "WellID = 11"));
         }
 
         [Fact]
@@ -278,12 +301,19 @@ namespace ArcHydroGW.Tests
             new GwData();
             new User().On("Time Series Grapher Setup", "OK", GrapherSetup)
                 .Run(() => Host.Run("ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapher", new[] { 300.0, 400.0 }));
+            // The series goes to the graph the document shows (a new one when it has none).
             var graphs = (IDataGraphCollection)Host.Document;
-            Assert.Equal(1, graphs.DataGraphCount);
-            var series = Assert.Single(((DataGraphTClass)graphs.get_DataGraph(0)).Series);
+            var series = ((DataGraphTClass)graphs.get_DataGraph(graphs.DataGraphCount - 1)).Series.Last();
+            Assert.Equal("12", series.Name);
             Assert.Equal("FeatureID=12", series.WhereClause.Replace(" ", ""));
             Assert.Equal("TSDateTime", series.SortFields.Single().Key);
-            Assert.Equal(1, ((ESRI.ArcGIS.Framework.IApplicationWindows)Host.Application).DataWindows.Count);
+            // The graph window is shown; the user closes it.
+            var windows = ((ESRI.ArcGIS.Framework.IApplicationWindows)Host.Application).DataWindows;
+            windows.Reset();
+            var shown = new System.Collections.Generic.List<IDataGraphWindow2>();
+            for (object w = windows.Next(); w != null; w = windows.Next()) shown.Add((IDataGraphWindow2)w);
+            Assert.Contains(shown, w => w.DataGraphBase == graphs.get_DataGraph(graphs.DataGraphCount - 1));
+            foreach (var w in shown) w.Show(false);
         }
 
         [Fact]
@@ -311,13 +341,18 @@ namespace ArcHydroGW.Tests
         {
             new GwData();
             Host.Select("Well", "");
-            var control = (ESRI.ArcGIS.SystemUI.IToolControl)Host.Run("ArcHydroGW.ArcHydro.Toolbar.DefinitionQueryCB");
-            Control window = Control.FromHandle(new IntPtr(control.hWnd));
-            Pick(window, "cbxField", "Name");
-            Pick(window, "cbDQ", "MW-2");
             var well = (IFeatureLayerDefinition)Host.FindLayer("Well");
-            Assert.Equal("Name = 'MW-2'", well.DefinitionExpression);
-            Pick(window, "cbDQ", "All");
+            string chosen = null;
+            // The host shows the tool control on a toolbar window of its own.
+            new User().On("Definition Query", f =>
+            {
+                Pick(f, "cbxField", "Name");
+                Pick(f, "cbDQ", "MW-2");
+                chosen = well.DefinitionExpression;
+                Pick(f, "cbDQ", "All");
+                f.Close();
+            }).Run(() => { Host.Run("ArcHydroGW.ArcHydro.Toolbar.DefinitionQueryCB"); Host.WaitForWindows(); });
+            Assert.Equal("Name = 'MW-2'", chosen);
             Assert.Equal("", well.DefinitionExpression);
         }
 
@@ -330,19 +365,23 @@ namespace ArcHydroGW.Tests
             File.WriteAllText(data.Doc, "layer gw.gdb/Cell3D.tab | k = 1\n");
             Host.OpenDocument(data.Doc);
             Host.Select("Cell3D", "");
-            var control = (ESRI.ArcGIS.SystemUI.IToolControl)Host.Run("ArcHydroGW.ModflowAnalyst.Toolbar.ToolbarFilter");
-            // The host polls a command's Enabled: the filter reads the selected layer's fields then.
-            Assert.True(((ESRI.ArcGIS.SystemUI.ICommand)control).Enabled);
             var layer = (IFeatureLayerDefinition)Host.FindLayer("Cell3D");
-            Assert.Equal("k = 1", layer.DefinitionExpression);
-            Control window = Control.FromHandle(new IntPtr(control.hWnd));
-            ((NumericUpDown)window.Controls.Find("sclK", true).Single()).Value = 3;
-            ((NumericUpDown)window.Controls.Find("sclSPID", true).Single()).Value = 2;
+            string kept = null;
+            // The host polls the command's Enabled before the click: the filter reads the selected
+            // layer's fields then, and puts its definition query back.
+            new User().On("MODFLOW Query Filter", f =>
+            {
+                kept = layer.DefinitionExpression;
+                User.Fill(f, "sclK", "3");
+                User.Fill(f, "sclSPID", "2");
+                f.Close();
+            }).Run(() => { Host.Run("ArcHydroGW.ModflowAnalyst.Toolbar.ToolbarFilter"); Host.WaitForWindows(); });
+            Assert.Equal("k = 1", kept);
             Assert.Equal("k = 3 AND SPID = 2", layer.DefinitionExpression);
         }
 
         [Fact]
-        public void AboutShowsItsFormRegisterRunsTheRefusingProgramAndHelpStartsItsAddress()
+        public void AboutShowsItsFormAndRegisterRunsTheRefusingRegistrationProgram()
         {
             new GwData();
             var user = new User().On("About Arc Hydro Groundwater", "OK");
