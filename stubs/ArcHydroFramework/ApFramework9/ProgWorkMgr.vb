@@ -330,10 +330,21 @@ Namespace ApFramework9
                     If pMxDoc.Maps.Item(i).Name = sMapName Then map = pMxDoc.Maps.Item(i)
                 Next
             End If
+            ' The configuration's ApLayers (of the configuration node given) name each layer and field by its tag.
+            Dim sNode As String = If(params Is Nothing, "", params.GetValueString(GetResString(ApKeyConstants.kNODENAMEKC)))
+            Dim configured As ApLayers = If(sNode = "", Nothing, GetApLayers(Child(SettingsNode(sNode, "", False), "ApLayers", False)))
             If apLayers Is Nothing Then
                 missing.Add("(no layers)")
             Else
                 For Each l As ApLayer In apLayers
+                    Dim c As ApLayer = If(configured Is Nothing, Nothing, configured.GetApLayerByTagName(l.TagName))
+                    If c IsNot Nothing Then
+                        l.Name = c.Name
+                        For Each f As ApField In l.Fields
+                            Dim cf As ApField = c.Fields.GetApFieldByTagName(f.TagName)
+                            If cf IsNot Nothing Then f.Name = cf.Name
+                        Next
+                    End If
                     If l.pLayer Is Nothing AndAlso l.pTable Is Nothing AndAlso map IsNot Nothing Then
                         l.pLayer = m_utils.GetpLayerByDatasetName(map, l.Name, "")
                         If l.pLayer Is Nothing Then l.pLayer = m_utils.GetpLayerByName(map, l.Name, False)
