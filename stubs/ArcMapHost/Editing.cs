@@ -30,8 +30,6 @@ namespace ArcMapHost
                 // The host writes down the editor's events.
                 m_editorWatched = true;
                 Editor.OnCreateFeature += o => Console.WriteLine("editor: created {0} {1}", ((IDataset)o.Class).Name, o.OID);
-                Editor.OnChangeFeature += o => Console.WriteLine("editor: changed {0} {1}", ((IDataset)o.Class).Name, o.OID);
-                Editor.OnDeleteFeature += o => Console.WriteLine("editor: deleted {0} {1}", ((IDataset)o.Class).Name, o.OID);
             }
             Editor.StartEditing(ws);
             Console.WriteLine("editing {0}", ws.PathName);

@@ -16,7 +16,7 @@ Friend Module TestHost
 
     ''' <summary>A new empty folder for a test's data.</summary>
     Friend Function NewFolder() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "ApUtilsNet9.Tests", Guid.NewGuid().ToString("N"))
+        Dim folder As String = Path.Combine(Path.GetTempPath(), Reflection.Assembly.GetExecutingAssembly().GetName().Name, Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Return folder
     End Function

@@ -29,7 +29,6 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
         ReadOnly Property RasterDataset As IRasterDataset
         Function GetPixelValue(ByVal iBand As Integer, ByVal iColumn As Integer, ByVal iRow As Integer) As Object
         Sub MapToPixel(ByVal x As Double, ByVal y As Double, <Runtime.InteropServices.Out> ByRef pColumn As Integer, <Runtime.InteropServices.Out> ByRef pRow As Integer)
-        Sub PixelToMap(ByVal iColumn As Integer, ByVal iRow As Integer, <Runtime.InteropServices.Out> ByRef x As Double, <Runtime.InteropServices.Out> ByRef y As Double)
     End Interface
 
 End Namespace

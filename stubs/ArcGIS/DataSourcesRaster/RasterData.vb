@@ -139,12 +139,6 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
             row = CInt(Math.Floor((m_ds.YMin + m_ds.Rows * m_ds.CellSize - y) / m_ds.CellSize))
         End Sub
 
-        ''' <summary>The map coordinates of a cell's centre.</summary>
-        Public Sub PixelToMap(ByVal column As Integer, ByVal row As Integer, <Runtime.InteropServices.Out> ByRef x As Double, <Runtime.InteropServices.Out> ByRef y As Double) Implements IRaster2.PixelToMap
-            x = m_ds.XMin + (column + 0.5) * m_ds.CellSize
-            y = m_ds.YMin + (m_ds.Rows - row - 0.5) * m_ds.CellSize
-        End Sub
-
         Public ReadOnly Property Extent As IEnvelope Implements IRasterProps.Extent, IGeoDataset.Extent
             Get
                 Return m_ds.Extent

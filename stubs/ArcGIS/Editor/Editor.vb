@@ -20,19 +20,15 @@ Namespace ESRI.ArcGIS.Editor
     End Interface
 
     Public Delegate Sub IEditEvents_OnCreateFeatureEventHandler(ByVal obj As IObject)
-    Public Delegate Sub IEditEvents_OnChangeFeatureEventHandler(ByVal obj As IObject)
-    Public Delegate Sub IEditEvents_OnDeleteFeatureEventHandler(ByVal obj As IObject)
 
     ''' <summary>The editor's events as .NET events.</summary>
     Partial Public Interface IEditEvents_Event
         Event OnCreateFeature As IEditEvents_OnCreateFeatureEventHandler
-        Event OnChangeFeature As IEditEvents_OnChangeFeatureEventHandler
-        Event OnDeleteFeature As IEditEvents_OnDeleteFeatureEventHandler
     End Interface
 
     ''' <summary>The host's editor, an extension of the application (ProgID esriCore.Editor): an
     ''' edit session is the edit session of its workspace (IWorkspaceEdit); while it lasts, each
-    ''' object stored new, changed or deleted in that workspace raises the editor's event, and the
+    ''' object stored new in that workspace raises the editor's OnCreateFeature, and the
     ''' editor extensions (category EditorExtensions) start with the first session. It has no
     ''' snap agents: SnapPoint leaves the point where it is.</summary>
     <Runtime.InteropServices.ProgId("esriCore.Editor")>
@@ -45,8 +41,6 @@ Namespace ESRI.ArcGIS.Editor
         Private m_extensionsStarted As Boolean
 
         Public Event OnCreateFeature As IEditEvents_OnCreateFeatureEventHandler Implements IEditEvents_Event.OnCreateFeature
-        Public Event OnChangeFeature As IEditEvents_OnChangeFeatureEventHandler Implements IEditEvents_Event.OnChangeFeature
-        Public Event OnDeleteFeature As IEditEvents_OnDeleteFeatureEventHandler Implements IEditEvents_Event.OnDeleteFeature
 
         ''' <summary>The application the editor was started with.</summary>
         Public Property Application As Object
@@ -95,9 +89,7 @@ Namespace ESRI.ArcGIS.Editor
             If Not wsEdit.IsBeingEdited() Then wsEdit.StartEditing(True)
             m_workspace = workspace
             m_operation = False
-            StandIn.StandInData.ObjectCreated = Sub(o) Raise(o, 0)
-            StandIn.StandInData.ObjectChanged = Sub(o) Raise(o, 1)
-            StandIn.StandInData.ObjectDeleted = Sub(o) Raise(o, 2)
+            StandIn.StandInData.ObjectCreated = AddressOf Raise
             If Not m_extensionsStarted Then
                 m_extensionsStarted = True
                 For Each id As Guid In ESRI.ArcGIS.ADF.CATIDs.ComponentCategories.Members("EditorExtensions")
@@ -117,8 +109,6 @@ Namespace ESRI.ArcGIS.Editor
             m_workspace = Nothing
             m_operation = False
             StandIn.StandInData.ObjectCreated = Nothing
-            StandIn.StandInData.ObjectChanged = Nothing
-            StandIn.StandInData.ObjectDeleted = Nothing
             If wsEdit.IsBeingEdited() Then wsEdit.StopEditing(saveChanges)
         End Sub
 
@@ -134,19 +124,15 @@ Namespace ESRI.ArcGIS.Editor
             CType(m_workspace, IWorkspaceEdit).StopEditOperation()
         End Sub
 
-        ''' <summary>Raises the event of a stored object when it belongs to the edited workspace
-        ''' (a handler storing an object raises no event again).</summary>
-        Private Sub Raise(ByVal obj As IObject, ByVal kind As Integer)
+        ''' <summary>Raises OnCreateFeature for a new object of the edited workspace (a handler
+        ''' storing an object raises no event again).</summary>
+        Private Sub Raise(ByVal obj As IObject)
             If m_raising OrElse m_workspace Is Nothing OrElse obj Is Nothing Then Return
             Dim ds As IDataset = TryCast(obj.Class, IDataset)
             If ds Is Nothing OrElse ds.Workspace IsNot m_workspace Then Return
             m_raising = True
             Try
-                Select Case kind
-                    Case 0 : RaiseEvent OnCreateFeature(obj)
-                    Case 1 : RaiseEvent OnChangeFeature(obj)
-                    Case Else : RaiseEvent OnDeleteFeature(obj)
-                End Select
+                RaiseEvent OnCreateFeature(obj)
             Finally
                 m_raising = False
             End Try

@@ -332,9 +332,9 @@ Namespace ESRI.ArcGIS.Geodatabase
             Rows(oid) = stored
             If oid >= NextOID Then NextOID = oid + 1
             Changed()
-            If fire Then
+            If fire AndAlso isNew Then
                 ' the editor's handlers may set values on the object: they are stored with it
-                Dim hook As Action(Of IObject) = If(isNew, StandInData.ObjectCreated, StandInData.ObjectChanged)
+                Dim hook As Action(Of IObject) = StandInData.ObjectCreated
                 If hook IsNot Nothing Then
                     Dim obj As StandInRow = If(source, GetRow(oid))
                     hook(obj)
@@ -353,11 +353,9 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         Friend Sub DeleteOID(ByVal oid As Integer)
             If Not Rows.ContainsKey(oid) Then Return
-            Dim gone As StandInRow = GetRow(oid)
             BeforeChange()
             Rows.Remove(oid)
             Changed()
-            If StandInData.ObjectDeleted IsNot Nothing Then StandInData.ObjectDeleted(gone)
         End Sub
 
         Friend Sub BeforeChange()

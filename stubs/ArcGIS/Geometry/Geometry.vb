@@ -81,15 +81,6 @@ Namespace ESRI.ArcGIS.Geometry
         Sub RemoveGeometries(ByVal index As Integer, ByVal count As Integer)
     End Interface
 
-    Partial Public Interface IRelationalOperator
-        Function Within(ByVal other As IGeometry) As Boolean
-        Function Disjoint(ByVal other As IGeometry) As Boolean
-        Function Touches(ByVal other As IGeometry) As Boolean
-        Function Crosses(ByVal other As IGeometry) As Boolean
-        Function Overlaps(ByVal other As IGeometry) As Boolean
-        Function Equals(ByVal other As IGeometry) As Boolean
-    End Interface
-
     Partial Public Interface ITopologicalOperator
         Property IsKnownSimple As Boolean
         Sub Simplify()

@@ -72,30 +72,6 @@ Namespace ESRI.ArcGIS.Geometry
             Return Relate(other, Function(a, b) a.Contains(b))
         End Function
 
-        Public Function Within(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Within
-            Return Relate(other, Function(a, b) a.Within(b))
-        End Function
-
-        Public Function Disjoint(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Disjoint
-            Return Relate(other, Function(a, b) a.Disjoint(b))
-        End Function
-
-        Public Function Touches(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Touches
-            Return Relate(other, Function(a, b) a.Touches(b))
-        End Function
-
-        Public Function Crosses(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Crosses
-            Return Relate(other, Function(a, b) a.Crosses(b))
-        End Function
-
-        Public Function Overlaps(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Overlaps
-            Return Relate(other, Function(a, b) a.Overlaps(b))
-        End Function
-
-        Public Overloads Function Equals(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Equals
-            Return Relate(other, Function(a, b) a.EqualsTopologically(b))
-        End Function
-
         Private Function Relate(ByVal other As IGeometry, ByVal test As Func(Of Nts.Geometry, Nts.Geometry, Boolean)) As Boolean
             Return NtsGeometry.Operate(ToNtsGeometry(), NtsGeometry.ToNts(other), test)
         End Function

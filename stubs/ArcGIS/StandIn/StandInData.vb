@@ -49,11 +49,9 @@ Namespace ESRI.ArcGIS.StandIn
             Next
         End Sub
 
-        ''' <summary>Set by the host's editor: called with each object stored new, changed or
-        ''' deleted, whatever the workspace; the editor fires its events where it is editing.</summary>
+        ''' <summary>Set by the host's editor: called with each object stored new, whatever the
+        ''' workspace; the editor fires its event where it is editing.</summary>
         Public ObjectCreated As Action(Of IObject)
-        Public ObjectChanged As Action(Of IObject)
-        Public ObjectDeleted As Action(Of IObject)
 
         ''' <summary>Set by the host program: its application (IApplication) and the document's
         ''' focus map (IMap), for the libraries that reach them without a hook.</summary>
