@@ -583,8 +583,6 @@ Public Class ApNFunctions
                     i = i + 1
                     ApConfig.apProgMgr.SetMsg("Exporting " & i & " of " & nCnt & " records -> " & Wks.Name)
                 Loop
-                ' SaveAs ran before the records were written: save them into that file too.
-                If bDoSaveAs Then Wbk.Save()
                 ' The CODE2RUN macro runs only after all records are written, and only on a
                 ' workbook opened from file with readable parameters.
                 s = htParams("CODE2RUN")

@@ -39,29 +39,45 @@ namespace ArcMapHost
 
         [ThreadStatic] static HashSet<Form> s_pressed;
         [ThreadStatic] static HashSet<Form> s_refused;
+        /// <summary>The controls filled in each form: a later fill of the same control waits for the next dialog.</summary>
+        [ThreadStatic] static Dictionary<Form, HashSet<string>> s_filled;
 
         static void Check()
         {
             foreach (Form f in Application.OpenForms.Cast<Form>().ToList())
             {
                 if (!f.Visible || f.InvokeRequired || s_pressed.Contains(f)) continue;
-                if (!s_opened.ContainsKey(f)) { s_opened[f] = DateTime.Now; Fill(f); }
+                if (!s_opened.ContainsKey(f)) { s_opened[f] = DateTime.Now; Later(f, () => Fill(f)); continue; }
                 if ((DateTime.Now - s_opened[f]).TotalSeconds < CloseAfter) continue;
                 s_opened.Remove(f);
-                Fill(f);
-                string text = Describe(f);
-                lock (Seen) Seen.Add(text);
-                Console.WriteLine("dialog: " + text);
-                string wanted = Answers.Count > 0 ? Answers.Dequeue() : "";
-                Button answer = AllControls(f).OfType<Button>()
-                    .FirstOrDefault(b => b.Visible && wanted != "" && b.Text.Replace("&", "") == wanted);
-                // Pressed after this tick returns: a dialog the button opens is then watched too
-                // (the timer does not tick inside its own handler). The form waits for it.
-                s_pressed.Add(f);
-                // A window that would not close is hidden the second time: its modal loop ends.
-                bool refused = answer == null && !s_refused.Add(f);
-                f.BeginInvoke((Action)(() => { if (answer != null) answer.PerformClick(); else if (refused) f.Hide(); else f.Close(); s_pressed.Remove(f); }));
+                Later(f, () =>
+                {
+                    Fill(f);
+                    string text = Describe(f);
+                    lock (Seen) Seen.Add(text);
+                    Console.WriteLine("dialog: " + text);
+                    string wanted = Answers.Count > 0 ? Answers.Dequeue() : "";
+                    Button answer = AllControls(f).OfType<Button>()
+                        .FirstOrDefault(b => b.Visible && wanted != "" && b.Text.Replace("&", "") == wanted);
+                    // A window that would not close is hidden the second time: its modal loop ends.
+                    bool refused = answer == null && !s_refused.Add(f);
+                    if (answer != null) answer.PerformClick(); else if (refused) f.Hide(); else f.Close();
+                });
             }
+        }
+
+        /// <summary>Runs an action on a form after this tick returns, so that a dialog it opens is
+        /// watched too (the timer does not tick inside its own handler); the form waits for it. An
+        /// error that a handler throws is written down, as the desktop shows it, and the host goes on.</summary>
+        static void Later(Form f, Action action)
+        {
+            s_pressed.Add(f);
+            f.BeginInvoke((Action)(() =>
+            {
+                try { action(); }
+                catch (Exception e) { Console.WriteLine("error: {0}: {1}", e.GetType().Name, e.Message); }
+                finally { s_pressed.Remove(f); }
+            }));
         }
 
         /// <summary>Fills the pending fills in the windows open now (a window a command left open
@@ -93,6 +109,9 @@ namespace ArcMapHost
                     continue;
                 }
                 if (c == null) continue;
+                if (s_filled == null) s_filled = new Dictionary<Form, HashSet<string>>();
+                if (!s_filled.TryGetValue(f, out var filled)) s_filled[f] = filled = new HashSet<string>();
+                if (!filled.Add(fill.Key)) continue;
                 Fills.Remove(fill);
                 // A check box is toggled as a click toggles it, so that its Click handlers run.
                 if (c is CheckBox check && check.Checked != bool.Parse(fill.Value)) Raise(check, typeof(Control), "OnClick");

@@ -10,7 +10,9 @@ namespace ArcMapHost
     static class Program
     {
         const string Usage =
-@"usage: ArcMapHost.exe [options] <verb> [arguments]
+@"usage: ArcMapHost.exe [options] <verb> [arguments] [<verb> [arguments] ...]
+  verbs run one after another in one session (same application, document and dialog options);
+  the first that fails ends the run
 options:
   --doc <file.mxd>         open the document: its layers and tables make the focus map
   --select <layer> <where> select the layer's features the where clause finds (repeatable)
@@ -73,7 +75,9 @@ verbs:
                 foreach (string[] s in selects)
                     Console.WriteLine("selected {0} feature(s) of {1}", host.Select(s[0], s[1]), s[0]);
                 if (edit != null) host.StartEditing(edit);
-                int code = Verb(host, args);
+                int code = 0;
+                foreach (string[] verb in Verbs(args))
+                    if ((code = Verb(host, verb)) != 0) break;
                 host.StopEditing();
                 ESRI.ArcGIS.StandIn.StandInData.SaveAll();
                 return code;
@@ -83,6 +87,21 @@ verbs:
                 Console.Error.WriteLine(e);
                 return 1;
             }
+        }
+
+        static readonly string[] VerbNames = { "bars", "run", "tools", "params", "categories", "gp", "create" };
+
+        /// <summary>The verbs of the command line, each with its arguments: a verb name starts the
+        /// next verb.</summary>
+        static List<string[]> Verbs(string[] args)
+        {
+            var verbs = new List<List<string>>();
+            foreach (string a in args)
+            {
+                if (verbs.Count == 0 || VerbNames.Contains(a)) verbs.Add(new List<string>());
+                verbs[verbs.Count - 1].Add(a);
+            }
+            return verbs.Select(v => v.ToArray()).ToList();
         }
 
         static int Verb(Host host, string[] args)

@@ -2,9 +2,10 @@
 ' CreateObject("Excel.Application"): a plain stand-in with workbooks, sheets and cells in memory.
 ' A workbook file is tab-separated text: each sheet starts with a line "[<sheet name>]" and
 ' holds one line per row, its cells separated by tabs (in a cell \t, \n and \\ stand for a tab,
-' a line break and a backslash). SaveAs writes every sheet so, Save writes it to its file again;
+' a line break and a backslash). SaveAs writes every sheet so;
 ' Open reads it back (lines before the first sheet line belong to "Sheet1"). Run does not run
-' the macro and says so on the console.
+' the macro and says so on the console. What a user would see is written on the console when the
+' program using it ends: each workbook still open in a visible application, as a file is written.
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.Text
@@ -14,7 +15,26 @@ Namespace Excel
     ''' <summary>The program: its workbooks, visibility and macros.</summary>
     <ProgId("Excel.Application")>
     Public Class Application
+        Private Shared ReadOnly s_started As New List(Of Application)
         Private ReadOnly m_workbooks As New Workbooks
+
+        Public Sub New()
+            SyncLock s_started
+                If s_started.Count = 0 Then AddHandler AppDomain.CurrentDomain.ProcessExit, AddressOf ShowOpenWorkbooks
+                s_started.Add(Me)
+            End SyncLock
+        End Sub
+
+        ''' <summary>Writes down each workbook still open in a visible application: its name, then
+        ''' its sheets as a workbook file holds them.</summary>
+        Private Shared Sub ShowOpenWorkbooks(ByVal sender As Object, ByVal e As EventArgs)
+            For Each app As Application In s_started.Where(Function(a) a.Visible)
+                For Each wbk As Workbook In app.m_workbooks.Items
+                    Console.WriteLine("Excel workbook " & wbk.Name & ":")
+                    Console.Write(wbk.Text())
+                Next
+            Next
+        End Sub
 
         ''' <summary>Kept as plain state: nothing is drawn.</summary>
         Public Property Visible As Boolean
@@ -33,13 +53,13 @@ Namespace Excel
     End Class
 
     Public Class Workbooks
-        Private ReadOnly m_items As New List(Of Workbook)
+        Friend ReadOnly Items As New List(Of Workbook)
 
         ''' <summary>A new workbook with one empty sheet, Sheet1.</summary>
         Public Function Add() As Workbook
-            Dim wbk As New Workbook
+            Dim wbk As New Workbook With {.Name = "Book" & (Items.Count + 1)}
             wbk.AddSheet("Sheet1")
-            m_items.Add(wbk)
+            Items.Add(wbk)
             Return wbk
         End Function
 
@@ -56,8 +76,8 @@ Namespace Excel
                 sheet.AddLine(line)
             Next
             If sheet Is Nothing Then wbk.AddSheet("Sheet1")
-            wbk.FullName = Filename
-            m_items.Add(wbk)
+            wbk.Name = Path.GetFileName(Filename)
+            Items.Add(wbk)
             Return wbk
         End Function
     End Class
@@ -65,8 +85,8 @@ Namespace Excel
     Public Class Workbook
         Private ReadOnly m_sheets As New List(Of Worksheet)
 
-        ''' <summary>The file the workbook was opened from or last saved to ("" when new).</summary>
-        Friend Property FullName As String = ""
+        ''' <summary>The workbook's file name, or Book&lt;n&gt; while it has none.</summary>
+        Friend Property Name As String
 
         Friend Function AddSheet(ByVal sName As String) As Worksheet
             Dim wks As New Worksheet With {.Name = sName}
@@ -89,21 +109,21 @@ Namespace Excel
             End Get
         End Property
 
-        ''' <summary>Writes the workbook to the file it was opened from or last saved to.</summary>
-        Public Sub Save()
-            SaveAs(FullName)
-        End Sub
-
         ''' <summary>Writes every sheet to the file as tab-separated text.</summary>
         Public Sub SaveAs(ByVal Filename As Object)
+            File.WriteAllText(CStr(Filename), Text())
+            Name = Path.GetFileName(CStr(Filename))
+        End Sub
+
+        ''' <summary>Every sheet as tab-separated text, as a workbook file holds it.</summary>
+        Friend Function Text() As String
             Dim sb As New StringBuilder
             For Each wks As Worksheet In m_sheets
                 sb.Append("[").Append(wks.Name).Append("]").Append(vbLf)
                 wks.WriteTo(sb)
             Next
-            File.WriteAllText(CStr(Filename), sb.ToString())
-            FullName = CStr(Filename)
-        End Sub
+            Return sb.ToString()
+        End Function
     End Class
 
     Public Class Worksheet

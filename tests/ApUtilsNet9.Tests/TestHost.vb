@@ -53,6 +53,22 @@ Friend Module TestHost
         Return ArcMapHost.Dialogs.Seen.Skip(seen).ToList()
     End Function
 
+    ''' <summary>Runs the host program in its own process, in the folder, as a user starts it
+    ''' (dialogs closed as they open); returns what it wrote on its standard output, which
+    ''' ends with what the host shows when it ends.</summary>
+    Friend Function RunHost(ByVal folder As String, ParamArray args As String()) As String
+        Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ArcMapHost.exe")
+        Dim psi As New Diagnostics.ProcessStartInfo("mono", """" & exe & """ --close-dialogs 0 " & String.Join(" ", args.Select(Function(a) """" & a & """"))) With {
+            .WorkingDirectory = folder, .UseShellExecute = False, .RedirectStandardOutput = True}
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Using p As Diagnostics.Process = Diagnostics.Process.Start(psi)
+            Dim output As String = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Assert.True(p.ExitCode = 0, output)
+            Return output
+        End Using
+    End Function
+
     ''' <summary>The rows of a .tab file as field name to cell text.</summary>
     Friend Function ReadTable(ByVal file As String) As List(Of Dictionary(Of String, String))
         Dim lines As List(Of String) = IO.File.ReadAllLines(file).Where(Function(l) Not l.StartsWith("!") AndAlso Not l.StartsWith("#") AndAlso l <> "").ToList()

@@ -308,24 +308,68 @@ namespace ArcHydroGW.Tests
             Assert.Equal("FeatureID=12", series.WhereClause.Replace(" ", ""));
             Assert.Equal("TSDateTime", series.SortFields.Single().Key);
             // The graph window is shown; the user closes it.
-            var windows = ((ESRI.ArcGIS.Framework.IApplicationWindows)Host.Application).DataWindows;
-            windows.Reset();
-            var shown = new System.Collections.Generic.List<IDataGraphWindow2>();
-            for (object w = windows.Next(); w != null; w = windows.Next()) shown.Add((IDataGraphWindow2)w);
+            var shown = DataWindows();
             Assert.Contains(shown, w => w.DataGraphBase == graphs.get_DataGraph(graphs.DataGraphCount - 1));
             foreach (var w in shown) w.Show(false);
         }
 
+        static System.Collections.Generic.List<IDataGraphWindow2> DataWindows()
+        {
+            var windows = ((ESRI.ArcGIS.Framework.IApplicationWindows)Host.Application).DataWindows;
+            windows.Reset();
+            var shown = new System.Collections.Generic.List<IDataGraphWindow2>();
+            for (object w = windows.Next(); w != null; w = windows.Next()) shown.Add((IDataGraphWindow2)w);
+            return shown;
+        }
+
         [Fact]
-        public void TimeSeriesGrapherSetupCommandKeepsTheChoicesOfItsForm()
+        public void TimeSeriesGrapherGraphsWhatItsSetupCommandChoseAndShowsAnErrorForAFeatureWithoutSeries()
         {
             new GwData();
-            ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapherSetupCommand cmd = null;
+            Host.CreateFeature("Well", "POINT Z (500 100 55)", new[] { "HydroID=14" });
+            Host.StopEditing();
             new User().On("Time Series Grapher Setup", "OK", GrapherSetup)
-                .Run(() => cmd = (ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapherSetupCommand)Host.Run("ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapherSetupCommand"));
-            Assert.Equal("Well", cmd.m_SourceLayer.Name);
-            Assert.Equal("TimeSeries", cmd.m_TSTableName);
-            Assert.Equal("TSValue", cmd.m_TSTableValueFld);
+                .Run(() => Host.Run("ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapherSetupCommand"));
+            // The tool's own setup dialog is cancelled: the clicks use the Setup command's choices.
+            var user = new User().On("Time Series Grapher Setup", "Cancel").On("Error", "OK");
+            user.Run(() =>
+            {
+                Host.Run("ArcHydroGW.ArcHydro.TimeSeries.TimeSeriesGrapher", new[] { 100.0, 200.0 }, new[] { new[] { 300.0, 400.0, 1 }, new[] { 500.0, 100.0, 1 } });
+                Host.WaitForWindows();
+            });
+            Assert.Contains("Selected feature has no time series vlaues in table Well", user.Seen.Last());
+            // A new graph (the last) for the clicks: the earlier ones have no window shown.
+            var state = Host.MapState();
+            var graph = state.Skip(state.FindLastIndex(l => l.StartsWith("data graph Well")) + 1).Take(2);
+            Assert.Equal(new[] {
+                "  series 11: where FeatureID=11, x TSDateTime, y TSValue: (2020-01-01 00:00:00 3), (2020-01-02 00:00:00 4), (2020-01-03 00:00:00 5)",
+                "  series 12: where FeatureID=12, x TSDateTime, y TSValue: (2020-01-01 00:00:00 10), (2020-01-02 00:00:00 20), (2020-01-03 00:00:00 60)" }, graph);
+            foreach (var w in DataWindows()) w.Show(false);
+        }
+
+        [Fact]
+        public void HostGoesOnAfterAHandlersErrorAndClosesTheMessageThatAFillOpens()
+        {
+            var data = new GwData();
+            // Without a log table Insert throws; the error is written down and Cancel closes the editor.
+            File.WriteAllText(Path.Combine(data.Folder, "wells.mxd"), "layer gw.gdb/Well.tab\n");
+            Host.OpenDocument(Path.Combine(data.Folder, "wells.mxd"));
+            var console = new StringWriter();
+            TextWriter stdout = Console.Out;
+            Console.SetOut(console);
+            try
+            {
+                Dialogs.Answers.Enqueue("Insert");
+                Dialogs.Answers.Enqueue("Cancel");
+                Host.Run("ArcHydroGW.SubsurfaceAnalyst.Wells.BoreholeEditorCommand");
+                // No layer is selected: choosing a field shows a message, which is closed too.
+                Dialogs.Fills.Add(new System.Collections.Generic.KeyValuePair<string, string>("cbxField", "Name"));
+                Host.Run("ArcHydroGW.ArcHydro.Toolbar.DefinitionQueryCB");
+                Host.WaitForWindows();
+            }
+            finally { Console.SetOut(stdout); }
+            Assert.Contains("error: NullReferenceException", console.ToString());
+            Assert.Contains("dialog: [Warning] No layer selected", console.ToString());
         }
 
         /// <summary>The combo box of a tool control's window, as a user drops it down and picks an item.</summary>

@@ -5,7 +5,7 @@ using System.Windows.Forms;
 namespace ArcHydroGW.ArcHydro.Forms
 {
     /// <summary>
-    /// Shows one error message with an OK button.
+    /// Shows one error message with an OK button, as soon as it is created.
     /// </summary>
     public class FormError : Form
     {
@@ -16,6 +16,7 @@ namespace ArcHydroGW.ArcHydro.Forms
         {
             InitializeComponent();
             this.txtMessage.Text = a_message;
+            Show();
         }
 
         private void InitializeComponent()
@@ -33,6 +34,7 @@ namespace ArcHydroGW.ArcHydro.Forms
             this.btnOK.Size = new System.Drawing.Size(75, 23);
             this.btnOK.TabIndex = 1;
             this.btnOK.Text = "OK";
+            this.btnOK.Click += (s, e) => Close();
             this.AcceptButton = this.btnOK;
             this.ClientSize = new System.Drawing.Size(324, 112);
             this.Controls.Add(this.btnOK);

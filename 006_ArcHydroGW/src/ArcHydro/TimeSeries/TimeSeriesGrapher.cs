@@ -79,7 +79,7 @@ namespace ArcHydroGW.ArcHydro.TimeSeries
 
             m_Error = false;
 
-            m_tsSetup = new TimeSeriesGrapherSetup();
+            m_tsSetup = TimeSeriesGrapherSetup.Shared;
         }
        
        	#region COM Registration Function(s)

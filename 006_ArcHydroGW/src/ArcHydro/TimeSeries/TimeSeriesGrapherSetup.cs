@@ -62,6 +62,9 @@ namespace ArcHydroGW.ArcHydro.TimeSeries
 		public bool m_Error;
 		public FormError m_frmErr;
 
+		/// <summary>The one setup that the Setup command and the grapher tool share.</summary>
+		public static readonly TimeSeriesGrapherSetup Shared = new TimeSeriesGrapherSetup();
+
 		public TimeSeriesGrapherSetup()
 		{
 		}

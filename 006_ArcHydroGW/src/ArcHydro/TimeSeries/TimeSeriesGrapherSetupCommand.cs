@@ -54,7 +54,7 @@ namespace ArcHydroGW.ArcHydro.TimeSeries
         /// Constructor
         public TimeSeriesGrapherSetupCommand()
         {
-            m_tsSetup = new TimeSeriesGrapherSetup();
+            m_tsSetup = TimeSeriesGrapherSetup.Shared;
         }
 
         #region COM Registration Function(s)
