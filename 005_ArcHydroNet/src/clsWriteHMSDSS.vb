@@ -10,9 +10,10 @@ Imports ESRI.ArcGIS.Geodatabase
 Public Class clsWriteHMSDSS
 
     ''' <summary>
-    ''' Writes every catalog row whose DSSFile is this file's name: the values of TSTABLE with the
-    ''' row's FeatureID and TSTypeID (= DSSTSID). Returns False, after telling the user, when the
-    ''' tables cannot be read or the file cannot be written.
+    ''' Writes each path name of the catalog rows whose DSSFile is this file's name once, from its
+    ''' latest row: the values of TSTABLE with the row's FeatureID and TSTypeID (= DSSTSID).
+    ''' Returns False, after telling the user, when the tables cannot be read or the file cannot
+    ''' be written.
     ''' </summary>
     Public Function WriteDSS(ByVal sDSSFile As String, ByVal pTSTable As ITable, ByVal pCatalog As ITable) As Boolean
         Try
@@ -36,11 +37,12 @@ Public Class clsWriteHMSDSS
             End While
             Marshal.ReleaseComObject(pCursor)
 
+            Dim latest As Dictionary(Of String, Integer) = LatestRows(pCatalog, sName)
             Using writer As New StreamWriter(sDSSFile, False)
                 pCursor = pCatalog.Search(Nothing, False)
                 pRow = pCursor.NextRow
                 While Not pRow Is Nothing
-                    If StrComp(CatalogValue(pRow, ApConfigHydro.FN_DSSFILE), sName, CompareMethod.Text) = 0 Then
+                    If latest.ContainsValue(pRow.OID) Then
                         Dim sKey As String = CatalogValue(pRow, ApConfigHydro.FN_FEATUREID) & "|" & Val(CatalogValue(pRow, ApConfigHydro.FN_DSSTSID))
                         writer.WriteLine(CatalogValue(pRow, ApConfigHydro.FN_PATHNAME))
                         writer.WriteLine("Units: " & CatalogValue(pRow, ApConfigHydro.FN_SUNITS))
@@ -66,8 +68,9 @@ Public Class clsWriteHMSDSS
 
     ''' <summary>
     ''' Writes the HEC-HMS gage file (the DSS file's name with the extension .gage) with one gage
-    ''' per catalog row of this DSS file: its B part as the gage name, C part as the gage type,
-    ''' units, the DSS file and path name, and the given start and end times.
+    ''' per path name of this DSS file, from its latest catalog row: its B part as the gage name,
+    ''' C part as the gage type, units, the DSS file and path name, and the given start and end
+    ''' times.
     ''' </summary>
     Public Sub GenerateGageFile(ByVal apLayers As ApFramework9.ApLayers, ByVal sDSSFile As String, ByVal sStartDate As String, ByVal sEndDate As String)
         Try
@@ -76,10 +79,11 @@ Public Class clsWriteHMSDSS
             Using writer As New StreamWriter(Path.ChangeExtension(sDSSFile, ".gage"), False)
                 writer.WriteLine("Gage Manager: " & Path.GetFileNameWithoutExtension(sName))
                 writer.WriteLine("End:")
+                Dim latest As Dictionary(Of String, Integer) = LatestRows(pCatalog, sName)
                 Dim pCursor As ICursor = pCatalog.Search(Nothing, False)
                 Dim pRow As IRow = pCursor.NextRow
                 While Not pRow Is Nothing
-                    If StrComp(CatalogValue(pRow, ApConfigHydro.FN_DSSFILE), sName, CompareMethod.Text) = 0 Then
+                    If latest.ContainsValue(pRow.OID) Then
                         writer.WriteLine()
                         writer.WriteLine("Gage: " & CatalogValue(pRow, ApConfigHydro.FN_B_PART))
                         writer.WriteLine("     Gage Type: " & CatalogValue(pRow, ApConfigHydro.FN_C_PART))
@@ -99,6 +103,22 @@ Public Class clsWriteHMSDSS
             MsgBox("Could not write the gage file for " & sDSSFile & ": " & ex.Message, MsgBoxStyle.Information, "Export to DSS")
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The OID of the latest catalog row of each path name of this DSS file: the file holds one
+    ''' record per path name, and each export appends its rows to the catalog.
+    ''' </summary>
+    Private Shared Function LatestRows(ByVal pCatalog As ITable, ByVal sName As String) As Dictionary(Of String, Integer)
+        Dim latest As New Dictionary(Of String, Integer)
+        Dim pCursor As ICursor = pCatalog.Search(Nothing, False)
+        Dim pRow As IRow = pCursor.NextRow
+        While Not pRow Is Nothing
+            If StrComp(CatalogValue(pRow, ApConfigHydro.FN_DSSFILE), sName, CompareMethod.Text) = 0 Then latest(CatalogValue(pRow, ApConfigHydro.FN_PATHNAME)) = pRow.OID
+            pRow = pCursor.NextRow
+        End While
+        Marshal.ReleaseComObject(pCursor)
+        Return latest
+    End Function
 
     Private Shared Function CatalogValue(ByVal pRow As IRow, ByVal sField As String) As String
         Dim nField As Integer = pRow.Fields.FindField(sField)

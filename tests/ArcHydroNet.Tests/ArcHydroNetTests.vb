@@ -10,54 +10,81 @@ Public Class ArcHydroNetTests
         Return String.Format("POLYGON (({0} {1}, {0} {3}, {2} {3}, {2} {1}, {0} {1}))", x0, y0, x1, y1)
     End Function
 
-    <Fact>
-    Public Sub ExportToDSSWritesTheCatalogTheSeriesInTimeOrderAndTheGageFile()
+    ''' <summary>Features J1, J2 and J3 with precipitation series (J1 also a streamflow value) in
+    ''' TimeSeries.gdb, and an empty DSS catalog.</summary>
+    Private Shared Function WriteTimeSeries() As String
         Dim folder As String = NewFolder("dss")
         WriteFile(folder, "TimeSeries.gdb/TSLAYER.tab",
                   "!features point",
                   "OBJECTID:oid|Shape:geometry|HydroID:integer|Name:string(20)",
                   "1|POINT (10 10)|11|J1",
-                  "2|POINT (20 20)|12|J2")
+                  "2|POINT (20 20)|12|J2",
+                  "3|POINT (30 30)|13|J3")
         WriteFile(folder, "TimeSeries.gdb/TSTYPEINFO.tab",
                   "OBJECTID:oid|TSTypeID:integer|Variable:string(30)|Units:string(10)|IsRegular:integer|TSInterval:string(10)|DataType:string(20)|Origin:string(20)",
                   "1|1|Streamflow|cfs|1|1 Hour|Instantaneous|Recorded",
                   "2|2|Precipitation|in|1|1 Hour|Incremental|Recorded")
         WriteFile(folder, "TimeSeries.gdb/TSTABLE.tab",
                   "OBJECTID:oid|FeatureID:integer|TSTypeID:integer|TSDateTime:date|TSValue:double",
-                  "1|11|1|2020-03-05 15:00:00|12.5",
-                  "2|11|1|2020-03-05 13:00:00|10",
-                  "3|11|1|2020-03-05 14:00:00|11.25",
-                  "4|12|1|2020-03-05 14:00:00|7",
-                  "5|12|1|2020-03-05 13:00:00|6",
-                  "6|11|2|2020-03-05 13:00:00|0.4")
+                  "1|11|2|2020-03-05 15:00:00|12.5",
+                  "2|11|2|2020-03-05 13:00:00|10",
+                  "3|11|2|2020-03-05 14:00:00|11.25",
+                  "4|12|2|2020-03-05 14:00:00|7",
+                  "5|12|2|2020-03-05 13:00:00|6",
+                  "6|11|1|2020-03-05 12:00:00|0.4",
+                  "7|13|2|2020-03-05 13:00:00|3")
         WriteFile(folder, "TimeSeries.gdb/DSSTSCATALOG.tab",
                   "OBJECTID:oid|FeatureID:string(20)|DSSTSID:string(10)|PathName:string(120)|DSSFile:string(60)|A_Part:string(30)|B_Part:string(30)|C_Part:string(30)|D_Part:string(30)|E_Part:string(30)|F_Part:string(30)|sUnits:string(10)|sType:string(20)|sDType:string(20)|sBTime:string(10)")
         WriteFile(folder, "Basin.mxd", "layer TimeSeries.gdb/TSLAYER", "table TimeSeries.gdb/TSTABLE",
                   "table TimeSeries.gdb/TSTYPEINFO", "table TimeSeries.gdb/DSSTSCATALOG")
+        Return folder
+    End Function
 
-        ' the dialog (type 1, the default DSS file), then the message of the end
-        Dim result = Run(folder, "--doc", "Basin.mxd", "--fill", "cboTSType=1: Streamflow", "--answer", "OK", "--answer", "OK",
-                         "run", "ArcHydroNet.DSSExport")
+    <Fact>
+    Public Sub ExportToDSSWritesTheCatalogTheSeriesInTimeOrderAndTheGageFileOncePerPathName()
+        Dim folder As String = WriteTimeSeries()
+        ' J1 and J2 selected; the dialog (type 2, a file of its own), then the message of the end
+        Dim args As String() = {"--doc", "Basin.mxd", "--select", "TSLAYER", "HydroID <= 12", "--fill", "cboTSType=2: Precipitation",
+                                "--fill", "txtDSSFile=" & Path.Combine(folder, "Rain.dss"), "--answer", "OK", "--answer", "OK", "run", "ArcHydroNet.DSSExport"}
+        Dim result = Run(folder, args)
         Assert.True(result.Code = 0, result.Output)
         Assert.Contains("Export to DSS successfully completed.", result.Output)
 
         Dim catalog = ReadRows(Path.Combine(folder, "TimeSeries.gdb", "DSSTSCATALOG.tab"))
         Assert.Equal({"11", "12"}, catalog.Select(Function(r) r("FeatureID")).ToArray())
-        Assert.Equal({"/BASIN/J1/STREAMFLOW/05MAR2020/1HOUR/RECORDED/", "/BASIN/J2/STREAMFLOW/05MAR2020/1HOUR/RECORDED/"},
+        Assert.Equal({"/RAIN/J1/PRECIPITATION/05MAR2020/1HOUR/RECORDED/", "/RAIN/J2/PRECIPITATION/05MAR2020/1HOUR/RECORDED/"},
                      catalog.Select(Function(r) r("PathName")).ToArray())
         Dim first = catalog(0)
-        Assert.Equal({"Basin", "J1", "Streamflow", "05MAR2020", "1HOUR", "Recorded", "cfs", "Instantaneous", "INST-VAL", "1300", "Basin.dss", "1"},
+        Assert.Equal({"Rain", "J1", "Precipitation", "05MAR2020", "1HOUR", "Recorded", "in", "Incremental", "PER-CUM", "1300", "Rain.dss", "2"},
                      {"A_Part", "B_Part", "C_Part", "D_Part", "E_Part", "F_Part", "sUnits", "sType", "sDType", "sBTime", "DSSFile", "DSSTSID"}.Select(Function(f) first(f)).ToArray())
 
-        Dim dss = File.ReadAllLines(Path.Combine(folder, "Basin.dss"))
-        Assert.Equal({"/BASIN/J1/STREAMFLOW/05MAR2020/1HOUR/RECORDED/", "Units: cfs", "Type: INST-VAL",
+        Dim dss = File.ReadAllLines(Path.Combine(folder, "Rain.dss"))
+        Assert.Equal({"/RAIN/J1/PRECIPITATION/05MAR2020/1HOUR/RECORDED/", "Units: in", "Type: PER-CUM",
                       "05MAR2020 1300 10", "05MAR2020 1400 11.25", "05MAR2020 1500 12.5", "END",
-                      "/BASIN/J2/STREAMFLOW/05MAR2020/1HOUR/RECORDED/", "Units: cfs", "Type: INST-VAL",
+                      "/RAIN/J2/PRECIPITATION/05MAR2020/1HOUR/RECORDED/", "Units: in", "Type: PER-CUM",
                       "05MAR2020 1300 6", "05MAR2020 1400 7", "END"}, dss)
-        Dim gage As String = File.ReadAllText(Path.Combine(folder, "Basin.gage"))
-        Assert.Contains("Gage: J1", gage)
-        Assert.Contains("Gage: J2", gage)
-        Assert.Contains("DSS Pathname: /BASIN/J2/STREAMFLOW/05MAR2020/1HOUR/RECORDED/", gage)
+        Dim gage As String = File.ReadAllText(Path.Combine(folder, "Rain.gage"))
+        Assert.Equal({"Gage: J1", "Gage: J2"}, File.ReadAllLines(Path.Combine(folder, "Rain.gage")).Where(Function(l) l.StartsWith("Gage:")).ToArray())
+        Assert.Contains("DSS Pathname: /RAIN/J2/PRECIPITATION/05MAR2020/1HOUR/RECORDED/", gage)
+
+        ' a second export appends its rows to the catalog; the files hold each path name once
+        result = Run(folder, args)
+        Assert.True(result.Code = 0, result.Output)
+        Assert.Equal(4, ReadRows(Path.Combine(folder, "TimeSeries.gdb", "DSSTSCATALOG.tab")).Count)
+        Assert.Equal(dss, File.ReadAllLines(Path.Combine(folder, "Rain.dss")))
+        Assert.Equal(gage, File.ReadAllText(Path.Combine(folder, "Rain.gage")))
+    End Sub
+
+    <Fact>
+    Public Sub ExportToDSSWithoutAFileAsksForOneAndWritesNothing()
+        Dim folder As String = WriteTimeSeries()
+        ' OK with the file emptied, the message, then Cancel
+        Dim result = Run(folder, "--doc", "Basin.mxd", "--fill", "txtDSSFile=", "--answer", "OK", "--answer", "OK", "--answer", "Cancel",
+                         "run", "ArcHydroNet.DSSExport")
+        Assert.True(result.Code = 0, result.Output)
+        Assert.Contains("Specify the DSS file.", result.Output)
+        Assert.Empty(ReadRows(Path.Combine(folder, "TimeSeries.gdb", "DSSTSCATALOG.tab")))
+        Assert.Empty(Directory.GetFiles(folder, "*.dss").Concat(Directory.GetFiles(folder, "*.gage")))
     End Sub
 
     ''' <summary>Two drainage lines draining catchments 101 (100 x 100) and 102 (100 x 200), whose
