@@ -1,8 +1,9 @@
 Imports System.IO
 
-''' <summary>The unique-ID editor extension: while the editor edits a workspace that holds the
-''' unique-ID tables, each feature created gets the next ID of its counter in its ID field,
-''' written back to the layer's file.</summary>
+''' <summary>The unique-ID editor extension with the shipped ApUniqueIDConfig.xml (HYDROID on the
+''' field HydroID): while the editor edits a workspace that holds the unique-ID tables, each
+''' feature created gets the next ID of its counter in its ID field, written back to the layer's
+''' file.</summary>
 Public Class UniqueIDTests
 
     Private ReadOnly m_folder As String = NewFolder()
@@ -63,6 +64,29 @@ Public Class UniqueIDTests
 
         Assert.Equal({"41"}, Column("Catchment", "HydroID"))
         Assert.Equal({"10", "41"}, Column("APUNIQUEID", "LASTID"))
+    End Sub
+
+    ''' <summary>Settings whose DBConn / DBFactory name another workspace: its layer-key and
+    ''' counter tables give the IDs, and its counter advances.</summary>
+    <Fact>
+    Public Sub SettingsNamingADatabaseTakeTheIDsFromIt()
+        Dim ids As String = Path.Combine(m_folder, "ids.gdb")
+        WriteFile(Path.Combine(ids, "APUNIQUEID.tab"), "OBJECTID:oid" & T & "IDNAME:string(50)" & T & "LASTID:integer",
+                  "1" & T & "CATCHID" & T & "40")
+        WriteFile(Path.Combine(ids, "LAYERKEY.tab"), "OBJECTID:oid" & T & "LAYERNAME:string(50)" & T & "IDNAME:string(50)",
+                  "1" & T & "Catchment" & T & "CATCHID")
+        Dim settings As String = Path.Combine(Path.GetDirectoryName(GetType(ApUniqueIDMgr.ApUIDGen).Assembly.Location), ApUniqueIDMgr.ApUIDGen.DefaultConfigFile)
+        Dim shipped As String = File.ReadAllText(settings)
+        WriteFile(settings, "<UniqueIDs DBConn=""DATABASE=" & ids & """ DBFactory=""esriDataSourcesGDB.FileGDBWorkspaceFactory"">",
+                  "<UniqueID IDName=""HYDROID"" FieldName=""HydroID"" />", "</UniqueIDs>")
+        Try
+            CreateFeatures("A", "B")
+        Finally
+            File.WriteAllText(settings, shipped)
+        End Try
+
+        Assert.Equal({"41", "42"}, Column("Catchment", "HydroID"))
+        Assert.Equal({"42"}, ReadTable(Path.Combine(ids, "APUNIQUEID.tab")).Select(Function(r) r("LASTID")).ToArray())
     End Sub
 
     <Fact>

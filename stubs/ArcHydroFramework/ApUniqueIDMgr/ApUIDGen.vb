@@ -101,7 +101,7 @@ Namespace ApUniqueIDMgr
     ''' <summary>
     ''' The generator. Its supported IDs come from ApUniqueIDConfig.xml beside the library (a
     ''' UniqueIDs document; its root's DBConn / DBFactory name an external database); without that
-    ''' file it supports one ID, HYDROID in the field HydroID.
+    ''' file it supports none.
     ''' </summary>
     <ProgId("ApUniqueIDMgr.ApUIDGen")>
     Partial Public Class ApUIDGen
@@ -123,13 +123,7 @@ Namespace ApUniqueIDMgr
                 DBFactory = If(doc.DocumentElement.GetAttribute("DBFactory"), "")
                 Return UniqueIDsClass.FromXMLDoc(doc)
             End If
-            Dim ids As New UniqueIDs
-            Dim id As New UniqueID
-            id.IDName = UniqueIDTables.DefaultIDName
-            id.FieldName = "HydroID"
-            id.IDMgr = "UniqueIDMgr"
-            ids.Add(id.Name, id)
-            Return ids
+            Return New UniqueIDs
         End Function
 
         ''' <summary>The ID name the layer-key table gives a layer (and field, when sFieldName is given); "" when it has none.</summary>
@@ -172,16 +166,40 @@ Namespace ApUniqueIDMgr
             Return nNext
         End Function
 
+        ''' <summary>GetIDName on the layer-key table of the database the connection and factory name.</summary>
         Public Function GetIDName(ByVal sDBConn As String, ByVal sDBFactory As String, ByVal sLayerName As String, ByVal sFieldName As String) As String Implements IApUIDGen.GetIDName
-            Throw New NotImplementedException()
+            Return GetIDName(CType(OpenWorkspace(sDBConn, sDBFactory), IFeatureWorkspace).OpenTable(TB_LayerKey), sLayerName, sFieldName)
         End Function
 
+        ''' <summary>GetNextID on the counter table of the database the connection and factory name.</summary>
         Public Function GetNextID(ByVal sIDName As String, ByVal nIncrement As Integer, ByVal sDBConn As String, ByVal sDBFactory As String) As Integer Implements IApUIDGen.GetNextID
-            Throw New NotImplementedException()
+            Return GetNextID(OpenWorkspace(sDBConn, sDBFactory), sIDName, nIncrement)
         End Function
 
+        ''' <summary>
+        ''' True when the database holds a layer-key table with rows. bLayerKeyExist tells whether
+        ''' the table is there, bHasExt whether it has the ID field-name column.
+        ''' </summary>
         Public Function CheckLayerKeyTable(ByVal sDBConn As String, ByVal sDBFactory As String, ByRef bHasExt As Boolean, ByRef bLayerKeyExist As Boolean) As Boolean Implements IApUIDGen.CheckLayerKeyTable
-            Throw New NotImplementedException()
+            Dim fws As IFeatureWorkspace = CType(OpenWorkspace(sDBConn, sDBFactory), IFeatureWorkspace)
+            bLayerKeyExist = UniqueIDTables.Exists(fws, TB_LayerKey)
+            Dim table As ITable = If(bLayerKeyExist, fws.OpenTable(TB_LayerKey), Nothing)
+            bHasExt = bLayerKeyExist AndAlso table.Fields.FindField(FD_IDFLDName) >= 0
+            Return bLayerKeyExist AndAlso table.RowCount(Nothing) > 0
+        End Function
+
+        ''' <summary>
+        ''' The workspace a connection string (DATABASE=&lt;folder&gt;, or the folder alone) and a
+        ''' workspace factory ProgID name, opened as a workspace name of that factory opens.
+        ''' </summary>
+        Private Shared Function OpenWorkspace(ByVal sDBConn As String, ByVal sDBFactory As String) As IWorkspace
+            Dim sPath As String = sDBConn
+            For Each part As String In sDBConn.Split(";"c)
+                Dim kv As String() = part.Split(New Char() {"="c}, 2)
+                If kv.Length = 2 AndAlso kv(0).Trim().Equals("DATABASE", StringComparison.OrdinalIgnoreCase) Then sPath = kv(1).Trim()
+            Next
+            Dim name As IWorkspaceName = New WorkspaceNameClass() With {.PathName = sPath, .WorkspaceFactoryProgID = sDBFactory}
+            Return CType(name.Open(), IWorkspace)
         End Function
     End Class
 
@@ -197,7 +215,6 @@ Namespace ApUniqueIDMgr
         Public Const LayerKeyTable As String = "LAYERKEY"
         Public Const LayerNameField As String = "LAYERNAME"
         Public Const IDFieldNameField As String = "IDFIELDNAME"
-        Public Const DefaultIDName As String = "HYDROID"
 
         Private Sub New()
         End Sub
@@ -225,7 +242,7 @@ Namespace ApUniqueIDMgr
             End If
         End Sub
 
-        Private Shared Function Exists(ByVal fws As IFeatureWorkspace, ByVal sName As String) As Boolean
+        Friend Shared Function Exists(ByVal fws As IFeatureWorkspace, ByVal sName As String) As Boolean
             Try
                 Return fws.OpenTable(sName) IsNot Nothing
             Catch ex As Exception
