@@ -201,6 +201,26 @@ namespace ArcHydroGW.Tests
         }
 
         [Fact]
+        public void NewGridTablesGetTypedFieldsThatTheToolsAfterThemRead()
+        {
+            var m = new GridModel("new");
+            Gp(m, true, "BuildBoundaryRectangle", m.F("Boundary"), "1000", "2000", "30", "400", "150");
+            Gp(m, true, "BoundaryToDIS", m.F("Boundary"), "3", "4", m.T("NewDIS"), m.T("NewDELRC"), "2", "4", "2");
+            Assert.IsType<int>(Rows(m.T("NewDIS")).Single()["NLAY"]);
+            Assert.All(Rows(m.T("NewDELRC")), r => Assert.IsType<double>(r["WIDTH"]));
+            Gp(m, true, "CreateMODFLOWCell2D", m.F("Boundary"), m.T("NewDIS"), m.T("NewDELRC"), m.F("NewCell2D"));
+            Gp(m, true, "CreateCellIndexTable", m.T("NewDIS"), m.T("NewCellIndex"));
+            Assert.Equal(Enumerable.Range(1, 24), Rows(m.T("NewCellIndex")).Select(r => (int)r["IJK"]));
+            string[] dis = { m.F("Boundary"), m.T("NewDIS"), m.T("NewDELRC"), m.T("TopElev"), m.T("BotmElev"), m.T("DISLayers"), m.T("Basic"), m.T("BasicArrayMult") };
+            // Cell3D is an input that the tool fills (it must exist): the model's empty one.
+            Gp(m, true, "CreateMODFLOWCell3D", dis.Concat(new[] { m.F("Cell3D") }).ToArray());
+            Gp(m, true, "CreateMODFLOWNode3D", dis.Concat(new[] { m.F("NewNode3D") }).ToArray());
+            Assert.Equal(12, Rows(m.F("NewCell2D")).Count);
+            Assert.Equal(22, Rows(m.F("Cell3D")).Count);
+            Assert.Equal(Enumerable.Range(1, 24).Except(GridModel.Inactive), Rows(m.F("NewNode3D")).Select(r => (int)r["IJK"]).OrderBy(x => x));
+        }
+
+        [Fact]
         public void PointsLinesAndPolygonsToModflowWriteTheirCells()
         {
             var m = new GridModel("overlay");
