@@ -789,10 +789,10 @@ namespace AHGW_Worker
                     file.Line(D(vars, idx_lpv_wetfct), I(vars, idx_lpv_iwetit), I(vars, idx_lpv_ihdwet));
                 }
                 if (writeParameters != null) writeParameters(file, true);
-                // An array that parameters define in a layer is written as its print code only.
+                // An array of a type that any parameter defines is written as its print code only.
                 Action<double[], int, int, string[]> array = (values, k, idxMult, types) =>
                 {
-                    if (parameters.Any(p => types.Contains(p.Type) && p.Layers.Contains(k + 1))) file.Line(0);
+                    if (parameters.Any(p => types.Contains(p.Type))) file.Line(0);
                     else file.RealArray(values, numj, D(lay[k], idxMult, 1));
                 };
                 for (int k = 0; k < numk; k++)

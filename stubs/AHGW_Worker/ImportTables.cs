@@ -414,10 +414,10 @@ namespace AHGW_Worker
             }
             One("LPFVars", "HDRY:d WETFCT:d IWETIT:i IHDWET:i", MfFile.Number(t[1], "HDRY"), wetfct, iwetit, ihdwet);
             var defined = ReadParameters(f, nplpf, true);
-            // an array that parameters define in a layer is given by its print code only
+            // an array of a type that any parameter defines is given by its print code only
             Func<string[], int, string, MfArray> array = (types, k, what) =>
             {
-                if (!defined.Any(d => types.Contains(d.Item1) && d.Item2 == k + 1)) return f.Array(Cells, what);
+                if (!defined.Any(d => types.Contains(d.Item1))) return f.Array(Cells, what);
                 f.Tokens("the print code of " + what);
                 return null;
             };

@@ -57,11 +57,11 @@ namespace ArcHydroGW.Tests
                 ["WEL"] = new[] { "IJK:integer SPID:integer Q:double QFACT:double IFACE:integer SOURCEID:integer", "18 1 -500 1 6 1", "18 2 -1000 1 6 1" },
                 ["CHD"] = new[] { "IJK:integer SPID:integer SHEAD:double EHEAD:double SHDFACT:double EHDFACT:double SOURCEID:integer", "1 1 100 100 1 1 1", "1 2 100 99 1 1 1" },
                 ["HFB6"] = new[] { "IJK1:integer IJK2:integer HYDCHR:double FACTOR:double SOURCEID:integer", "6 7 0.001 1 1" },
-                // One LPF parameter: HK of layer 1 in zone 1 with multiplier array MULT1, and of all layer 2.
+                // One LPF parameter: HK of layer 1 in zone 1 with multiplier array MULT1 (none in layer 2).
                 ["Params"] = new[] { "PARAMID:integer PARNAM:string(10) PARTYPE:string(10) TABLECODE:integer FIELDCODE:integer PARVAL:double B:double KEYVAL:double BL:double BU:double BSCAL:double LN:integer ISENS:integer LOGINTERP:integer LOGMINVAL:double TIED:integer SOURCE:integer",
                     "1 HK_1 HK ~ ~ 10 10 ~ 1 100 1 0 1 0 0 0 0" },
                 ["PARINSTANCES"] = new[] { "PARINSTID:integer INSTNAME:string(10) PARAMID:integer", "1 ~ 1" },
-                ["CLUSTERS"] = new[] { "CLUSTERID:integer PARINSTID:integer LAYER:integer ZONEID:integer MULTID:integer", "1 1 1 1 1", "2 1 2 ~ ~" },
+                ["CLUSTERS"] = new[] { "CLUSTERID:integer PARINSTID:integer LAYER:integer ZONEID:integer MULTID:integer", "1 1 1 1 1" },
                 ["IZ"] = new[] { "CLUSTERID:integer IZ:integer", "1 1" },
                 ["ZONENAMES"] = new[] { "ZONEID:integer ZONENAME:string(10) ARRAYMULT:integer", "1 ZONE1 ~" },
                 ["MULTNAMES"] = new[] { "MULTID:integer MULTNAME:string(10) ARRAYMULT:double FUNCTION:string(50)", "1 MULT1 ~ ~" },

@@ -189,10 +189,16 @@ namespace ArcHydroGW.Tests
             var file = ExportModel.Export(Model, tool, tool + ".txt");
             if (tool == "ExportPackageLPFParameters")
             {
-                // NPLPF 1; the HK parameter with its clusters; HK of each layer then a print code only.
+                // NPLPF 1; the HK parameter with its cluster in layer 1; then HK of every layer is a
+                // print code only (MODFLOW reads no HK array once an HK parameter exists): layer 1
+                // with VKA, Ss and Sy, layer 2 with VKA and Ss.
                 Assert.Equal("50 -888 1", file.Text());
                 for (int n = 0; n < 5; n++) file.Line();
-                Assert.Equal(new[] { "HK_1 HK 10 2", "1 MULT1 ZONE1 1", "2 NONE ALL", "0" }, Enumerable.Range(0, 4).Select(n => file.Text()));
+                Assert.Equal(new[] { "HK_1 HK 10 1", "1 MULT1 ZONE1 1", "0" }, Enumerable.Range(0, 3).Select(n => file.Text()));
+                for (int n = 0; n < 3; n++) file.Array(12);
+                Assert.Equal("0", file.Text());
+                for (int n = 0; n < 2; n++) file.Array(12);
+                Assert.True(file.AtEnd);
             }
             else
             {

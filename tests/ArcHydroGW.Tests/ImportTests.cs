@@ -182,6 +182,7 @@ namespace ArcHydroGW.Tests
             same("OBSVARS", "OBSVars", new[] { "TOMULTCH", "EVFCH", "TOMULTDR", "EVFDR", "TOMULTRV", "EVFRV" });
             same("PES", "PES", new[] { "MAXITER", "MAXCHANGE", "TOL", "SOSC", "IBEFLG", "IYCFLG", "IOSTAR", "NOPT", "NFIT", "SOSR", "RMAR", "RMARM", "IAP", "IPRCOV", "IPRINT", "LPRINT", "CSA", "FCONV", "LASTX" });
             same("LPFLAYERS", "LPFLayers", new[] { "LAYER", "LAYTYP", "CHANI" });
+            same("LPFPROPERTIES", "LPFProperties", new[] { "IJK", "VKA", "SS" });
         }
     }
 }
