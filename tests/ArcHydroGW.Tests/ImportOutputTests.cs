@@ -16,8 +16,8 @@ namespace ArcHydroGW.Tests
         static string Num(object v) { return Convert.ToString(v, System.Globalization.CultureInfo.InvariantCulture); }
 
         /// <summary>The times, heads and flows of the model's output files in the output tables:
-        /// the heads when heads, the flows right face, the wells' flows when wells.</summary>
-        static void CheckOutput(ImportModel m, bool heads, bool wells)
+        /// the heads when heads, the flows right face when flows, the wells' flows when wells.</summary>
+        static void CheckOutput(ImportModel m, bool heads, bool wells, bool flows = true)
         {
             Assert.Equal(new[] { "1 1 1", "2 2 2" }, ImportModel.Text(m.T("OutputTime"), "TimeID", "SPNum", "TSNum").OrderBy(r => r));
             var head = ImportModel.Rows(m.T("OutputHead"));
@@ -29,6 +29,7 @@ namespace ArcHydroGW.Tests
                     Assert.Equal(ImportModel.Head(Convert.ToInt32(r["TimeID"]), Convert.ToInt32(r["IJK"])), Convert.ToDouble(r["Head"]), 4);
             }
             var flow = ImportModel.Rows(m.T("OutputFlow"));
+            if (!flows) { Assert.Empty(flow); return; }
             var rightFace = flow.Where(r => Convert.ToInt32(r["FlowType"]) == 1).ToList();
             Assert.Equal(48, rightFace.Count);
             foreach (var r in rightFace)
@@ -42,9 +43,9 @@ namespace ArcHydroGW.Tests
             return new[] { "OutputFiles", "OutputTime", "OutputHead", "OutputDrawdown", "OutputFlow" }.Select(m.T).ToArray();
         }
 
-        static string ImportOutput(ImportModel m, bool succeeds, bool heads)
+        static string ImportOutput(ImportModel m, bool succeeds, bool heads, bool flows = true)
         {
-            return m.Gp(succeeds, "ImportModflowOutput", new[] { heads ? "true" : "false", "false", "true" }
+            return m.Gp(succeeds, "ImportModflowOutput", new[] { heads ? "true" : "false", "false", flows ? "true" : "false" }
                 .Concat(new[] { "MDFGlobals", "NameFile", "OCVars", "CBFlags", "OutputTime", "OutputHead", "OutputDrawdown", "OutputFlow" }.Select(m.T)).ToArray());
         }
 
@@ -99,6 +100,9 @@ namespace ArcHydroGW.Tests
             // LPF, RIV and RCH save their budgets on unit 50, WEL on unit 51
             var m = new ImportModel("output");
             m.ImportTables();
+            // heads alone: no budget file is read
+            ImportOutput(m, true, true, false);
+            CheckOutput(m, true, false, false);
             ImportOutput(m, true, true);
             CheckOutput(m, true, true);
         }

@@ -979,7 +979,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                     fnameDrawdown,
                     fnameCcf,
                     fnamesCcfs,
-                    nUnique,
+                    bImportFlowFile ? nUnique : 0,
                     out outputFileNames,
                     out outputFileTypes);
 
