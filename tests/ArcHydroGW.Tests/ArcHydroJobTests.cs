@@ -224,6 +224,27 @@ namespace ArcHydroGW.Tests
         }
 
         [Fact]
+        public void FlowDirectionAtSpacingOneTakesEachCellsOwnNorthAndSouthNeighbours()
+        {
+            var data = new GwData();
+            // A valley across a 4 x 3 grid: heads 12, 10, 8, 10 by row; its floor (row 2) is flat.
+            File.WriteAllText(Path.Combine(data.Folder, "valley.asc"), "ncols 3\nnrows 4\nxllcorner 0\nyllcorner 0\ncellsize 10\nNODATA_value -9999\n" +
+                "12 12 12\n10 10 10\n8 8 8\n10 10 10\n");
+            File.WriteAllText(Path.Combine(data.Folder, "valley.mxd"), "layer valley.asc\n");
+            Host.OpenDocument(Path.Combine(data.Folder, "valley.mxd"));
+            Host.Select("valley", "");
+            new User().On("Flow Direction Editor", "Generate", "spinArrowSpacing=1").On("Flow Direction Editor", "Quit")
+                .Run(() => Host.Run("ArcHydroGW.ArcHydro.FlowDirection.FlowDirection"));
+            Assert.Contains("graphics layer AHGW_FlowDirection: 18 element(s)", Host.Graphics());
+            // Rows 0 and 1 point south, row 3 north: each arrow's tail from its cell's centre.
+            var arrows = ((CompositeGraphicsLayerClass)Host.Map.BasicGraphicsLayer).Layers.Single(l => l.Name == "AHGW_FlowDirection").Elements;
+            Assert.Equal(new[] { "5 35 > 5 25", "15 35 > 15 25", "25 35 > 25 25", "5 25 > 5 15", "15 25 > 15 15", "25 25 > 25 15",
+                "5 5 > 5 15", "15 5 > 15 15", "25 5 > 25 15" },
+                arrows.OfType<LineElementClass>().Select(e => (ESRI.ArcGIS.Geometry.IPointCollection)e.Geometry)
+                    .Select(p => string.Format("{0} {1} > {2} {3}", p.get_Point(0).X, p.get_Point(0).Y, Math.Round(p.get_Point(1).X, 9), Math.Round(p.get_Point(1).Y, 9))));
+        }
+
+        [Fact]
         public void HGUColorManagerSetsAUniqueValueRendererOnHGUIDAndKeepsItsSettings()
         {
             new GwData();

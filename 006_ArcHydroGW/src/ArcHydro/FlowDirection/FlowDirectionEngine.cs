@@ -345,8 +345,8 @@ namespace ArcHydroGW.ArcHydro.FlowDirection
                     }
                 }
 
-                //get new row
-                if (iLocRow >= a_pRasterCursor.PixelBlock.Height)
+                //get new row: the one below the centre
+                if (++iLocRow >= a_pRasterCursor.PixelBlock.Height)
                 {
                     a_pRasterCursor.Next();
                     iLocRow = 0;
@@ -355,7 +355,7 @@ namespace ArcHydroGW.ArcHydro.FlowDirection
                 //this is the new row of values in the raster
                 for (row = 0; row < a_pRasterCursor.PixelBlock.Width; row++)
                 {
-                    // The band 0 value is read at column "row" and at the block-local row; the
+                    // The band 0 value is read at column "row", in the row below the centre; the
                     // loop variable named row walks across columns here.
                     oCellGridValue = a_pRasterCursor.PixelBlock.GetVal(0, row, iLocRow);
                     // A missing pixel value is replaced with a NODATA key so that ComputeDir skips
