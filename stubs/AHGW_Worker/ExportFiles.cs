@@ -217,7 +217,6 @@ namespace AHGW_Worker
                 var blocks = parInst.Select(inst => clusters.Where(c => D(c, idx_clu_parinstid) == D(inst, idx_pin_parinstid)).ToList()).ToList();
                 var p = new Parameter { Name = S(par, idx_par_parnam), Type = S(par, idx_par_partype).ToUpperInvariant() };
                 p.Instances = parInst.Select((r, n) => r.Table.FindField("INSTNAME") is int f && f >= 0 && S(r, f).Length > 0 ? S(r, f) : p.Name + "_" + (n + 1)).ToList();
-                p.Layers = blocks.SelectMany(b => b).Select(c => I(c, idx_clu_layer)).ToList();
                 written.Add(p);
                 if (!write) continue;
                 int nclu = blocks.Count == 0 ? 0 : blocks[0].Count;
@@ -245,12 +244,11 @@ namespace AHGW_Worker
         }
     }
 
-    /// <summary>A parameter as written: its name, type, instance names and the layers of its clusters.</summary>
+    /// <summary>A parameter as written: its name, type and instance names.</summary>
     internal sealed class Parameter
     {
         public string Name;
         public string Type;
         public List<string> Instances;
-        public List<int> Layers;
     }
 }
