@@ -91,7 +91,6 @@ namespace SourceGrid
         internal Selection(Grid grid) { m_grid = grid; }
         internal Position? Focus;
         public bool IsSelectedRow(int row) => Focus.HasValue && m_grid.SelectionMode != GridSelectionMode.Column && Focus.Value.Row == row;
-        public bool IsSelectedColumn(int column) => Focus.HasValue && m_grid.SelectionMode != GridSelectionMode.Row && Focus.Value.Column == column;
     }
 
     /// <summary>A control placed over a cell.</summary>
@@ -133,7 +132,6 @@ namespace SourceGrid
         public GridSelectionMode SelectionMode { get; set; } = GridSelectionMode.Cell;
         public string ToolTipText { get; set; } = "";
         public int FixedColumns { get; set; }
-        public int FixedRows { get; set; }
         public bool AutoStretchColumnsToFitWidth { get; set; }
 
         public int RowsCount
@@ -307,7 +305,6 @@ namespace SourceGrid.Cells.Editors
         public EditorBase(Type valueType) { ValueType = valueType; }
         public Type ValueType { get; }
         public event EventHandler Changed;
-        protected void OnChanged() => Changed?.Invoke(this, EventArgs.Empty);
     }
 
     /// <summary>A drop-down list of values.</summary>
@@ -327,7 +324,6 @@ namespace SourceGrid.Cells.Editors
     {
         public TextBoxNumeric(Type valueType) : base(valueType) { }
         public event KeyPressEventHandler KeyPress;
-        internal void OnKeyPress(KeyPressEventArgs e) => KeyPress?.Invoke(this, e);
     }
 }
 

@@ -65,13 +65,6 @@ Namespace ESRI.ArcGIS.ArcMapUI
             Return StartExtension(t, Me)
         End Function
 
-        Public Function FindExtensionByName(ByVal extensionName As String) As IExtension Implements IApplication.FindExtensionByName
-            For Each ext As IExtension In m_extensions.Values
-                If String.Equals(ext.Name, extensionName, StringComparison.OrdinalIgnoreCase) Then Return ext
-            Next
-            Return Nothing
-        End Function
-
         ''' <summary>Starts an extension of the given class with the given data, once.</summary>
         Public Function StartExtension(ByVal t As Type, ByVal initializationData As Object) As IExtension
             Dim ext As IExtension = Nothing

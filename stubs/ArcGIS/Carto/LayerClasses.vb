@@ -34,7 +34,6 @@ Namespace ESRI.ArcGIS.Carto
         End Property
 
         Public Property FeatureClass As IFeatureClass Implements IFeatureLayer.FeatureClass
-        Public Property DataSourceType As String = "" Implements IFeatureLayer.DataSourceType
         Public Property AnnotationProperties As IAnnotateLayerPropertiesCollection Implements IGeoFeatureLayer.AnnotationProperties
         Public Property DisplayAnnotation As Boolean Implements IGeoFeatureLayer.DisplayAnnotation
         Public Property DisplayField As String = "" Implements IGeoFeatureLayer.DisplayField
@@ -124,12 +123,6 @@ Namespace ESRI.ArcGIS.Carto
             Return New QueryFilter() With {.WhereClause = combined, .SubFields = If(filter Is Nothing, "*", filter.SubFields)}
         End Function
 
-        Public ReadOnly Property LegendGroupCount As Integer Implements ILegendInfo.LegendGroupCount
-            Get
-                Return 1
-            End Get
-        End Property
-
         Public ReadOnly Property LegendGroup(ByVal index As Integer) As ILegendGroup Implements ILegendInfo.LegendGroup
             Get
                 Return m_legend
@@ -177,12 +170,6 @@ Namespace ESRI.ArcGIS.Carto
         Public Sub CreateFromRaster(ByVal raster As IRaster) Implements IRasterLayer.CreateFromRaster
             m_raster = raster
         End Sub
-
-        Public ReadOnly Property LegendGroupCount As Integer Implements ILegendInfo.LegendGroupCount
-            Get
-                Return 1
-            End Get
-        End Property
 
         Public ReadOnly Property LegendGroup(ByVal index As Integer) As ILegendGroup Implements ILegendInfo.LegendGroup
             Get

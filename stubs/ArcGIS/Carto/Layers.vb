@@ -33,7 +33,6 @@ Namespace ESRI.ArcGIS.Carto
     Partial Public Interface IFeatureLayer
         Inherits ILayer
         Property FeatureClass As IFeatureClass
-        Property DataSourceType As String
     End Interface
 
     Partial Public Interface IGeoFeatureLayer
@@ -71,7 +70,6 @@ Namespace ESRI.ArcGIS.Carto
     End Interface
 
     Partial Public Interface ILegendInfo
-        ReadOnly Property LegendGroupCount As Integer
         ReadOnly Property LegendGroup(ByVal index As Integer) As ILegendGroup
     End Interface
 

@@ -33,7 +33,6 @@ Namespace ESRI.ArcGIS.Framework
         ReadOnly Property Name As String
         Property CurrentTool As ICommandItem
         Function FindExtensionByCLSID(ByVal extensionCLSID As UID) As IExtension
-        Function FindExtensionByName(ByVal extensionName As String) As IExtension
     End Interface
 
     Partial Public Interface IRootLevelMenu

@@ -14,7 +14,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Private m_length As Integer
         Private m_precision As Integer
         Private m_scale As Integer
-        Private m_nullable As Boolean = True
         Private m_editable As Boolean = True
         Private m_required As Boolean
         Private m_default As Object
@@ -61,7 +60,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public WriteOnly Property Type_2 As esriFieldType Implements IFieldEdit.Type_2
             Set(ByVal value As esriFieldType)
                 m_type = value
-                If value = esriFieldType.esriFieldTypeOID Then m_nullable = False : m_editable = False : m_required = True
+                If value = esriFieldType.esriFieldTypeOID Then m_editable = False : m_required = True
             End Set
         End Property
 
@@ -81,32 +80,11 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Return m_precision
             End Get
         End Property
-        Public WriteOnly Property Precision_2 As Integer Implements IFieldEdit.Precision_2
-            Set(ByVal value As Integer)
-                m_precision = value
-            End Set
-        End Property
 
         Public ReadOnly Property Scale As Integer Implements IField.Scale
             Get
                 Return m_scale
             End Get
-        End Property
-        Public WriteOnly Property Scale_2 As Integer Implements IFieldEdit.Scale_2
-            Set(ByVal value As Integer)
-                m_scale = value
-            End Set
-        End Property
-
-        Public ReadOnly Property IsNullable As Boolean Implements IField.IsNullable
-            Get
-                Return m_nullable
-            End Get
-        End Property
-        Public WriteOnly Property IsNullable_2 As Boolean Implements IFieldEdit.IsNullable_2
-            Set(ByVal value As Boolean)
-                m_nullable = value
-            End Set
         End Property
 
         Public ReadOnly Property Editable As Boolean Implements IField.Editable
@@ -114,32 +92,17 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Return m_editable
             End Get
         End Property
-        Public WriteOnly Property Editable_2 As Boolean Implements IFieldEdit.Editable_2
-            Set(ByVal value As Boolean)
-                m_editable = value
-            End Set
-        End Property
 
         Public ReadOnly Property Required As Boolean Implements IField.Required
             Get
                 Return m_required
             End Get
         End Property
-        Public WriteOnly Property Required_2 As Boolean Implements IFieldEdit.Required_2
-            Set(ByVal value As Boolean)
-                m_required = value
-            End Set
-        End Property
 
         Public ReadOnly Property DefaultValue As Object Implements IField.DefaultValue
             Get
                 Return m_default
             End Get
-        End Property
-        Public WriteOnly Property DefaultValue_2 As Object Implements IFieldEdit.DefaultValue_2
-            Set(ByVal value As Object)
-                m_default = value
-            End Set
         End Property
 
         Public ReadOnly Property Domain As IDomain Implements IField.Domain
@@ -185,25 +148,10 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
         End Property
 
-        Public WriteOnly Property FieldCount_2 As Integer Implements IFieldsEdit.FieldCount_2
-            Set(ByVal value As Integer)
-                Do While m_fields.Count < value
-                    m_fields.Add(Nothing)
-                Loop
-                If m_fields.Count > value Then m_fields.RemoveRange(value, m_fields.Count - value)
-            End Set
-        End Property
-
         Public ReadOnly Property Field(ByVal index As Integer) As IField Implements IFields.Field
             Get
                 Return m_fields(index)
             End Get
-        End Property
-
-        Public WriteOnly Property Field_2(ByVal index As Integer) As IField Implements IFieldsEdit.Field_2
-            Set(ByVal value As IField)
-                m_fields(index) = value
-            End Set
         End Property
 
         Public Function FindField(ByVal name As String) As Integer Implements IFields.FindField

@@ -69,10 +69,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         Sub AddMessage(ByVal message As String)
         Sub AddWarning(ByVal message As String)
         Sub AddError(ByVal errorCode As Integer, ByVal message As String)
-        Sub AddAbort(ByVal message As String)
         Sub Clear()
         Sub Replace(ByVal index As Integer, ByVal message As IGPMessage)
-        Sub AddMessages(ByVal messages As IGPMessages)
     End Interface
 
     ''' <summary>One message: its type, code and text.</summary>
@@ -152,10 +150,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             AddOf(esriGPMessageType.esriGPMessageTypeError, errorCode, message)
         End Sub
 
-        Public Sub AddAbort(ByVal message As String) Implements IGPMessages.AddAbort
-            AddOf(esriGPMessageType.esriGPMessageTypeAbort, 0, message)
-        End Sub
-
         Public Sub Clear() Implements IGPMessages.Clear
             m_items.Clear()
         End Sub
@@ -165,13 +159,6 @@ Namespace ESRI.ArcGIS.Geodatabase
                 m_items.Add(New GPMessageClass())
             End While
             m_items(index) = message
-        End Sub
-
-        Public Sub AddMessages(ByVal messages As IGPMessages) Implements IGPMessages.AddMessages
-            If messages Is Nothing Then Return
-            For i As Integer = 0 To messages.Count - 1
-                m_items.Add(messages.GetMessage(i))
-            Next
         End Sub
 
         Private Property Type As esriGPMessageType Implements IGPMessage.Type

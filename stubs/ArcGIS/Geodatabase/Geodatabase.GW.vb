@@ -83,20 +83,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
         End Property
 
-        Public ReadOnly Property Mean As Double Implements IStatisticsResults.Mean
-            Get
-                Return If(m_values.Count = 0, 0, m_values.Average())
-            End Get
-        End Property
-
-        Public ReadOnly Property StandardDeviation As Double Implements IStatisticsResults.StandardDeviation
-            Get
-                If m_values.Count = 0 Then Return 0
-                Dim m As Double = Mean
-                Return Math.Sqrt(m_values.Sum(Function(v) (v - m) * (v - m)) / m_values.Count)
-            End Get
-        End Property
-
         Public ReadOnly Property Sum As Double Implements IStatisticsResults.Sum
             Get
                 Return m_values.Sum()

@@ -149,10 +149,6 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Throw New NotSupportedException("The rows of a table sort are read only.")
             End Sub
 
-            Public Sub DeleteRow() Implements ICursor.DeleteRow
-                Throw New NotSupportedException("The rows of a table sort are read only.")
-            End Sub
-
             Public Function InsertRow(ByVal buffer As IRowBuffer) As Object Implements ICursor.InsertRow
                 Throw New NotSupportedException("The rows of a table sort are read only.")
             End Function

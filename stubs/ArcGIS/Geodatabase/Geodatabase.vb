@@ -100,7 +100,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property FeatureDataset As IFeatureDataset
         Function CreateFeature() As IFeature
         Function Search(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor
-        Function Update(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor
         Function Insert(ByVal useBuffering As Boolean) As IFeatureCursor
         Function CreateFeatureBuffer() As IFeatureBuffer
         Function FeatureCount(ByVal filter As IQueryFilter) As Integer
@@ -155,7 +154,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Function NextRow() As IRow
         Function FindField(ByVal name As String) As Integer
         Sub UpdateRow(ByVal row As IRow)
-        Sub DeleteRow()
         Function InsertRow(ByVal buffer As IRowBuffer) As Object
         Sub Flush()
     End Interface
@@ -177,8 +175,6 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Partial Public Interface IFieldsEdit
         Inherits IFields
-        WriteOnly Property FieldCount_2 As Integer
-        WriteOnly Property Field_2(ByVal index As Integer) As IField
         Sub AddField(ByVal field As IField)
         Sub DeleteField(ByVal field As IField)
         Sub DeleteAllFields()
@@ -191,7 +187,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property Length As Integer
         ReadOnly Property Precision As Integer
         ReadOnly Property Scale As Integer
-        ReadOnly Property IsNullable As Boolean
         ReadOnly Property Editable As Boolean
         ReadOnly Property Required As Boolean
         ReadOnly Property DefaultValue As Object
@@ -205,12 +200,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         WriteOnly Property AliasName_2 As String
         WriteOnly Property Type_2 As esriFieldType
         WriteOnly Property Length_2 As Integer
-        WriteOnly Property Precision_2 As Integer
-        WriteOnly Property Scale_2 As Integer
-        WriteOnly Property IsNullable_2 As Boolean
-        WriteOnly Property Editable_2 As Boolean
-        WriteOnly Property Required_2 As Boolean
-        WriteOnly Property DefaultValue_2 As Object
         WriteOnly Property Domain_2 As IDomain
         WriteOnly Property GeometryDef_2 As IGeometryDef
     End Interface

@@ -159,7 +159,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Private ReadOnly m_oids As List(Of Integer)
         Private ReadOnly m_canWrite As Boolean
         Private m_pos As Integer
-        Private m_current As Integer = -1
 
         Friend Sub New(ByVal table As StandInTable, ByVal oids As List(Of Integer), ByVal canWrite As Boolean)
             m_table = table
@@ -183,11 +182,9 @@ Namespace ESRI.ArcGIS.Geodatabase
                 m_pos += 1
                 Dim r As StandInRow = m_table.GetRow(oid)
                 If r IsNot Nothing Then
-                    m_current = oid
                     Return r
                 End If
             End While
-            m_current = -1
             Return Nothing
         End Function
 
@@ -199,11 +196,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             If Not m_canWrite Then Throw New InvalidOperationException("A search cursor does not update rows.")
             Dim r As StandInRow = CType(row, StandInRow)
             m_table.StoreValues(r.Id, r.Values, True, r)
-        End Sub
-
-        Public Sub DeleteRow() Implements ICursor.DeleteRow
-            If Not m_canWrite Then Throw New InvalidOperationException("A search cursor does not delete rows.")
-            If m_current >= 0 Then m_table.DeleteOID(m_current)
         End Sub
 
         Public Function InsertRow(ByVal buffer As IRowBuffer) As Object Implements ICursor.InsertRow
@@ -232,13 +224,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend Sub New(ByVal table As StandInTable)
             m_table = table
         End Sub
-
-        ''' <summary>The object IDs of the set.</summary>
-        Public ReadOnly Property ObjectIDs As IList(Of Integer)
-            Get
-                Return m_ids.AsReadOnly()
-            End Get
-        End Property
 
         Public ReadOnly Property Count As Integer Implements ISelectionSet.Count
             Get

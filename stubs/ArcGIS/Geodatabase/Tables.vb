@@ -832,10 +832,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return CType(Search(filter, Recycling), IFeatureCursor)
         End Function
 
-        Public Function UpdateFeatures(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor Implements IFeatureClass.Update
-            Return CType(Update(filter, Recycling), IFeatureCursor)
-        End Function
-
         Public Function InsertFeatures(ByVal useBuffering As Boolean) As IFeatureCursor Implements IFeatureClass.Insert
             Return CType(Insert(useBuffering), IFeatureCursor)
         End Function

@@ -92,7 +92,6 @@ Namespace ESRI.ArcGIS.Geometry
 
     Partial Public Interface ITopologicalOperator2
         Inherits ITopologicalOperator
-        WriteOnly Property IsKnownSimple_2 As Boolean
     End Interface
 
     Partial Public Interface ISpatialReference

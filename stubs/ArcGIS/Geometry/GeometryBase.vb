@@ -14,12 +14,6 @@ Namespace ESRI.ArcGIS.Geometry
         Public Overridable Property ZAware As Boolean Implements IZAware.ZAware
         Public Property IsKnownSimple As Boolean Implements ITopologicalOperator.IsKnownSimple
 
-        Public WriteOnly Property IsKnownSimple_2 As Boolean Implements ITopologicalOperator2.IsKnownSimple_2
-            Set(ByVal value As Boolean)
-                IsKnownSimple = value
-            End Set
-        End Property
-
         Public MustOverride ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
         Public MustOverride ReadOnly Property IsEmpty As Boolean Implements IGeometry.IsEmpty
         Public MustOverride Sub SetEmpty() Implements IGeometry.SetEmpty

@@ -121,7 +121,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
         ReadOnly Property Name(ByVal index As Integer) As String
         Sub AddCode(ByVal value As IGPValue, ByVal name As String)
         Sub AddStringCode(ByVal value As String, ByVal name As String)
-        Sub DeleteCode(ByVal value As IGPValue)
         Sub Empty()
     End Interface
 
@@ -159,11 +158,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
         Public Sub AddStringCode(ByVal value As String, ByVal name As String) Implements IGPCodedValueDomain.AddStringCode
             AddCode(New GPStringClass() With {.Value = value}, name)
-        End Sub
-
-        Public Sub DeleteCode(ByVal value As IGPValue) Implements IGPCodedValueDomain.DeleteCode
-            Dim i As Integer = m_values.FindIndex(Function(v) v.GetAsText() = value.GetAsText())
-            If i >= 0 Then m_values.RemoveAt(i) : m_names.RemoveAt(i)
         End Sub
 
         Public Sub Empty() Implements IGPCodedValueDomain.Empty

@@ -31,7 +31,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Interface
 
     Partial Public Interface IGPFunctionName
-        Property MinimumProduct As Integer
     End Interface
 
     ''' <summary>The name of a tool: its labels, category and the factory that makes it; opening
@@ -39,7 +38,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
     Partial Public Class GPFunctionName
         Implements IGPFunctionName, IGPName
 
-        Public Property MinimumProduct As Integer Implements IGPFunctionName.MinimumProduct
         Public Property Name As String = "" Implements IGPName.Name
         Public Property Category As String = "" Implements IGPName.Category
         Public Property Description As String = "" Implements IGPName.Description
@@ -126,7 +124,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     Partial Public Interface IGPEnvironmentManager
         Function FindEnvironment(ByVal Name As String) As IGPEnvironment
-        Function GetEnvironments() As IArray
     End Interface
 
     ''' <summary>The environments in force for a run: those of the registered factories and the
@@ -142,10 +139,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
                 If String.Equals(env.Name, Name, StringComparison.OrdinalIgnoreCase) Then Return env
             Next
             Return Nothing
-        End Function
-
-        Public Function GetEnvironments() As IArray Implements IGPEnvironmentManager.GetEnvironments
-            Return Environments
         End Function
     End Class
 

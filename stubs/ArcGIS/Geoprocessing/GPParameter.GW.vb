@@ -28,16 +28,13 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Property DisplayOrder As Integer
         Property Enabled As Boolean
         Property Altered As Boolean
-        Property HasBeenValidated As Boolean
         Property ControlCLSID As UID
         ReadOnly Property Dependencies As IArray
-        Property SchemaOverride As Object
     End Interface
 
     Partial Public Interface IGPParameterEdit
         Inherits IGPParameter
         Sub AddDependency(ByVal dependencyName As String)
-        Sub RemoveDependency(ByVal dependencyName As String)
     End Interface
 
     Partial Public Interface IGPParameterEdit3
@@ -62,9 +59,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Public Property DisplayOrder As Integer Implements IGPParameter.DisplayOrder
         Public Property Enabled As Boolean = True Implements IGPParameter.Enabled
         Public Property Altered As Boolean Implements IGPParameter.Altered
-        Public Property HasBeenValidated As Boolean Implements IGPParameter.HasBeenValidated
         Public Property ControlCLSID As UID Implements IGPParameter.ControlCLSID
-        Public Property SchemaOverride As Object Implements IGPParameter.SchemaOverride
 
         Public ReadOnly Property Dependencies As IArray Implements IGPParameter.Dependencies
             Get
@@ -74,12 +69,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
         Public Sub AddDependency(ByVal dependencyName As String) Implements IGPParameterEdit.AddDependency
             m_dependencies.Add(dependencyName)
-        End Sub
-
-        Public Sub RemoveDependency(ByVal dependencyName As String) Implements IGPParameterEdit.RemoveDependency
-            For i As Integer = m_dependencies.Count - 1 To 0 Step -1
-                If CStr(m_dependencies.Element(i)) = dependencyName Then m_dependencies.Remove(i)
-            Next
         End Sub
 
         Public Function Clone() As IClone Implements IClone.Clone

@@ -460,12 +460,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     Partial Public Interface IGPValueTable
         Inherits IGPValue
-        ReadOnly Property RecordCount As Integer
-        ReadOnly Property DataTypeCount As Integer
         Sub AddDataType(ByVal dataType As IGPDataType)
-        Function GetRecord(ByVal row As Integer) As IArray
-        Function GetValue(ByVal row As Integer, ByVal column As Integer) As IGPValue
-        Sub AddRecord(ByVal record As IArray)
     End Interface
 
     ''' <summary>A table of values: columns of data types, rows of values; as text a row's
@@ -485,32 +480,8 @@ Namespace ESRI.ArcGIS.Geoprocessing
             Return t
         End Function
 
-        Public ReadOnly Property RecordCount As Integer Implements IGPValueTable.RecordCount
-            Get
-                Return m_rows.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property DataTypeCount As Integer Implements IGPValueTable.DataTypeCount
-            Get
-                Return m_types.Count
-            End Get
-        End Property
-
         Public Sub AddDataType(ByVal dataType As IGPDataType) Implements IGPValueTable.AddDataType
             m_types.Add(dataType)
-        End Sub
-
-        Public Function GetRecord(ByVal row As Integer) As IArray Implements IGPValueTable.GetRecord
-            Return m_rows(row)
-        End Function
-
-        Public Function GetValue(ByVal row As Integer, ByVal column As Integer) As IGPValue Implements IGPValueTable.GetValue
-            Return CType(m_rows(row).Element(column), IGPValue)
-        End Function
-
-        Public Sub AddRecord(ByVal record As IArray) Implements IGPValueTable.AddRecord
-            m_rows.Add(record)
         End Sub
 
         Public Overrides Function GetAsText() As String

@@ -171,12 +171,6 @@ Namespace ESRI.ArcGIS.Geoprocessor
             Return Nothing
         End Function
 
-        Public ReadOnly Property MessageCount As Integer
-            Get
-                Return m_messages.Count
-            End Get
-        End Property
-
         Public Function GetMessage(ByVal index As Integer) As String
             Return m_messages.GetMessage(index).Description
         End Function
@@ -201,7 +195,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     Partial Public Interface IGeoProcessorResult
         ReadOnly Property ReturnValue As Object
-        ReadOnly Property MessageCount As Integer
         Function GetMessage(ByVal index As Integer) As String
     End Interface
 
@@ -238,12 +231,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Public ReadOnly Property ReturnValue As Object Implements IGeoProcessorResult.ReturnValue
             Get
                 Return m_value
-            End Get
-        End Property
-
-        Public ReadOnly Property MessageCount As Integer Implements IGeoProcessorResult.MessageCount
-            Get
-                Return m_messages.Count
             End Get
         End Property
 

@@ -6,7 +6,6 @@ Namespace ESRI.ArcGIS.esriSystem
         ReadOnly Property Element(ByVal index As Integer) As Object
         Sub Add(ByVal unk As Object)
         Sub Insert(ByVal index As Integer, ByVal unk As Object)
-        Sub Remove(ByVal index As Integer)
         Sub RemoveAll()
     End Interface
 
@@ -33,10 +32,6 @@ Namespace ESRI.ArcGIS.esriSystem
 
         Public Sub Insert(ByVal index As Integer, ByVal unk As Object) Implements IArray.Insert
             Items.Insert(index, unk)
-        End Sub
-
-        Public Sub Remove(ByVal index As Integer) Implements IArray.Remove
-            Items.RemoveAt(index)
         End Sub
 
         Public Sub RemoveAll() Implements IArray.RemoveAll

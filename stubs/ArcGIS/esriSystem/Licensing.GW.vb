@@ -8,20 +8,8 @@ Namespace ESRI.ArcGIS.esriSystem
         esriLicenseExtensionCode3DAnalyst = 9
     End Enum
 
-    Public Enum esriLicenseStatus
-        esriLicenseAvailable = 10
-        esriLicenseNotLicensed = 20
-        esriLicenseUnavailable = 30
-        esriLicenseFailure = 40
-        esriLicenseAlreadyInitialized = 50
-        esriLicenseNotInitialized = 60
-        esriLicenseCheckedOut = 70
-        esriLicenseCheckedIn = 80
-    End Enum
-
     Partial Public Interface IAoInitialize
         Function IsExtensionCheckedOut(ByVal extensionCode As esriLicenseExtensionCode) As Boolean
-        Function CheckOutExtension(ByVal extensionCode As esriLicenseExtensionCode) As esriLicenseStatus
     End Interface
 
     Partial Public Class AoInitializeClass
@@ -29,10 +17,6 @@ Namespace ESRI.ArcGIS.esriSystem
 
         Public Function IsExtensionCheckedOut(ByVal extensionCode As esriLicenseExtensionCode) As Boolean Implements IAoInitialize.IsExtensionCheckedOut
             Return False
-        End Function
-
-        Public Function CheckOutExtension(ByVal extensionCode As esriLicenseExtensionCode) As esriLicenseStatus Implements IAoInitialize.CheckOutExtension
-            Return esriLicenseStatus.esriLicenseNotLicensed
         End Function
     End Class
 

@@ -112,8 +112,6 @@ Namespace ESRI.ArcGIS.esriSystem
         ReadOnly Property Count As Integer
         ReadOnly Property Maximum As Double
         ReadOnly Property Minimum As Double
-        ReadOnly Property Mean As Double
-        ReadOnly Property StandardDeviation As Double
         ReadOnly Property Sum As Double
     End Interface
 

@@ -7,7 +7,6 @@ Namespace ESRI.ArcGIS.esriSystem
         Sub SaveToFile(ByVal path As String)
         Function SaveToString() As String
         Sub LoadFromFile(ByVal path As String)
-        Sub LoadFromString(ByVal s As String)
     End Interface
 
     Partial Public Interface IXMLWriter
@@ -20,7 +19,6 @@ Namespace ESRI.ArcGIS.esriSystem
 
     Partial Public Interface IXMLFlags
         Sub SetFlag(ByVal flag As String, ByVal value As Boolean)
-        Function GetFlag(ByVal flag As String) As Boolean
     End Interface
 
     Partial Public Interface IXMLSerializer
@@ -43,10 +41,6 @@ Namespace ESRI.ArcGIS.esriSystem
 
         Public Sub LoadFromFile(ByVal path As String) Implements IXMLStream.LoadFromFile
             m_text = IO.File.ReadAllText(path)
-        End Sub
-
-        Public Sub LoadFromString(ByVal s As String) Implements IXMLStream.LoadFromString
-            m_text = s
         End Sub
     End Class
 
@@ -72,12 +66,6 @@ Namespace ESRI.ArcGIS.esriSystem
         Public Sub SetFlag(ByVal flag As String, ByVal value As Boolean) Implements IXMLFlags.SetFlag
             m_flags(flag) = value
         End Sub
-
-        Public Function GetFlag(ByVal flag As String) As Boolean Implements IXMLFlags.GetFlag
-            Dim v As Boolean
-            m_flags.TryGetValue(flag, v)
-            Return v
-        End Function
     End Class
 
     Partial Public Class XMLSerializer
