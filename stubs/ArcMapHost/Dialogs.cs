@@ -39,8 +39,10 @@ namespace ArcMapHost
 
         [ThreadStatic] static HashSet<Form> s_pressed;
         [ThreadStatic] static HashSet<Form> s_refused;
-        /// <summary>The controls filled in each form: a later fill of the same control waits for the next dialog.</summary>
-        [ThreadStatic] static Dictionary<Form, HashSet<string>> s_filled;
+        /// <summary>The controls filled in each form: a later fill of the same control waits for the
+        /// next dialog. It does not keep a form alive (a form left to its finalizer at exit may
+        /// have lost its owner's controls already).</summary>
+        static readonly System.Runtime.CompilerServices.ConditionalWeakTable<Form, HashSet<string>> s_filled = new System.Runtime.CompilerServices.ConditionalWeakTable<Form, HashSet<string>>();
 
         static void Check()
         {
@@ -109,9 +111,7 @@ namespace ArcMapHost
                     continue;
                 }
                 if (c == null) continue;
-                if (s_filled == null) s_filled = new Dictionary<Form, HashSet<string>>();
-                if (!s_filled.TryGetValue(f, out var filled)) s_filled[f] = filled = new HashSet<string>();
-                if (!filled.Add(fill.Key)) continue;
+                if (!s_filled.GetOrCreateValue(f).Add(fill.Key)) continue;
                 Fills.Remove(fill);
                 // A check box is toggled as a click toggles it, so that its Click handlers run.
                 if (c is CheckBox check && check.Checked != bool.Parse(fill.Value)) Raise(check, typeof(Control), "OnClick");
