@@ -417,7 +417,7 @@ namespace AHGW_Worker
             // an array of a type that any parameter defines is given by its print code only
             Func<string[], int, string, MfArray> array = (types, k, what) =>
             {
-                if (!defined.Any(d => types.Contains(d.Item1))) return f.Array(Cells, what);
+                if (!defined.Any(types.Contains)) return f.Array(Cells, what);
                 f.Tokens("the print code of " + what);
                 return null;
             };
@@ -737,15 +737,16 @@ namespace AHGW_Worker
         /// <summary>The np parameter definitions of a package: PARNAM PARTYP Parval NCLU
         /// [INSTANCES n], the instance names, and per instance NCLU clusters [Layer] Mltarr Zonarr
         /// [IZ...], into Params, ParInstances, Clusters and IZ (the multiplier and zone arrays by
-        /// the ids the MULT and ZONE files gave them). Returns the type and layer of each cluster.</summary>
-        List<Tuple<string, int>> ReadParameters(MfFile f, int np, bool withLayer)
+        /// the ids the MULT and ZONE files gave them). Returns the type of each parameter.</summary>
+        List<string> ReadParameters(MfFile f, int np, bool withLayer)
         {
-            var layers = new List<Tuple<string, int>>();
+            var types = new List<string>();
             for (int n = 0; n < np; n++)
             {
                 string[] t = f.Tokens("parameter " + (n + 1));
                 if (t.Length < 4) throw new MfReadException("parameter " + (n + 1) + " needs PARNAM PARTYP Parval NCLU");
                 string type = t[1].ToUpperInvariant();
+                types.Add(type);
                 int nclu = MfFile.Integer(t[3], "NCLU");
                 int ninst = t.Length > 5 && t[4].Equals("INSTANCES", StringComparison.OrdinalIgnoreCase) ? MfFile.Integer(t[5], "NUMINST") : 0;
                 Add("Params", "PARAMID:i PARNAM:s10 PARTYPE:s10 TABLECODE:i FIELDCODE:i PARVAL:d B:d KEYVAL:d BL:d BU:d BSCAL:d LN:i ISENS:i LOGINTERP:i LOGMINVAL:d TIED:i SOURCE:i",
@@ -767,11 +768,10 @@ namespace AHGW_Worker
                         if (zone != null)
                             foreach (string iz in cl.Skip(at + 2))
                                 Add("IZ", "CLUSTERID:i IZ:i", m_clusterId, MfFile.Integer(iz, "IZ"));
-                        if (layer.HasValue) layers.Add(Tuple.Create(type, layer.Value));
                     }
                 }
             }
-            return layers;
+            return types;
         }
 
         // CHOB, DROB, RVOB (MODFLOW-2000): NQ NQC NQT [IUOBSV] / TOMULT EVF / per group NQOB NQCL,

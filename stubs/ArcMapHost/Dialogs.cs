@@ -4,6 +4,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Runtime.CompilerServices;
 using System.Windows.Forms;
 
 namespace ArcMapHost
@@ -42,7 +43,7 @@ namespace ArcMapHost
         /// <summary>The controls filled in each form: a later fill of the same control waits for the
         /// next dialog. It does not keep a form alive (a form left to its finalizer at exit may
         /// have lost its owner's controls already).</summary>
-        static readonly System.Runtime.CompilerServices.ConditionalWeakTable<Form, HashSet<string>> s_filled = new System.Runtime.CompilerServices.ConditionalWeakTable<Form, HashSet<string>>();
+        static readonly ConditionalWeakTable<Form, HashSet<string>> s_filled = new ConditionalWeakTable<Form, HashSet<string>>();
 
         static void Check()
         {

@@ -2,10 +2,10 @@
 ' CreateObject("Excel.Application"): a plain stand-in with workbooks, sheets and cells in memory.
 ' A workbook file is tab-separated text: each sheet starts with a line "[<sheet name>]" and
 ' holds one line per row, its cells separated by tabs (in a cell \t, \n and \\ stand for a tab,
-' a line break and a backslash). SaveAs writes every sheet so;
-' Open reads it back (lines before the first sheet line belong to "Sheet1"). Run does not run
-' the macro and says so on the console. What a user would see is written on the console when the
-' program using it ends: each workbook still open in a visible application, as a file is written.
+' a line break and a backslash). SaveAs writes every sheet so; Open reads it back (lines before
+' the first sheet line belong to "Sheet1"). Run does not run the macro and says so on the
+' console. What a user would see is written on the console when the program using it ends: each
+' workbook still open in a visible application, as a file is written.
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.Text
