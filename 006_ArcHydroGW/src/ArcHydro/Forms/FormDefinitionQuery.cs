@@ -2,6 +2,7 @@ using System;
 using System.Drawing;
 using System.Windows.Forms;
 using System.Runtime.InteropServices;
+using System.Globalization;
 using ESRI.ArcGIS.SystemUI;
 using ESRI.ArcGIS.Framework;
 using ESRI.ArcGIS.Geodatabase;
@@ -136,9 +137,9 @@ namespace ArcHydroGW.ArcHydro.Forms
 		}
 
 		/// <summary>
-		/// Fills the value list each time it opens. A subtype class lists its subtype names,
-		/// otherwise it lists the distinct non-null values of the chosen field. "All" always comes
-		/// first.
+		/// Fills the value list each time it opens. A subtype class lists its subtype names when its
+		/// subtype field is chosen, otherwise it lists the distinct non-null values of the chosen
+		/// field. "All" always comes first.
 		/// </summary>
 		private void OnDropDown(object sender, System.EventArgs e)
 		{
@@ -191,10 +192,9 @@ namespace ArcHydroGW.ArcHydro.Forms
 			{
 				return;
 			}
-			// For subtypes the list order follows the enumeration. DoQueryDef turns that order
-			// back into a code with SelectedIndex-1, so the codes are assumed to run 0, 1, 2 in
-			// the same order.
-			if (pSubtypes.HasSubtype)
+			// Subtype names are listed only when the subtype field is chosen. DoQueryDef looks the
+			// chosen name up to get its subtype code.
+			if (pSubtypes.HasSubtype && string.Equals(pSubtypes.SubtypeFieldName, cbxField.Text, StringComparison.OrdinalIgnoreCase))
 			{
 				pEnumSubtypes = pSubtypes.Subtypes;
 				cbDQ.Items.Add("All");
@@ -220,14 +220,20 @@ namespace ArcHydroGW.ArcHydro.Forms
             // The ORDER BY is appended inside the where clause, so the data source has to accept
             // it there.
             pFilter.WhereClause = sFName + " IS NOT NULL ORDER BY " + sFName;
-			pCursor = pFLayer.Search(pFilter, false);
-			values = GetUniqueValues(pCursor, sFName);
-			Marshal.ReleaseComObject(pCursor);
-			cbDQ.Items.Add("All");
-			foreach (string o in values)
-				cbDQ.Items.Add(o);
-
-			SetDefinitionExpression(pFLayer, hold1);
+			try
+			{
+				pCursor = pFLayer.Search(pFilter, false);
+				values = GetUniqueValues(pCursor, sFName);
+				Marshal.ReleaseComObject(pCursor);
+				cbDQ.Items.Add("All");
+				if (values != null)
+					foreach (string o in values)
+						cbDQ.Items.Add(o);
+			}
+			finally
+			{
+				SetDefinitionExpression(pFLayer, hold1);
+			}
 		}
 
 		/// <summary>
@@ -249,16 +255,18 @@ namespace ArcHydroGW.ArcHydro.Forms
 			{
 				IMxDocument pMxDocument = (IMxDocument)m_application.Document;
 				pLayer = pMxDocument.SelectedLayer;
-				pFLayer = (IFeatureLayer)pLayer;
-				QueryDef(pMxDocument, pFLayer);
+				pFLayer = pLayer as IFeatureLayer;
+				if (pFLayer != null)
+					QueryDef(pMxDocument, pFLayer);
 				Marshal.ReleaseComObject(pMxDocument);
 			}
 			else if (m_application is ISxApplication)
 			{
 				ISxDocument pSxDocument = (ISxDocument)m_application.Document;
 				pLayer = pSxDocument.SelectedLayer;
-				pFLayer = (IFeatureLayer)pLayer;
-				QueryDef(pSxDocument, pFLayer);
+				pFLayer = pLayer as IFeatureLayer;
+				if (pFLayer != null)
+					QueryDef(pSxDocument, pFLayer);
 				Marshal.ReleaseComObject(pSxDocument);
 			}
 			LoseFocus();
@@ -303,11 +311,10 @@ namespace ArcHydroGW.ArcHydro.Forms
 
 				if (sFName != "All" && sFName != "" && cbDQ.Text != "" && cbDQ.Text != "All")
 				{
-					if (HasSubType(pLayer))
+					if (HasSubType(pLayer) && string.Equals(((ISubtypes)pLayer.FeatureClass).SubtypeFieldName, sFName, StringComparison.OrdinalIgnoreCase))
 					{
-						// The -1 skips the leading "All" entry. For example, the third entry
-						// (index 2) gives code 1.
-						pFDef.DefinitionExpression = sFName + " = " + (cbDQ.SelectedIndex-1).ToString();
+						// The subtype code is looked up from the chosen subtype name.
+						pFDef.DefinitionExpression = sFName + " = " + GetSubtypeCode(pLayer, cbDQ.Text).ToString();
 					}
 					else if (FieldIsString(pLayer, sFName))
 						pFDef.DefinitionExpression = sFName + " = '" + cbDQ.Text.Replace("'", "''") + "'";
@@ -320,7 +327,7 @@ namespace ArcHydroGW.ArcHydro.Forms
 						string predate, postdate;
 						GetDateDelimiters(inWS, out predate, out postdate);
 						string hold;
-						hold = sFName + " = " + predate + cbDQ.Text + postdate;
+						hold = sFName + " = " + predate + DateTime.Parse(cbDQ.Text).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + postdate;
 						pFDef.DefinitionExpression = hold;
 					}
 					else
@@ -376,8 +383,8 @@ namespace ArcHydroGW.ArcHydro.Forms
 		}
 		#region Unique Values
 		/// <summary>
-		/// Returns null when the field is missing or on any error, and the caller then fails on the
-		/// foreach. The array grows if there are more values than UniqueValueCount reported.
+		/// Returns null when the field is missing or on any error, and the caller then lists only
+		/// "All". The array grows if there are more values than UniqueValueCount reported.
 		/// </summary>
 		private string[] GetUniqueValues(IFeatureCursor pCursor, string a_fieldname)
 		{
@@ -489,6 +496,19 @@ namespace ArcHydroGW.ArcHydro.Forms
 			}
 			return retVal;
 		}
+		private int GetSubtypeCode(IFeatureLayer pLayer, string name)
+		{
+			int code = 0;
+			IEnumSubtype pEnumSubtypes = ((ISubtypes)pLayer.FeatureClass).Subtypes;
+			string s = pEnumSubtypes.Next(out code);
+			while (s != null)
+			{
+				if (s == name)
+					return code;
+				s = pEnumSubtypes.Next(out code);
+			}
+			throw new ArgumentException("Unknown subtype", "name");
+		}
 		private bool FieldIsString(IFeatureLayer pLayer, string fld)
 		{
 			bool bFld = false;
@@ -590,16 +610,18 @@ namespace ArcHydroGW.ArcHydro.Forms
 			{
 				IMxDocument pMxDocument = (IMxDocument)m_application.Document;
 				pLayer = pMxDocument.SelectedLayer;
-				pFLayer = (IFeatureLayer)pLayer;
-				QueryDef(pMxDocument, pFLayer);
+				pFLayer = pLayer as IFeatureLayer;
+				if (pFLayer != null)
+					QueryDef(pMxDocument, pFLayer);
 				Marshal.ReleaseComObject(pMxDocument);
 			}
 			else if (m_application is ISxApplication)
 			{
 				ISxDocument pSxDocument = (ISxDocument)m_application.Document;
 				pLayer = pSxDocument.SelectedLayer;
-				pFLayer = (IFeatureLayer)pLayer;
-				QueryDef(pSxDocument, pFLayer);
+				pFLayer = pLayer as IFeatureLayer;
+				if (pFLayer != null)
+					QueryDef(pSxDocument, pFLayer);
 				Marshal.ReleaseComObject(pSxDocument);
 			}
 			LoseFocus();
