@@ -45,7 +45,8 @@ namespace ArcHydroGW.ArcHydro.Forms
 		{
 			if (!(m_application == null))
 			{
-				Marshal.ReleaseComObject(m_application);
+				// The application object is shared with the host; only this reference is dropped.
+				m_application = null;
 			}
 		}
         #endregion
