@@ -259,7 +259,7 @@ namespace ArcHydroGW.ArcHydro.Forms
 						rampColor.Seed = 42;
 						IUniqueValueRenderer uvrRenderer = new UniqueValueRendererClass();
 						uvrRenderer.FieldCount = 1;
-						uvrRenderer.set_Field(0, "HGUID");
+						uvrRenderer.set_Field(0, m_szIDField);
 						// Set Renderer Symbols
 						Color defaultColor = Color.Black;
 						// A null index and no colour give a default symbol that keeps the
@@ -269,8 +269,9 @@ namespace ArcHydroGW.ArcHydro.Forms
 						uvrRenderer.UseDefaultSymbol = true;
 						for (int j = 0; j < m_HGUIDs.Length; j++)
 						{
-							// Needs at least one colour per ID, in the same order as m_HGUIDs.
-							Color color = (Color)m_Colors[j];
+							// One colour per ID, in the same order as m_HGUIDs; an ID past the stored
+							// colours gets black.
+							Color color = j < m_Colors.Count ? (Color)m_Colors[j] : Color.Black;
 							// Add Value
 							ISymbol pSymbol = GetSymbol(pFeatureLayer, pFC, true, color, j);
 							// The value key and its label are both the ID text, so the legend
@@ -284,7 +285,7 @@ namespace ArcHydroGW.ArcHydro.Forms
 	
 						// Set Renderer and Display Field
 						geoLayer.Renderer = uvrRenderer as IFeatureRenderer;
-						geoLayer.DisplayField = "HGUID";
+						geoLayer.DisplayField = m_szIDField;
 						// Update the layer property page 
 						IRendererPropertyPage propPage = new UniqueValuePropertyPageClass();
 						geoLayer.RendererPropertyPageClassID = propPage.ClassID;
@@ -741,7 +742,7 @@ namespace ArcHydroGW.ArcHydro.Forms
 						try
 						{
 							// Get HGUID value
-							int value = (int) pSearchRow.get_Value(idIdx);
+							int value = Convert.ToInt32(pSearchRow.get_Value(idIdx));
 							m_HGUIDs[j] = value;
 							// Cell 1
 							if (nameIdx != -1)
@@ -874,9 +875,9 @@ namespace ArcHydroGW.ArcHydro.Forms
 		}
 
 		/// <summary>
-		/// When m_Colors holds fewer entries than there are IDs, every entry is reset to black
-		/// before this one is stored. For example, 2 colours and 4 IDs give four blacks, and then
-		/// slot idx is set. An idx outside the list is ignored.
+		/// When m_Colors holds fewer entries than there are IDs, the missing entries are added as
+		/// black before this one is stored. For example, 2 colours and 4 IDs keep the two colours
+		/// and add two blacks, and then slot idx is set. An idx outside the list is ignored.
 		/// </summary>
 		private void UpdateColors(int idx, Color setColor)
 		{
@@ -884,8 +885,7 @@ namespace ArcHydroGW.ArcHydro.Forms
 			int rowCount = m_HGUIDs.Length;
 			if (m_Colors.Count < rowCount)
 			{
-				m_Colors.Clear();
-				for (i = 0; i < rowCount; i++)
+				for (i = m_Colors.Count; i < rowCount; i++)
 				{
 					Color tcolor = Color.Black;
 					m_Colors.Add(tcolor);
