@@ -179,7 +179,8 @@ namespace ArcHydroGW.ArcHydro.Forms
         {
             if (null != m_application)
             {
-                Marshal.ReleaseComObject(m_application);
+                // The application object is shared with the caller, so only the reference is dropped.
+                m_application = null;
             }
 
         }
