@@ -823,7 +823,7 @@ namespace ArcHydroGW.ArcHydro.Forms
         /// <summary>
         /// Loads the five preview lines starting at currline into m_textlines, using "" past the
         /// end of the file. The first call reads from wherever m_fp stands. Later calls rewind and
-        /// skip currline lines, and the position is set back to where it stood after skipping.
+        /// skip currline lines, and the position is set back to where the read began.
         /// </summary>
         private bool GetPreviewText()
         {
@@ -839,6 +839,7 @@ namespace ArcHydroGW.ArcHydro.Forms
                 {
                     m_oldline = 0;
                     m_first = false;
+                    filepos = m_fp.Position;
                     pFile = new StreamReader(m_fp);
                 }
                 else 
@@ -860,8 +861,6 @@ namespace ArcHydroGW.ArcHydro.Forms
                     }
                 }
                 m_oldline = currline;
-
-                filepos = m_fp.Position;
 
                 for (i = 0; i < 5 && i < m_textopts.numlines; i++)
                 {
@@ -1251,6 +1250,7 @@ namespace ArcHydroGW.ArcHydro.Forms
             if (dblclick)
             {
                 m_textopts.fixedlines.RemoveAt(m_dragline);
+                m_dragline = -1;
                 return true;
             }
 
@@ -1421,7 +1421,7 @@ namespace ArcHydroGW.ArcHydro.Forms
             str = pFile.ReadLine();
         }
 
-        int len = str.Length;
+        int len = str == null ? 0 : str.Length;
         for (i = 0; i < len; i++)
         {
             if (i != 0)
