@@ -318,7 +318,7 @@ namespace ArcHydroGW.ArcHydro.Forms
 			// the loop stops at endrow.
 			ArrayList pts = new ArrayList();
 			for (int i = 0; i < endrow; i++)
-				pts.Add(pt);
+				pts.Add(new Pt3d(0.0, 0.0, 0.0));
 
 			nocol = a_output.TextOpts.NumberOfImportColumns(ref a_fp);
 
@@ -369,8 +369,9 @@ namespace ArcHydroGW.ArcHydro.Forms
 						try
 						{
 							val = double.Parse(tmp, System.Globalization.NumberStyles.Float);
-							((Pt3d)pts[j-1]).X = val;
-							pts[j-1] = val;
+							Pt3d ptx = (Pt3d)pts[j-1];
+							ptx.X = val;
+							pts[j-1] = ptx;
 						}
 						catch
 						{
@@ -382,8 +383,9 @@ namespace ArcHydroGW.ArcHydro.Forms
 						try
 						{
 							val = double.Parse(tmp, System.Globalization.NumberStyles.Float);
-							((Pt3d)pts[j-1]).Y = val;
-							pts[j-1] = val;
+							Pt3d pty = (Pt3d)pts[j-1];
+							pty.Y = val;
+							pts[j-1] = pty;
 						}
 						catch
 						{
