@@ -164,9 +164,9 @@ namespace ArcHydroGW.ArcHydro.GPtoolkit.Setup
 
                     m_GP = null;
 
-                    // The derived output is packed with the input document parameter, so the
+                    // The derived output is packed with the input document value, so the
                     // output always names the same file that was opened.
-                    m_GPUtilities.PackGPValue(pOutputValue, (IGPParameter)paramvalues.get_Element(0));
+                    m_GPUtilities.PackGPValue(m_GPUtilities.UnpackGPValue((IGPParameter)paramvalues.get_Element(0)), pOutputParam);
                 }
             }
             catch (Exception e)
