@@ -446,7 +446,8 @@ namespace ArcHydroGW.ArcHydro.GPtoolkit
             if (!pGPInTimeSeriesTableClone.IsEmpty())
             {
                 IDataset pDataset = m_GPUtilities.OpenDataset(pGPInTimeSeriesTableClone);
-                pTimeSeriesWS = pDataset.Workspace;
+                if (pDataset != null)
+                    pTimeSeriesWS = pDataset.Workspace;
             }
 
             string msg;
