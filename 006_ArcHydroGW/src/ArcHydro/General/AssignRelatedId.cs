@@ -341,6 +341,8 @@ namespace ArcHydroGW.ArcHydro.General
                         AssignValues(sourceRow, targetRow);
                         // Clear the selection
                         ClearAllSelections();
+                        // Make the target layer selectable again for the next assignment.
+                        MakeOnlyThisLayerSelectable(m_TargetLayer);
                     }
                 }
             }
@@ -504,7 +506,7 @@ namespace ArcHydroGW.ArcHydro.General
             if (m_application is IMxApplication)
             {
                 IMxDocument document = (IMxDocument)m_application.Document;
-                count = document.FocusMap.LayerCount;
+                count = Math.Min(document.FocusMap.LayerCount, m_bSelectableLayers == null ? 0 : m_bSelectableLayers.Length);
                 if (count > 0)
                 {
                     for (i = 0; i < count; i++)
