@@ -207,9 +207,11 @@ namespace ArcHydroGW.ArcHydro.Import
 
                     // pass in the number of scalar and vector values that we want in this grid
                     temp = (EBin)m_ctrpts[index];
-                    // Resets Z to 0, overwriting the MinValue or MaxValue seed set by the
-                    // constructor for MAX and MIN.
-                    temp.Z = 0.0;
+                    // Resets Z to 0 for accumulating methods; MAX and MIN keep the MinValue or
+                    // MaxValue seed set by the constructor.
+                    if (m_filter.BinCompMethod != EFilterOptions.eBinCompMethod.IMP_FILTER_BM_MAX &&
+                        m_filter.BinCompMethod != EFilterOptions.eBinCompMethod.IMP_FILTER_BM_MIN)
+                        temp.Z = 0.0;
                     temp.m_scalar.Capacity = a_nScalar;
                     temp.m_vecX.Capacity = a_nVector;
                     temp.m_vecY.Capacity = a_nVector;
