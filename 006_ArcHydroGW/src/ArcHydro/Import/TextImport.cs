@@ -216,10 +216,13 @@ namespace ArcHydroGW.ArcHydro.Import
                             {
                                 if (OutOpts.TextOpts.qualifier != TextQualifier.None)
                                     OutOpts.TextOpts.RemoveTextQualifier(ref outputstr, OutOpts.TextOpts.qualifier);
-                                // In the well path, no-data matching is always applied, before the
-                                // X/Y check. So an X or Y equal to the no-data value becomes
-                                // empty, fails double.TryParse and stops the import.
-                                outputstr = this.ParseNoData(OutOpts.TextOpts.nodatavalue, outputstr);
+                                if (isnull)
+                                    outputstr = "";
+                                // In the well path, no-data matching is applied when the nodata
+                                // option is on, before the X/Y check. So an X or Y equal to the
+                                // no-data value becomes empty, fails double.TryParse and stops the import.
+                                if (OutOpts.TextOpts.nodata)
+                                    outputstr = this.ParseNoData(OutOpts.TextOpts.nodatavalue, outputstr);
                                 // Unmapped, X and Y columns leave mappedarr[i] empty, so the
                                 // attribute loop below never writes them to a field. X and Y only
                                 // reach the feature through the point geometry.
@@ -230,13 +233,13 @@ namespace ArcHydroGW.ArcHydro.Import
                                     // A value that fails to parse stops the import at this line. A
                                     // column mapped to X or Y that is missing entirely leaves dx
                                     // or dy at 0 with no error.
-                                    if (double.TryParse(outputstr, out dx) == false)
+                                    if (double.TryParse(outputstr, out dx) == false && !isnull)
                                         fielderror = true;
                                     continue;
                                 }
                                 else if (mappedstr == "Y")
                                 {
-                                    if (double.TryParse(outputstr, out dy) == false)
+                                    if (double.TryParse(outputstr, out dy) == false && !isnull)
                                         fielderror = true;
                                     continue;
                                 }
@@ -249,8 +252,8 @@ namespace ArcHydroGW.ArcHydro.Import
                             }
                         }
                         // One bad line aborts the rest of the file. Features already passed to the
-                        // insert cursor are still counted, but the cursor is never flushed, and
-                        // the summary message and HydroID step are skipped.
+                        // insert cursor are flushed and kept, but the summary message and HydroID
+                        // step are skipped.
                         if (fielderror)
                         {
                             string msgerror = "An error occurred in line ";
@@ -262,6 +265,8 @@ namespace ArcHydroGW.ArcHydro.Import
                             msgerror += ".";
                             msgerror += "The rest of the file will not be imported.";
                             System.Windows.Forms.MessageBox.Show(msgerror);
+                            cursor.Flush();
+                            Marshal.ReleaseComObject(cursor);
                             csvstream.Close();
                             this.CloseProgressBar();
                             return false;
@@ -311,28 +316,29 @@ namespace ArcHydroGW.ArcHydro.Import
                                     {
                                         // An empty string is stored as DBNull, so no-data matches
                                         // and missing trailing columns become nulls. Values go in
-                                        // as strings, and a conversion failure is swallowed, which
-                                        // leaves that field at whatever the buffer held before.
+                                        // as strings, and a conversion failure marks the row so
+                                        // that it is not inserted.
                                         if (returnarr[i].Length > 0)
                                             buffer.set_Value(iidattr, returnarr[i]);
                                         else
                                             buffer.set_Value(iidattr, DBNull.Value);
                                     }
-                                    catch (Exception) { }
+                                    catch (Exception) { fielderror = true; }
                                 }
                             }
                         }
                         if (!fielderror)
                         {
-                            // The same buffer is reused for every row. A field that is not mapped,
-                            // or whose set_Value failed, carries over the value from the previous
-                            // inserted row.
+                            // The same buffer is reused for every row. A field that is not mapped
+                            // carries over the value from the previous inserted row.
                             cursor.InsertFeature(buffer);
                             NumCreated++;
 
                             this.StepProgressBar();
                         }
                     } // end for (j = 0; j < numlines; j++)
+                    cursor.Flush();
+                    Marshal.ReleaseComObject(cursor);
                     // HydroIDs are assigned to the whole layer after all inserts, not row by row.
                     // A failure here only shows a warning, and the import still counts as a
                     // success.
@@ -393,7 +399,7 @@ namespace ArcHydroGW.ArcHydro.Import
                             {
                                 if (OutOpts.TextOpts.qualifier != TextQualifier.None)
                                     OutOpts.TextOpts.RemoveTextQualifier(ref outputstr, OutOpts.TextOpts.qualifier);
-                                // Unlike the well path, no-data matching runs here only when the
+                                // As in the well path, no-data matching runs here only when the
                                 // nodata option is on.
                                 if (mappedstr != "<Not Mapped>")
                                 {
@@ -414,6 +420,8 @@ namespace ArcHydroGW.ArcHydro.Import
                             msgerror += ".";
                             msgerror += "The rest of the file will not be imported.";
                             System.Windows.Forms.MessageBox.Show(msgerror);
+                            cursor.Flush();
+                            Marshal.ReleaseComObject(cursor);
                             csvstream.Close();
                             this.CloseProgressBar();
                             return false;
@@ -435,7 +443,7 @@ namespace ArcHydroGW.ArcHydro.Import
                                         else
                                             buffer.set_Value(iidattr, DBNull.Value);
                                     }
-                                    catch (Exception) { }
+                                    catch (Exception) { fielderror = true; }
                                 }
                             }
                         }
@@ -446,9 +454,11 @@ namespace ArcHydroGW.ArcHydro.Import
                             this.StepProgressBar();
                         }
                     } // end for (j = 0; j < numlines; j++)
+                    cursor.Flush();
+                    Marshal.ReleaseComObject(cursor);
                     // The table path never reports out-of-bounds values, because there is no
-                    // geometry. Field errors here are only the ReadColumn failures that abort the
-                    // import.
+                    // geometry. Field errors here are the ReadColumn failures that abort the
+                    // import and conversion failures that skip a row.
                     if (AssignHydroId)
                         this.AssignHydroId(recordset);
 
