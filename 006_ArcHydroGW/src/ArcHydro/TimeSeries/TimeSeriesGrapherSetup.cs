@@ -265,7 +265,7 @@ namespace ArcHydroGW.ArcHydro.TimeSeries
 					for (iLayer = 0; iLayer < nLayers; ++iLayer)
 					{
 						aGroupLayer = aMxDoc.FocusMap.get_Layer(iLayer);
-						if (aGroupLayer is IFeatureLayer)
+						if (aGroupLayer is IFeatureLayer && m_bSelectableLayers != null && iLayer < m_bSelectableLayers.Length)
 						{
 							aFLayer = (IFeatureLayer)aGroupLayer;
 							aFLayer.Selectable = m_bSelectableLayers[iLayer];
