@@ -239,9 +239,9 @@ namespace ArcHydroGW
                             // the last reference point is not on a constant head boundary
                             else
                             {
-                                // Nothing is added when less than half a cell remains before the
-                                // end. The last cell then ends wherever the previous step put it.
-                                if (dimN - ccN[i].Loc >= ccN[i].Size / 2.0)
+                                // Nothing is added when no more than half a cell remains before
+                                // the end. The last cell then ends wherever the previous step put it.
+                                if (dimN - ccN[i].Loc > ccN[i].Size / 2.0)
                                 {
 
                                 locN = dimN - ccN[i].Loc - ccN[i].Size / 2.0;
@@ -495,7 +495,7 @@ namespace ArcHydroGW
                         max_step = limitN;
                         ncellsN = cur_substeps;
                     }
-                    else if (excess_width == 0)
+                    else if (excess_width == 0 && grid_dimN / 2.0 <= limitN)
                     {
                         max_step = grid_dimN / 2.0;
                         baseN = max_step;
