@@ -474,16 +474,16 @@ namespace GWConfig
         // Get Groundwater Install Path
         public static string GWInstallPath()
         {
-            // Opens the key writable even though it only reads; without write access to HKLM this
-            // can fail, and a missing key or value throws rather than returning null.
-            string path = (string)Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Quavatro\ArcHydroGW", true).GetValue("Install_Path");
+            // Opens the key read-only, since it only reads; a missing key or value throws rather
+            // than returning null.
+            string path = (string)Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Quavatro\ArcHydroGW", false).GetValue("Install_Path");
             return path;
         }
 
         // Get SurfaceWater Install Path
         public static string SurfaceWaterInstallPath()
         {
-            string path = (string)Registry.LocalMachine.OpenSubKey(@"SOFTWARE\ESRI\Applications\WaterUtilities\ArcHydro", true).GetValue("Install_Path");
+            string path = (string)Registry.LocalMachine.OpenSubKey(@"SOFTWARE\ESRI\Applications\WaterUtilities\ArcHydro", false).GetValue("Install_Path");
             return path;
         }
         // Gets the Window Registry RealVersion key and compares it to 9.2
@@ -492,7 +492,7 @@ namespace GWConfig
         {
             // Check if Installed version is 9.2
             // Get system value for Real Version
-            string curversion = (string)Registry.LocalMachine.OpenSubKey("SOFTWARE\\ESRI\\ArcInfo\\Desktop\\8.0", true).GetValue("RealVersion");
+            string curversion = (string)Registry.LocalMachine.OpenSubKey("SOFTWARE\\ESRI\\ArcInfo\\Desktop\\8.0", false).GetValue("RealVersion");
             // An exact string match, so a value such as "9.2.1" does not count as 9.2.
             if (curversion == "9.2")
             {
@@ -509,7 +509,7 @@ namespace GWConfig
         {
             // Check if Installed version is past 9.2
             // Get system value for Real Version
-            string curversion = (string)Registry.LocalMachine.OpenSubKey("SOFTWARE\\ESRI\\ArcInfo\\Desktop\\8.0", true).GetValue("RealVersion");
+            string curversion = (string)Registry.LocalMachine.OpenSubKey("SOFTWARE\\ESRI\\ArcInfo\\Desktop\\8.0", false).GetValue("RealVersion");
             double dblVersion;
             // Uses the current culture, so where the decimal separator is a comma "9.2" may not
             // parse and the result is true.
@@ -525,7 +525,7 @@ namespace GWConfig
 
         public static string GetESRIInstallDir()
         {
-            string path = (string)Registry.LocalMachine.OpenSubKey("SOFTWARE\\ESRI\\ArcInfo\\Desktop\\8.0", true).GetValue("InstallDir");
+            string path = (string)Registry.LocalMachine.OpenSubKey("SOFTWARE\\ESRI\\ArcInfo\\Desktop\\8.0", false).GetValue("InstallDir");
             return path;
         }
 
@@ -534,7 +534,7 @@ namespace GWConfig
         {
             // Check if Installed version is 9.3
             // Get system value for Real Version
-            string curversion = (string)Registry.LocalMachine.OpenSubKey("SOFTWARE\\ESRI\\ArcInfo\\Desktop\\8.0", true).GetValue("RealVersion");
+            string curversion = (string)Registry.LocalMachine.OpenSubKey("SOFTWARE\\ESRI\\ArcInfo\\Desktop\\8.0", false).GetValue("RealVersion");
             if (curversion == "9.3")
             {
                 return true;
