@@ -163,9 +163,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
 
                 igp_param = (IGPParameter)paramvalues.get_Element(6);
                 igp_topelevTable = m_GPUtilities.UnpackGPValue(igp_param);
-                id_temp = m_GPUtilities.OpenDataset(igp_topelevTable);
+                id_temp = igp_topelevTable.IsEmpty() ? null : m_GPUtilities.OpenDataset(igp_topelevTable);
                 it_topelevTable = (ITable)id_temp;
-                if (it_topelevTable == null)
+                if (it_topelevTable == null && !igp_topelevTable.IsEmpty())
                 {
                     message.AddError(2, "Could not open input DELRC table.");
                     return;
@@ -290,9 +290,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                     // the Rows field goes into int_Ncols and the Columns field into int_Nrows, so
                     // grid loops, width arrays and I/J numbering all follow that crossed
                     // assignment.
-                    int_Ncols = (int)ir_temp.get_Value(colRows);
-                    int_Nrows = (int)ir_temp.get_Value(colCols);
-                    int_Nlayers = (int)ir_temp.get_Value(colLayers);
+                    int_Ncols = System.Convert.ToInt32(ir_temp.get_Value(colRows));
+                    int_Nrows = System.Convert.ToInt32(ir_temp.get_Value(colCols));
+                    int_Nlayers = System.Convert.ToInt32(ir_temp.get_Value(colLayers));
                     ir_temp = ic_cursor.NextRow();
                 }
                 //***********************************************************************************
@@ -320,8 +320,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                     try
                     {
                         tempDir = (string)ir_temp.get_Value(colDir);
-                        tempNum = (int)ir_temp.get_Value(colCells);
-                        tempWid = (double)ir_temp.get_Value(colWidth);
+                        tempNum = System.Convert.ToInt32(ir_temp.get_Value(colCells));
+                        tempWid = System.Convert.ToDouble(ir_temp.get_Value(colWidth));
 
                         if ((tempDir == "C") || (tempDir == "c"))
                         {
@@ -342,6 +342,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                     }
                     catch (Exception)
                     {
+                        message.AddWarning("Skipped a DELRC row with a missing or invalid value.");
                     }
                     ir_temp = ic_cursor.NextRow();
                 }
@@ -531,6 +532,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                             catch (Exception e)
                             {
                                 message.AddError(2, e.Message);
+                                Marshal.ReleaseComObject(ifc_tempOut);
                                 return;
                             }
 
@@ -553,6 +555,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                         }
                     }//end for #cols
                 }// end for #layers
+
+                ifc_tempOut.Flush();
+                Marshal.ReleaseComObject(ifc_tempOut);
 
                 //***********************************************************************************
             }
