@@ -216,10 +216,12 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
 
 
                 // Reload the project document and configuration node, since both may have changed
-                // since ParameterInfo ran. Unlike ParameterInfo, this step has no fallback for an
-                // empty document name.
+                // since ParameterInfo ran. As in ParameterInfo, an empty document name falls back
+                // to the default GW configuration file.
                 m_ahdName = (string)m_gp.GetEnvironmentValue("ahgwdocument");
                 m_ahProjName = (string)m_gp.GetEnvironmentValue("ahgwprojectname");
+                if (m_ahdName == null || m_ahdName.Length == 0)
+                    m_ahdName = GWConfig.GWConfig.GWXMlFile();
 
                 m_apProgMgr = new ApProgWorkMgrClass();
                 m_configNodeName = m_apProgMgr.LoadXml(ref m_ahdName);
