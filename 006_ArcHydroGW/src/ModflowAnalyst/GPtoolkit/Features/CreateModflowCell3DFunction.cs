@@ -392,7 +392,12 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 //extract parameters out of ahm file
                 m_ahdName = (string)m_gp.GetEnvironmentValue("ahgwdocument");
                 m_ahProjName = (string)m_gp.GetEnvironmentValue("ahgwprojectname");
-                // The config is reloaded from the document named in the environment, replacing
+                if (m_ahdName == null || m_ahdName.Length == 0)
+                { m_ahdName = GWConfig.GWConfig.GWXMlFile(); }
+                if (m_ahProjName == null || m_ahProjName.Length == 0)
+                { m_ahProjName = ""; }
+                // The config is reloaded from the document named in the environment, or the
+                // default configuration file when none is set, replacing
                 // whatever ParameterInfo loaded. The binding below resolves layers against this
                 // fresh copy.
                 m_apProgMgr = new ApFramework9.ApProgWorkMgrClass();
@@ -932,8 +937,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 m_apProgMgr.pXMLMgr.SaveNode2File(ref  m_ahdName, ref m_configNodeName);
 
             }
-            catch (Exception) 
+            catch (Exception ex) 
             {
+                message.AddError(2, ex.Message);
             
             }
         }
