@@ -855,8 +855,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 // returns above skip this save.
                 m_apProgMgr.pXMLMgr.SaveNode2File(ref m_ahdName, ref m_configNodeName);
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                message.AddError(2, ex.Message);
             }
         }
 
