@@ -119,7 +119,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                     m_GPUtilities.PackGPValue(pGPValue, (object)pGPParam);
                     doApUIUpdate = true;
                 }
-                pMsg = validateMessages.GetMessage(2);
+                pMsg = validateMessages.GetMessage(5);
                 if (pMsg.IsError())
                 {
                     pGPParam = (IGPParameter)paramvalues.get_Element(5);
@@ -151,7 +151,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                     message.AddError(2, "in_delrc not defined properly");
                     returnWithError = true;
                 }
-                pMsg = validateMessages.GetMessage(2);
+                pMsg = validateMessages.GetMessage(5);
                 if (pMsg.IsError())
                 {
                     message.AddError(2, "in_boundary not defined properly");
