@@ -486,8 +486,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                                               out double[] r_width,
                                               out double[] c_width)
         {
-            // The result starts true and is never cleared, so the caller cannot tell a missing or
-            // empty table from a full one. Widths that no row supplies stay 0.0.
+            // The result starts true and is cleared only if the table cannot be searched, so the
+            // caller cannot tell an empty table from a full one. Widths that no row supplies stay 0.0.
             Boolean rr = true;
             // Negative counts are clamped to zero so the arrays can still be allocated. This
             // matters when the counts come from GetDISVarsValues after it failed and left them at
@@ -531,7 +531,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 }
 
             }
-            catch (Exception exc) {}
+            catch (Exception exc) { rr = false; }
             return (rr);
         }
 
