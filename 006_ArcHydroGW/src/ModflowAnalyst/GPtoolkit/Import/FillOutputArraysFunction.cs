@@ -390,6 +390,10 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                         }
                     }
                 }
+                cursorOT.Flush();
+                cursorOHD.Flush();
+                Marshal.ReleaseComObject(cursorOT);
+                Marshal.ReleaseComObject(cursorOHD);
             }
             catch (System.Exception e)
             {
@@ -489,6 +493,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                 switch ((int)a_values.type)
                 {
                     case -4281974:
+                    case 0:
                     case 1:
                         for (int ii = 0; ii < a_values.values.Length; ++ii)
                         {
@@ -690,6 +695,10 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                     string type = hdr.str.Trim();
                     InsertCcfFlows(rowBufferOF, cursorOF, fldIdxsF, timeId, type, values);
                 }
+                cursorOT.Flush();
+                cursorOF.Flush();
+                Marshal.ReleaseComObject(cursorOT);
+                Marshal.ReleaseComObject(cursorOF);
             }
             catch (System.Exception e)
             {
@@ -760,6 +769,10 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                     string type = hdr.str.Trim();
                     InsertCbfFlows(rowBufferOF, cursorOF, fldIdxsF, timeId, type, values);
                 }
+                cursorOT.Flush();
+                cursorOF.Flush();
+                Marshal.ReleaseComObject(cursorOT);
+                Marshal.ReleaseComObject(cursorOF);
             }
             catch (System.Exception e)
             {
