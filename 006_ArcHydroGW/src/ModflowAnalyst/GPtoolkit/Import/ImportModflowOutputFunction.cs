@@ -917,9 +917,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                             {
                                 message.AddError(2, "Arc Hydro Groundwater currently only reads solution files in binary format. Please change your Ccf file to be in binary format.");
                             }
-                            // Path.IsPathRooted and Path.Combine receive null for a unit with no
-                            // NameFile row.
-                            if (!System.IO.Path.IsPathRooted(fnamesCcfs[i]))
+                            // A unit with no NameFile row keeps its null name.
+                            if (fnamesCcfs[i] != null && !System.IO.Path.IsPathRooted(fnamesCcfs[i]))
                             {
                                 fnamesCcfs[i] = System.IO.Path.Combine(strWorkingDirectory, fnamesCcfs[i]);
                             }
@@ -997,8 +996,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                 // save xml file before exiting
                 ((ApFramework9._ApXmlMgr)m_apProgMgr.pXMLMgr).SaveNode2File(ref m_ahdName, ref m_configNodeName);      //ahd;node
             }  
-			catch(Exception) 
+			catch(Exception ex) 
 			{
+				message.AddError(2, ex.Message);
 			}
 
 		
