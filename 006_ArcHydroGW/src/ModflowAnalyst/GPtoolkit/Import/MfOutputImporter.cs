@@ -471,6 +471,11 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                         }
                     }
                 }
+
+                timeCursor.Flush();
+                hOrDCursor.Flush();
+                Marshal.ReleaseComObject(timeCursor);
+                Marshal.ReleaseComObject(hOrDCursor);
             }
             catch (Exception e)
             {
@@ -837,6 +842,11 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                     string strType = fileHeader.str.Trim();
                     InsertCcfFlows(flowBuffer, flowCursor, fi_flow, timeId, strType, values);
                 }
+
+                timeCursor.Flush();
+                flowCursor.Flush();
+                Marshal.ReleaseComObject(timeCursor);
+                Marshal.ReleaseComObject(flowCursor);
             }
             catch (Exception e)
             {
@@ -925,6 +935,11 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
                     string strType = fileHeader.str.Trim();
                     InsertCbfFlows(flowBuffer, flowCursor, fi_flow, timeId, strType, values);
                 }
+
+                timeCursor.Flush();
+                flowCursor.Flush();
+                Marshal.ReleaseComObject(timeCursor);
+                Marshal.ReleaseComObject(flowCursor);
             }
             catch (Exception e)
             {
