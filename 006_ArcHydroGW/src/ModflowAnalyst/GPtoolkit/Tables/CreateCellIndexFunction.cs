@@ -144,6 +144,10 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
                 //open work
                 m_ahdName = (string)m_gp.GetEnvironmentValue(@"ahgwdocument");
                 m_ahProjName = (string)m_gp.GetEnvironmentValue(@"ahgwprojectname");
+                if ((m_ahdName == null) || (m_ahdName.Length == 0))
+                    m_ahdName = GWConfig.GWConfig.GWXMlFile();
+                if (m_ahProjName == null)
+                    m_ahProjName = "";
                 m_apProgMgr = new ApProgWorkMgrClass();
                 m_configNodeName = m_apProgMgr.LoadXml(ref m_ahdName);
 
