@@ -241,6 +241,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
                 IGPValue pOut = m_GPUtilities.UnpackGPValue(pParam);
 
                 m_ahdName = (string)m_gp.GetEnvironmentValue("ahgwdocument");
+                if (m_ahdName == null || m_ahdName.Length == 0)
+                    m_ahdName = GWConfig.GWConfig.GWXMlFile();
                 m_ahProjName = (string)m_gp.GetEnvironmentValue("ahgwprojectname");
 
                 // The configuration is reloaded using the document and project named in the
