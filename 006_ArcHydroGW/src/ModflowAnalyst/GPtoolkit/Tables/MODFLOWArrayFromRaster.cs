@@ -712,6 +712,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
                     if (inputMODFLOWTable == null)
                     {
                         aoInternalMessages.AddError(2, "Could not open input MODFLOW table.");
+                        return aoInternalMessages;
                     }
                     // The SPID field check runs only when a stress period was typed and a table is
                     // chosen. With no SPID field, an SPID of 0 passes and any other value is
