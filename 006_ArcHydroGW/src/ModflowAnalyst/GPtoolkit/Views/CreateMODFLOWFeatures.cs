@@ -365,6 +365,11 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 
                         // now create the special temporary union layer we need for the overall JOIN
                         pUnionTable = GetIBoundUnion(pBasicTable, pIndexTable, szWorkspace, ref iValidateMessages);
+                        if (pUnionTable == null)
+                        {
+                            message.AddError(2, "Could not create the IBOUND union table.");
+                            return;
+                        }
 
                         // grab the name of the layer
                         IDataset pIDataset = (IDataset)pUnionTable;
@@ -864,10 +869,15 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
                 // let's be sure we actually don't want to save a Temporary Map Layer
                 gp.TemporaryMapLayers = true;
 
+                // the statistics table is an intermediate with a fixed name, so it is replaced
+                bool bOverwriteStatus = gp.OverwriteOutput;
+                gp.OverwriteOutput = true;
+
                 iResult = (IGeoProcessorResult)gp.Execute("Statistics_analysis", parameters, null);
 
                 // restore temporary mapLayer variable setting
                 gp.TemporaryMapLayers = bTempMapLayersStatus;
+                gp.OverwriteOutput = bOverwriteStatus;
 
                 if (iResult == null)
                 {
