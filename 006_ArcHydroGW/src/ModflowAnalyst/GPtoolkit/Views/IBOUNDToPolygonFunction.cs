@@ -217,25 +217,24 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
                         string strGDB = pIdsName.WorkspaceName.PathName;
 
                         // This fixed name is created in the workspace of the input Cell2D
-                        // features, and Dissolve reads it by that bare name. A second run that
+                        // features, and Dissolve reads it by its full path. A second run that
                         // leaves it behind, for example after a failure before the deletes below,
                         // finds the name already taken.
                         string strOutputFCName = "IBOUND_temp";
                         string strGeomType = "POLYGON";
 
                         // The outputCoordinateSystem environment overrides the spatial reference;
-                        // when it is empty, the spatial reference comes from the feature dataset
-                        // holding the input Cell2D class.
+                        // when it is empty, the spatial reference comes from the input Cell2D
+                        // class itself.
                         IGPEnvironment pEnv = envMgr.FindEnvironment("outputCoordinateSystem");
 
                         ISpatialReference pSR;
                         IGPValue pCoordSysGPValue = pEnv.Value;
                         if (pCoordSysGPValue.IsEmpty())
                         {
-                            // This reads FeatureDataset, so the fallback needs the input class to
-                            // sit inside a feature dataset; a standalone class gives a null
-                            // dataset and the cast or the read fails.
-                            IGeoDataset pInputGeoDS = (IGeoDataset)ipInputFC.FeatureDataset;
+                            // This reads the input class's own spatial reference, so the fallback
+                            // works whether or not the class sits inside a feature dataset.
+                            IGeoDataset pInputGeoDS = (IGeoDataset)ipInputFC;
                             pSR = pInputGeoDS.SpatialReference;
                         }
                         else
@@ -289,7 +288,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 
                         //Dissolve temp IBOUND features by K
                         Dissolve gpDissolve = new Dissolve();
-                        gpDissolve.in_features = (object)strOutputFCName;
+                        gpDissolve.in_features = (object)pOutputFC.GetAsText();
                         gpDissolve.out_feature_class = (object)strOutputFC;
                         var strFldName = StringHelper.StripPathFromFilename(strOutputFCName);
                         // K has to be one of the fields copied over from the query table, since
