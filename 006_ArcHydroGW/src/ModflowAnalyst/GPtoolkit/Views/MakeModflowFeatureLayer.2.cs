@@ -144,10 +144,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 			// message value check, we cant go on if something is wrong
 			//
 			localExecute = false;
-			// Parameter 5 is in_cellindex and 6 is the filter, so a missing BASIC table (index 4)
-			// never stops execution here; only errors on indexes 5 and 6 end the run before any
-			// work.
-			msg = messageValiation.GetMessage(5);
+			// Parameter 4 is in_basic and 5 is in_cellindex; an error on either ends the run
+			// before any work.
+			msg = messageValiation.GetMessage(4);
 			if (msg.IsError())
 			{
 				// we wont be able to define additional necessary fields
@@ -155,7 +154,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 				message.AddError(2, "in_basic not defined properly");
 				localExecute = true;
 			}
-			msg = messageValiation.GetMessage(6);
+			msg = messageValiation.GetMessage(5);
 			if (msg.IsError())
 			{
 				// we wont be able to define additional necessary fields
@@ -168,7 +167,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 			{
 				return;
 			}
-			// msg still holds the result for parameter 6, which the return above has already ruled
+			// msg still holds the result for parameter 5, which the return above has already ruled
 			// out, so this branch always runs once execution gets this far.
 			if (!msg.IsError())
 			{
@@ -702,8 +701,13 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 			IGPValue TbvalueCI = (IGPValue)pClone.Clone();
 			if (!TbvalueCI.IsEmpty())
 			{
-				// OpenDataset is not checked for null before Workspace is read.
+				// OpenDataset is checked for null before Workspace is read.
 				IDataset TableDataset = m_GPUtilities.OpenDataset(TbvalueCI);
+				if (TableDataset == null)
+				{
+					messages.AddError(2, "Could not open input MODFLOW table.");
+					return messages;
+				}
 				inTableWs = TableDataset.Workspace;
 				ITable CellIndexTable = (ITable)TableDataset;
 				idx_Table_IJK = CellIndexTable.FindField("IJK");
@@ -842,9 +846,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 			string Inputdb = szWorkspace;
 			string inTable = TableView;
 			string outTable = "IBOUNDUnion";
-			// The statistics output is written into the input workspace under a fixed name. With
-			// an existing IBOUNDUnion table there, the run depends on the geoprocessor's overwrite
-			// setting.
+			// The statistics output is written into the input workspace under a fixed name. An
+			// existing IBOUNDUnion table there is overwritten.
 			string outFullName = Inputdb + "\\" + outTable;
 			string statFields = "CellIndex.IJK Min";
 			string CaseField = "CellIndex.IJ";
@@ -858,12 +861,15 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 
 			bool bOldValue = gp.TemporaryMapLayers; // We don't need to add to TOC
 			// The statistics table is kept off the map's table of contents, and the previous
-			// setting is restored right after the tool returns.
+			// settings are restored right after the tool returns.
 			gp.TemporaryMapLayers = true;
+			bool bOldOverwrite = gp.OverwriteOutput;
+			gp.OverwriteOutput = true;
 			IGeoProcessorResult pResult;
 
 			pResult = (IGeoProcessorResult)gp.Execute("Statistics_analysis", parameters, null);
 			gp.TemporaryMapLayers = bOldValue;
+			gp.OverwriteOutput = bOldOverwrite;
 			if (pResult == null)
 			{
 				pMakeTableMessages.AddError(2, "Error creating summary statistics table");
