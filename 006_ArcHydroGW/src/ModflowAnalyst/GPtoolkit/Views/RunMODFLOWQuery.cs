@@ -79,6 +79,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
             }
             catch (Exception e)
             {
+                throw;
             }
             finally
             {
