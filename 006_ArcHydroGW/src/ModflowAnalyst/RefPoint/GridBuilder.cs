@@ -77,21 +77,21 @@ namespace ArcHydroGW.ModflowAnalyst.RefPoint
                         {
                             o = pFeature.get_Value(sizefield);
                             // A null attribute value converts to 0 here.
-                            size = Convert.ToDouble(o);
+                            size = (o is DBNull) ? 0.0 : Convert.ToDouble(o);
                             refpointX.Size = size;
                             refpointY.Size = size;
                         }
                         if (biasfield != -1)
                         {
                             o = pFeature.get_Value(biasfield);
-                            bias = Convert.ToDouble(o);
+                            bias = (o is DBNull) ? 0.0 : Convert.ToDouble(o);
                             refpointX.Bias = bias;
                             refpointY.Bias = bias;
                         }
                         if (limitfield != -1)
                         {
                             o = pFeature.get_Value(limitfield);
-                            limit = Convert.ToDouble(o);
+                            limit = (o is DBNull) ? 0.0 : Convert.ToDouble(o);
                             refpointX.Limit = limit;
                             refpointY.Limit = limit;
                         }
