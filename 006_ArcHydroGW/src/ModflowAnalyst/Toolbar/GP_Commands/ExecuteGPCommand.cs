@@ -37,14 +37,14 @@ namespace ArcHydroGW.ModflowAnalyst.Toolbar.GP_Commands
           #region destructor
 
           /// <summary>
-          /// Releases the application COM reference when this object is collected; the same
-          /// reference passed in is released, so callers must not rely on it afterwards.
+          /// Drops this object's application reference when it is collected; the shared COM
+          /// reference passed in stays valid for its owner and other callers.
           /// </summary>
           ~ExecuteGPCommand()
           {
                if (m_application!=null)
                {
-                    Marshal.ReleaseComObject(m_application);
+                    m_application = null;
                }
           }
 
