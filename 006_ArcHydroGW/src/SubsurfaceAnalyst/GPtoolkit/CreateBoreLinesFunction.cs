@@ -93,8 +93,8 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit
             IGPParameter argBoreLines = (IGPParameter)paramvalues.get_Element(2);
             IGPValue argBoreLinesDis = m_GPUtilities.UnpackGPValue(argBoreLines);
 
-            IFeatureClass ipFClassBL;
-            m_GPUtilities.DecodeFeatureLayer(argBoreLinesDis, out ipFClassBL, out ipQFilter);
+            IFeatureClass ipFClassBL; IQueryFilter ipQFilterBoreLines;
+            m_GPUtilities.DecodeFeatureLayer(argBoreLinesDis, out ipFClassBL, out ipQFilterBoreLines);
             if (ipFClassBL == null)
             {
                 message.AddError(2, "Could not open input BoreLine layer.");
@@ -210,9 +210,9 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit
             IFeatureCursor ipFCursorBL = ipFClassBL.Insert(true);
             IFeatureBuffer ipFBuffer = ipFClassBL.CreateFeatureBuffer();
 
-            // A null filter visits every input point, so any selection or definition query carried
-            // in ipQFilter is not applied here.
-            IFeatureCursor ipFCursor = ipFClass.Search(null, false);
+            // The point layer's filter is applied, so any selection or definition query carried
+            // in ipQFilter limits the points visited here.
+            IFeatureCursor ipFCursor = ipFClass.Search(ipQFilter, false);
             IFeature ipFeature = ipFCursor.NextFeature();
 
             IQueryFilter ipQFilterBL = null;
@@ -225,9 +225,9 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit
             while (ipFeature != null)
             {
                 int lngWellID = 0;
-                // The ID value is unboxed straight to int, so the chosen ID field's stored value
-                // has to be a 32-bit integer.
-                lngWellID = (int)ipFeature.get_Value((int)lngPontIDIndex);
+                // The ID value is converted to a 32-bit integer, so a text ID field's stored value
+                // has to be numeric.
+                lngWellID = Convert.ToInt32(ipFeature.get_Value((int)lngPontIDIndex));
 
                 bool blnError = false;
                 ipRow = null;
@@ -282,10 +282,18 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit
                     // A fresh polyline per row, so lines from earlier rows are not extended.
                     IPointCollection ipPointCollection = new PolylineClass();
 
-                    // Elevation values are unboxed straight to double, so these fields must hold
-                    // doubles, and a null value throws here, outside the try block.
-                    ipTopPoint.Z = (double)ipRow.get_Value((int)lngTableTopIndex);
-                    ipBottomPoint.Z = (double)ipRow.get_Value((int)lngTableBottomIndex);
+                    // Elevation values are converted to double; a row with a null elevation is
+                    // skipped with a warning.
+                    object objTopValue = ipRow.get_Value((int)lngTableTopIndex);
+                    object objBottomValue = ipRow.get_Value((int)lngTableBottomIndex);
+                    if (objTopValue is DBNull || objBottomValue is DBNull)
+                    {
+                        message.AddWarning("Skipped a log row with a null elevation for well " + lngWellID + ".");
+                        ipRow = ipCursor.NextRow();
+                        continue;
+                    }
+                    ipTopPoint.Z = Convert.ToDouble(objTopValue);
+                    ipBottomPoint.Z = Convert.ToDouble(objBottomValue);
 
                     // The line itself must be Z-aware, or the class's Z geometry would reject it
                     // or its Z values would be dropped.
@@ -330,8 +338,9 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit
                         
                         ipFCursorBL.InsertFeature(ipFBuffer);
                     }
-                    catch
+                    catch (Exception ex)
                     {
+                        message.AddError(2, "Could not insert bore line for well " + lngWellID + ": " + ex.Message);
                     }
 
                     ipRow = ipCursor.NextRow();
@@ -359,6 +368,10 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit
 
                 ipFeature = ipFCursor.NextFeature();
             }
+
+            ipFCursorBL.Flush();
+            Marshal.ReleaseComObject(ipFCursorBL);
+            Marshal.ReleaseComObject(ipFCursor);
         }
 
         public IName FullName {
