@@ -174,6 +174,9 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
             
             //GP app setup
             m_ahdName = (string)m_gp.GetEnvironmentValue ("ahgwdocument");
+            if (m_ahdName == null || m_ahdName.Length == 0) {
+                m_ahdName = GWConfig.GWConfig.GWXMlFile();
+            }
             m_ahProjName = (string)m_gp.GetEnvironmentValue ("ahgwprojectname");
             m_apProgMgr = new ApProgWorkMgrClass();
             m_configNodeName = m_apProgMgr.LoadXml(ref m_ahdName);
@@ -423,6 +426,7 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
             if (geoSections.Count == 0)
             {
                 message.AddError(2, "No " + geoSectionXMLName + " nodes in the XML");
+                Marshal.ReleaseComObject(fCursor);
                 return;
             }
             // nSectionLineNumber and nSectionLineCounter both restart at 0, so this first Item
@@ -461,8 +465,8 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
 
                 // The creator is set up for one patch made from all the vertices of this
                 // cross-section, with no Ms, IDs on or textures. With 4 point elements the point
-                // count given is 4.
-                oGeneralMultiPatchCreator.Init(nGeoSectionArrayLength, 1, false, false, false, 0, null);
+                // count given is 5, including the closing copy of the start point.
+                oGeneralMultiPatchCreator.Init(nGeoSectionArrayLength + 1, 1, false, false, false, 0, null);
                 // Patch 0 is declared as a first ring, so the vertices form one outer boundary.
                 oGeneralMultiPatchCreator.SetPatchType(0, testPatchType);
                 // The first vertex is read before the loop so it can be kept as the start point.
@@ -491,6 +495,7 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
                     // always the one from the creator.
                     oMultiPatch = new MultiPatchClass();
                     oMultiPatch = (IMultiPatch)oGeneralMultiPatchCreator.CreateMultiPatch();
+                    fBuffer = geoSection.CreateFeatureBuffer();
                     fBuffer.Shape = oMultiPatch;
                     // An empty attribute value leaves the field out of the buffer assignment. A
                     // non-empty value is written.
@@ -523,6 +528,7 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
                 catch (Exception ex)
                 {
                     message.AddError(2, ex.Message);
+                    Marshal.ReleaseComObject(fCursor);
                     return;
                 }
                 #endregion
@@ -531,6 +537,8 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
                 nSectionLineCounter++;
                 geoSectionNode = geoSections.Item(nSectionLineCounter);
             }
+            fCursor.Flush();
+            Marshal.ReleaseComObject(fCursor);
         }
         #endregion
 
