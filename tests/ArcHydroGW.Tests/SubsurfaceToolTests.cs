@@ -67,7 +67,7 @@ namespace ArcHydroGW.Tests
         public void ImportGeoVolumeMakesAMultipatchOfEachSolidsFaces()
         {
             var data = new GwData();
-            WriteVolume(data, "<Face Visible=\"1\" V1=\"0\" V2=\"1\" V3=\"2\"/><Face Visible=\"1\" V1=\"0\" V2=\"1\" V3=\"3\"/>");
+            WriteVolume(data, "<Face Visible=\"1\" V1=\"1\" V2=\"2\" V3=\"3\"/><Face Visible=\"1\" V1=\"1\" V2=\"2\" V3=\"4\"/>");
             Run(true, "ImportGeoVolumeFromXML", Path.Combine(data.Folder, "vol.xml"), "GeoVolume", "#");
             Assert.Equal(new[] { "MULTIPOLYGON Z (((0 0 0, 10 0 0, 0 10 0, 0 0 0)), ((0 0 0, 10 0 0, 0 0 10, 0 0 0)))" }, data.Rows("GeoVolume", "Shape"));
             Assert.Equal(new[] { "7" }, data.Rows("GeoVolume", "HydroCode"));

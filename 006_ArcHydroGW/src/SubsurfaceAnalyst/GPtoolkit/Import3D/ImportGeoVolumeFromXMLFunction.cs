@@ -1,5 +1,6 @@
 using System;
 
+using System.Globalization;
 using System.IO;
 using System.Runtime.InteropServices;
 using System.Xml;
@@ -143,13 +144,6 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
             int hydrocode_field_id;
             int hguid_field_id;
             object missing = System.Type.Missing;
-            // One buffer serves every solid. Each pass overwrites the shape and both attributes
-            // before inserting.
-            IFeatureBuffer inf_buf = pInGeoVolume.CreateFeatureBuffer();
-            // Insert(true) gives a buffered insert cursor, so rows may be held in memory before
-            // they reach the table.
-            IFeatureCursor inf_csr = pInGeoVolume.Insert(true);
-
             hydrocode_field_id = pInGeoVolume.FindField("HydroCode");
             hguid_field_id = pInGeoVolume.FindField("HGUID");
             // Missing attributes are added to the feature class: HydroCode as text and HGUID as
@@ -174,6 +168,13 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
             hydrocode_field_id = pInGeoVolume.FindField("HydroCode");
             hguid_field_id = pInGeoVolume.FindField("HGUID");
 
+            // One buffer serves every solid. Each pass overwrites the shape and both attributes
+            // before inserting.
+            IFeatureBuffer inf_buf = pInGeoVolume.CreateFeatureBuffer();
+            // Insert(true) gives a buffered insert cursor, so rows may be held in memory before
+            // they reach the table.
+            IFeatureCursor inf_csr = pInGeoVolume.Insert(true);
+
             pTriangle = new TriangleStripClass();
 
             // Item returns null past the end of a list, which ends this loop and the inner ones. A
@@ -186,9 +187,10 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
                 pSolidPoints = new MultipointClass();
                 
                 strSolid_ID = pSolidNode.Attributes.GetNamedItem("ID").Value;
-                // Every Solid needs both ID and HGUID attributes. A missing one throws here,
-                // outside the try below, and ends the tool.
-                strHGUID = pSolidNode.Attributes.GetNamedItem("HGUID").Value;
+                // Every Solid needs an ID attribute. A missing one throws here, outside the try
+                // below, and ends the tool. HGUID is optional.
+                XmlNode pHGUIDAttr = pSolidNode.Attributes.GetNamedItem("HGUID");
+                strHGUID = (pHGUIDAttr != null) ? pHGUIDAttr.Value : null;
 
                 // Vertices must be the first child node and Faces the second. A comment or any
                 // other node placed ahead of them shifts these positions.
@@ -201,9 +203,9 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
                 while (pVertexNode != null)
                 {
                     pPoint = new PointClass();
-                    pPoint.X = Convert.ToDouble(pVertexNode.Attributes.GetNamedItem("X").Value);
-                    pPoint.Y = Convert.ToDouble(pVertexNode.Attributes.GetNamedItem("Y").Value);
-                    pPoint.Z = Convert.ToDouble(pVertexNode.Attributes.GetNamedItem("Z").Value);
+                    pPoint.X = Convert.ToDouble(pVertexNode.Attributes.GetNamedItem("X").Value, CultureInfo.InvariantCulture);
+                    pPoint.Y = Convert.ToDouble(pVertexNode.Attributes.GetNamedItem("Y").Value, CultureInfo.InvariantCulture);
+                    pPoint.Z = Convert.ToDouble(pVertexNode.Attributes.GetNamedItem("Z").Value, CultureInfo.InvariantCulture);
                     // Points are kept in file order so that faces can address them by position.
                     pSolidPoints.AddPoint(pPoint, ref missing, ref missing);
                     Vcount++;
@@ -224,10 +226,10 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
                     pV2 = Convert.ToInt32(pFaceNode.Attributes.GetNamedItem("V2").Value);
                     pV3 = Convert.ToInt32(pFaceNode.Attributes.GetNamedItem("V3").Value);
 
-                    // The V1 to V3 values are used as they stand, as positions in pSolidPoints.
-                    pTriangle.AddPoint(pSolidPoints.get_Point(pV1), ref missing, ref missing);
-                    pTriangle.AddPoint(pSolidPoints.get_Point(pV2), ref missing, ref missing);
-                    pTriangle.AddPoint(pSolidPoints.get_Point(pV3), ref missing, ref missing);
+                    // The V1 to V3 values are 1-based positions in pSolidPoints.
+                    pTriangle.AddPoint(pSolidPoints.get_Point(pV1 - 1), ref missing, ref missing);
+                    pTriangle.AddPoint(pSolidPoints.get_Point(pV2 - 1), ref missing, ref missing);
+                    pTriangle.AddPoint(pSolidPoints.get_Point(pV3 - 1), ref missing, ref missing);
 
                     pPatch.AddGeometry((IGeometry)pTriangle, ref missing, ref missing);
 
@@ -248,7 +250,7 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
                     {
                         // The HGUID text goes into an integer field, so it must convert to an
                         // integer.
-                        inf_buf.set_Value(hguid_field_id, strHGUID);
+                        inf_buf.set_Value(hguid_field_id, (strHGUID != null) ? (object)strHGUID : DBNull.Value);
                     }
                     inf_csr.InsertFeature(inf_buf);
                 }
@@ -263,6 +265,14 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
 
                 count++;
                 pSolidNode = pSolidNodeList.Item(count);
+            }
+            try
+            {
+                inf_csr.Flush();
+            }
+            catch (System.Exception exc)
+            {
+                message.AddError(2, exc.Message);
             }
         }
 
