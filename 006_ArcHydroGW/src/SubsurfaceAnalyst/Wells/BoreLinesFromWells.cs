@@ -224,6 +224,8 @@ namespace ArcHydroGW.SubsurfaceAnalyst.Wells
                 if (numBoreLines % 10 == 0)
                     m_application.StatusBar.set_Message(0, "Created borelines for " + numBoreLines + " Wells");
             }
+            pBoreLineFCursorInsert.Flush();
+            Marshal.ReleaseComObject(pBoreLineFCursorInsert);
 
             if (m_application.Document is ISxDocument)
             {
