@@ -28,9 +28,9 @@ namespace ArcHydroGW.Utilities
 
         /// <summary>
         /// Runs a geoprocessing function in process. a_params are matched to the tool's parameters
-        /// by position, so element i must be the text form of parameter i. Every exception is
-        /// swallowed and a validation error returns silently, so the caller cannot tell whether the
-        /// tool ran.
+        /// by position, so element i must be the text form of parameter i. Any exception is passed
+        /// on to the caller and a validation error throws, so the caller can tell whether the tool
+        /// ran.
         /// </summary>
         public static void RunGpTool(Type a_gpFuncType, string[] a_params)
         {
@@ -54,8 +54,8 @@ namespace ArcHydroGW.Utilities
                 //
                 paramvalues = gpFunction.ParameterInfo;
                 // Only the first a_params.Length parameters are set; the rest keep their defaults.
-                // Passing more values than the tool defines fails in get_Element and ends the run
-                // silently through the catch.
+                // Passing more values than the tool defines fails in get_Element and the error is
+                // passed on to the caller.
                 for (int i = 0; i < a_params.Length; i++)
                 {
                     gpParameter = (IGPParameter)paramvalues.get_Element(i);
@@ -84,9 +84,9 @@ namespace ArcHydroGW.Utilities
                 gpMessage = (IGPMessage)gpMessages;
                 if (gpMessage.IsError())
                 {
-                    // On a validation error the tool is not executed, and no message is passed
-                    // back to the caller.
-                    return;
+                    // On a validation error the tool is not executed, and the caller is told by
+                    // an exception.
+                    throw new Exception("Tool parameters failed validation.");
                 }
 
                 //Execute the Tool
@@ -95,6 +95,7 @@ namespace ArcHydroGW.Utilities
             }
             catch (Exception)
             {
+                throw;
             }
             finally
             {
@@ -213,7 +214,9 @@ namespace ArcHydroGW.Utilities
         {
             a_param = new GPParameterClass();
             a_param.DataType = new GPBooleanTypeClass();
-            a_param.Value = new GPBooleanClass();
+            IGPBoolean bDefault = new GPBooleanClass();
+            bDefault.Value = a_bTrueValueIsDefault;
+            a_param.Value = (IGPValue)bDefault;
 
             //Create two boolean GP values to use in the codedvaluedomain
             //
