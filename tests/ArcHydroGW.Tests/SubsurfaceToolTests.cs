@@ -124,6 +124,19 @@ namespace ArcHydroGW.Tests
         }
 
         [Fact]
+        public void OpenGroundwaterConfigGivesTheOpenedDocumentAsItsOutput()
+        {
+            var data = new GwData();
+            string ahd = Path.Combine(data.Folder, "project.ahd");
+            Run(true, "CreateGroundwaterConfig", data.Folder, data.Gdb, "Proj1", ahd);
+            IGPMessages messages = new GPMessagesClass();
+            ESRI.ArcGIS.esriSystem.IArray parameters = null;
+            Assert.True(GPToolRunner.RunFunction(GPToolRunner.Find("OpenGroundwaterConfig"), new[] { ahd, "Proj1", "#" }, messages, ref parameters));
+            Assert.Equal(ahd, ((IGPParameter)parameters.get_Element(0)).Value.GetAsText());
+            Assert.Equal(ahd, ((IGPParameter)parameters.get_Element(2)).Value.GetAsText());
+        }
+
+        [Fact]
         public void AddToRasterSeriesPutsTheRasterInTheCatalogWithItsDates()
         {
             var data = new GwData();
