@@ -510,5 +510,19 @@ namespace ArcHydroGW.Tests
             Assert.Equal(new[] { "A", "" }, data.Rows("Well", "Name", "OBJECTID > 2"));
             Assert.Equal(new[] { "POINT Z (1 2 0)", "POINT Z (3 4 0)" }, data.Rows("Well", "Shape", "OBJECTID > 2"));
         }
+
+        [Fact]
+        public void TextImportKeepsAValueEqualToTheNoDataValueWhenTheNoDataFlagIsOff()
+        {
+            var data = new GwData();
+            string csv = Path.Combine(data.Folder, "nodata.csv");
+            File.WriteAllText(csv, "X,Y,Elev,Name\n1,2,-999,A\n");
+            new User().ChooseFile(csv)
+                .On("File Import Wizard - Step 1", "Next >", "m_togHeadingRow=true")
+                .On("File Import Wizard - Step 2", "Finish")
+                .On("Text Import", "OK")
+                .Run(() => Host.Run("ArcHydroGW.ArcHydro.Import.TextImportCommand"));
+            Assert.Equal(new[] { "-999" }, data.Rows("Well", "Elev", "OBJECTID > 2"));
+        }
     }
 }
