@@ -524,5 +524,21 @@ namespace ArcHydroGW.Tests
                 .Run(() => Host.Run("ArcHydroGW.ArcHydro.Import.TextImportCommand"));
             Assert.Equal(new[] { "-999" }, data.Rows("Well", "Elev", "OBJECTID > 2"));
         }
+
+        [Fact]
+        public void TextImportLeavesOutALineWhoseValueDoesNotFitItsField()
+        {
+            var data = new GwData();
+            string csv = Path.Combine(data.Folder, "text.csv");
+            File.WriteAllText(csv, "X,Y,Elev,Name\n1,2,7.5,A\n3,4,high,B\n5,6,8,C\n");
+            var user = new User().ChooseFile(csv)
+                .On("File Import Wizard - Step 1", "Next >", "m_togHeadingRow=true")
+                .On("File Import Wizard - Step 2", "Finish")
+                .On("Text Import", "OK");
+            user.Run(() => Host.Run("ArcHydroGW.ArcHydro.Import.TextImportCommand"));
+            Assert.Contains("2 features created.", user.Seen.Last());
+            Assert.Equal(new[] { "A", "C" }, data.Rows("Well", "Name", "OBJECTID > 2"));
+            Assert.Equal(new[] { "7.5", "8" }, data.Rows("Well", "Elev", "OBJECTID > 2"));
+        }
     }
 }
