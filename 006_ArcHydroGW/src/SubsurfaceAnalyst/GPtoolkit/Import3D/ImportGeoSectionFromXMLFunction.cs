@@ -7,6 +7,7 @@ using ESRI.ArcGIS.Geometry;
 using ESRI.ArcGIS.Geodatabase;
 using ESRI.ArcGIS.DataSourcesFile;
 using System.Collections;
+using System.Globalization;
 using System.Xml;
 using ESRI.ArcGIS.Analyst3D;
 using ArcHydroGW.GPFactory;
@@ -378,9 +379,9 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
                 while (sectionLinePoint != null)
                 {
                     sectionLinePointWkg = new PointClass();
-                    sectionLinePointWkg.X = Convert.ToDouble(sectionLinePoint.Attributes.GetNamedItem("X").Value);
-                    sectionLinePointWkg.Y = Convert.ToDouble(sectionLinePoint.Attributes.GetNamedItem("Y").Value);
-                    sectionLinePointWkg.Z = Convert.ToDouble(sectionLinePoint.Attributes.GetNamedItem("Z").Value);
+                    sectionLinePointWkg.X = Convert.ToDouble(sectionLinePoint.Attributes.GetNamedItem("X").Value, CultureInfo.InvariantCulture);
+                    sectionLinePointWkg.Y = Convert.ToDouble(sectionLinePoint.Attributes.GetNamedItem("Y").Value, CultureInfo.InvariantCulture);
+                    sectionLinePointWkg.Z = Convert.ToDouble(sectionLinePoint.Attributes.GetNamedItem("Z").Value, CultureInfo.InvariantCulture);
                     sectionLinePoints.AddPoint(sectionLinePointWkg, ref oMissing, ref oMissing);
                     nSectionLinePointsCounter++;
                     sectionLinePoint = sectionLinePointArray.ChildNodes.Item(nSectionLinePointsCounter);
@@ -472,15 +473,15 @@ namespace ArcHydroGW.SubsurfaceAnalyst.GPtoolkit.Import3D
                 // The first vertex is read before the loop so it can be kept as the start point.
                 // An empty point list makes geoSectionPoint null and fails here.
                 geoSectionPoint = geoSectionPointArray.ChildNodes.Item(nGeoSectionPointsCounter);
-                oStartPointZ.X = Convert.ToDouble(geoSectionPoint.Attributes.GetNamedItem("X").Value);
-                oStartPointZ.Y = Convert.ToDouble(geoSectionPoint.Attributes.GetNamedItem("Y").Value);
-                oStartPointZ.Z = Convert.ToDouble(geoSectionPoint.Attributes.GetNamedItem("Z").Value);
+                oStartPointZ.X = Convert.ToDouble(geoSectionPoint.Attributes.GetNamedItem("X").Value, CultureInfo.InvariantCulture);
+                oStartPointZ.Y = Convert.ToDouble(geoSectionPoint.Attributes.GetNamedItem("Y").Value, CultureInfo.InvariantCulture);
+                oStartPointZ.Z = Convert.ToDouble(geoSectionPoint.Attributes.GetNamedItem("Z").Value, CultureInfo.InvariantCulture);
                 while (geoSectionPoint != null)
                 {
                     oPointZ = new WKSPointZ();
-                    oPointZ.X = Convert.ToDouble(geoSectionPoint.Attributes.GetNamedItem("X").Value);
-                    oPointZ.Y = Convert.ToDouble(geoSectionPoint.Attributes.GetNamedItem("Y").Value);
-                    oPointZ.Z = Convert.ToDouble(geoSectionPoint.Attributes.GetNamedItem("Z").Value);
+                    oPointZ.X = Convert.ToDouble(geoSectionPoint.Attributes.GetNamedItem("X").Value, CultureInfo.InvariantCulture);
+                    oPointZ.Y = Convert.ToDouble(geoSectionPoint.Attributes.GetNamedItem("Y").Value, CultureInfo.InvariantCulture);
+                    oPointZ.Z = Convert.ToDouble(geoSectionPoint.Attributes.GetNamedItem("Z").Value, CultureInfo.InvariantCulture);
                     oGeneralMultiPatchCreator.SetWKSPointZ(nGeoSectionPointsCounter, ref oPointZ);
                     // Each vertex ID is its position in the list: 0, 1, 2 and so on.
                     oGeneralMultiPatchCreator.SetID(nGeoSectionPointsCounter, nGeoSectionPointsCounter);
