@@ -180,11 +180,17 @@ namespace ArcHydroGW.SubsurfaceAnalyst.Wells
 
                 while (pRow != null)
                 {
+                    // A row with a null elevation makes no line.
+                    if (pRow.get_Value((int)pTopElevaFld) is DBNull || pRow.get_Value((int)pBotElevaFld) is DBNull)
+                    {
+                        pRow = pCTables.NextRow();
+                        continue;
+                    }
                     // Each row makes a two-vertex polyline from top Z to bottom Z at the well's X
                     // and Y.
                     IPointCollection pPointColl = new PolylineClass();
-                    pPoint1.Z = (double)pRow.get_Value((int)pTopElevaFld);
-                    pPoint2.Z = (double)pRow.get_Value((int)pBotElevaFld);
+                    pPoint1.Z = Convert.ToDouble(pRow.get_Value((int)pTopElevaFld));
+                    pPoint2.Z = Convert.ToDouble(pRow.get_Value((int)pBotElevaFld));
                     IZAware pZawareColl = (IZAware)pPointColl;
                     pZawareColl.ZAware = true;
 
