@@ -108,6 +108,16 @@ namespace ArcHydroGW.Tests
         }
 
         [Fact]
+        public void ABudgetUnitMissingFromTheNameFileIsReportedAndTheOtherFilesImported()
+        {
+            var m = new ImportModel("nounit");
+            m.Write("m.nam", File.ReadAllLines(m.File_("m.nam")).Where(l => !l.Contains(" 51 ")).ToArray());
+            m.ImportTables();
+            ImportOutput(m, false, true);
+            CheckOutput(m, true, false);
+        }
+
+        [Fact]
         public void ImportOutputReadsOneBudgetUnit()
         {
             var m = new ImportModel("oneunit");
