@@ -33,6 +33,16 @@ namespace ArcHydroGW.Tests
         }
 
         [Fact]
+        public void CreateBoreLinesMakesLinesOnlyForTheWellsItsLayerShows()
+        {
+            var data = new GwData();
+            File.WriteAllText(data.Doc, File.ReadAllText(data.Doc).Replace("layer gw.gdb/Well.tab\n", "layer gw.gdb/Well.tab | HydroID = 12\n"));
+            TestHost.Host.OpenDocument(data.Doc);
+            Run(true, "CreateBoreLines", "Well", "HydroID", "BoreLine", "WellID", "HGUID", "BoreholeLog", "WellID", "HGUID", "TopElev", "BotElev", "#");
+            Assert.Equal(new[] { "12" }, data.Rows("BoreLine", "WellID"));
+        }
+
+        [Fact]
         public void TimeSeriesStatisticsGiveEachFeatureTheStatisticsOfItsSeries()
         {
             var data = new GwData();
