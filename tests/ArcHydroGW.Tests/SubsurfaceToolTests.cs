@@ -93,14 +93,19 @@ namespace ArcHydroGW.Tests
             Assert.Equal(0, data.Table("GeoVolume").RowCount(null));
         }
 
-        [Fact]
-        public void ImportGeoSectionMakesSectionLinesAndCrossSections()
+        static void WriteSectionClasses(GwData data)
         {
-            var data = new GwData();
             data.Write("GeoSection", "!features multipatch Z", "!spatialreference Local_Meters Meter",
                 "OBJECTID:oid\tShape:geometry\tHydroID:integer\tHYDROCODE:string(20)\tSECTIONID:integer\tSNAME:string(20)\tHGUID:integer\tHGUCODE:string(20)");
             data.Write("SectionLine", "!features polyline Z", "!spatialreference Local_Meters Meter",
                 "OBJECTID:oid\tShape:geometry\tHydroID:integer\tHYDROCODE:string(20)\tSNAME:string(20)");
+        }
+
+        [Fact]
+        public void ImportGeoSectionMakesSectionLinesAndCrossSections()
+        {
+            var data = new GwData();
+            WriteSectionClasses(data);
             string xml = Path.Combine(data.Folder, "sections.xml");
             File.WriteAllText(xml, "<GeoSections><SectionLine HydroCode=\"A-A'\" SName=\"A\"><Points><Point X=\"0\" Y=\"0\" Z=\"10\"/><Point X=\"100\" Y=\"0\" Z=\"12\"/></Points></SectionLine>" +
                 "<GeoSection HydroCode=\"A-1\" SectionID=\"1\" SName=\"A\" HGUID=\"2\" HGUCode=\"Clay\"><Points><Point X=\"0\" Y=\"0\" Z=\"10\"/><Point X=\"100\" Y=\"0\" Z=\"12\"/>" +
@@ -112,6 +117,23 @@ namespace ArcHydroGW.Tests
             Assert.Equal(new[] { "A-A'" }, data.Rows("SectionLine", "HYDROCODE"));
             Assert.Equal(new[] { "MULTIPOLYGON Z (((0 0 10, 100 0 12, 100 0 5, 0 0 4, 0 0 10)))" }, data.Rows("GeoSection", "Shape"));
             Assert.Equal(new[] { "Clay" }, data.Rows("GeoSection", "HGUCODE"));
+        }
+
+        [Fact]
+        public void ImportGeoSectionLeavesAnAttributeEmptyWhereItsElementHasNone()
+        {
+            var data = new GwData();
+            WriteSectionClasses(data);
+            string xml = Path.Combine(data.Folder, "sections.xml");
+            string points = "<Points><Point X=\"0\" Y=\"0\" Z=\"10\"/><Point X=\"100\" Y=\"0\" Z=\"12\"/><Point X=\"100\" Y=\"0\" Z=\"5\"/></Points>";
+            File.WriteAllText(xml, "<GeoSections><SectionLine HydroCode=\"A-A'\" SName=\"A\"><Points><Point X=\"0\" Y=\"0\" Z=\"10\"/><Point X=\"100\" Y=\"0\" Z=\"12\"/></Points></SectionLine>" +
+                "<GeoSection HydroCode=\"A-1\" SectionID=\"1\" SName=\"A\" HGUID=\"2\" HGUCode=\"Clay\">" + points + "</GeoSection>" +
+                "<GeoSection HydroCode=\"A-2\" SectionID=\"1\" SName=\"A\" HGUID=\"3\" HGUCode=\"\">" + points + "</GeoSection></GeoSections>");
+            File.AppendAllText(data.Doc, "layer gw.gdb/GeoSection.tab\nlayer gw.gdb/SectionLine.tab\n");
+            TestHost.Host.OpenDocument(data.Doc);
+            Run(true, "ImportGeoSectionFromXML", xml, "GeoSection", "SectionLine", "#");
+            Assert.Equal(new[] { "A-1", "A-2" }, data.Rows("GeoSection", "HYDROCODE"));
+            Assert.Equal(new[] { "Clay", "" }, data.Rows("GeoSection", "HGUCODE"));
         }
 
         [Fact]
