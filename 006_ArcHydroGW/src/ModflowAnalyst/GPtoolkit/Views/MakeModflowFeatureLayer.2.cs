@@ -412,9 +412,12 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 						// this dereference depends on that table having been opened above.
 						string szWorkSpace = dsCellIndexTable.Workspace.PathName;
 						pUnionTable = GetIBoundUnion(pBasicTable, pCellIndexTable, szWorkSpace, ref messageValiation);
-						// GetIBoundUnion returns null on a missing field or a failed tool, and
-						// that null goes straight into these casts and property reads; the
-						// resulting exception is caught below and reported as an error.
+						// GetIBoundUnion returns null on a missing field or a failed tool.
+						if (pUnionTable == null)
+						{
+							message.AddError(2, "Could not create the IBOUND union table.");
+							return;
+						}
 						IDataset pUnionTableDataset = (IDataset)pUnionTable;
 						IName pUnionTableName=pUnionTableDataset.FullName;
 						IDatasetName pUnionTableDatasetName = (IDatasetName)pUnionTableName;
