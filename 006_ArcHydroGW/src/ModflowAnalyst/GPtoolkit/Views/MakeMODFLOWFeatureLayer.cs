@@ -392,6 +392,11 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
                     // needs the Basic table to have been opened.
                     String sWorkspace = pBasicTabDataset.Workspace.PathName;
                     pUnionTable = GetIBoundUnion(pBasicTable, pIndexTable, sWorkspace, ref validateMsgs);
+                    if (pUnionTable == null)
+                    {
+                        message.AddError(2, "Could not create the IBOUND union table.");
+                        return;
+                    }
                     IDataset iDataset = (IDataset)pUnionTable;
                     IDatasetName dsName = (IDatasetName)iDataset.FullName;
                     szUnionTableName = dsName.Name;
