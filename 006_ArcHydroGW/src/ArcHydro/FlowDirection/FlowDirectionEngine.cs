@@ -50,10 +50,10 @@ namespace ArcHydroGW.ArcHydro.FlowDirection
         /// </summary>
         ~FlowDirectionEngine()
         {
-            // The finalizer releases the application's runtime callable wrapper, which ends this
-            // instance's use of that COM reference.
+            // The application object is shared with the form and the command that passed it in,
+            // so only this reference is dropped.
             if (m_application != null)
-                Marshal.ReleaseComObject(m_application);
+                m_application = null;
         }
 
         /// <summary>

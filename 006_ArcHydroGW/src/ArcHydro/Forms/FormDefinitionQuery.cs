@@ -32,12 +32,13 @@ namespace ArcHydroGW.ArcHydro.Forms
 			InitializeComponent();
 		}
 		/// <summary>
-		/// Releases the COM application reference when the control is finalized.
+		/// Drops the application reference when the control is finalized; the application object is
+		/// shared with the host, so it is not released.
 		/// </summary>
 		~FormDefinitionQuery()
 		{
 			if (m_application != null)
-				Marshal.ReleaseComObject(m_application);
+				m_application = null;
 		}
 
 		/// <summary> 

@@ -166,14 +166,13 @@ namespace ArcHydroGW.ArcHydro.Forms
 		}
 
 		/// <summary>
-		/// Releases the wrapper for the application reference when the form is finalized. Dispose
-		/// does not release it.
+		/// Drops the application reference when the form is finalized; the application object is
+		/// shared with the command that opened the form, so it is not released.
 		/// </summary>
 		~FormHGUManager()
 		{
-			// Release COM object
 			if (m_application != null)
-				Marshal.ReleaseComObject (m_application);
+				m_application = null;
 		}
 
 		// Control Events

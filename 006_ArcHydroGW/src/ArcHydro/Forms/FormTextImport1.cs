@@ -92,13 +92,14 @@ namespace ArcHydroGW.ArcHydro.Forms
             m_application = a_application;
         }
         /// <summary>
-        /// Releases the application COM reference and the stream passed in through SetData.
+        /// Drops the application reference, which is shared with the wizard, and releases the stream
+        /// passed in through SetData.
         /// </summary>
         ~FormTextImport1()
         {
             if ( m_application != null )
             {
-                Marshal.ReleaseComObject( m_application );
+                m_application = null;
             }
             if ( m_fp != null )
             {

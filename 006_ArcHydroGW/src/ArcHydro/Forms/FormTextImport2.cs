@@ -84,7 +84,7 @@ namespace ArcHydroGW.ArcHydro.Forms
 		~FormTextImport2()
 		{
 			if (m_application != null)
-				Marshal.ReleaseComObject(m_application);
+				m_application = null;
 			if (m_fp != null)
 			{
 				m_fp.Dispose();

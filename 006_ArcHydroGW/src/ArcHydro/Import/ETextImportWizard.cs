@@ -57,7 +57,7 @@ namespace ArcHydroGW.ArcHydro.Import
         ~ETextImportWizard()
         {
             if (m_application != null)
-                Marshal.ReleaseComObject(m_application);
+                m_application = null;
         }
 
         /// <summary>

@@ -53,7 +53,7 @@ namespace ArcHydroGW.ModflowAnalyst.Forms
 		~FormQuery()
 		{
 			if (m_application != null)
-				Marshal.ReleaseComObject(m_application);
+				m_application = null;
 		}
 
 		public string TimeValue

@@ -52,13 +52,13 @@ namespace ArcHydroGW.SubsurfaceAnalyst.Forms
 		}
 
 		/// <summary>
-		/// The finalizer drops the reference to the application COM object if the form is never
-		/// given another one through Application.
+		/// The finalizer drops the reference to the application COM object; the object is shared with
+		/// the command that opened the form, so it is not released.
 		/// </summary>
 		~FormBoreLinesFromWells()
 		{
 			if (m_application != null)
-				Marshal.ReleaseComObject(m_application);
+				m_application = null;
 		}
 
 		/// <summary>

@@ -94,13 +94,14 @@ namespace ArcHydroGW.SubsurfaceAnalyst.Forms
         }
 
         /// <summary>
-        /// The application COM reference is released when the form is finalized.
+        /// The application reference is dropped when the form is finalized; the application object
+        /// is shared with the command that opened the form, so it is not released.
         /// </summary>
         ~FormBoreholeEditor()
         {
             if (m_application != null)
             {
-                Marshal.ReleaseComObject(m_application);
+                m_application = null;
             }
         }
 

@@ -22,13 +22,13 @@ namespace ArcHydroGW.ArcHydro.Toolbar.GP_Commands
     }
 
     /// <summary>
-    /// The finalizer releases the application object this instance was given, so callers should not
-    /// rely on it after this object is collected.
+    /// The finalizer drops this instance's application reference; the application object stays
+    /// valid for the command that passed it in.
     /// </summary>
     ~ExecuteGPCommand()
     {
       if (m_application != null)
-        Marshal.ReleaseComObject(m_application);
+        m_application = null;
     }
 
     public void ExecuteNoParams()
