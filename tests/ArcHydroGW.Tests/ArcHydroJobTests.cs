@@ -317,6 +317,22 @@ namespace ArcHydroGW.Tests
         }
 
         [Fact]
+        public void AssignRelatedIdAssignsAgainAfterTheFirstAssignment()
+        {
+            var data = new GwData();
+            // Another tool first, so that this one is activated anew and shows its dialog.
+            Host.Application.CurrentTool = null;
+            ESRI.ArcGIS.ArcMapUI.CommandBarClass.PopupChoices.Enqueue("Assign Attribute");
+            ESRI.ArcGIS.ArcMapUI.CommandBarClass.PopupChoices.Enqueue("Assign Attribute");
+            // Zone 2 gets well 12; then zone 1 is selected and gets well 11.
+            new User().On("Assign Related Identifier", "OK", "cbxSourceLayer=Well", "cbxSourceField=HydroID", "cbxTargetLayer=Zone", "cbxTargetField=WellID")
+                .Run(() => Host.Run("ArcHydroGW.ArcHydro.General.AssignRelatedId", new[] { 15.0, 5.0 },
+                    new[] { new[] { 300.0, 400.0, 2 }, new[] { 5.0, 5.0, 1 }, new[] { 100.0, 200.0, 2 } }));
+            Host.Application.CurrentTool = null;
+            Assert.Equal(new[] { "11", "12" }, data.Rows("Zone", "WellID"));
+        }
+
+        [Fact]
         public void TimeSeriesGrapherGraphsTheClickedFeaturesSeriesSortedByDate()
         {
             new GwData();
