@@ -438,6 +438,32 @@ namespace ArcHydroGW.Tests
         }
 
         [Fact]
+        public void DefinitionQueryOnASubtypeLayerFiltersByTheChosenFieldOrTheSubtypesCode()
+        {
+            var data = new GwData();
+            data.Write("Pump", "!features point", "!subtypes Kind default=1 1=Supply;2=Monitor",
+                "OBJECTID:oid\tShape:geometry\tKind:smallinteger\tName:string(20)", "1\tPOINT (1 1)\t1\tMW-1", "2\tPOINT (2 2)\t2\tMW-2");
+            File.WriteAllText(data.Doc, "layer gw.gdb/Pump.tab\n");
+            Host.OpenDocument(data.Doc);
+            Host.Select("Pump", "");
+            var pump = (IFeatureLayerDefinition)Host.FindLayer("Pump");
+            string byName = null, byKind = null;
+            new User().On("Definition Query", f =>
+            {
+                // Another field lists its own values; the subtype field lists the subtype names.
+                Pick(f, "cbxField", "Name");
+                Pick(f, "cbDQ", "MW-2");
+                byName = pump.DefinitionExpression;
+                Pick(f, "cbxField", "Kind");
+                Pick(f, "cbDQ", "Monitor");
+                byKind = pump.DefinitionExpression;
+                f.Close();
+            }).Run(() => { Host.Run("ArcHydroGW.ArcHydro.Toolbar.DefinitionQueryCB"); Host.WaitForWindows(); });
+            Assert.Equal("Name = 'MW-2'", byName);
+            Assert.Equal("Kind = 2", byKind);
+        }
+
+        [Fact]
         public void ModflowQueryFilterSetsTheLayerExpressionFromItsControlsAndKeepsTheOldOne()
         {
             var data = new GwData();
