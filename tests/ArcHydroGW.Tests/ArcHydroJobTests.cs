@@ -267,6 +267,24 @@ namespace ArcHydroGW.Tests
             Assert.Equal(3, ((IUniqueValueRenderer)zone.Renderer).ValueCount);
         }
 
+        [Fact]
+        public void HGUColorManagerRendersOnTheChosenShortIntegerIDField()
+        {
+            var data = new GwData();
+            data.Write("Unit", "!table", "OBJECTID:oid\tUnitID:smallinteger\tUnitName:string(20)", "1\t1\tSand", "2\t2\tClay", "3\t3\tGravel");
+            data.Write("Aquifer", "!features polygon", "OBJECTID:oid\tShape:geometry\tUnitID:smallinteger",
+                "1\tPOLYGON ((0 0, 10 0, 10 10, 0 10, 0 0))\t1", "2\tPOLYGON ((10 0, 20 0, 20 10, 10 10, 10 0))\t3");
+            File.WriteAllText(data.Doc, "layer gw.gdb/Aquifer.tab\ntable gw.gdb/Unit.tab\n");
+            Host.OpenDocument(data.Doc);
+            new User().On("HGU Color Manager", "Setup")
+                .On("HGU Setup", "OK", "cbxTable=Unit", "cbxIDField=UnitID", "cbxNameField=UnitName")
+                .On("HGU Color Manager", "Apply")
+                .Run(() => Host.Run("ArcHydroGW.ArcHydro.HGUManager.HGUManagerCommand"));
+            var renderer = Assert.IsAssignableFrom<IUniqueValueRenderer>(((IGeoFeatureLayer)Host.FindLayer("Aquifer")).Renderer);
+            Assert.Equal("UnitID", renderer.get_Field(0));
+            Assert.Equal(new[] { "1", "2", "3" }, Enumerable.Range(0, renderer.ValueCount).Select(i => renderer.get_Value(i)));
+        }
+
         /// <summary>The borehole editor with the log table and the first well of the tree chosen,
         /// then the user's edits and the closing button.</summary>
         static void RunBoreholeEditor(Action<Form, SourceGrid.Grid> edit, string button) =>
