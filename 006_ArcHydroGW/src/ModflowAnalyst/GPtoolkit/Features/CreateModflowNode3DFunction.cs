@@ -367,6 +367,14 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 //Get file information and initialize ApLayer class.  Look for problems and report any errors
                 m_ahdName = (string)m_gp.GetEnvironmentValue("ahgwdocument");
                 m_ahProjName = (string)m_gp.GetEnvironmentValue("ahgwprojectname");
+                if (m_ahdName == null || m_ahdName == "")
+                {
+                    m_ahdName = GWConfig.GWConfig.GWXMlFile();
+                }
+                if (m_ahProjName == null || m_ahProjName == "")
+                {
+                    m_ahProjName = "";
+                }
                 m_apProgMgr = new ApFramework9.ApProgWorkMgrClass();
                 m_configNodeName = m_apProgMgr.LoadXml(ref m_ahdName);
 
