@@ -274,6 +274,14 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
                 // Check that tables have proper schemas
                 m_ahdName = (string)m_gp.GetEnvironmentValue("ahgwdocument");
                 m_ahProjName = (string)m_gp.GetEnvironmentValue("ahgwprojectname");
+                if (string.IsNullOrEmpty(m_ahdName))
+                {
+                    m_ahdName = GWConfig.GWConfig.GWXMlFile();
+                }
+                if (string.IsNullOrEmpty(m_ahProjName))
+                {
+                    m_ahProjName = "";
+                }
 
                 m_apProgMgr = new ApProgWorkMgrClass();
                 m_configNodeName = m_apProgMgr.LoadXml(ref m_ahdName);
