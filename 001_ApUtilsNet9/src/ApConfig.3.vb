@@ -295,11 +295,11 @@ Partial Public Class ApConfig
         ' A failed lookup leaves that key's previous value and moves on to the next. These are
         ' shared fields, so every call rewrites them for all instances.
         On Error Resume Next
-        K_Title = apProgMgr.GetResString(ApKeyConstants.Title)                  '101 = "Title"
+        K_Title = apProgMgr.GetResString(ApKeyConstants.TITLE)                  '101 = "Title"
         K_HelpTopic = apProgMgr.GetResString(ApKeyConstants.HELPTOPIC)          '102 = "HelpTopic"
         K_MapName = apProgMgr.GetResString(ApKeyConstants.MAPNAME)              '103 = "MapName"
         K_DefaultLocation = apProgMgr.GetResString(ApKeyConstants.DEFAULTLOCATION)  '104 = "DefaultLocation"
-        K_Verify = apProgMgr.GetResString(ApKeyConstants.Verify)                '105 = "Verfy"
+        K_Verify = apProgMgr.GetResString(ApKeyConstants.VERIFY)                '105 = "Verfy"
         K_VectorLocation = apProgMgr.GetResString(ApKeyConstants.VECTORLOCATION)    '106 = "VectorLocation"
         K_RasterLocation = apProgMgr.GetResString(ApKeyConstants.RASTERLOCATION)    '107 = "RasterLocation"
         K_TimeSeriesLocation = apProgMgr.GetResString(ApKeyConstants.TIMESERIESLOCATION)    '108 = "TimeSeriesLocation"
@@ -332,7 +332,7 @@ Partial Public Class ApConfig
         K_DomainName = apProgMgr.GetResString(ApKeyConstants.DOMAINNAME)        '139
         K_SubtypeName = apProgMgr.GetResString(ApKeyConstants.SUBTYPENAME)      '140
         K_ConfigNodeName = apProgMgr.GetResString(ApKeyConstants.CONFIGNODENAME)    '132 = "ApConfig"
-        K_DefaultNodeName = apProgMgr.GetResString(ApKeyConstants.DEFAULTNODENAME)      '133 = "Default"
+        K_DefaultNodeName = apProgMgr.GetResString(ApKeyConstants.DEFAULTNODE)      '133 = "Default"
         K_ApFunctions = apProgMgr.GetResString(ApKeyConstants.APFUNCTIONS)      '134 = "ApFunctions"
         K_ApFunction = apProgMgr.GetResString(ApKeyConstants.APFUNCTION)        '135 = "ApFunction"
         K_HelpFileName = apProgMgr.GetResString(ApKeyConstants.HELPFILENAME)    '136 = "HelpFileName"

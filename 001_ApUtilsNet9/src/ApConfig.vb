@@ -310,7 +310,7 @@ Partial Public Class ApConfig
             End If
 
             aColl.Add(sTitle, apProgMgr.GetResString(ApFramework9.ApKeyConstants.TITLE))
-            aColl.Add(sHelpFileName, apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPFILE))
+            aColl.Add(sHelpFileName, apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPFILENAME))
             aColl.Add(sHelpTopic, apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPTOPIC))
             aColl.Add(iVerify, apProgMgr.GetResString(ApFramework9.ApKeyConstants.VERIFY))
             aColl.Add(sMapName, apProgMgr.GetResString(ApFramework9.ApKeyConstants.MAPNAME))

@@ -139,7 +139,7 @@ Public Class ApNExportToExcel
                     If xNode Is Nothing Then
                         'Next add new config node to the main config node
                         '-------------------------------------------------------------------
-                        xNode = .GetProgramParamNode(m_ConfigNodeName, .GetResString(ApKeyConstants.K_ApFunctionConfigs), "")
+                        xNode = .GetProgramParamNode(m_ConfigNodeName, .GetResString(ApKeyConstants.APFUNCTIONS), "")
                         xNode = xNode.appendChild(functionNode.cloneNode(True))
                     End If
                 Else
@@ -189,7 +189,7 @@ Public Class ApNExportToExcel
 
 
                     sParam = .GetFunctionParam(m_ConfigNodeName, _
-                        ApNConfig.FUN_ExportToExcel, .GetResString(ApKeyConstants.K_HelpTopic), "")
+                        ApNConfig.FUN_ExportToExcel, .GetResString(ApKeyConstants.HELPTOPIC), "")
                     ' An empty help topic falls back to the caption, e.g. "Export To Excel".
                     If sParam = "" Then sParam = m_caption
 
@@ -199,10 +199,10 @@ Public Class ApNExportToExcel
 
                     m_helpTopic = sParam
 
-                    Param.Add(.GetResString(ApKeyConstants.K_HelpTopic), m_helpTopic)
+                    Param.Add(.GetResString(ApKeyConstants.HELPTOPIC), m_helpTopic)
 
 
-                    LayersNode = .GetFunctionParamNode(m_ConfigNodeName, ApNConfig.FUN_ExportToExcel, .GetResString(ApKeyConstants.K_ExportLayers), "")
+                    LayersNode = .GetFunctionParamNode(m_ConfigNodeName, ApNConfig.FUN_ExportToExcel, .GetResString(ApKeyConstants.LAYERSNODE), "")
 
                     ' Layers in the returned collection are keyed by their TagName attribute.
                     pApLayers = .GetApLayers(LayersNode, "TagName")
@@ -315,12 +315,12 @@ Public Class ApNExportToExcel
                 ' Context for GetApLayersByCollection: message box title, help file and topic,
                 ' layer mode 1, current map name and config node, each keyed by its resource
                 ' string.
-                ApRets.Add(MyBase.m_caption, .GetResString(ApKeyConstants.K_MsgboxTitle))
-                ApRets.Add(ApConfig.helpFileName, .GetResString(ApKeyConstants.K_HelpFileName))
-                ApRets.Add(m_helpTopic, .GetResString(ApKeyConstants.K_HelpTopic))
-                ApRets.Add(1, .GetResString(ApKeyConstants.K_LayerMode))
-                ApRets.Add(.pMap.Name, .GetResString(ApKeyConstants.K_CurrentMap))
-                ApRets.Add(m_ConfigNodeName, .GetResString(ApKeyConstants.K_ConfigNode))
+                ApRets.Add(MyBase.m_caption, .GetResString(ApKeyConstants.TITLE))
+                ApRets.Add(ApConfig.helpFileName, .GetResString(ApKeyConstants.HELPFILENAME))
+                ApRets.Add(m_helpTopic, .GetResString(ApKeyConstants.HELPTOPIC))
+                ApRets.Add(1, .GetResString(ApKeyConstants.VERIFY))
+                ApRets.Add(.pMap.Name, .GetResString(ApKeyConstants.MAPNAME))
+                ApRets.Add(m_ConfigNodeName, .GetResString(ApKeyConstants.CONFIGNODENAME))
 
                 ApHashErrors = .GetApLayersByCollection(cApLayers, ApRets)
 

@@ -155,7 +155,7 @@ Public Class ApNFrmConfig
                 Dim pAppNode, pChildNode As MSXML2.IXMLDOMNode
                 Dim sSearchString, sName, sActiveNode As String
                 Dim pNodeList As MSXML2.IXMLDOMNodeList
-                sSearchString = node.GetResString(apKey.ApFunctionConfigsNode)
+                sSearchString = node.GetResString(apKey.ROOTNODE)
                 sSearchString = AddSlash(sSearchString, "/")
                 sSearchString += cboApplications.Text
                 sSearchString = AddSlash(sSearchString, "/")
@@ -177,7 +177,7 @@ Public Class ApNFrmConfig
                         Dim nCount As Integer
                         For nCount = 0 To pNodeList.length - 1
                             pChildNode = pNodeList.item(nCount)
-                            sName = node.pXMLMgr.GetAttributeValue(pChildNode, apProgMgr.GetResString(apKey.ApNodeNameAttr))
+                            sName = node.pXMLMgr.GetAttributeValue(pChildNode, apProgMgr.GetResString(apKey.NAME))
                             cboFunctions.Items.Add(sName)
                         Next nCount
                         If cboFunctions.Items.Count > 0 Then
@@ -235,14 +235,14 @@ Public Class ApNFrmConfig
             Dim pAppNode, pChildNode As MSXML2.IXMLDOMNode
             Dim sSearchString, sName, sActiveNode As String
             Dim pNodeList As MSXML2.IXMLDOMNodeList
-            sSearchString = node.GetResString(apKey.ApFunctionConfigsNode)
+            sSearchString = node.GetResString(apKey.ROOTNODE)
             sSearchString = AddSlash(sSearchString, "/")
             sSearchString += cboApplications.Text
             sSearchString = AddSlash(sSearchString, "/")
             ' Selects the ApFunctionConfig whose name attribute equals the chosen function, then
             ' its ApFunctionDatasets child.
             sSearchString = sSearchString & K_ProgParams & "/ApFunctionConfigs/ApFunctionConfig" & _
-                                ApNConfig.K_AttrStart & node.GetResString(apKey.ApNodeNameAttr) & _
+                                ApNConfig.K_AttrStart & node.GetResString(apKey.NAME) & _
                                 "='" & cboFunctions.Text & ApNConfig.K_AttrEnd & "/ApFunctionDatasets"
 
             'Retrieve the node
@@ -257,7 +257,7 @@ Public Class ApNFrmConfig
                     Dim nCount As Integer
                     For nCount = 0 To pNodeList.length - 1
                         pChildNode = pNodeList.item(nCount)
-                        sName = apProgMgr.pXMLMgr.GetAttributeValue(pChildNode, apProgMgr.GetResString(apKey.ApNodeNameAttr))
+                        sName = apProgMgr.pXMLMgr.GetAttributeValue(pChildNode, apProgMgr.GetResString(apKey.NAME))
                         cboConfigs.Items.Add(sName)
                     Next nCount
                     If cboConfigs.Items.Count > 0 Then

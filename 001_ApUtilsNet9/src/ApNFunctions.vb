@@ -52,7 +52,7 @@ Public Class ApNFunctions
             pProgMgr = ApConfig.apProgMgr
             Dim sName As String
             Dim K_FunctionConfig As String
-            K_FunctionConfig = pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigRESTAG)
+            K_FunctionConfig = pProgMgr.GetResString(ApFramework9.ApKeyConstants.ROOTNODE)
             ' AddSlash with "/" keeps exactly one separator between path parts: "Root" and "Root/"
             ' both become "Root/App".
             K_FunctionConfig = ApNFunctions.AddSlash(K_FunctionConfig, "/") & AppNodeS
@@ -61,8 +61,8 @@ Public Class ApNFunctions
             ' pNodeF is the ApFunctionConfigs node; it and pNodeP later record the chosen function
             ' and configuration as ActiveNode.
             Dim pNodeF As MSXML2.IXMLDOMNode = pProgMgr.pXMLMgr.GetNodeByName(K_FunctionConfig, Nothing)
-            K_FunctionConfig = K_FunctionConfig & "/ApFunctionConfig" & ApNConfig.K_AttrStart & pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigARibbonMain) & "='" & FunctionName & ApNConfig.K_AttrEnd
-            K_FunctionConfig = K_FunctionConfig & "/ApFunctionDatasets/ApFunctionDataset" & ApNConfig.K_AttrStart & pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigARibbonMain) & "='" & FunctionConfigName & ApNConfig.K_AttrEnd
+            K_FunctionConfig = K_FunctionConfig & "/ApFunctionConfig" & ApNConfig.K_AttrStart & pProgMgr.GetResString(ApFramework9.ApKeyConstants.NAME) & "='" & FunctionName & ApNConfig.K_AttrEnd
+            K_FunctionConfig = K_FunctionConfig & "/ApFunctionDatasets/ApFunctionDataset" & ApNConfig.K_AttrStart & pProgMgr.GetResString(ApFramework9.ApKeyConstants.NAME) & "='" & FunctionConfigName & ApNConfig.K_AttrEnd
 
             Dim pNodeC As MSXML2.IXMLDOMNode = pProgMgr.pXMLMgr.GetNodeByName(K_FunctionConfig, Nothing)
             Dim pNodeP As MSXML2.IXMLDOMNode = pNodeC.parentNode
@@ -95,12 +95,12 @@ Public Class ApNFunctions
                 If Not pChildNodeList Is Nothing Then
                     If pChildNodeList.length > 0 Then
                         If (ConfigLevel And 1) = 1 Then
-                            pProgNodeT = pProgMgr.GetProgramParamNode(AppNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigFunctions), "")
+                            pProgNodeT = pProgMgr.GetProgramParamNode(AppNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.APFUNCTIONS), "")
                             sTargetPath = pProgMgr.pXMLMgr.GetFullPath(pProgNodeT)
                         End If
                         If (ConfigLevel And 2) = 2 Then
                             Dim pFunctionConfigs As String
-                            pFunctionConfigs = pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigFunctions)
+                            pFunctionConfigs = pProgMgr.GetResString(ApFramework9.ApKeyConstants.APFUNCTIONS)
                             Dim pMap As ESRI.ArcGIS.Carto.IMap, pMxDoc As ESRI.ArcGIS.ArcMapUI.IMxDocument
                             pMxDoc = pProgMgr.pMxDoc
                             pMap = pProgMgr.pMap
@@ -114,7 +114,7 @@ Public Class ApNFunctions
                                 sTargetPath = sTargetPath & vbCrLf & pProgMgr.pXMLMgr.GetFullPath(pProgPNodeT)
                             End If
                         End If
-                        sName = pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigARibbonMain)
+                        sName = pProgMgr.GetResString(ApFramework9.ApKeyConstants.NAME)
                         For i = 0 To pChildNodeList.length - 1
                             pChildNode = pChildNodeList.item(i)
                             ' Builds the numbered prompt list, e.g. "1. A" and "2. B" on separate
@@ -141,15 +141,15 @@ Public Class ApNFunctions
                             Dim sConfigName As String, sLayerType As String
                             For i = 0 To pChildNodeList.length - 1
                                 pChildNode = pChildNodeList.item(i)
-                                sConfigName = pProgMgr.pXMLMgr.GetAttributeValue(pChildNode, pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigARibbonMain), Nothing)
-                                sLayerType = pProgMgr.pXMLMgr.GetAttributeValue(pChildNode, pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigLayerType), Nothing)
+                                sConfigName = pProgMgr.pXMLMgr.GetAttributeValue(pChildNode, pProgMgr.GetResString(ApFramework9.ApKeyConstants.NAME), Nothing)
+                                sLayerType = pProgMgr.pXMLMgr.GetAttributeValue(pChildNode, pProgMgr.GetResString(ApFramework9.ApKeyConstants.LAYERTYPE), Nothing)
                                 If Not pProgPNodeT Is Nothing Then
                                     ' An existing target entry is matched by layer type first,
                                     ' then by name. Only the first match is removed and the copy
                                     ' is appended last, so a replaced entry moves to the end.
-                                    pProgCNodeT = pProgMgr.pXMLMgr.GetChildNodeByName(pProgPNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigFunctionDataset) & ApNConfig.K_AttrStart & pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigLayerType) & "='" & sLayerType & ApNConfig.K_AttrEnd, True)
+                                    pProgCNodeT = pProgMgr.pXMLMgr.GetChildNodeByName(pProgPNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.APFUNCTION) & ApNConfig.K_AttrStart & pProgMgr.GetResString(ApFramework9.ApKeyConstants.LAYERTYPE) & "='" & sLayerType & ApNConfig.K_AttrEnd, True)
                                     If pProgCNodeT Is Nothing Then
-                                        pProgCNodeT = pProgMgr.pXMLMgr.GetChildNodeByName(pProgPNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigFunctionDataset) & ApNConfig.K_AttrStart & pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigARibbonMain) & "='" & sConfigName & ApNConfig.K_AttrEnd, True)
+                                        pProgCNodeT = pProgMgr.pXMLMgr.GetChildNodeByName(pProgPNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.APFUNCTION) & ApNConfig.K_AttrStart & pProgMgr.GetResString(ApFramework9.ApKeyConstants.NAME) & "='" & sConfigName & ApNConfig.K_AttrEnd, True)
                                     End If
                                     If Not pProgCNodeT Is Nothing Then
                                         pProgMgr.SetMsg("Replacing Node: " & pProgCNodeT.nodeName & " Name=" & sConfigName)
@@ -160,9 +160,9 @@ Public Class ApNFunctions
                                     pProgPNodeT.appendChild(pChildNode.cloneNode(True)) 'existing node will be replaced
                                 End If
                                 If Not pProgNodeT Is Nothing Then
-                                    pProgCNodeT = pProgMgr.pXMLMgr.GetChildNodeByName(pProgNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigFunctionDataset) & ApNConfig.K_AttrStart & pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigLayerType) & "='" & sLayerType & ApNConfig.K_AttrEnd, True)
+                                    pProgCNodeT = pProgMgr.pXMLMgr.GetChildNodeByName(pProgNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.APFUNCTION) & ApNConfig.K_AttrStart & pProgMgr.GetResString(ApFramework9.ApKeyConstants.LAYERTYPE) & "='" & sLayerType & ApNConfig.K_AttrEnd, True)
                                     If pProgCNodeT Is Nothing Then
-                                        pProgCNodeT = pProgMgr.pXMLMgr.GetChildNodeByName(pProgNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigFunctionDataset) & ApNConfig.K_AttrStart & pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigARibbonMain) & "='" & sConfigName & ApNConfig.K_AttrEnd, True)
+                                        pProgCNodeT = pProgMgr.pXMLMgr.GetChildNodeByName(pProgNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.APFUNCTION) & ApNConfig.K_AttrStart & pProgMgr.GetResString(ApFramework9.ApKeyConstants.NAME) & "='" & sConfigName & ApNConfig.K_AttrEnd, True)
                                     End If
                                     If Not pProgCNodeT Is Nothing Then
                                         pProgMgr.SetMsg("Replacing Node: " & pProgCNodeT.nodeName & " Name=" & sConfigName)
@@ -174,14 +174,14 @@ Public Class ApNFunctions
                                 ' layer listed under this entry are deleted from every map view of
                                 ' AppNodeT; nothing is added to the map views.
                                 Try
-                                    pLayerGNodeList = pProgMgr.pXMLMgr.GetChildNodesByName(pChildNode, pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigLayers))
+                                    pLayerGNodeList = pProgMgr.pXMLMgr.GetChildNodesByName(pChildNode, pProgMgr.GetResString(ApFramework9.ApKeyConstants.LAYERSNODE))
                                     If Not pLayerGNodeList Is Nothing Then
                                         pLayerGNodeS = pLayerGNodeList.nextNode
                                         Do While Not pLayerGNodeS Is Nothing
                                             pApplicationNodeS = pLayerGNodeS.childNodes
                                             pChildNodeS = pApplicationNodeS.nextNode
                                             Do While Not pChildNodeS Is Nothing
-                                                s = pProgMgr.pXMLMgr.GetAttributeValue(pChildNodeS, pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigARibbonMain), Nothing)
+                                                s = pProgMgr.pXMLMgr.GetAttributeValue(pChildNodeS, pProgMgr.GetResString(ApFramework9.ApKeyConstants.NAME), Nothing)
                                                 'Try to remove existing
                                                 If Not s = "" Then
                                                     If Not pMapviewsNodeList Is Nothing Then
@@ -192,7 +192,7 @@ Public Class ApNFunctions
                                                         pMapviewsNodeList.reset()
                                                         pNodeT = pMapviewsNodeList.nextNode
                                                         Do While Not pNodeT Is Nothing
-                                                            pLayersNodeT = pProgMgr.pXMLMgr.GetChildNodeByName(pNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigLayers), True)
+                                                            pLayersNodeT = pProgMgr.pXMLMgr.GetChildNodeByName(pNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.LAYERSNODE), True)
                                                             If Not pLayersNodeT Is Nothing Then
                                                                 pLayerChildNodeList = pLayersNodeT.childNodes
                                                                 iCnt2 = pLayerChildNodeList.length
@@ -203,7 +203,7 @@ Public Class ApNFunctions
                                                                 Do While iCnt1 >= 0
                                                                     pChildNodeT = pLayerChildNodeList.item(iCnt1)
                                                                     If Not pChildNodeT Is Nothing Then
-                                                                        If s = (pProgMgr.pXMLMgr.GetAttributeValue(pChildNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigARibbonMain), Nothing)) Then
+                                                                        If s = (pProgMgr.pXMLMgr.GetAttributeValue(pChildNodeT, pProgMgr.GetResString(ApFramework9.ApKeyConstants.NAME), Nothing)) Then
                                                                             pLayersNodeT.removeChild(pChildNodeT)
                                                                         End If
                                                                     End If
@@ -769,7 +769,7 @@ Public Class ApNFunctions
         If sConfigName = "" Then sConfigName = "HydroConfig"
         Try
             If Not pApProgMgr Is Nothing Then
-                sDefaultLocation = pApProgMgr.GetResString(ApFramework9.ApKeyConstants.K_ConfigDefaultLocations)
+                sDefaultLocation = pApProgMgr.GetResString(ApFramework9.ApKeyConstants.DEFAULTLOCATION)
                 If sConfigName.Equals("All Applications") Then
                     For j = 0 To arAppNodes.Count - 1
                         sConfigName = arAppNodes(j)

@@ -400,13 +400,13 @@ N0_Menu:
                 ' returns the resolved layers at index 0 and any error at index 1.
                 Dim theInputLayers As dCollection
                 theInputLayers = New dCollection
-                theInputLayers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.ApKCTitle))
+                theInputLayers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.TITLE))
                 theInputLayers.Add(ApConfigG.getAppPath() & ApConfig.helpFileName, _
-                    ApConfig.apProgMgr.GetResString(ApKeyConstants.ApKCHelp))
-                theInputLayers.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.ApKCHelpTopic))
-                theInputLayers.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.ApKCNumRows))
-                theInputLayers.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.ApKCWorkLayer))
-                theInputLayers.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.ApKCConfigKey))
+                    ApConfig.apProgMgr.GetResString(ApKeyConstants.HELPFILENAME))
+                theInputLayers.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.HELPTOPIC))
+                theInputLayers.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.VERIFY))
+                theInputLayers.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.MAPNAME))
+                theInputLayers.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.CONFIGNODENAME))
                 theInputLayers = ApConfig.apProgMgr.GetApLayersByCollection(m_apLayers, theInputLayers)
 
                 If theInputLayers Is Nothing Then

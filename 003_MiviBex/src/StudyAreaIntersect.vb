@@ -193,13 +193,13 @@ Public Class StudyAreaIntersect
             fieldsMD.Add(fieldMD, fieldMD.TagName)
 
             collectionReturn = New ApFramework9.dCollectionClass()
-            collectionReturn.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkApCommand))
-            collectionReturn.Add(ApConfigG.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpFileName))
-            collectionReturn.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopicID))
-            collectionReturn.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkSilentMode))
-            collectionReturn.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkWorkMapName))
+            collectionReturn.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.TITLE))
+            collectionReturn.Add(ApConfigG.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPFILENAME))
+            collectionReturn.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPTOPIC))
+            collectionReturn.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.VERIFY))
+            collectionReturn.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.MAPNAME))
             silentString = "ArcHydroTools.xml"
-            collectionReturn.Add(ApConfig.configNodeName(silentString), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigNodeName))
+            collectionReturn.Add(ApConfig.configNodeName(silentString), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.CONFIGNODENAME))
             collectionReturn = ApConfig.apProgMgr.GetApLayersByCollection(apLayersMD, collectionReturn)
             If collectionReturn Is Nothing Then
                 errorMsg = "Problem with input themes.  Operation cancelled!"

@@ -80,7 +80,7 @@ Public Class AgreeSlopeBurn
                 m_name = "Burn Stream Slope" 'localizable text 
                 m_helpFile = ApConfig.helpFileName
                 m_apConfigHydro = New ApConfigHydro(m_app, False, "ApN")
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "BurnStreamSlope", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kKeyHelpTopic), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "BurnStreamSlope", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPTOPIC), "")
                 ' Falls back to the caption when no help topic is configured.
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 
@@ -170,12 +170,12 @@ Public Class AgreeSlopeBurn
             apFields.Add(apField, apField.TagName)
 
             apLayerCollection = New ApFramework9.dCollection
-            apLayerCollection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kKeyTitle))
-            apLayerCollection.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.KHelpFile))
-            apLayerCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kKeyHelpTopic))
-            apLayerCollection.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kKeyNoCheck))
-            apLayerCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kKeyMapName))
-            apLayerCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.KPrompt))
+            apLayerCollection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.TITLE))
+            apLayerCollection.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPFILENAME))
+            apLayerCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPTOPIC))
+            apLayerCollection.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.VERIFY))
+            apLayerCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.MAPNAME))
+            apLayerCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.CONFIGNODENAME))
             ' On return, element 0 holds the chosen layers. When it is Nothing, element 1 may hold
             ' an error.
             apLayerCollection = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, apLayerCollection)

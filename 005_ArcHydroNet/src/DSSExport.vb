@@ -68,7 +68,7 @@ Public Class DSSExport
         m_helpFile = ApConfig.helpFileName
 
         ' Initialize help topic
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DSSExport", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kHelpParamKC))
+        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DSSExport", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPTOPIC))
 
         ' Falls back to the caption when no help topic is configured for DSSExport.
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -207,12 +207,12 @@ Public Class DSSExport
             ' 0 or an ApError at index 1.
             badLayers = New ApFramework9.dCollection
 
-            badLayers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kDialogTitleKC))
-            badLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kHelpFileKC))
-            badLayers.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kHelpParamKC))
-            badLayers.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kHasBusWindowKC))
-            badLayers.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kParentNameKC))
-            badLayers.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.kNODENAMEKC))
+            badLayers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.TITLE))
+            badLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPFILENAME))
+            badLayers.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPTOPIC))
+            badLayers.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.VERIFY))
+            badLayers.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.MAPNAME))
+            badLayers.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.CONFIGNODENAME))
 
 
             badLayers = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, badLayers)

@@ -90,7 +90,7 @@ Public Class MultiPointsDelineation
 
                 m_helpFile = ApConfig.helpFileName
                 m_apConfigHydro = New ApConfigHydro(m_app, False, "ApN")
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "MultiPointsDelineation", ApConfig.apProgMgr.GetResString(ApKeyConstants.keyHelpTopic), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "MultiPointsDelineation", ApConfig.apProgMgr.GetResString(ApKeyConstants.HELPTOPIC), "")
                 ' Without a configured help topic, the caption is used as the topic.
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
 
@@ -190,12 +190,12 @@ Public Class MultiPointsDelineation
             pApFields.Add(pApField, pApField.TagName)
 
             returnLayers = New dCollection
-            returnLayers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.keyShowProgBarOperation))
-            returnLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.keyHelpFile))
-            returnLayers.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.keyHelpTopic))
-            returnLayers.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.keyPromptToLocate))
-            returnLayers.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.keyFocusMap))
-            returnLayers.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.keyConfigurationXML))
+            returnLayers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.TITLE))
+            returnLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.HELPFILENAME))
+            returnLayers.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.HELPTOPIC))
+            returnLayers.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.VERIFY))
+            returnLayers.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.MAPNAME))
+            returnLayers.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.CONFIGNODENAME))
             returnLayers = ApConfig.apProgMgr.GetApLayersByCollection(pApLayers, returnLayers)
             If returnLayers Is Nothing Then
                 msg = "Problem with input themes.  Operation cancelled!"

@@ -68,7 +68,7 @@ Public Class PopulateDrainAreaforDL
                 m_helpFile = ApConfig.helpFileName
 
                 m_apConfigHydro = New ApConfigHydro(m_app, False, "ApN")
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "BasinLength", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apHelpKey), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "BasinLength", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPTOPIC), "")
 
                 ' If no help topic is configured, the caption is used instead.
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -150,12 +150,12 @@ Public Class PopulateDrainAreaforDL
             ' This collection passes caption, help, document and config settings to layer
             ' resolution, keyed by framework resource strings.
             Dim aboStr As New ApFramework9.dCollection
-            aboStr.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apMessageKey))
-            aboStr.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apHelpFileKey))
-            aboStr.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apHelpKey))
-            aboStr.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apCompressKey))
-            aboStr.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apDocKey))
-            aboStr.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apNoLocaleOut))
+            aboStr.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.TITLE))
+            aboStr.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPFILENAME))
+            aboStr.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPTOPIC))
+            aboStr.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.VERIFY))
+            aboStr.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.MAPNAME))
+            aboStr.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.CONFIGNODENAME))
 
             ' The returned collection holds the resolved layers at index 0 and an error at
             ' index 1 when the layers could not be resolved.

@@ -1,63 +1,29 @@
 ' Stand-in for the ApFramework9 library's enumerations (outside library of the same family).
-' ApKeyConstants are the ids of the library's resource strings; where the parts spell one key
-' several ways, each spelling is a member with the same value (Visual Basic names ignore case, so
-' TITLE and Title are one member).
+' ApKeyConstants are the ids of the library's resource strings. Where the parts spell a value of
+' the other enumerations several ways, each spelling is a member with the same value.
 Namespace ApFramework9
 
     Public Enum ApKeyConstants
         ' 101 "Title": the title of a layer-lookup dialog
-        Title = 101
-        K_MsgboxTitle = 101
-        ApKCTitle = 101
-        kKeyTitle = 101
-        kDialogTitleKC = 101
-        apMessageKey = 101
-        keyShowProgBarOperation = 101
-        apkApCommand = 101
+        TITLE = 101
         ' 102 "HelpTopic"
         HELPTOPIC = 102
-        K_HelpTopic = 102
-        ApKCHelpTopic = 102
-        kKeyHelpTopic = 102
-        kHelpParamKC = 102
-        apHelpKey = 102
-        keyHelpTopic = 102
-        apkHelpTopicID = 102
         ' 103 "MapName"
         MAPNAME = 103
-        K_CurrentMap = 103
-        ApKCWorkLayer = 103
-        kKeyMapName = 103
-        kParentNameKC = 103
-        apDocKey = 103
-        keyFocusMap = 103
-        apkWorkMapName = 103
         ' 104 "DefaultLocation"
         DEFAULTLOCATION = 104
-        K_ConfigDefaultLocations = 104
         ' 105 "Verfy": the layer-lookup mode
-        Verify = 105
-        K_LayerMode = 105
-        ApKCNumRows = 105
-        kKeyNoCheck = 105
-        kHasBusWindowKC = 105
-        apCompressKey = 105
-        keyPromptToLocate = 105
-        apkSilentMode = 105
+        VERIFY = 105
         VECTORLOCATION = 106
         RASTERLOCATION = 107
         TIMESERIESLOCATION = 108
         ' 109 "ROOT": the root element of the configuration
         ROOTNODE = 109
-        K_ConfigRESTAG = 109
-        ApFunctionConfigsNode = 109
         TEMPLATEVIEW = 110
         PROGPARAMS = 111
         MAPVIEWS = 112
         ' 113 "Layers"
         LAYERSNODE = 113
-        K_ConfigLayers = 113
-        K_ExportLayers = 113
         LAYERNODE = 114
         FIELDS = 115
         FIELDNODE = 116
@@ -66,13 +32,10 @@ Namespace ApFramework9
         TagName = 119
         ' 120 "Name": the name attribute of a node
         NAME = 120
-        K_ConfigARibbonMain = 120
-        ApNodeNameAttr = 120
         [ALIAS] = 121
         DESC = 122
         ' 123 "LayerType"
         LAYERTYPE = 123
-        K_ConfigLayerType = 123
         FEATURETYPE = 124
         SHAPETYPE = 125
         CanCreate = 126
@@ -83,33 +46,14 @@ Namespace ApFramework9
         NULL = 131
         ' 132 "ApConfig": the configuration node name
         CONFIGNODENAME = 132
-        K_ConfigNode = 132
-        ApKCConfigKey = 132
-        KPrompt = 132
-        kNODENAMEKC = 132
-        apNoLocaleOut = 132
-        keyConfigurationXML = 132
-        apkConfigNodeName = 132
         ' 133 "Default"
         DEFAULTNODE = 133
-        DEFAULTNODENAME = 133
         ' 134 "ApFunctions": the node of the functions' settings
         APFUNCTIONS = 134
-        K_ConfigFunctions = 134
-        K_ApFunctionConfigs = 134
         ' 135 "ApFunction"
         APFUNCTION = 135
-        K_ConfigFunctionDataset = 135
         ' 136 "HelpFileName"
         HELPFILENAME = 136
-        HELPFILE = 136
-        K_HelpFileName = 136
-        ApKCHelp = 136
-        KHelpFile = 136
-        kHelpFileKC = 136
-        apHelpFileKey = 136
-        keyHelpFile = 136
-        apkHelpFileName = 136
         SCHEMADATABASELOCATION = 137
         DllPath = 138
         DOMAINNAME = 139

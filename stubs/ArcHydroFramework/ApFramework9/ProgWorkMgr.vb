@@ -331,7 +331,7 @@ Namespace ApFramework9
                 Next
             End If
             ' The configuration's ApLayers (of the configuration node given) name each layer and field by its tag.
-            Dim sNode As String = If(params Is Nothing, "", params.GetValueString(GetResString(ApKeyConstants.kNODENAMEKC)))
+            Dim sNode As String = If(params Is Nothing, "", params.GetValueString(GetResString(ApKeyConstants.CONFIGNODENAME)))
             Dim configured As ApLayers = If(sNode = "", Nothing, GetApLayers(Child(SettingsNode(sNode, "", False), "ApLayers", False)))
             If apLayers Is Nothing Then
                 missing.Add("(no layers)")
