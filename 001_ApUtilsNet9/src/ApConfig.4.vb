@@ -318,7 +318,7 @@ Partial Public Class ApConfig
                     ' Entries that already have a layer or a table are skipped, so map matches are
                     ' never replaced.
                     If pApLayer.pLayer Is Nothing And pApLayer.pTable Is Nothing Then
-                        If pApLayer.LayerType = ApLayerType.Layer Then
+                        If pApLayer.LayerType = ApLayerType.apVector Then
                             pFClass = pApProgMgr.pUtils.OpenFeatureClass(pFWorkspace, pApLayer.Name)
                             If Not pFClass Is Nothing Then
                                 pFLayer = New FeatureLayer

@@ -224,7 +224,7 @@ Public Class ApNExportToExcel
                     With pApLayers
 
                         ' Create the layer to export with Description="Layer to export"
-                        pApLayer = .Create("Export2Excel", True, ApFramework9.ApLayerType.APLYR_FC, _
+                        pApLayer = .Create("Export2Excel", True, ApFramework9.ApLayerType.apVector, _
                             CType(0, ApFramework9.ApLayerCreation), Nothing, _
                             ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryAny, _
                             ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, _

@@ -366,7 +366,7 @@ N0_Menu:
 
                 'Add point layer for HEP
 
-                palayer = m_apLayers.Create("HYDRAULIC_ELEMENT_POINT", True, ApLayerType.ApLTGdbFeatureClass, _
+                palayer = m_apLayers.Create("HYDRAULIC_ELEMENT_POINT", True, ApLayerType.apVector, _
                                             ApLayerCreation.ApLCreationAddLayer, _
                                             Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, _
                                               "", "", "", "", , , , True)
@@ -385,7 +385,7 @@ N0_Menu:
                 pFields.Add(pField, pField.TagName)
                 m_apLayers.Add(palayer, palayer.TagName)
 
-                palayer = m_apLayers.Create("HydroJunction", True, ApLayerType.ApLTGdbFeatureClass, _
+                palayer = m_apLayers.Create("HydroJunction", True, ApLayerType.apVector, _
                                            ApLayerCreation.ApLCreationNever, _
                                            Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, _
                                                  "", "", "", "", , , , True)

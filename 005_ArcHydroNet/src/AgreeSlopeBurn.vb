@@ -141,10 +141,10 @@ Public Class AgreeSlopeBurn
             Dim apFields As ApFramework9.ApFields
             Dim apLayerCollection As ApFramework9.dCollection
             '////
-            apLayer = apLayers.Create("DEM", True, ApFramework9.ApLayerType.ApLayerTypeRaster, ApFramework9.ApLayerCreation.ApLayerCreationFromExisting, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
+            apLayer = apLayers.Create("DEM", True, ApFramework9.ApLayerType.RasterLayer, ApFramework9.ApLayerCreation.ApLayerCreationFromExisting, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
             apLayers.Add(apLayer, apLayer.TagName)
 
-            apLayer = apLayers.Create("Stream", True, ApFramework9.ApLayerType.ApLayerTypeFeature, ApFramework9.ApLayerCreation.ApLayerCreationFromExisting, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
+            apLayer = apLayers.Create("Stream", True, ApFramework9.ApLayerType.apVector, ApFramework9.ApLayerCreation.ApLayerCreationFromExisting, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
             apLayers.Add(apLayer, apLayer.TagName)
             apFields = apLayer.Fields
 
@@ -157,10 +157,10 @@ Public Class AgreeSlopeBurn
             apFields.Add(apField, apField.TagName)
 
 
-            apLayer = apLayers.Create("StrSlpDEM", False, ApFramework9.ApLayerType.ApLayerTypeRaster, ApFramework9.ApLayerCreation.ApLayerCreationGridChange, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
+            apLayer = apLayers.Create("StrSlpDEM", False, ApFramework9.ApLayerType.RasterLayer, ApFramework9.ApLayerCreation.ApLayerCreationGridChange, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
             apLayers.Add(apLayer, apLayer.TagName)
 
-            apLayer = apLayers.Create("EditPoints", False, ApFramework9.ApLayerType.ApLayerTypeFeature, ApFramework9.ApLayerCreation.ApLayerCreationCreateNewLayer, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "")
+            apLayer = apLayers.Create("EditPoints", False, ApFramework9.ApLayerType.apVector, ApFramework9.ApLayerCreation.ApLayerCreationCreateNewLayer, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "")
             apLayers.Add(apLayer, apLayer.TagName)
             apFields = apLayer.Fields
             apField = apFields.Create("ElevOld", ApFramework9.ApFieldMustExist.ApFieldMustExistNo, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, CShort(2), Nothing, CShort(1))

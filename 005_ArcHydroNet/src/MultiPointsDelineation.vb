@@ -150,11 +150,11 @@ Public Class MultiPointsDelineation
             Dim pDebug As Integer = IIf(ApConfig.apProgMgr.iProgDebug = 0, 0, 1)
             Dim idxField As Integer = 0
             pApLayers = New ApLayers
-            pApLayer = pApLayers.Create("FlowDirGrid", True, ApLayerType.ApGridCoverage)
+            pApLayer = pApLayers.Create("FlowDirGrid", True, ApLayerType.RasterLayer)
             pApLayers.Add(pApLayer, pApLayer.TagName)
-            pApLayer = pApLayers.Create("StreamGrid", True, ApLayerType.ApGridCoverage)
+            pApLayer = pApLayers.Create("StreamGrid", True, ApLayerType.RasterLayer)
             pApLayers.Add(pApLayer, pApLayer.TagName)
-            pApLayer = pApLayers.Create("PointSource", True, ApLayerType.ApFeatureLayer, , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
+            pApLayer = pApLayers.Create("PointSource", True, ApLayerType.apVector, , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
             pApFields = pApLayer.Fields
@@ -167,13 +167,13 @@ Public Class MultiPointsDelineation
             pApField = pApFields.Create("SnapOn", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
 
-            pApLayer = pApLayers.Create("Watershed", False, ApLayerType.ApFeatureLayer, ApLayerCreation.ApReturn, , esriGeometryType.esriGeometryPolygon)
+            pApLayer = pApLayers.Create("Watershed", False, ApLayerType.apVector, ApLayerCreation.ApReturn, , esriGeometryType.esriGeometryPolygon)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             pApFields = pApLayer.Fields
             pApField = pApFields.Create("HydroID", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
 
-            pApLayer = pApLayers.Create("WatershedPoint", False, ApLayerType.ApFeatureLayer, ApLayerCreation.ApReturn, , esriGeometryType.esriGeometryPoint)
+            pApLayer = pApLayers.Create("WatershedPoint", False, ApLayerType.apVector, ApLayerCreation.ApReturn, , esriGeometryType.esriGeometryPoint)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             pApFields = pApLayer.Fields
             pApField = pApFields.Create("HydroID", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)

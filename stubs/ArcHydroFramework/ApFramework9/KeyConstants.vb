@@ -74,15 +74,8 @@ Namespace ApFramework9
         apLtGeneric = 0
         ' a feature class
         apVector = 1
-        Layer = 1
-        APLYR_FC = 1
-        ApLTGdbFeatureClass = 1
-        ApLayerTypeFeature = 1
-        ApFeatureLayer = 1
         ' a raster
         RasterLayer = 2
-        ApLayerTypeRaster = 2
-        ApGridCoverage = 2
     End Enum
 
     Public Enum ApLayerCreation
