@@ -367,7 +367,7 @@ N0_Menu:
                 'Add point layer for HEP
 
                 palayer = m_apLayers.Create("HYDRAULIC_ELEMENT_POINT", True, ApLayerType.apVector, _
-                                            ApLayerCreation.ApLCreationAddLayer, _
+                                            ApLayerCreation.ApLayerCreationCreateNewLayer, _
                                             Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, _
                                               "", "", "", "", , , , True)
                 pFields = palayer.Fields
@@ -386,7 +386,7 @@ N0_Menu:
                 m_apLayers.Add(palayer, palayer.TagName)
 
                 palayer = m_apLayers.Create("HydroJunction", True, ApLayerType.apVector, _
-                                           ApLayerCreation.ApLCreationNever, _
+                                           ApLayerCreation.ApLayerCreationFromExisting, _
                                            Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, _
                                                  "", "", "", "", , , , True)
                 pFields = palayer.Fields

@@ -164,7 +164,7 @@ Public Class DSSExport
             fields.Add(aField)
 
             '***********************Create DSSTSCatalog given the table names**********
-            layer = apLayers.Create("DSSTSCATALOG", False, ApFramework9.ApLayerType.apLtGeneric, ApFramework9.ApLayerCreation.apLcFromFC, , esriGeometryType.esriGeometryPoint)
+            layer = apLayers.Create("DSSTSCATALOG", False, ApFramework9.ApLayerType.apLtGeneric, ApFramework9.ApLayerCreation.ApLayerCreationCreateNewLayer, , esriGeometryType.esriGeometryPoint)
 
 
             apLayers.Add(layer)

@@ -167,13 +167,13 @@ Public Class MultiPointsDelineation
             pApField = pApFields.Create("SnapOn", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
 
-            pApLayer = pApLayers.Create("Watershed", False, ApLayerType.apVector, ApLayerCreation.ApReturn, , esriGeometryType.esriGeometryPolygon)
+            pApLayer = pApLayers.Create("Watershed", False, ApLayerType.apVector, ApLayerCreation.ApLayerCreationCreateNewLayer, , esriGeometryType.esriGeometryPolygon)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             pApFields = pApLayer.Fields
             pApField = pApFields.Create("HydroID", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
 
-            pApLayer = pApLayers.Create("WatershedPoint", False, ApLayerType.apVector, ApLayerCreation.ApReturn, , esriGeometryType.esriGeometryPoint)
+            pApLayer = pApLayers.Create("WatershedPoint", False, ApLayerType.apVector, ApLayerCreation.ApLayerCreationCreateNewLayer, , esriGeometryType.esriGeometryPoint)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             pApFields = pApLayer.Fields
             pApField = pApFields.Create("HydroID", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)

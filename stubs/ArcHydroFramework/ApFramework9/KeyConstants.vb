@@ -81,13 +81,8 @@ Namespace ApFramework9
     Public Enum ApLayerCreation
         ' the layer must exist in the map
         ApLayerCreationFromExisting = 0
-        ApLCreationNever = 0
-        apLayerMustExist = 0
         ' the layer is made new (and added to the map)
         ApLayerCreationCreateNewLayer = 1
-        ApLCreationAddLayer = 1
-        apLcFromFC = 1
-        ApReturn = 1
         ' a grid the command writes
         ApLayerCreationGridChange = 2
         ' the layer must exist and be editable
