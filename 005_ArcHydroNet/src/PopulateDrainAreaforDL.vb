@@ -118,7 +118,7 @@ Public Class PopulateDrainAreaforDL
             Dim apLayers As ApFramework9.ApLayers = New ApFramework9.ApLayers
             ' DrainageLine must be an editable polyline layer with integer HydroID and
             ' DrainID. DrainArea is declared with apFieldAdded rather than apFieldMustExist.
-            tagLayer = apLayers.Create("DrainageLine", True, ApFramework9.ApLayerType.apVector, ApFramework9.ApLayerCreation.apLayerMustBeEditable, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apHasNone, ApFramework9.ApHas.apHasNone, "", True)
+            tagLayer = apLayers.Create("DrainageLine", True, ApFramework9.ApLayerType.apVector, ApFramework9.ApLayerCreation.apLayerMustBeEditable, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.hasNo, ApFramework9.ApHas.hasNo, "", True)
             apLayers.Add(tagLayer, tagLayer.TagName)
             Dim apFlds As ApFramework9.ApFields = tagLayer.Fields
             Dim apFld As ApFramework9.ApField
@@ -132,7 +132,7 @@ Public Class PopulateDrainAreaforDL
 
             ' Catchment and AdjointCatchment are polygon layers that must exist. Both carry
             ' the GridID used to link them.
-            tagLayer = apLayers.Create("Catchment", True, ApFramework9.ApLayerType.apVector, ApFramework9.ApLayerCreation.ApLayerCreationFromExisting, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apHasNone, ApFramework9.ApHas.apHasNone, "", True)
+            tagLayer = apLayers.Create("Catchment", True, ApFramework9.ApLayerType.apVector, ApFramework9.ApLayerCreation.ApLayerCreationFromExisting, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.hasNo, ApFramework9.ApHas.hasNo, "", True)
             apLayers.Add(tagLayer, tagLayer.TagName)
             apFlds = tagLayer.Fields
             apFld = apFlds.Create("HydroID", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
@@ -140,7 +140,7 @@ Public Class PopulateDrainAreaforDL
             apFld = apFlds.Create("GridID", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFlds.Add(apFld, apFld.TagName)
 
-            tagLayer = apLayers.Create("AdjointCatchment", True, ApFramework9.ApLayerType.apVector, ApFramework9.ApLayerCreation.ApLayerCreationFromExisting, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apHasNone, ApFramework9.ApHas.apHasNone, "", True)
+            tagLayer = apLayers.Create("AdjointCatchment", True, ApFramework9.ApLayerType.apVector, ApFramework9.ApLayerCreation.ApLayerCreationFromExisting, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.hasNo, ApFramework9.ApHas.hasNo, "", True)
             apLayers.Add(tagLayer, tagLayer.TagName)
             apFlds = tagLayer.Fields
 

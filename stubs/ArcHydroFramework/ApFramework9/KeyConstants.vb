@@ -91,7 +91,6 @@ Namespace ApFramework9
 
     Public Enum ApHas
         hasNo = 0
-        apHasNone = 0
         hasYes = 1
         ' the layer may have it or not
         apHasOptional = 2
