@@ -371,17 +371,17 @@ N0_Menu:
                                             Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, _
                                               "", "", "", "", , , , True)
                 pFields = palayer.Fields
-                pField = pFields.Create("HYDROCODE", ApFieldMustExist.ApFMmeMust, esriFieldType.esriFieldTypeString, , , 0, 0, , 1)
+                pField = pFields.Create("HYDROCODE", ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString, , , 0, 0, , 1)
                 pFields.Add(pField, pField.TagName)
-                pField = pFields.Create("SUBELEMENT_TYPE", ApFieldMustExist.ApFMmeMust, esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
+                pField = pFields.Create("SUBELEMENT_TYPE", ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
                 pFields.Add(pField, pField.TagName)
-                pField = pFields.Create("POINT_TYPE_DESC", ApFieldMustExist.ApFMmeMust, esriFieldType.esriFieldTypeString, , , 0, 0, , 1)
+                pField = pFields.Create("POINT_TYPE_DESC", ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString, , , 0, 0, , 1)
                 pFields.Add(pField, pField.TagName)
-                pField = pFields.Create("SUBELEMENT_INDEX_CNT", ApFieldMustExist.ApFMmeMust, esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
+                pField = pFields.Create("SUBELEMENT_INDEX_CNT", ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
                 pFields.Add(pField, pField.TagName)
-                pField = pFields.Create("ELEMENTZ", ApFieldMustExist.ApFMmeMust, esriFieldType.esriFieldTypeDouble, , , 8, 0, , 1)
+                pField = pFields.Create("ELEMENTZ", ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeDouble, , , 8, 0, , 1)
                 pFields.Add(pField, pField.TagName)
-                pField = pFields.Create("SUBELEMENTID", ApFieldMustExist.ApFMmeMust, esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
+                pField = pFields.Create("SUBELEMENTID", ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
                 pFields.Add(pField, pField.TagName)
                 m_apLayers.Add(palayer, palayer.TagName)
 

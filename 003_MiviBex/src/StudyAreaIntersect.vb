@@ -189,7 +189,7 @@ Public Class StudyAreaIntersect
             ' layer, not on the study area.
             fieldsMD = apLayerMD.Fields
 
-            fieldMD = fieldsMD.Create("Cell_ID", ApFramework9.ApFieldMustExist.ApFldMustExistNo, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
+            fieldMD = fieldsMD.Create("Cell_ID", ApFramework9.ApFieldMustExist.apNo, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
             fieldsMD.Add(fieldMD, fieldMD.TagName)
 
             collectionReturn = New ApFramework9.dCollectionClass()

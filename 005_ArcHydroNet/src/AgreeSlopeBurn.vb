@@ -150,10 +150,10 @@ Public Class AgreeSlopeBurn
 
             ' FromElev and ToElev must already exist on the stream layer. EditPoints is created
             ' new, and StrSlpDEM is the grid that will be written.
-            apField = apFields.Create("FromElev", ApFramework9.ApFieldMustExist.ApFieldMustExistYes, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, CShort(2), Nothing, CShort(1))
+            apField = apFields.Create("FromElev", ApFramework9.ApFieldMustExist.apFMERequired, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, CShort(2), Nothing, CShort(1))
             apFields.Add(apField, apField.TagName)
 
-            apField = apFields.Create("ToElev", ApFramework9.ApFieldMustExist.ApFieldMustExistYes, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, CShort(2), Nothing, CShort(1))
+            apField = apFields.Create("ToElev", ApFramework9.ApFieldMustExist.apFMERequired, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, CShort(2), Nothing, CShort(1))
             apFields.Add(apField, apField.TagName)
 
 
@@ -163,10 +163,10 @@ Public Class AgreeSlopeBurn
             apLayer = apLayers.Create("EditPoints", False, ApFramework9.ApLayerType.apVector, ApFramework9.ApLayerCreation.ApLayerCreationCreateNewLayer, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "")
             apLayers.Add(apLayer, apLayer.TagName)
             apFields = apLayer.Fields
-            apField = apFields.Create("ElevOld", ApFramework9.ApFieldMustExist.ApFieldMustExistNo, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, CShort(2), Nothing, CShort(1))
+            apField = apFields.Create("ElevOld", ApFramework9.ApFieldMustExist.apNo, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, CShort(2), Nothing, CShort(1))
             apFields.Add(apField, apField.TagName)
 
-            apField = apFields.Create("ElevNew", ApFramework9.ApFieldMustExist.ApFieldMustExistNo, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, CShort(2), Nothing, CShort(1))
+            apField = apFields.Create("ElevNew", ApFramework9.ApFieldMustExist.apNo, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, CShort(2), Nothing, CShort(1))
             apFields.Add(apField, apField.TagName)
 
             apLayerCollection = New ApFramework9.dCollection

@@ -119,9 +119,9 @@ Public Class DSSExport
             'build fields for the TSLayer
 
             fields = layer.Fields
-            aField = fields.Create("Name", ApFramework9.ApFieldMustExist.apFldExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("Name", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("HydroID", ApFramework9.ApFieldMustExist.apFldExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("HydroID", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
             '************************Time Series Table*****************************
             layer = apLayers.Create("TSTABLE", True, ApFramework9.ApLayerType.apLtGeneric, , , esriGeometryType.esriGeometryPoint)
@@ -131,13 +131,13 @@ Public Class DSSExport
             'build fields for the TSTable
 
             fields = layer.Fields
-            aField = fields.Create("FeatureID", ApFramework9.ApFieldMustExist.apFldExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("FeatureID", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("TSTypeID", ApFramework9.ApFieldMustExist.apFldExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("TSTypeID", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("TSDateTime", ApFramework9.ApFieldMustExist.apFldExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("TSDateTime", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("TSValue", ApFramework9.ApFieldMustExist.apFldExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("TSValue", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
 
             '***********************TypeInfo Table**********************************
@@ -148,19 +148,19 @@ Public Class DSSExport
             'build fields for the TSTypeInfo table
 
             fields = layer.Fields
-            aField = fields.Create("Variable", ApFramework9.ApFieldMustExist.apFldExist, esriFieldType.esriFieldTypeString) 'The variable
+            aField = fields.Create("Variable", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString) 'The variable
             fields.Add(aField)
-            aField = fields.Create("TSTypeID", ApFramework9.ApFieldMustExist.apFldExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("TSTypeID", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("Units", ApFramework9.ApFieldMustExist.apFldExist, esriFieldType.esriFieldTypeString) 'Units
+            aField = fields.Create("Units", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString) 'Units
             fields.Add(aField)
-            aField = fields.Create("IsRegular", ApFramework9.ApFieldMustExist.apFldExist, esriFieldType.esriFieldTypeString) 'IsRegular 
+            aField = fields.Create("IsRegular", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString) 'IsRegular 
             fields.Add(aField)
-            aField = fields.Create("TSInterval", ApFramework9.ApFieldMustExist.apFldExist, esriFieldType.esriFieldTypeString) 'Time Series Interval 
+            aField = fields.Create("TSInterval", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString) 'Time Series Interval 
             fields.Add(aField)
-            aField = fields.Create("DataType", ApFramework9.ApFieldMustExist.apFldExist, esriFieldType.esriFieldTypeString) 'Data Type
+            aField = fields.Create("DataType", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString) 'Data Type
             fields.Add(aField)
-            aField = fields.Create("Origin", ApFramework9.ApFieldMustExist.apFldExist, esriFieldType.esriFieldTypeString) 'Origin
+            aField = fields.Create("Origin", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString) 'Origin
             fields.Add(aField)
 
             '***********************Create DSSTSCatalog given the table names**********
@@ -171,34 +171,34 @@ Public Class DSSExport
             'build fields 
 
             fields = layer.Fields
-            aField = fields.Create("FeatureID", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("FeatureID", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("DSSTSID", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("DSSTSID", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
 
-            aField = fields.Create("PathName", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("PathName", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("DSSFile", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("DSSFile", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("A_Part", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("A_Part", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("B_Part", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("B_Part", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("C_Part", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("C_Part", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("D_Part", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("D_Part", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("E_Part", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("E_Part", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("F_Part", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("F_Part", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("sUnits", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("sUnits", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("sType", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("sType", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("sDType", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("sDType", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
-            aField = fields.Create("sBTime", ApFramework9.ApFieldMustExist.apFldMustExist, esriFieldType.esriFieldTypeString)
+            aField = fields.Create("sBTime", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeString)
             fields.Add(aField)
 
 

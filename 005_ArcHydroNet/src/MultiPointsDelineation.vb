@@ -158,35 +158,35 @@ Public Class MultiPointsDelineation
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
             pApFields = pApLayer.Fields
-            pApField = pApFields.Create("Name", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString, , , 25, , , 1)
+            pApField = pApFields.Create("Name", ApFieldMustExist.apFMERequired, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString, , , 25, , , 1)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("DESCRIPTION", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString, , , 25, 0, , 1)
+            pApField = pApFields.Create("DESCRIPTION", ApFieldMustExist.apFMERequired, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString, , , 25, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("SrcType", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
+            pApField = pApFields.Create("SrcType", ApFieldMustExist.apFMERequired, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("SnapOn", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
+            pApField = pApFields.Create("SnapOn", ApFieldMustExist.apFMERequired, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
 
             pApLayer = pApLayers.Create("Watershed", False, ApLayerType.apVector, ApLayerCreation.ApLayerCreationCreateNewLayer, , esriGeometryType.esriGeometryPolygon)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             pApFields = pApLayer.Fields
-            pApField = pApFields.Create("HydroID", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
+            pApField = pApFields.Create("HydroID", ApFieldMustExist.apFMERequired, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
 
             pApLayer = pApLayers.Create("WatershedPoint", False, ApLayerType.apVector, ApLayerCreation.ApLayerCreationCreateNewLayer, , esriGeometryType.esriGeometryPoint)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             pApFields = pApLayer.Fields
-            pApField = pApFields.Create("HydroID", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
+            pApField = pApFields.Create("HydroID", ApFieldMustExist.apFMERequired, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("DrainID", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
+            pApField = pApFields.Create("DrainID", ApFieldMustExist.apFMERequired, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("Name", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString, , , 25, 0, , 1)
+            pApField = pApFields.Create("Name", ApFieldMustExist.apFMERequired, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString, , , 25, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("DESCRIPTION", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString, , , 25, 0, , 1)
+            pApField = pApFields.Create("DESCRIPTION", ApFieldMustExist.apFMERequired, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString, , , 25, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("SrcType", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
+            pApField = pApFields.Create("SrcType", ApFieldMustExist.apFMERequired, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("OnRiver", ApFieldMustExist.ApTrue, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
+            pApField = pApFields.Create("OnRiver", ApFieldMustExist.apFMERequired, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, , , 0, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
 
             returnLayers = New dCollection

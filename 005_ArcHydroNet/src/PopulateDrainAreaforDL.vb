@@ -117,17 +117,17 @@ Public Class PopulateDrainAreaforDL
             'Set up input feature layers
             Dim apLayers As ApFramework9.ApLayers = New ApFramework9.ApLayers
             ' DrainageLine must be an editable polyline layer with integer HydroID and
-            ' DrainID. DrainArea is declared with apFieldAdded rather than apFieldMustExist.
+            ' DrainID. DrainArea is declared with ApFMEmustBeAdded rather than apFMERequired.
             tagLayer = apLayers.Create("DrainageLine", True, ApFramework9.ApLayerType.apVector, ApFramework9.ApLayerCreation.apLayerMustBeEditable, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.hasNo, ApFramework9.ApHas.hasNo, "", True)
             apLayers.Add(tagLayer, tagLayer.TagName)
             Dim apFlds As ApFramework9.ApFields = tagLayer.Fields
             Dim apFld As ApFramework9.ApField
-            apFld = apFlds.Create("HydroID", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apFld = apFlds.Create("HydroID", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFlds.Add(apFld, apFld.TagName)
-            apFld = apFlds.Create("DrainID", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apFld = apFlds.Create("DrainID", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFlds.Add(apFld, apFld.TagName)
             'add drain area
-            apFld = apFlds.Create("DrainArea", ApFramework9.ApFieldMustExist.apFieldAdded, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 0, Nothing, 1)
+            apFld = apFlds.Create("DrainArea", ApFramework9.ApFieldMustExist.ApFMEmustBeAdded, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 0, Nothing, 1)
             apFlds.Add(apFld, apFld.TagName)
 
             ' Catchment and AdjointCatchment are polygon layers that must exist. Both carry
@@ -135,16 +135,16 @@ Public Class PopulateDrainAreaforDL
             tagLayer = apLayers.Create("Catchment", True, ApFramework9.ApLayerType.apVector, ApFramework9.ApLayerCreation.ApLayerCreationFromExisting, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.hasNo, ApFramework9.ApHas.hasNo, "", True)
             apLayers.Add(tagLayer, tagLayer.TagName)
             apFlds = tagLayer.Fields
-            apFld = apFlds.Create("HydroID", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apFld = apFlds.Create("HydroID", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFlds.Add(apFld, apFld.TagName)
-            apFld = apFlds.Create("GridID", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apFld = apFlds.Create("GridID", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFlds.Add(apFld, apFld.TagName)
 
             tagLayer = apLayers.Create("AdjointCatchment", True, ApFramework9.ApLayerType.apVector, ApFramework9.ApLayerCreation.ApLayerCreationFromExisting, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.hasNo, ApFramework9.ApHas.hasNo, "", True)
             apLayers.Add(tagLayer, tagLayer.TagName)
             apFlds = tagLayer.Fields
 
-            apFld = apFlds.Create("GridID", ApFramework9.ApFieldMustExist.apFieldMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apFld = apFlds.Create("GridID", ApFramework9.ApFieldMustExist.apFMERequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFlds.Add(apFld, apFld.TagName)
 
             ' This collection passes caption, help, document and config settings to layer

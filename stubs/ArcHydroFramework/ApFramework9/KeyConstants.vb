@@ -1,6 +1,5 @@
 ' Stand-in for the ApFramework9 library's enumerations (outside library of the same family).
-' ApKeyConstants are the ids of the library's resource strings. Where the parts spell a value of
-' the other enumerations several ways, each spelling is a member with the same value.
+' ApKeyConstants are the ids of the library's resource strings.
 Namespace ApFramework9
 
     Public Enum ApKeyConstants
@@ -97,38 +96,15 @@ Namespace ApFramework9
     End Enum
 
     ''' <summary>Whether a requested field must exist in its table: 1 required, 2 added when
-    ''' missing, 3 may be absent (one member per spelling the callers use).</summary>
+    ''' missing, 3 may be absent.</summary>
     Public Enum ApFieldMustExist
         apNo = 0
-        ApFldMustExistNo = 0
-        ApFieldMustExistNo = 0
         ' the field must exist
-        ApFieldMustExistYes = 1
-        ApFMmeMust = 1
-        apFldExist = 1
-        apFldMustExist = 1
-        apFieldMustExist = 1
-        apTrue = 1
-        pxFIELDMUSTEXIST = 1
-        REQUIREDFIELD = 1
         apFMERequired = 1
-        AP_TYPE_SHOULD = 1
-        FieldMustExist = 1
-        apAlwaysRequired = 1
-        ApFieldMustExist_FL = 1
         ' the field is added when missing
         ApFMEmustBeAdded = 2
-        apFieldAdded = 2
         ' the field may be absent
-        pxFIELDDONTCARE = 3
-        OPTIONALFIELD = 3
         apFMEOptional = 3
-        AP_TYPE_MAY = 3
-        FieldMightExist = 3
-        apFalse = 3
-        apMayMissing = 3
-        apFieldOptional = 3
-        ApFieldMustExist_NA = 3
     End Enum
 
     ''' <summary>Application constants of the library (GetAppConst).</summary>

@@ -246,19 +246,19 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                     ApFramework9.ApFields pApFields = pApLayer.Fields;
                     ApFramework9.ApField pApField;
 
-                    pApField = GWConfig.GWConfig.GetApField("IJK", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("IJK", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("SPID", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("SPID", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("SHEAD", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("SHEAD", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("EHEAD", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("EHEAD", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("SHDFACT", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("SHDFACT", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("EHDFACT", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("EHDFACT", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("SOURCEID", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("SOURCEID", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
 
                     // Add to the table of layers
@@ -277,37 +277,37 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                     ApFramework9.ApFields pApFields = pApLayer.Fields;
                     ApFramework9.ApField pApField;
 
-                    pApField = GWConfig.GWConfig.GetApField("SPID", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("SPID", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("PERLEN", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("PERLEN", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("NSTP", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("NSTP", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("TSMULT", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("TSMULT", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("SSORTR", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("SSORTR", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("RIV_ITMP", ApFramework9.ApFieldMustExist.pxFIELDDONTCARE, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("RIV_ITMP", ApFramework9.ApFieldMustExist.apFMEOptional, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("WEL_ITMP", ApFramework9.ApFieldMustExist.pxFIELDDONTCARE, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("WEL_ITMP", ApFramework9.ApFieldMustExist.apFMEOptional, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("DRN_ITMP", ApFramework9.ApFieldMustExist.pxFIELDDONTCARE, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("DRN_ITMP", ApFramework9.ApFieldMustExist.apFMEOptional, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("GHB_ITMP", ApFramework9.ApFieldMustExist.pxFIELDDONTCARE, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("GHB_ITMP", ApFramework9.ApFieldMustExist.apFMEOptional, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("CHD_ITMP", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("CHD_ITMP", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("RCH_INRECH", ApFramework9.ApFieldMustExist.pxFIELDDONTCARE, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("RCH_INRECH", ApFramework9.ApFieldMustExist.apFMEOptional, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("RCH_INIRCH", ApFramework9.ApFieldMustExist.pxFIELDDONTCARE, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("RCH_INIRCH", ApFramework9.ApFieldMustExist.apFMEOptional, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("EVT_INSURF", ApFramework9.ApFieldMustExist.pxFIELDDONTCARE, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("EVT_INSURF", ApFramework9.ApFieldMustExist.apFMEOptional, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("EVT_INEVTR", ApFramework9.ApFieldMustExist.pxFIELDDONTCARE, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("EVT_INEVTR", ApFramework9.ApFieldMustExist.apFMEOptional, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("EVT_INEXDP", ApFramework9.ApFieldMustExist.pxFIELDDONTCARE, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("EVT_INEXDP", ApFramework9.ApFieldMustExist.apFMEOptional, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("EVT_INIEVT", ApFramework9.ApFieldMustExist.pxFIELDDONTCARE, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("EVT_INIEVT", ApFramework9.ApFieldMustExist.apFMEOptional, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
 
                     // Add to the table of layers
@@ -325,17 +325,17 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                     ApFramework9.ApFields pApFields = pApLayer.Fields;
                     ApFramework9.ApField pApField;
 
-                    pApField = GWConfig.GWConfig.GetApField("NLAY", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("NLAY", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("NROW", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("NROW", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("NCOL", ApFramework9.ApFieldMustExist.pxFIELDMUSTEXIST, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("NCOL", ApFramework9.ApFieldMustExist.apFMERequired, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("ITMUNI", ApFramework9.ApFieldMustExist.pxFIELDDONTCARE, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("ITMUNI", ApFramework9.ApFieldMustExist.apFMEOptional, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("LENUNI", ApFramework9.ApFieldMustExist.pxFIELDDONTCARE, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("LENUNI", ApFramework9.ApFieldMustExist.apFMEOptional, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
-                    pApField = GWConfig.GWConfig.GetApField("REFTIME", ApFramework9.ApFieldMustExist.pxFIELDDONTCARE, ref strResult);
+                    pApField = GWConfig.GWConfig.GetApField("REFTIME", ApFramework9.ApFieldMustExist.apFMEOptional, ref strResult);
                     pApFields.Add(ref pApField, ref strResult);
 
                     // Add to the table of layers

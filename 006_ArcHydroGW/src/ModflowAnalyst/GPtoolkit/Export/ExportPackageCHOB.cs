@@ -239,21 +239,21 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         string LogMsg = "";
 
         pFields = pLayer.Fields;
-        // REQUIREDFIELD entries must be present in the table for the layer lookup to succeed;
-        // OPTIONALFIELD entries may be absent. TOMULTCH and EVFCH are required because the
+        // apFMERequired entries must be present in the table for the layer lookup to succeed;
+        // apFMEOptional entries may be absent. TOMULTCH and EVFCH are required because the
         // constant-head export reads both values below.
-        pField = GWConfig.GWConfig.GetApField("OUTNAM", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("ISCALS", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("TOMULTH", ApFieldMustExist.OPTIONALFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("EVH", ApFieldMustExist.OPTIONALFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("TOMULTGB", ApFieldMustExist.OPTIONALFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("EVFGB", ApFieldMustExist.OPTIONALFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("TOMULTDR", ApFieldMustExist.OPTIONALFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("EVFDR", ApFieldMustExist.OPTIONALFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("TOMULTRV", ApFieldMustExist.OPTIONALFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("EVFRV", ApFieldMustExist.OPTIONALFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("TOMULTCH", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("EVFCH", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("OUTNAM", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("ISCALS", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("TOMULTH", ApFieldMustExist.apFMEOptional, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("EVH", ApFieldMustExist.apFMEOptional, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("TOMULTGB", ApFieldMustExist.apFMEOptional, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("EVFGB", ApFieldMustExist.apFMEOptional, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("TOMULTDR", ApFieldMustExist.apFMEOptional, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("EVFDR", ApFieldMustExist.apFMEOptional, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("TOMULTRV", ApFieldMustExist.apFMEOptional, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("EVFRV", ApFieldMustExist.apFMEOptional, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("TOMULTCH", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("EVFCH", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
 
         // LogMsg is set to the tag just before the Add call because it is passed by reference and
         // the earlier field calls may have left text in it.
@@ -264,16 +264,16 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         pLayer = new ApLayerClass();
         pLayer.TagName = "FLOB"; pLayer.ForInput = true;
         pFields = pLayer.Fields;
-        pField = GWConfig.GWConfig.GetApField("FLOBID", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("FLOBTYPE", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("OBSNAM", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("IREFSP", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("TOFFSET", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("HOBS", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("HSIM", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("STATISTIC", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("STATFLAG", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("PLOTSYMBOL", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("FLOBID", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("FLOBTYPE", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("OBSNAM", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("IREFSP", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("TOFFSET", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("HOBS", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("HSIM", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("STATISTIC", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("STATFLAG", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("PLOTSYMBOL", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
 
         LogMsg = pLayer.TagName; pLayers.Add(ref pLayer, ref LogMsg);  // Add layer to collection
         hashTableParamValues.Add(pLayer.TagName, gpFlobTable);  // Add table to hash
@@ -284,9 +284,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         pFields = pLayer.Fields;
         // FLOBID appears in both FLOB and FLOBFACTORS; it is the key that links each observation
         // to its cell factors.
-        pField = GWConfig.GWConfig.GetApField("FLOBID", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("IJK", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("FACTOR", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("FLOBID", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("IJK", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("FACTOR", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
 
         LogMsg = pLayer.TagName; pLayers.Add(ref pLayer, ref LogMsg);  // Add layer to collection
         hashTableParamValues.Add(pLayer.TagName, gpFlobfactorsTable);
@@ -295,12 +295,12 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
         pLayer = new ApLayerClass();
         pLayer.TagName = "DISVARS"; pLayer.ForInput = true;
         pFields = pLayer.Fields;
-        pField = GWConfig.GWConfig.GetApField("NLAY", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("NROW", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("NCOL", ApFieldMustExist.REQUIREDFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("ITMUNI", ApFieldMustExist.OPTIONALFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("LENUNI", ApFieldMustExist.OPTIONALFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
-        pField = GWConfig.GWConfig.GetApField("REFTIME", ApFieldMustExist.OPTIONALFIELD, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("NLAY", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("NROW", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("NCOL", ApFieldMustExist.apFMERequired, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("ITMUNI", ApFieldMustExist.apFMEOptional, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("LENUNI", ApFieldMustExist.apFMEOptional, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
+        pField = GWConfig.GWConfig.GetApField("REFTIME", ApFieldMustExist.apFMEOptional, ref LogMsg); pFields.Add(ref pField, ref LogMsg);
 
         LogMsg = pLayer.TagName; pLayers.Add(ref pLayer, ref LogMsg);  // Add layer to collection
         hashTableParamValues.Add(pLayer.TagName, gpDisvarsTable);

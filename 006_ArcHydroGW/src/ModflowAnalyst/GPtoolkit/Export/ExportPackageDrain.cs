@@ -241,25 +241,25 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 pNewLayer.ForInput = true;
 
                 fields = pNewLayer.Fields;
-                field = GWConfig.GWConfig.GetApField("IJK", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("IJK", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("ELEVATION", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("ELEVATION", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("COND", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("COND", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("IFACE", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("IFACE", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("CONDFACT", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("CONDFACT", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("SOURCEID", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("SOURCEID", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
                 szTemp = pNewLayer.TagName;
@@ -274,28 +274,28 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 fields = pNewLayer.Fields;
                 // Only IDRNCB is marked SHOULD. The flags for the other packages are optional here
                 // because this tool writes only the drain package.
-                field = GWConfig.GWConfig.GetApField("IBCFCB", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("IBCFCB", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("ILPFCB", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("ILPFCB", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("IRIVCB", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("IRIVCB", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("IWELCB", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("IWELCB", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("IDRNCB", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("IDRNCB", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("IGHBCB", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("IGHBCB", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("IRCHCB", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("IRCHCB", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("IEVTCB", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("IEVTCB", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
                 szTemp = pNewLayer.TagName;
@@ -310,52 +310,52 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 fields = pNewLayer.Fields;
                 // The DRN_ITMP column is the only per-package stress-period field marked SHOULD.
                 // The other packages' columns are optional here.
-                field = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("PERLEN", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("PERLEN", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("NSTP", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("NSTP", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("TSMULT", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("TSMULT", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("SSORTR", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("SSORTR", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("RIV_ITMP", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("RIV_ITMP", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("WEL_ITMP", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("WEL_ITMP", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("DRN_ITMP", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("DRN_ITMP", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("GHB_ITMP", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("GHB_ITMP", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("CHD_ITMP", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("CHD_ITMP", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("RCH_INRECH", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("RCH_INRECH", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("RCH_INIRCH", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("RCH_INIRCH", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("EVT_INSURF", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("EVT_INSURF", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("EVT_INEVTR", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("EVT_INEVTR", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("EVT_INEXDP", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("EVT_INEXDP", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("EVT_INIEVT", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("EVT_INIEVT", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
                 szTemp = pNewLayer.TagName;
@@ -370,22 +370,22 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 fields = pNewLayer.Fields;
                 // NLAY, NROW and NCOL are needed for the grid dimensions. The unit and time fields
                 // are optional.
-                field = GWConfig.GWConfig.GetApField("NLAY", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("NLAY", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("NROW", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("NROW", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("NCOL", ApFieldMustExist.AP_TYPE_SHOULD, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("NCOL", ApFieldMustExist.apFMERequired, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("ITMUNI", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("ITMUNI", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("LENUNI", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("LENUNI", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
-                field = GWConfig.GWConfig.GetApField("REFTIME", ApFieldMustExist.AP_TYPE_MAY, ref szTemp);
+                field = GWConfig.GWConfig.GetApField("REFTIME", ApFieldMustExist.apFMEOptional, ref szTemp);
                 fields.Add(ref field, ref szTemp);
 
                 szTemp = pNewLayer.TagName;

@@ -224,33 +224,33 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				ApField field;
 				string strError = "";
 
-				// Each ApLayer lists the fields this tool expects. FieldMustExist marks columns
-				// the export cannot do without; FieldMightExist columns may be absent from the
+				// Each ApLayer lists the fields this tool expects. apFMERequired marks columns
+				// the export cannot do without; apFMEOptional columns may be absent from the
 				// input.
 				ApLayer lyr = new ApLayerClass();
 				lyr.TagName = "GHB";
 				lyr.ForInput = true;
 				//...fields...
 				fields = lyr.Fields;
-				field = GWConfig.GWConfig.GetApField("IJK", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("IJK", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("BHEAD", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("BHEAD", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("COND", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("COND", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("IFACE", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("IFACE", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("CONDFACT", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("CONDFACT", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("SOURCEID", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("SOURCEID", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 				//
 				strError = lyr.TagName;
@@ -266,28 +266,28 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				lyr.ForInput = true;
 				//...fields...
 				fields = lyr.Fields;
-				field = GWConfig.GWConfig.GetApField("IBCFCB", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("IBCFCB", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("ILPFCB", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("ILPFCB", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("IRIVCB", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("IRIVCB", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("IWELCB", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("IWELCB", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("IDRNCB", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("IDRNCB", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("IGHBCB", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("IGHBCB", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("IRCHCB", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("IRCHCB", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("IEVTCB", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("IEVTCB", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 				//
 				strError = lyr.TagName;
@@ -301,52 +301,52 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				lyr.ForInput = true;
 				//...fields...
 				fields = lyr.Fields;
-				field = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("PERLEN", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("PERLEN", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("NSTP", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("NSTP", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("TSMULT", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("TSMULT", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("SSORTR", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("SSORTR", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("RIV_ITMP", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("RIV_ITMP", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("WEL_ITMP", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("WEL_ITMP", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("DRN_ITMP", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("DRN_ITMP", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("GHB_ITMP", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("GHB_ITMP", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("CHD_ITMP", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("CHD_ITMP", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("RCH_INRECH", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("RCH_INRECH", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("RCH_INIRCH", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("RCH_INIRCH", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("EVT_INSURF", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("EVT_INSURF", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("EVT_INEVTR", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("EVT_INEVTR", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("EVT_INEXDP", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("EVT_INEXDP", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("EVT_INIEVT", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("EVT_INIEVT", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 				//
 				strError = lyr.TagName;
@@ -360,22 +360,22 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				lyr.ForInput = true;
 				//...fields...
 				fields = lyr.Fields;
-				field = GWConfig.GWConfig.GetApField("NLAY", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("NLAY", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("NROW", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("NROW", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("NCOL", ApFieldMustExist.FieldMustExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("NCOL", ApFieldMustExist.apFMERequired, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("ITMUNI", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("ITMUNI", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("LENUNI", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("LENUNI", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 
-				field = GWConfig.GWConfig.GetApField("REFTIME", ApFieldMustExist.FieldMightExist, ref strError);
+				field = GWConfig.GWConfig.GetApField("REFTIME", ApFieldMustExist.apFMEOptional, ref strError);
 				fields.Add(ref field, ref strError);
 				//
 				strError = lyr.TagName;

@@ -221,21 +221,21 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 ApField apField;
                 string errString ="";
 
-                // Each layer lists the fields the export needs. Fields marked apTrue must exist in
-                // the table, while apFalse fields are looked up only if they are present.
+                // Each layer lists the fields the export needs. Fields marked apFMERequired must exist in
+                // the table, while apFMEOptional fields are looked up only if they are present.
                 apLayer = new ApLayerClass();
                 apLayer.TagName = "HFB6";
                 apLayer.ForInput = true;
                 apFields = apLayer.Fields;
-                apField = GWConfig.GWConfig.GetApField("IJK1", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("IJK1", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add( ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("IJK2", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("IJK2", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add( ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("HYDCHR", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("HYDCHR", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add( ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("FACTOR", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("FACTOR", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add (ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("SOURCEID", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("SOURCEID", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add (ref apField, ref errString);
 
                 // errString is reused to carry the tag name into Add, which overwrites whatever
@@ -252,41 +252,41 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 apLayer.TagName = "PARAMS";
                 apLayer.ForInput = true;
                 apFields = apLayer.Fields;
-                apField = GWConfig.GWConfig.GetApField("PARAMID", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("PARAMID", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add (ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("PARNAM", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("PARNAM", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add (ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("PARTYPE", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("PARTYPE", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add (ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("TABLECODE", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("TABLECODE", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add (ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("FIELDCODE", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("FIELDCODE", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add (ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("PARVAL", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("PARVAL", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add (ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("KEYVAL", ApFieldMustExist.apFalse, ref errString );
+                apField = GWConfig.GWConfig.GetApField("KEYVAL", ApFieldMustExist.apFMEOptional, ref errString );
                 apFields.Add (ref apField, ref errString);
 
                 //optional fields
-                apField = GWConfig.GWConfig.GetApField("B", ApFieldMustExist.apFalse, ref errString);
+                apField = GWConfig.GWConfig.GetApField("B", ApFieldMustExist.apFMEOptional, ref errString);
                 apFields.Add(ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("BL", ApFieldMustExist.apFalse, ref errString);
+                apField = GWConfig.GWConfig.GetApField("BL", ApFieldMustExist.apFMEOptional, ref errString);
                 apFields.Add(ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("BU", ApFieldMustExist.apFalse, ref errString);
+                apField = GWConfig.GWConfig.GetApField("BU", ApFieldMustExist.apFMEOptional, ref errString);
                 apFields.Add(ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("BSCAL", ApFieldMustExist.apFalse, ref errString);
+                apField = GWConfig.GWConfig.GetApField("BSCAL", ApFieldMustExist.apFMEOptional, ref errString);
                 apFields.Add(ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("LN", ApFieldMustExist.apFalse, ref errString);
+                apField = GWConfig.GWConfig.GetApField("LN", ApFieldMustExist.apFMEOptional, ref errString);
                 apFields.Add(ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("ISENS", ApFieldMustExist.apFalse, ref errString);
+                apField = GWConfig.GWConfig.GetApField("ISENS", ApFieldMustExist.apFMEOptional, ref errString);
                 apFields.Add(ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("LOGINTERP", ApFieldMustExist.apFalse, ref errString);
+                apField = GWConfig.GWConfig.GetApField("LOGINTERP", ApFieldMustExist.apFMEOptional, ref errString);
                 apFields.Add(ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("LOGMINVAL", ApFieldMustExist.apFalse, ref errString);
+                apField = GWConfig.GWConfig.GetApField("LOGMINVAL", ApFieldMustExist.apFMEOptional, ref errString);
                 apFields.Add(ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("TIED", ApFieldMustExist.apFalse, ref errString);
+                apField = GWConfig.GWConfig.GetApField("TIED", ApFieldMustExist.apFMEOptional, ref errString);
                 apFields.Add(ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("SOURCE", ApFieldMustExist.apFalse, ref errString);
+                apField = GWConfig.GWConfig.GetApField("SOURCE", ApFieldMustExist.apFMEOptional, ref errString);
                 apFields.Add(ref apField, ref errString);
 
                 errString = apLayer.TagName;
@@ -298,17 +298,17 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 apLayer.TagName = "DISVARS";
                 apLayer.ForInput = true;
                 apFields = apLayer.Fields;
-                apField = GWConfig.GWConfig.GetApField("NLAY", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("NLAY", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add (ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("NROW", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("NROW", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add (ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("NCOL", ApFieldMustExist.apTrue, ref errString );
+                apField = GWConfig.GWConfig.GetApField("NCOL", ApFieldMustExist.apFMERequired, ref errString );
                 apFields.Add (ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("ITMUNI", ApFieldMustExist.apFalse, ref errString );
+                apField = GWConfig.GWConfig.GetApField("ITMUNI", ApFieldMustExist.apFMEOptional, ref errString );
                 apFields.Add (ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("LENUNI", ApFieldMustExist.apFalse, ref errString );
+                apField = GWConfig.GWConfig.GetApField("LENUNI", ApFieldMustExist.apFMEOptional, ref errString );
                 apFields.Add (ref apField, ref errString);
-                apField = GWConfig.GWConfig.GetApField("REFTIME", ApFieldMustExist.apFalse, ref errString );
+                apField = GWConfig.GWConfig.GetApField("REFTIME", ApFieldMustExist.apFMEOptional, ref errString );
                 apFields.Add (ref apField, ref errString);
 
                 errString = apLayer.TagName;

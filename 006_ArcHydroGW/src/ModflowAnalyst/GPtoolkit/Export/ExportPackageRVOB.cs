@@ -228,40 +228,40 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 apLayer.TagName = "OBSVARS";
                 apLayer.ForInput = true;
                 ApFramework9.ApFields arrFields = apLayer.Fields;
-                ApFramework9.ApField myField = GWConfig.GWConfig.GetApField("OUTNAM", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                ApFramework9.ApField myField = GWConfig.GWConfig.GetApField("OUTNAM", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("ISCALS", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("ISCALS", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("TOMULTH", ApFramework9.ApFieldMustExist.apFieldOptional,
+                myField = GWConfig.GWConfig.GetApField("TOMULTH", ApFramework9.ApFieldMustExist.apFMEOptional,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("EVH", ApFramework9.ApFieldMustExist.apFieldOptional,
+                myField = GWConfig.GWConfig.GetApField("EVH", ApFramework9.ApFieldMustExist.apFMEOptional,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("TOMULTGB", ApFramework9.ApFieldMustExist.apFieldOptional,
+                myField = GWConfig.GWConfig.GetApField("TOMULTGB", ApFramework9.ApFieldMustExist.apFMEOptional,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("EVFGB", ApFramework9.ApFieldMustExist.apFieldOptional,
+                myField = GWConfig.GWConfig.GetApField("EVFGB", ApFramework9.ApFieldMustExist.apFMEOptional,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("TOMULTDR", ApFramework9.ApFieldMustExist.apFieldOptional,
+                myField = GWConfig.GWConfig.GetApField("TOMULTDR", ApFramework9.ApFieldMustExist.apFMEOptional,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("EVFDR", ApFramework9.ApFieldMustExist.apFieldOptional,
+                myField = GWConfig.GWConfig.GetApField("EVFDR", ApFramework9.ApFieldMustExist.apFMEOptional,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("TOMULTRV", ApFramework9.ApFieldMustExist.apFieldOptional,
+                myField = GWConfig.GWConfig.GetApField("TOMULTRV", ApFramework9.ApFieldMustExist.apFMEOptional,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("EVFRV", ApFramework9.ApFieldMustExist.apFieldOptional,
+                myField = GWConfig.GWConfig.GetApField("EVFRV", ApFramework9.ApFieldMustExist.apFMEOptional,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("TOMULTCH", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("TOMULTCH", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("EVFCH", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("EVFCH", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
                 // The keyword is set to the tag just before the layer is added, because the field
@@ -275,34 +275,34 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 apLayer.TagName = "FLOB";
                 apLayer.ForInput = true;
                 arrFields = apLayer.Fields;
-                myField = GWConfig.GWConfig.GetApField("FLOBID", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("FLOBID", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("FLOBTYPE", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("FLOBTYPE", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("OBSNAM", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("OBSNAM", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("IREFSP", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("IREFSP", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("TOFFSET", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("TOFFSET", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("HOBS", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("HOBS", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("HSIM", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("HSIM", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("STATISTIC", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("STATISTIC", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("STATFLAG", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("STATFLAG", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("PLOTSYMBOL", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("PLOTSYMBOL", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
                 configKeyword = apLayer.TagName;
@@ -314,13 +314,13 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 apLayer.TagName = "FLOBFACTORS";
                 apLayer.ForInput = true;
                 arrFields = apLayer.Fields;
-                myField = GWConfig.GWConfig.GetApField("FLOBID", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("FLOBID", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("IJK", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("IJK", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("FACTOR", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("FACTOR", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
                 configKeyword = apLayer.TagName;
@@ -332,22 +332,22 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 apLayer.TagName = "DISVARS";
                 apLayer.ForInput = true;
                 arrFields = apLayer.Fields;
-                myField = GWConfig.GWConfig.GetApField("NLAY", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("NLAY", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("NROW", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("NROW", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("NCOL", ApFramework9.ApFieldMustExist.apFieldMustExist,
+                myField = GWConfig.GWConfig.GetApField("NCOL", ApFramework9.ApFieldMustExist.apFMERequired,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("ITMUNI", ApFramework9.ApFieldMustExist.apFieldOptional,
+                myField = GWConfig.GWConfig.GetApField("ITMUNI", ApFramework9.ApFieldMustExist.apFMEOptional,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("LENUNI", ApFramework9.ApFieldMustExist.apFieldOptional,
+                myField = GWConfig.GWConfig.GetApField("LENUNI", ApFramework9.ApFieldMustExist.apFMEOptional,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
-                myField = GWConfig.GWConfig.GetApField("REFTIME", ApFramework9.ApFieldMustExist.apFieldOptional,
+                myField = GWConfig.GWConfig.GetApField("REFTIME", ApFramework9.ApFieldMustExist.apFMEOptional,
                     ref configKeyword);
                 arrFields.Add(ref myField, ref configKeyword);
                 configKeyword = apLayer.TagName;

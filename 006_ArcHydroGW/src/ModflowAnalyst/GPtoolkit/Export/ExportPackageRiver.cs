@@ -234,22 +234,22 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 // Fields marked always required must be resolved by the configuration lookup;
                 // fields that may be missing only get an index when present, otherwise their index
                 // comes back as -1.
-                apFld = GWConfig.GWConfig.GetApField("IJK", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("IJK", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("STAGE", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("STAGE", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("COND", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("COND", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("RBOT", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("RBOT", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("IFACE", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("IFACE", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
 
-                apFld = GWConfig.GWConfig.GetApField("CONDFACT", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("CONDFACT", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("SOURCEID", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("SOURCEID", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
                 
                 message0 = apLayer.TagName;
@@ -260,23 +260,23 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 apLayer.TagName = "CBFlags";
                 apLayer.ForInput = true;
                 apFlds = apLayer.Fields;
-                apFld = GWConfig.GWConfig.GetApField("IBCFCB", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("IBCFCB", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("ILPFCB", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("ILPFCB", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
                 // The river flag is the only CBFlags field required here; the other packages'
                 // flags may be absent because this tool writes only the river package.
-                apFld = GWConfig.GWConfig.GetApField("IRIVCB", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("IRIVCB", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("IWELCB", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("IWELCB", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("IDRNCB", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("IDRNCB", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("IGHBCB", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("IGHBCB", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("IRCHCB", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("IRCHCB", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("IEVTCB", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("IEVTCB", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
                 
                 
@@ -289,40 +289,40 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 apLayer.TagName = "STRESSPERIODS";
                 apLayer.ForInput = true;
                 apFlds = apLayer.Fields;
-                apFld = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("PERLEN", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("PERLEN", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("NSTP", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("NSTP", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("TSMULT", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("TSMULT", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("SSORTR", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("SSORTR", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
                 // The river ITMP column is required in this tool while the other packages' ITMP
                 // and input columns may be absent.
-                apFld = GWConfig.GWConfig.GetApField("RIV_ITMP", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("RIV_ITMP", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("WEL_ITMP", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("WEL_ITMP", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("DRN_ITMP", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("DRN_ITMP", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);                
-                apFld = GWConfig.GWConfig.GetApField("GHB_ITMP", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("GHB_ITMP", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("CHD_ITMP", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("CHD_ITMP", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
 
-                apFld = GWConfig.GWConfig.GetApField("RCH_INRECH", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("RCH_INRECH", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("RCH_INIRCH", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("RCH_INIRCH", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("EVT_INSURF", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("EVT_INSURF", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("EVT_INEVTR", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("EVT_INEVTR", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("EVT_INEXDP", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("EVT_INEXDP", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("EVT_INIEVT", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("EVT_INIEVT", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
 
 
@@ -334,17 +334,17 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 apLayer.TagName = "DISVARS";
                 apLayer.ForInput = true;
                 apFlds = apLayer.Fields;
-                apFld = GWConfig.GWConfig.GetApField("NLAY", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("NLAY", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("NROW", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("NROW", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("NCOL", ApFieldMustExist.apAlwaysRequired, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("NCOL", ApFieldMustExist.apFMERequired, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("ITMUNI", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("ITMUNI", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("LENUNI", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("LENUNI", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);
-                apFld = GWConfig.GWConfig.GetApField("REFTIME", ApFieldMustExist.apMayMissing, ref message0);
+                apFld = GWConfig.GWConfig.GetApField("REFTIME", ApFieldMustExist.apFMEOptional, ref message0);
                 apFlds.Add(ref apFld, ref message0);                
                 
                 message0 = apLayer.TagName;

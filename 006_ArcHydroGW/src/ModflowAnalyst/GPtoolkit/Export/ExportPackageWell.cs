@@ -246,17 +246,17 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 //
                 pApFields = (ApFields)pApLayer.Fields;
                 //
-                pApField = GWConfig.GWConfig.GetApField("IJK", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("IJK", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("Q", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("Q", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("QFACT", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("QFACT", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("IFACE", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("IFACE", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("SOURCEID", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("SOURCEID", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
                 //
                 derivedError = pApLayer.TagName;
@@ -273,23 +273,23 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 //
                 pApFields = (ApFields)pApLayer.Fields;
                 //
-                pApField = GWConfig.GWConfig.GetApField("IBCFCB", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("IBCFCB", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("ILPFCB", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("ILPFCB", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("IRIVCB", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("IRIVCB", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
                 // IWELCB is the only flag this package needs. Its column index is passed to the
                 // worker as the budget flag.
-                pApField = GWConfig.GWConfig.GetApField("IWELCB", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("IWELCB", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("IDRNCB", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("IDRNCB", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("IGHBCB", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("IGHBCB", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("IRCHCB", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("IRCHCB", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("IEVTCB", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("IEVTCB", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
                 //
                 derivedError = pApLayer.TagName;
@@ -306,39 +306,39 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 //
                 pApFields = (ApFields)pApLayer.Fields;
                 //
-                pApField = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("SPID", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("PERLEN", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("PERLEN", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("NSTP", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("NSTP", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("TSMULT", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("TSMULT", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("SSORTR", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("SSORTR", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("RIV_ITMP", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("RIV_ITMP", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
                 // WEL_ITMP is required alongside the time-step fields. The other *_ITMP and
                 // recharge/ET fields belong to other packages.
-                pApField = GWConfig.GWConfig.GetApField("WEL_ITMP", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("WEL_ITMP", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("DRN_ITMP", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("DRN_ITMP", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("GHB_ITMP", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("GHB_ITMP", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("CHD_ITMP", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("CHD_ITMP", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("RCH_INRECH", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("RCH_INRECH", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("RCH_INIRCH", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("RCH_INIRCH", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("EVT_INSURF", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("EVT_INSURF", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("EVT_INEVTR", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("EVT_INEVTR", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("EVT_INEXDP", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("EVT_INEXDP", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("EVT_INIEVT", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("EVT_INIEVT", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
                 //
                 derivedError = pApLayer.TagName;
@@ -355,17 +355,17 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 //
                 pApFields = (ApFields)pApLayer.Fields;
                 //
-                pApField = GWConfig.GWConfig.GetApField("NLAY", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("NLAY", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("NROW", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("NROW", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("NCOL", ApFieldMustExist.ApFieldMustExist_FL, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("NCOL", ApFieldMustExist.apFMERequired, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("ITMUNI", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("ITMUNI", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("LENUNI", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("LENUNI", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
-                pApField = GWConfig.GWConfig.GetApField("REFTIME", ApFieldMustExist.ApFieldMustExist_NA, ref derivedError);
+                pApField = GWConfig.GWConfig.GetApField("REFTIME", ApFieldMustExist.apFMEOptional, ref derivedError);
                 pApFields.Add(ref pApField, ref derivedError);
                 //
                 derivedError = pApLayer.TagName;
