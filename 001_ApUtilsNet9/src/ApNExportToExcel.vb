@@ -297,7 +297,7 @@ Public Class ApNExportToExcel
 
 
         Dim ApHashErrors As ApFramework9.dCollection        ' On error collection of ApErrors
-        Dim ApRets As ApFramework9.dCollection              ' returns collection of function parameters
+        Dim aColl As ApFramework9.dCollection               ' returns collection of function parameters
         Dim iDebug As Integer
 
 
@@ -311,18 +311,18 @@ Public Class ApNExportToExcel
                 iDebug = IIf(.iProgDebug = 0, 0, 1)
 
                 ' Initialize return dCollection
-                ApRets = New dCollection
+                aColl = New dCollection
                 ' Context for GetApLayersByCollection: message box title, help file and topic,
                 ' layer mode 1, current map name and config node, each keyed by its resource
                 ' string.
-                ApRets.Add(MyBase.m_caption, .GetResString(ApKeyConstants.TITLE))
-                ApRets.Add(ApConfig.helpFileName, .GetResString(ApKeyConstants.HELPFILENAME))
-                ApRets.Add(m_helpTopic, .GetResString(ApKeyConstants.HELPTOPIC))
-                ApRets.Add(1, .GetResString(ApKeyConstants.VERIFY))
-                ApRets.Add(.pMap.Name, .GetResString(ApKeyConstants.MAPNAME))
-                ApRets.Add(m_ConfigNodeName, .GetResString(ApKeyConstants.CONFIGNODENAME))
+                aColl.Add(MyBase.m_caption, .GetResString(ApKeyConstants.TITLE))
+                aColl.Add(ApConfig.helpFileName, .GetResString(ApKeyConstants.HELPFILENAME))
+                aColl.Add(m_helpTopic, .GetResString(ApKeyConstants.HELPTOPIC))
+                aColl.Add(1, .GetResString(ApKeyConstants.VERIFY))
+                aColl.Add(.pMap.Name, .GetResString(ApKeyConstants.MAPNAME))
+                aColl.Add(m_ConfigNodeName, .GetResString(ApKeyConstants.CONFIGNODENAME))
 
-                ApHashErrors = .GetApLayersByCollection(cApLayers, ApRets)
+                ApHashErrors = .GetApLayersByCollection(cApLayers, aColl)
 
                 ' dCollection.GetValue(Key) returns a pApLayers
                 cApLayers = CType(ApHashErrors.GetValue(0), ApFramework9.ApLayers)

@@ -99,7 +99,7 @@ Public Class DSSExport
         Dim layers As ApFramework9.ApLayers
         Dim layer As ApFramework9.ApLayer
         Dim apLayers As ApFramework9.ApLayers
-        Dim badLayers As ApFramework9.dCollection
+        Dim aColl As ApFramework9.dCollection
         Dim layerErr As ApFramework9.ApError
         Dim retCode As Integer
         Dim strError As String
@@ -202,32 +202,32 @@ Public Class DSSExport
             fields.Add(aField)
 
 
-            ' Until the call below, badLayers is only a bag of dialog settings keyed by resource
+            ' Until the call below, aColl is only a bag of dialog settings keyed by resource
             ' strings. It is then replaced by the result, which holds the resolved layers at index
             ' 0 or an ApError at index 1.
-            badLayers = New ApFramework9.dCollection
+            aColl = New ApFramework9.dCollection
 
-            badLayers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.TITLE))
-            badLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPFILENAME))
-            badLayers.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPTOPIC))
-            badLayers.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.VERIFY))
-            badLayers.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.MAPNAME))
-            badLayers.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.CONFIGNODENAME))
+            aColl.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.TITLE))
+            aColl.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPFILENAME))
+            aColl.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPTOPIC))
+            aColl.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.VERIFY))
+            aColl.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.MAPNAME))
+            aColl.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.CONFIGNODENAME))
 
 
-            badLayers = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, badLayers)
+            aColl = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, aColl)
 
-            If badLayers Is Nothing Then
+            If aColl Is Nothing Then
                 strError = "Problem with input themes.  Operation cancelled!"
                 appErr = New ApplicationException(strError)
 
                 Throw appErr
             End If
 
-            layers = badLayers.GetValue(0)
+            layers = aColl.GetValue(0)
 
             If layers Is Nothing Then
-                layerErr = badLayers.GetValue(1)
+                layerErr = aColl.GetValue(1)
 
                 If Not layerErr Is Nothing Then
                     strError = "Problem with input themes.  Operation cancelled!"

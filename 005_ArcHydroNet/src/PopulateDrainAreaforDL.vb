@@ -149,17 +149,17 @@ Public Class PopulateDrainAreaforDL
 
             ' This collection passes caption, help, document and config settings to layer
             ' resolution, keyed by framework resource strings.
-            Dim aboStr As New ApFramework9.dCollection
-            aboStr.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.TITLE))
-            aboStr.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPFILENAME))
-            aboStr.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPTOPIC))
-            aboStr.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.VERIFY))
-            aboStr.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.MAPNAME))
-            aboStr.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.CONFIGNODENAME))
+            Dim aColl As New ApFramework9.dCollection
+            aColl.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.TITLE))
+            aColl.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPFILENAME))
+            aColl.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPTOPIC))
+            aColl.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.VERIFY))
+            aColl.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.MAPNAME))
+            aColl.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.CONFIGNODENAME))
 
             ' The returned collection holds the resolved layers at index 0 and an error at
             ' index 1 when the layers could not be resolved.
-            Dim apDcl As ApFramework9.dCollection = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, aboStr)
+            Dim apDcl As ApFramework9.dCollection = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, aColl)
             If apDcl Is Nothing Then
                 Dim msgErr2 As String
                 msgErr2 = "Problem with input themes.  Operation cancelled!"
