@@ -169,7 +169,7 @@ Public Class StudyAreaIntersect
             Dim collectionReturn As ApFramework9.dCollection
             Dim n As Long
             Dim errCurrent As ApFramework9.ApError
-            Dim silentString As String
+            Dim configurationFileName As String
             Dim msg As String
 
             If ApConfig.apProgMgr Is Nothing Then
@@ -198,8 +198,8 @@ Public Class StudyAreaIntersect
             collectionReturn.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.HELPTOPIC))
             collectionReturn.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.VERIFY))
             collectionReturn.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.MAPNAME))
-            silentString = "ArcHydroTools.xml"
-            collectionReturn.Add(ApConfig.configNodeName(silentString), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.CONFIGNODENAME))
+            configurationFileName = "ArcHydroTools.xml"
+            collectionReturn.Add(ApConfig.configNodeName(configurationFileName), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.CONFIGNODENAME))
             collectionReturn = ApConfig.apProgMgr.GetApLayersByCollection(apLayersMD, collectionReturn)
             If collectionReturn Is Nothing Then
                 errorMsg = "Problem with input themes.  Operation cancelled!"
