@@ -181,19 +181,19 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 apField.TagName = targettablename;
                 // The multiplier and name fields use the default existence rule, while several
                 // DISVARS fields below are marked required.
-                apField.MustExist = (short)enumApFieldMustExist.apFmeDefault;
+                apField.MustExist = (short)ApFieldMustExist.apNo;
                 flds_Mlt.Add(ref apField, ref targettablename);
 
                 targettablename = "IJ";
                 apField = new ApField();
                 apField.TagName = targettablename;
-                apField.MustExist = (short)enumApFieldMustExist.apFmeDefault;
+                apField.MustExist = (short)ApFieldMustExist.apNo;
                 flds_Mlt.Add(ref apField, ref targettablename);
 
                 targettablename = "RMLT";
                 apField = new ApField();
                 apField.TagName = targettablename;
-                apField.MustExist = (short)enumApFieldMustExist.apFmeDefault;
+                apField.MustExist = (short)ApFieldMustExist.apNo;
                 flds_Mlt.Add(ref apField, ref targettablename);
 
                 targettablename = apLayer.TagName;
@@ -211,25 +211,25 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 targettablename = "MULTID";
                 apField = new ApField();
                 apField.TagName = targettablename;
-                apField.MustExist = (short)enumApFieldMustExist.apFmeDefault;
+                apField.MustExist = (short)ApFieldMustExist.apNo;
                 flds_Mnm.Add(ref apField, ref targettablename);
 
                 targettablename = "MULTNAME";
                 apField = new ApField();
                 apField.TagName = targettablename;
-                apField.MustExist = (short)enumApFieldMustExist.apFmeDefault;
+                apField.MustExist = (short)ApFieldMustExist.apNo;
                 flds_Mnm.Add(ref apField, ref targettablename);
 
                 targettablename = "ARRAYMULT";
                 apField = new ApField();
                 apField.TagName = targettablename;
-                apField.MustExist = (short)enumApFieldMustExist.apFmeDefault;
+                apField.MustExist = (short)ApFieldMustExist.apNo;
                 flds_Mnm.Add(ref apField, ref targettablename);
 
                 targettablename = "FUNCTION";
                 apField = new ApField();
                 apField.TagName = targettablename;
-                apField.MustExist = (short)enumApFieldMustExist.apFmeDefault;
+                apField.MustExist = (short)ApFieldMustExist.apNo;
                 flds_Mnm.Add(ref apField, ref targettablename);
 
                 targettablename = apLayer.TagName;
@@ -245,37 +245,37 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 targettablename = "NLAY";
                 apField = new ApField();
                 apField.TagName = targettablename;
-                apField.MustExist = (short)enumApFieldMustExist.apFmeRequired;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 flds_DisVars.Add(ref apField, ref targettablename);
 
                 targettablename = "NROW";
                 apField = new ApField();
                 apField.TagName = targettablename;
-                apField.MustExist = (short)enumApFieldMustExist.apFmeDefault;
+                apField.MustExist = (short)ApFieldMustExist.apNo;
                 flds_DisVars.Add(ref apField, ref targettablename);
 
                 targettablename = "NCOL";
                 apField = new ApField();
                 apField.TagName = targettablename;
-                apField.MustExist = (short)enumApFieldMustExist.apFmeDefault;
+                apField.MustExist = (short)ApFieldMustExist.apNo;
                 flds_DisVars.Add(ref apField, ref targettablename);
 
                 targettablename = "ITMUNI";
                 apField = new ApField();
                 apField.TagName = targettablename;
-                apField.MustExist = (short)enumApFieldMustExist.apFmeRequired;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 flds_DisVars.Add(ref apField, ref targettablename);
 
                 targettablename = "LENUNI";
                 apField = new ApField();
                 apField.TagName = targettablename;
-                apField.MustExist = (short)enumApFieldMustExist.apFmeRequired;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 flds_DisVars.Add(ref apField, ref targettablename);
 
                 targettablename = "REFTIME";
                 apField = new ApField();
                 apField.TagName = targettablename;
-                apField.MustExist = (short)enumApFieldMustExist.apFmeRequired;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 flds_DisVars.Add(ref apField, ref targettablename);
 
                 targettablename = apLayer.TagName;

@@ -227,9 +227,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				pLayer.TagName = "ZONES";
 				pLayer.ForInput = true;
 				pFields= pLayer.Fields;
-				fldTagName = "ZONEID"; pField= new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist =(short) FieldTagExistsEnum.MustExist; pFields.Add(ref pField, ref fldTagName);
-				fldTagName = "IJ"; pField= new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist =(short) FieldTagExistsEnum.MustExist; pFields.Add(ref pField, ref fldTagName);
-				fldTagName = "IZON"; pField= new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist =(short) FieldTagExistsEnum.MustExist; pFields.Add(ref pField, ref fldTagName);
+				fldTagName = "ZONEID"; pField= new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist =(short) ApFieldMustExist.apFMERequired; pFields.Add(ref pField, ref fldTagName);
+				fldTagName = "IJ"; pField= new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist =(short) ApFieldMustExist.apFMERequired; pFields.Add(ref pField, ref fldTagName);
+				fldTagName = "IZON"; pField= new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist =(short) ApFieldMustExist.apFMERequired; pFields.Add(ref pField, ref fldTagName);
 
 				fldTagName = pLayer.TagName; pLayers.Add(ref pLayer , ref fldTagName);
 				paramGPValues.Add(pLayer.TagName, zonesGPValue);
@@ -238,9 +238,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				pLayer.TagName = "ZONENAMES";
 				pLayer.ForInput = true;
 				pFields = pLayer.Fields;
-				fldTagName = "ZONEID"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)FieldTagExistsEnum.MustExist; pFields.Add(ref pField, ref fldTagName);
-				fldTagName = "ZONENAME"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)FieldTagExistsEnum.MustExist; pFields.Add(ref pField, ref fldTagName);
-				fldTagName = "ARRAYMULT"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)FieldTagExistsEnum.MustExist; pFields.Add(ref pField, ref fldTagName);
+				fldTagName = "ZONEID"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)ApFieldMustExist.apFMERequired; pFields.Add(ref pField, ref fldTagName);
+				fldTagName = "ZONENAME"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)ApFieldMustExist.apFMERequired; pFields.Add(ref pField, ref fldTagName);
+				fldTagName = "ARRAYMULT"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)ApFieldMustExist.apFMERequired; pFields.Add(ref pField, ref fldTagName);
 
 				fldTagName = pLayer.TagName; pLayers.Add(ref pLayer, ref fldTagName);
 				paramGPValues.Add(pLayer.TagName, zonenamesGPValue);
@@ -249,14 +249,12 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				pLayer.TagName = "DISVARS";
 				pLayer.ForInput = true;
 				pFields = pLayer.Fields;
-				// NLAY, ITMUNI, LENUNI and REFTIME use MustExistError, which is a different level
-				// from the MustExist used for NROW and NCOL.
-				fldTagName = "NLAY"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)FieldTagExistsEnum.MustExistError; pFields.Add(ref pField, ref fldTagName);
-				fldTagName = "NROW"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)FieldTagExistsEnum.MustExist; pFields.Add(ref pField, ref fldTagName);
-				fldTagName = "NCOL"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)FieldTagExistsEnum.MustExist; pFields.Add(ref pField, ref fldTagName);
-				fldTagName = "ITMUNI"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)FieldTagExistsEnum.MustExistError; pFields.Add(ref pField, ref fldTagName);
-				fldTagName = "LENUNI"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)FieldTagExistsEnum.MustExistError; pFields.Add(ref pField, ref fldTagName);
-				fldTagName = "REFTIME"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)FieldTagExistsEnum.MustExistError; pFields.Add(ref pField, ref fldTagName);
+				fldTagName = "NLAY"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)ApFieldMustExist.apFMERequired; pFields.Add(ref pField, ref fldTagName);
+				fldTagName = "NROW"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)ApFieldMustExist.apFMERequired; pFields.Add(ref pField, ref fldTagName);
+				fldTagName = "NCOL"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)ApFieldMustExist.apFMERequired; pFields.Add(ref pField, ref fldTagName);
+				fldTagName = "ITMUNI"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)ApFieldMustExist.apFMERequired; pFields.Add(ref pField, ref fldTagName);
+				fldTagName = "LENUNI"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)ApFieldMustExist.apFMERequired; pFields.Add(ref pField, ref fldTagName);
+				fldTagName = "REFTIME"; pField = new ApFieldClass(); pField.TagName = fldTagName; pField.MustExist = (short)ApFieldMustExist.apFMERequired; pFields.Add(ref pField, ref fldTagName);
 
 				fldTagName = pLayer.TagName; pLayers.Add(ref pLayer, ref fldTagName);
 				paramGPValues.Add(pLayer.TagName, disvarsGPValue);

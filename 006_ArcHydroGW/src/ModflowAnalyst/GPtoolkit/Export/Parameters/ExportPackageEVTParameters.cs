@@ -422,9 +422,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 string tag="NEVTOP";
                 ApField apField = new ApFieldClass();
                 apField.TagName = tag;
-                // esriApMustExistYes marks a field the export cannot do without.
-                // esriApMustExistEither marks a field that is described but may be absent.
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                // apFMERequired marks a field the export cannot do without.
+                // apFMEOptional marks a field that is described but may be absent.
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 string layerTagName = apLayer.TagName;
@@ -442,37 +442,37 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 tag="IJ";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="SPID";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="SURF";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="EVTR";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="EXPD";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="IEVT";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 layerTagName = apLayer.TagName;
@@ -488,31 +488,31 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 tag="SPID";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="AM_SURF";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="AM_EVTR";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="AM_EXPD";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="AM_IEVT";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 layerTagName = apLayer.TagName;
@@ -530,49 +530,49 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 apField.TagName = tag;
                 // Of the cell-by-cell flags, only IEVTCB is required. The other packages' flags
                 // are optional for this export.
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="ILPFCB";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="IRIVCB";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="IWELCB";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="IDRNCB";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="IGHBCB";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="IRCHCB";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="IEVTCB";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 layerTagName = apLayer.TagName;
@@ -588,31 +588,31 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 tag="SPID";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="PERLEN";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="NSTP";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="TSMULT";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="SSORTR";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 // The other packages' per-period flags are optional. Only the four EVT_IN* flags
@@ -620,67 +620,67 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 tag="RIV_ITMP";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="WEL_ITMP";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="DRN_ITMP";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="GHB_ITMP";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="CHD_ITMP";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="RCH_INRECH";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="RCH_INIRCH";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="EVT_INSURF";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="EVT_INEVTR";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="EVT_INEXDP";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="EVT_INIEVT";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 layerTagName = apLayer.TagName;
@@ -696,37 +696,37 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 tag="NLAY";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="NROW";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="NCOL";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="ITMUNI";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="LENUNI";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="REFTIME";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 layerTagName = apLayer.TagName;
@@ -742,37 +742,37 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 tag="PARAMID";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="PARNAM";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="PARTYPE";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="TABLECODE";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="FIELDCODE";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="PARVAL";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
                 
                 // Of the parameter fields, only PARAMID, PARNAM, PARTYPE and PARVAL are required,
@@ -781,67 +781,67 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 tag="B";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag = "KEYVAL";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="BL";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="BU";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="BSCAL";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="LN";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="ISENS";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="LOGINTERP";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="LOGMINVAL";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="TIED";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="SOURCE";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 layerTagName = apLayer.TagName;
@@ -857,19 +857,19 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 tag="PARINSTID";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="INSTNAME";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="PARAMID";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 layerTagName = apLayer.TagName;
@@ -885,31 +885,31 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 tag="CLUSTERID";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="PARINSTID";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="LAYER";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="ZONEID";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="MULTID";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 layerTagName = apLayer.TagName;
@@ -925,13 +925,13 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 tag="CLUSTERID";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="IZ";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 layerTagName = apLayer.TagName;
@@ -947,19 +947,19 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 tag="ZONEID";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="ZONENAME";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="ARRAYMULT";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 layerTagName = apLayer.TagName;
@@ -975,25 +975,25 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 tag="MULTID";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="MULTNAME";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistYes;
+                apField.MustExist = (short)ApFieldMustExist.apFMERequired;
                 apFields.Add(ref apField, ref tag);
 
                 tag="ARRAYMULT";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 tag="FUNCTION";
                 apField = new ApFieldClass();
                 apField.TagName = tag;
-                apField.MustExist = (short)esriApMustExistType.esriApMustExistEither;
+                apField.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 apFields.Add(ref apField, ref tag);
 
                 layerTagName = apLayer.TagName;

@@ -522,27 +522,27 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "HDRY";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        // minYes means the field must be present; minYesOrNull fields may be missing without the
-        // lookup reporting an error.
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        // apFMERequired means the field must be present; apFMEOptional fields may be missing
+        // without the lookup reporting an error.
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "WETFCT";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "IWETIT";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "IHDWET";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = aLayer.TagName;
@@ -561,79 +561,79 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "LAYER";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "LAYTYP";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "LAYAVG";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "CHANI";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "LAYVKA";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "LAYWET";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "AM_HK";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "AM_HANI";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "AM_VKA";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "AM_SS";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "AM_SY";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "AM_WETDRY";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "AM_VKCB";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = aLayer.TagName;
@@ -651,49 +651,49 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "IJK";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "HK";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "HANI";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "VKA";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "SS";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "SY";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "WETDRY";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "VKCB";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = aLayer.TagName;
@@ -712,51 +712,51 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "IBCFCB";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         // - No null allowed
         addFieldKey = "ILPFCB";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         // - Includes optional fields
         addFieldKey = "IRIVCB";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "IWELCB";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "IDRNCB";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "IGHBCB";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "IRCHCB";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "IEVTCB";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = aLayer.TagName;
@@ -774,38 +774,38 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "NLAY";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // Yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // Yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "NROW";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // Yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // Yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "NCOL";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // Yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // Yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         // - Includes optional fields
         addFieldKey = "ITMUNI";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "LENUNI";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "REFTIME";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = aLayer.TagName;
@@ -823,31 +823,31 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "LAYER";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "LAYCBD";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "AM_TOPELEV";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "AM_BOTMELEV";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "AM_BOTMELEVCBD";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = aLayer.TagName;
@@ -865,98 +865,98 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "SPID";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "PERLEN";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "NSTP";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "TSMULT";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "SSORTR";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         // - Includes optional fields
         addFieldKey = "RIV_ITMP";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "WEL_ITMP";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "DRN_ITMP";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "GHB_ITMP";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "CHD_ITMP";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "RCH_INRECH";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "RCH_INIRCH";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "EVT_INSURF";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "EVT_INEVTR";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "EVT_INEXDP";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "EVT_INIEVT";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = aLayer.TagName;
@@ -974,104 +974,104 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "PARAMID";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "PARNAM";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "PARTYPE";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         // - Includes optional fields
         addFieldKey = "TABLECODE";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "FIELDCODE";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "PARVAL";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "B";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "KEYVAL";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "BL";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "BU";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "BSCAL";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "LN";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "ISENS";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "LOGINTERP";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "LOGMINVAL";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "TIED";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "SOURCE";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = aLayer.TagName;
@@ -1089,19 +1089,19 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "PARINSTID";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "INSTNAME";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "PARAMID";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = aLayer.TagName;
@@ -1119,13 +1119,13 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "CLUSTERID";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "PARINSTID";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         // LAYER is declared optional in the field requirements, yet its index is required below
@@ -1134,19 +1134,19 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "LAYER";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "ZONEID";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "MULTID";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = aLayer.TagName;
@@ -1164,13 +1164,13 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "CLUSTERID";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "IZ";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = aLayer.TagName;
@@ -1188,19 +1188,19 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "ZONEID";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "ZONENAME";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "ARRAYMULT";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = aLayer.TagName;
@@ -1218,25 +1218,25 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
         addFieldKey = "MULTID";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "MULTNAME";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYes; // yes
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMERequired; // yes
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "ARRAYMULT";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = "FUNCTION";
         aLayerField = new ApFramework9.ApFieldClass();
         aLayerField.TagName = addFieldKey;
-        aLayerField.MustExist = (short)ApFramework9.EnumApFields.minYesOrNull; // yes or null
+        aLayerField.MustExist = (short)ApFramework9.ApFieldMustExist.apFMEOptional; // yes or null
         aLayerFields.Add(aLayerField, addFieldKey);
 
         addFieldKey = aLayer.TagName;
@@ -1248,7 +1248,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
 
         string tempErrorInfo = "";
         // This resolves each declared layer against the project configuration and the supplied GP
-        // values. Any field marked minYes that cannot be matched is reported through
+        // values. Any field marked apFMERequired that cannot be matched is reported through
         // tempErrorInfo, which is checked right after.
         ESRI.APWR.ArcHydroGPTools.ApConfigGP.GetApLayersByGPValueCollection(ref m_apProgMgr, m_configNodeName,
                                                                          m_ahProjName, aLayers, aLayerProperties, ref tempErrorInfo);
