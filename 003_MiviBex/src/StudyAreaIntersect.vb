@@ -217,7 +217,7 @@ Public Class StudyAreaIntersect
                 errorMsg = "Problem with input themes.  Operation cancelled!"
                 ' Error number 20000 ends the command quietly. Any other number is raised and
                 ' shown to the user.
-                If errCurrent.Number <> 20000 Then
+                If errCurrent.Number <> ApFramework9.ApConstants.W_NOTCREATEDSUCESS Then
                     errorMsg = errCurrent.toString & " " & errorMsg
                     Dim dex As ApplicationException = New ApplicationException(errorMsg)
                     Throw dex

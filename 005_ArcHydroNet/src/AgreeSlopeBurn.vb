@@ -192,7 +192,7 @@ Public Class AgreeSlopeBurn
                         Dim msg As String = "Problem with input themes.  Operation cancelled!"
                         ' Error 20000 ends the command with no message. Any other error is raised
                         ' with its own text.
-                        If oError.Number <> 20000 Then
+                        If oError.Number <> ApFramework9.ApConstants.W_NOTCREATEDSUCESS Then
                             msg = oError.toString & " " & msg
                             Dim ex As System.ApplicationException = New System.ApplicationException(msg)
                             Throw ex

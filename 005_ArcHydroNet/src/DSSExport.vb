@@ -86,7 +86,7 @@ Public Class DSSExport
         Catch ex As Exception
             ' A message of exactly 20000 is the cancel code, so a user cancel closes quietly and
             ' any other error is shown.
-            If StrComp(ex.Message, CStr(20000), CompareMethod.Text) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
+            If StrComp(ex.Message, CStr(ApFramework9.ApConstants.W_NOTCREATEDSUCESS), CompareMethod.Text) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
         Finally
 
         End Try
@@ -233,7 +233,7 @@ Public Class DSSExport
                     strError = "Problem with input themes.  Operation cancelled!"
                     ' Error number 20000 means the user cancelled the layer dialog, so it exits
                     ' without a message.
-                    If layerErr.Number <> 20000 Then
+                    If layerErr.Number <> ApFramework9.ApConstants.W_NOTCREATEDSUCESS Then
                         strError = layerErr.toString() & " " & strError
 
                         appErr = New ApplicationException(strError)
@@ -247,7 +247,7 @@ Public Class DSSExport
                     appErr = New ApplicationException(strError)
                     Throw appErr
                 End If
-                If retCode <> 20000 Then
+                If retCode <> ApFramework9.ApConstants.W_NOTCREATEDSUCESS Then
                     ' The export runs only when silent is 0, which is what OnClick passes.
                     If silent = 0 Then
                         retCode = DSSExportPreparationWk(layers, m_caption)
@@ -358,13 +358,13 @@ Public Class DSSExport
             ' If the shared reference was cleared while the modal dialog was open, the export is
             ' treated as cancelled.
             If ApConfigHydro.FRM_DSSEXPORT Is Nothing Then
-                Return 20000
+                Return ApFramework9.ApConstants.W_NOTCREATEDSUCESS
             End If
 
             ApConfigHydro.FRM_DSSEXPORT = FrmDSSDialog
             'Determine if the cancel button was pressed
             If Not ApConfigHydro.FRM_DSSEXPORT.m_bOK Then
-                DSSExportPreparationWk = 20000
+                DSSExportPreparationWk = ApFramework9.ApConstants.W_NOTCREATEDSUCESS
                 ApConfigHydro.FRM_DSSEXPORT = Nothing
                 Exit Function
             End If

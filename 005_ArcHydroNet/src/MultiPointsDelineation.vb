@@ -208,7 +208,7 @@ Public Class MultiPointsDelineation
                     msg = "Problem with input themes.  Operation cancelled!"
                     ' Error 20000 from layer resolution means the user cancelled, so the command
                     ' exits without a message.
-                    If Not (pApError.Number = 20000) Then
+                    If Not (pApError.Number = ApConstants.W_NOTCREATEDSUCESS) Then
                         msg = pApError.toString & " " & msg
                         Throw New System.ApplicationException(msg)
                     Else
@@ -223,7 +223,7 @@ Public Class MultiPointsDelineation
                 Dim totalFeatures As Long = 0
                 Dim processedFeatures As Long = 0
                 Dim result As Long = MultiPointsDelineationWk(pApLayers, m_caption, totalFeatures, processedFeatures, msg)
-                If Not result = 20000 Then
+                If Not result = ApConstants.W_NOTCREATEDSUCESS Then
                     If silent = 0 Then
                         If result = 0 Then
                             MsgBox(msg, MsgBoxStyle.Information, m_caption)
@@ -374,7 +374,7 @@ Public Class MultiPointsDelineation
                 If answer = MsgBoxResult.Cancel Then
                     ' 20000 tells the caller the user cancelled. The cursor is still released in
                     ' Finally.
-                    MultiPointsDelineationWk = 20000
+                    MultiPointsDelineationWk = ApConstants.W_NOTCREATEDSUCESS
                     Exit Function
                 End If
             End If

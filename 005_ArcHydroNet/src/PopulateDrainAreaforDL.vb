@@ -179,7 +179,7 @@ Public Class PopulateDrainAreaforDL
 
                     ' Error number 20000 ends the command without a message. Any other error
                     ' is reported with its text.
-                    If apErr2.Number <> 20000 Then
+                    If apErr2.Number <> ApFramework9.ApConstants.W_NOTCREATEDSUCESS Then
                         msgErr2 = apErr2.toString & " " & msgErr2
                         Throw New System.ApplicationException(msgErr2)
                     End If
