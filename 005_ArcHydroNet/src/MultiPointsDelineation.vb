@@ -441,7 +441,7 @@ Public Class MultiPointsDelineation
                 If IsNumeric(sSrcType) Then
                     outLppt.Value(outLppt.Fields.FindField(pOutSrcTypeField.Name)) = pFeature.Value(nInlSrcTypeField)
                 Else
-                    outLppt.Value(outLppt.Fields.FindField(pOutSrcTypeField.Name)) = 0
+                    outLppt.Value(outLppt.Fields.FindField(pOutSrcTypeField.Name)) = CInt(ApConfigHydro.SrcType.Outlet)
                 End If
                 ' -99 marks the points written in this run. The queries below select them by this
                 ' value, and the loop after delineation replaces it with the polygon's HydroID.
@@ -461,7 +461,7 @@ Public Class MultiPointsDelineation
             pQfilter = New QueryFilterClass
             ' At least one outlet (SrcType 0) must be among this run's points. Inlets alone cannot
             ' be delineated.
-            pQfilter.WhereClause = "SrcType = " & CStr(0) & " and DrainID = -99 "
+            pQfilter.WhereClause = "SrcType = " & CInt(ApConfigHydro.SrcType.Outlet) & " and DrainID = -99 "
             pOutputFcd = New FeatureClassDescriptorClass
             pOutputFcd.Create(pWatershedPointFClass, pQfilter, "SrcType")
             If pOutputFcd.FeatureClass.FeatureCount(pQfilter) < 1 Then
