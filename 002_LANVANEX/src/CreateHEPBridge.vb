@@ -412,8 +412,7 @@ N0_Menu:
                 If theInputLayers Is Nothing Then
                     Dim errMsg As String
                     errMsg = "Problem with input themes.  Operation cancelled!"
-                    Dim ae As New System.ApplicationException(errMsg)
-                    Throw ae
+                    Throw New System.ApplicationException(errMsg)
                 Else
                     m_apLayers = theInputLayers.GetValue(0)
                     If m_apLayers Is Nothing Then
@@ -427,8 +426,7 @@ N0_Menu:
                             Dim errMsg As String = "Problem with input themes.  Operation cancelled!"
                             If errorRtrn.Number <> ApConstants.W_NOTCREATEDSUCESS Then
                                 errMsg = errorRtrn.toString + " " + errMsg
-                                Dim ae As New System.ApplicationException(errMsg)
-                                Throw ae
+                                Throw New System.ApplicationException(errMsg)
                             Else
                                 'do nothing
                             End If
@@ -436,8 +434,7 @@ N0_Menu:
                     Else
                         If m_apLayers.Count = 0 Then
                             Dim errMsg As String = "Problem with input layers,Operation cancelled!"
-                            Dim ae As New System.ApplicationException(errMsg)
-                            Throw ae
+                            Throw New System.ApplicationException(errMsg)
                         Else
                             ' continue
                         End If
