@@ -503,15 +503,15 @@ Public Class ApFunctions
             Else
                 'Only one ring, return current polygon
                 polys = New Collection
-                polys.Add(pPolygon, CStr(0))
-                indexOfMaxPoly = CStr(0)
+                polys.Add(pPolygon, "0")
+                indexOfMaxPoly = "0"
             End If
         Catch ex As Exception
             ' On any error the caller gets a one-item collection holding the input polygon under
             ' key "0", the same shape as the single-ring case.
             polys = New Collection
-            polys.Add(pPolygon, CStr(0))
-            indexOfMaxPoly = CStr(0)
+            polys.Add(pPolygon, "0")
+            indexOfMaxPoly = "0"
             ApConfigBasic.write2Log("ApFunctions.getPolygons: " & ex.ToString, True, aTimer, True)
         End Try
         Return polys

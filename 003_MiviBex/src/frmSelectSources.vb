@@ -188,21 +188,21 @@ Public Class frmSelectSources
             ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName(""), "MiviBex", "Header", txtChartTitle.Text, "")
             ' Check boxes are stored as "1" or "0", the two values PopulateFromXML reads back.
             If chkMap.Checked = True Then
-                sTemp = CStr(1)
+                sTemp = "1"
             Else
-                sTemp = CStr(0)
+                sTemp = "0"
             End If
             ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName(""), "MiviBex", "VisualizeMap", sTemp, "")
             If chkChart.Checked = True Then
-                sTemp = CStr(1)
+                sTemp = "1"
             Else
-                sTemp = CStr(0)
+                sTemp = "0"
             End If
             ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName(""), "MiviBex", "PlotChart", sTemp, "")
             If radUpdateAllLegend.Checked = True Then
-                ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName(""), "MiviBex", "UpdateLegend", CStr(1), "")
+                ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName(""), "MiviBex", "UpdateLegend", "1", "")
             Else
-                ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName(""), "MiviBex", "UpdateLegend", CStr(0), "")
+                ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName(""), "MiviBex", "UpdateLegend", "0", "")
             End If
 
             'ClassificationMethod option
@@ -236,11 +236,11 @@ Public Class frmSelectSources
             ' The checked state is saved even while chkRange is disabled for a "None" background.
             If chkRange.Checked Then
                 ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName(""), "MiviBex", _
-                                                                "DisplayBackgroundRange", CStr(1), "")
+                                                                "DisplayBackgroundRange", "1", "")
 
             Else
                 ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName(""), "MiviBex", _
-                                                        "DisplayBackgroundRange", CStr(0), "")
+                                                        "DisplayBackgroundRange", "0", "")
 
             End If
             ' Stored as "Percent" or "Value". PopulateFromXML reads "Value" back as radTotal.
