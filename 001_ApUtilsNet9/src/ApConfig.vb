@@ -100,7 +100,7 @@ Partial Public Class ApConfig
     Public Shared i As Integer
     Public Shared j As Integer
 
-    ' The shared K_* keys are declared in ApConfig.3.vb and filled by iniConstants.
+    ' The shared K_* keys are declared in ApConfig.ConfigKeys.vb and filled by iniConstants.
 
     '----- DefaultConfigPath gives complete path for DefaultConfig.xml file location
     Public Shared DefaultConfigPath As String
