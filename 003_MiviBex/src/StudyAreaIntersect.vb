@@ -203,8 +203,7 @@ Public Class StudyAreaIntersect
             collectionReturn = ApConfig.apProgMgr.GetApLayersByCollection(apLayersMD, collectionReturn)
             If collectionReturn Is Nothing Then
                 errorMsg = "Problem with input themes.  Operation cancelled!"
-                Dim dex As ApplicationException = New ApplicationException(errorMsg)
-                Throw dex
+                Throw New ApplicationException(errorMsg)
             End If
 
             ' The framework returns the resolved layers under key "0" and an error under key "1".
@@ -219,8 +218,7 @@ Public Class StudyAreaIntersect
                 ' shown to the user.
                 If errCurrent.Number <> ApFramework9.ApConstants.W_NOTCREATEDSUCESS Then
                     errorMsg = errCurrent.toString & " " & errorMsg
-                    Dim dex As ApplicationException = New ApplicationException(errorMsg)
-                    Throw dex
+                    Throw New ApplicationException(errorMsg)
                 End If
                 Exit Function
             End If
@@ -228,8 +226,7 @@ Public Class StudyAreaIntersect
             ' An empty layer set is treated as an input error, not as a silent exit.
             If apLayersMD.Count = 0 Then
                 errorMsg = "Problem with input layers,Operation cancelled!"
-                Dim dex As ApplicationException = New ApplicationException(errorMsg)
-                Throw dex
+                Throw New ApplicationException(errorMsg)
             End If
             n = StudyAreaIntersectWk(apLayersMD, m_caption, msg)
 

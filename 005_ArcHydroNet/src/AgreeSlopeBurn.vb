@@ -181,8 +181,7 @@ Public Class AgreeSlopeBurn
             apLayerCollection = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, apLayerCollection)
             If apLayerCollection Is Nothing Then
                 Dim msg As String = "Problem with input themes.  Operation cancelled!"
-                Dim ex As System.ApplicationException = New System.ApplicationException(msg)
-                Throw ex
+                Throw New System.ApplicationException(msg)
             Else
                 Dim oError As ApFramework9.ApError
                 apLayers = apLayerCollection.GetValue(0)
@@ -194,8 +193,7 @@ Public Class AgreeSlopeBurn
                         ' with its own text.
                         If oError.Number <> ApFramework9.ApConstants.W_NOTCREATEDSUCESS Then
                             msg = oError.toString & " " & msg
-                            Dim ex As System.ApplicationException = New System.ApplicationException(msg)
-                            Throw ex
+                            Throw New System.ApplicationException(msg)
                         Else
                             Exit Sub
                         End If
@@ -203,8 +201,7 @@ Public Class AgreeSlopeBurn
                 Else
                     If apLayers.Count = 0 Then
                         Dim msg As String = "Problem with input layers,Operation cancelled!"
-                        Dim ex As System.ApplicationException = New System.ApplicationException(msg)
-                        Throw ex
+                        Throw New System.ApplicationException(msg)
 
                     End If
 
