@@ -483,17 +483,14 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 //DIS Vars
                 int numi_idx, numj_idx, numk_idx;
                 ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetDISVarsFieldIdx(aLayers, ipDISVarsTable,
-                                                                        out numi_idx, out numj_idx, out numk_idx);
-                if (numi_idx == -1 || numj_idx == -1 || numk_idx == -1)
+                                                                        out numk_idx, out numi_idx, out numj_idx);
+                if (numk_idx == -1 || numi_idx == -1 || numj_idx == -1)
                 {
                     message.AddError(2, "Could not find DISVars table fields.");
                     return;
                 }
                 int numi = -1, numj = -1, numk = -1;
-                // The out arguments come back in k, i, j order (numk, numi, numj), not in the
-                // order of the field indexes passed in; swapping them would pass layer count as
-                // row count to the native writer.
-                if (!ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetDISVarsValues(ipDISVarsTable, numi_idx, numj_idx, numk_idx, out numk, out numi, out numj))
+                if (!ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetDISVarsValues(ipDISVarsTable, numk_idx, numi_idx, numj_idx, out numk, out numi, out numj))
                 {
                     message.AddError(2, "Could not read DISVars table.");
                     return;

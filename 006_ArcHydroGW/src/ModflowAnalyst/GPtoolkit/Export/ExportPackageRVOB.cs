@@ -429,14 +429,11 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 int i_NLAY, i_NROW, i_NCOL;
                 ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetDISVarsFieldIdx(arrLayers, pDISTable, out idx_DIS_nlay, out idx_DIS_nrow, out idx_DIS_ncol);
 
-                // The out parameters come back as NLAY, NCOL, NROW in that order, which differs
-                // from the order of the index arguments before them. Swapping the two out
-                // variables here would silently swap rows and columns in the written file.
-                ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetDISVarsValues(pDISTable, idx_DIS_nlay, idx_DIS_nrow, idx_DIS_ncol, out i_NLAY, out i_NCOL, out i_NROW);
+                ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetDISVarsValues(pDISTable, idx_DIS_nlay, idx_DIS_nrow, idx_DIS_ncol, out i_NLAY, out i_NROW, out i_NCOL);
 
                 // Minus one in any of the three counts means the grid size could not be read from
                 // the DISVars table.
-                if (i_NLAY == -1 || i_NCOL == -1 || i_NROW == -1)
+                if (i_NLAY == -1 || i_NROW == -1 || i_NCOL == -1)
                 {
                     message.AddError(2, "Could not find NLAYER, NCOL, NROW values in DISVars table.");
                     return;
@@ -463,7 +460,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 }
 
                 // export the file
-                if (!fnExportPackageRVOB(szName, szComments, i_NCOL, i_NROW, i_NLAY, pFLOBTable, pFLOBFactorsTable, pOBSTable,
+                if (!fnExportPackageRVOB(szName, szComments, i_NROW, i_NCOL, i_NLAY, pFLOBTable, pFLOBFactorsTable, pOBSTable,
                     idx_flob_flobtype, idx_flob_flobid, idx_flob_obsname, idx_flob_irefsp, idx_flob_toffset, idx_flob_hobs, idx_flob_statistic, idx_flob_statflag,
                     idx_flob_plotsymbol, idx_flobfac_flobid, idx_flobfac_ijk, idx_flobfac_factor,
                     multRV, evfRV, message))

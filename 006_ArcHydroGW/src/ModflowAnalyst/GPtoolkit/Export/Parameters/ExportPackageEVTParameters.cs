@@ -1029,13 +1029,13 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 }
 
                 // The -1 defaults are only placeholders. The values used are the ones written by
-                // GetDISVarsValues, whose out parameters come in the order ncol, nlay, nrow.
+                // GetDISVarsValues.
                 int nlay = -1;
                 int nrow = -1;
                 int ncol = -1;
 
                 if (!SharedFeatures.GetDISVarsValues(in_disvars_table, idx_disvars_nlay, idx_disvars_nrow, 
-					idx_disvars_ncol, out ncol, out nlay, out nrow))
+					idx_disvars_ncol, out nlay, out nrow, out ncol))
                 {
                     message.AddError(2, "Could not read DISVars table.");
                     return;
@@ -1182,7 +1182,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 // arguments by position. Swapping two int indexes would still compile but would
                 // make the worker read the wrong columns. The message and trackcancel objects are
                 // passed so the worker can report its own errors and respond to cancellation.
-                if (!fnExportPackageEVTParams(outFilename, szComments, nevtop, ievtcb, nlay, nrow, ncol,  
+                if (!fnExportPackageEVTParams(outFilename, szComments, nevtop, ievtcb, nrow, ncol, nlay,  
 					in_evtarrays_table, idx_eva_ij, idx_eva_spid, idx_eva_surf, idx_eva_evtr, 
 					idx_eva_expd, idx_eva_ievt, in_evtarraymult_table, idx_evm_spid, idx_evm_am_surf, idx_evm_am_evtr, 
 					idx_evm_am_expd, idx_evm_am_ievt, in_stressperiods_table, idx_spd_spid, idx_spd_evt_insurf, idx_spd_evt_inevtr, 

@@ -1012,9 +1012,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 int nlay = -1;
                 int nrow = -1;
                 int ncol = -1;
-                // The out arguments are received in the order the helper declares them. They need
-                // not follow the order in which the three index arguments are given.
-                if (!SharedFeatures.GetDISVarsValues(disVarsTable, dis_nlay_fldIdx, dis_nrow_fldIdx, dis_ncol_fldIdx, out ncol, out nlay, out nrow))
+                if (!SharedFeatures.GetDISVarsValues(disVarsTable, dis_nlay_fldIdx, dis_nrow_fldIdx, dis_ncol_fldIdx, out nlay, out nrow, out ncol))
                 {
                     message.AddError(2, "Could not read DISVars table.");
                     return;
@@ -1179,7 +1177,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 // matches arguments by position, not by name.
                 bool boolRes = fnExportPackageRCHParams(filename, comments,
                                                         nrchop, irchcb,
-                                                        nlay, nrow, ncol,
+                                                        nrow, ncol, nlay,
                                                         rchArraysTable,
                                                         rcaTablefld_ij,
                                                         rcaTablefld_spID,
