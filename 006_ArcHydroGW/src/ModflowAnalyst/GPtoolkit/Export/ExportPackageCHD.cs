@@ -366,25 +366,23 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 // output file is a text file: strFilename
 
                 // Get the fields indexes in the CHD, STRESSPERIODS, and DISVARS tables.
-                int nIdxJSpacing, nIdxJSpacing2, nIdxNJS;
+                int nIdxNLAY, nIdxNROW, nIdxNCOL;
                 // Each index is -1 when its field is not found.
                 ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetDISVarsFieldIdx(pApLayers, pTableDisVars,
-                    out nIdxJSpacing, out nIdxJSpacing2, out nIdxNJS);
+                    out nIdxNLAY, out nIdxNROW, out nIdxNCOL);
 
-                if (nIdxJSpacing == -1 || nIdxJSpacing2 == -1 || nIdxNJS == -1)
+                if (nIdxNLAY == -1 || nIdxNROW == -1 || nIdxNCOL == -1)
                 {
                     message.AddError(2, "Could not find DISVars table fields.");
                     return;
                 }
                 // Get the variables in the DISVARS table.
-                int nNodesSpacingDim1 = -1;
-                int nNodesSpacingDim2 = -1;
-                int nNodesNumNodesSpacing = -1;
-                // The three values come back in the order count, dim1, dim2. They are passed to
-                // the native writer in a different order, as numi, numj and numk.
+                int nNumRows = -1;
+                int nNumCols = -1;
+                int nNumLayers = -1;
                 if (!ArcHydroGW.ModflowAnalyst.GPtoolkit.Features.SharedFeatures.GetDISVarsValues(pTableDisVars,
-                    nIdxJSpacing, nIdxJSpacing2, nIdxNJS,
-                    out nNodesNumNodesSpacing, out nNodesSpacingDim1, out nNodesSpacingDim2))
+                    nIdxNLAY, nIdxNROW, nIdxNCOL,
+                    out nNumLayers, out nNumRows, out nNumCols))
                 {
                     message.AddError(2, "Could not read DISVars table.");
                     return;
@@ -430,7 +428,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 // Passing null with index -1 sends no cell-by-cell flag table. The writer gets the
                 // message and trackcancel objects so it can report progress and stop on cancel. A
                 // false return ends the run.
-                if (!fnExportListBc(strFilename, szComments, nNodesSpacingDim1, nNodesSpacingDim2, nNodesNumNodesSpacing,
+                if (!fnExportListBc(strFilename, szComments, nNumRows, nNumCols, nNumLayers,
                     pTable, nIdxIJK, nIdxSPID, arrPrimaryFields, nNumPrimaryFields, arrAuxFields, nAuxFieldCount,
                     null, -1,
                     pTableStressPeriods, nIdxSP_SPID,

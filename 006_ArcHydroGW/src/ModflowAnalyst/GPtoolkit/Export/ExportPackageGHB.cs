@@ -399,12 +399,12 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 					return;
 				}
 
-				int nFieldIdx_i, nFieldIdx_j, nFieldIdx_k;
-				SharedFeatures.GetDISVarsFieldIdx(tempLayers, dbfDISVars, out nFieldIdx_i, out nFieldIdx_j, out nFieldIdx_k);
+				int nFieldIdx_k, nFieldIdx_i, nFieldIdx_j;
+				SharedFeatures.GetDISVarsFieldIdx(tempLayers, dbfDISVars, out nFieldIdx_k, out nFieldIdx_i, out nFieldIdx_j);
 
 				// Any missing grid dimension column aborts the run, since the writer needs all
 				// three sizes.
-				if (nFieldIdx_i == -1 || nFieldIdx_j == -1 || nFieldIdx_k == -1)
+				if (nFieldIdx_k == -1 || nFieldIdx_i == -1 || nFieldIdx_j == -1)
 				{
 					message.AddError(2, "Could not find DISVars table fields.");
 					return;
@@ -414,12 +414,9 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				int numj = -1;
 				int numk = -1;
 
-				// Argument order differs from the field-index call: the outputs come back as numk,
-				// numi, numj, so the layer count lands in numk and rows and columns in numi and
-				// numj.
 				bool bFlag = SharedFeatures.GetDISVarsValues(
 										dbfDISVars,
-										nFieldIdx_i, nFieldIdx_j, nFieldIdx_k,
+										nFieldIdx_k, nFieldIdx_i, nFieldIdx_j,
 										out numk, out numi, out numj);
 
 				if (!bFlag)
