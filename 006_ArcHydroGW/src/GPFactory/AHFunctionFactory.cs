@@ -674,196 +674,133 @@ namespace ArcHydroGW.GPFactory
             switch (Name)
             {
                 case "MakeTimeSeriesStatistics":
-                    IGPFunction gpFunction = new TimeSeriesStatsFunction();
-                    return gpFunction;
+                    return new TimeSeriesStatsFunction();
                 case "AddToRasterSeries":
-                    IGPFunction gpFunction1 = new AddToRasterSeriesFunction();
-                    return gpFunction1;
+                    return new AddToRasterSeriesFunction();
                 case "CreateGroundwaterConfig":
-                    IGPFunction gpFunction2 = new ArcHydroGW.ArcHydro.GPtoolkit.Setup.CreateGWConfigFunction();
-                    return gpFunction2;
+                    return new ArcHydroGW.ArcHydro.GPtoolkit.Setup.CreateGWConfigFunction();
                 case "OpenGroundwaterConfig":
-                    IGPFunction gpFunction3 = new ArcHydroGW.ArcHydro.GPtoolkit.Setup.OpenGWConfigFunction();
-                    return gpFunction3;
+                    return new ArcHydroGW.ArcHydro.GPtoolkit.Setup.OpenGWConfigFunction();
                 case "CreateBoreLines":
-                    IGPFunction gpFunction4 = new CreateBoreLinesFunction();
-                    return gpFunction4;
+                    return new CreateBoreLinesFunction();
                 case "ImportGeoVolumeFromXML":
-                    IGPFunction gpFunction5 = new ImportGeoVolumeFromXMLFunction();
-                    return gpFunction5;
+                    return new ImportGeoVolumeFromXMLFunction();
                 case "ImportGeoSectionFromXML":
-                    IGPFunction gpFunction6 = new ImportGeoSectionFromXMLFunction();
-                    return gpFunction6;
+                    return new ImportGeoSectionFromXMLFunction();
                 case "AddSPStartAndEnd":
-                    IGPFunction gpFunction7 = new AddSPStartEndFunction();
-                    return gpFunction7;
+                    return new AddSPStartEndFunction();
                 case "CreateModflowNode2D":
-                    IGPFunction gpFunction8 = new CreateModflowNode2DFunction();
-                    return gpFunction8;
+                    return new CreateModflowNode2DFunction();
                 case "BuildBoundaryRectangle":
-                    IGPFunction gpFunction9 = new BuildBoundaryRectangleFunction();
-                    return gpFunction9;
+                    return new BuildBoundaryRectangleFunction();
                 case "AddOutputFile":
-                    IGPFunction gpFunction10 = new AddOutputFileFunction();
-                    return gpFunction10;
+                    return new AddOutputFileFunction();
                 case "FillOutputArrays":
-                    IGPFunction gpFunction11 = new FillOutputArraysFunction();
-                    return gpFunction11;
+                    return new FillOutputArraysFunction();
                 case "IBOUNDToPolygon":
-                    IGPFunction gpFunction12 = new IBOUNDToPolygonFunction();
-                    return gpFunction12;
+                    return new IBOUNDToPolygonFunction();
                 case "ImportMODFLOWTables":
-                    IGPFunction gpFunction13 = new ImportModflowTablesFunction();
-                    return gpFunction13;
+                    return new ImportModflowTablesFunction();
                 case "ImportMODFLOWModel":
-                    IGPFunction gpFunction14 = new ImportMODFLOWModelFunction();
-                    return gpFunction14;
+                    return new ImportMODFLOWModelFunction();
                 case "DISToBoundary":
-                    IGPFunction gpFunction15 = new DISToBoundaryFunction();
-                    return gpFunction15;
+                    return new DISToBoundaryFunction();
                 case "MakeMODFLOWFeatureLayer":
                     // This class name lacks the "Function" suffix the others use, but it is still
                     // the implementation for "MakeMODFLOWFeatureLayer".
-                    IGPFunction gpFunction16 = new MakeMODFLOWFeatureLayer();
-                    return gpFunction16;
+                    return new MakeMODFLOWFeatureLayer();
                 case "BoundaryToDIS":
-                    IGPFunction gpFunction17 = new BoundaryToDISFunction();
-                    return gpFunction17;
+                    return new BoundaryToDISFunction();
                 case "BoundaryToDISRefinePoints":
-                    IGPFunction gpFunction18 = new BoundaryToDISRefineFunction();
-                    return gpFunction18;
+                    return new BoundaryToDISRefineFunction();
                 case "CreateMODFLOWCell2D":
-                    IGPFunction gpFunction20 = new CreateModflowCell2DFunction();
-                    return gpFunction20;
+                    return new CreateModflowCell2DFunction();
                 case "CreateMODFLOWCell3D":
-                    IGPFunction gpFunction22 = new CreateModflowCell3DFunction();
-                    return gpFunction22;
+                    return new CreateModflowCell3DFunction();
                 case "ImportModflowOutput":
-                    IGPFunction gpFunction25 = new ImportModflowOutputFunction();
-                    return gpFunction25;
+                    return new ImportModflowOutputFunction();
                 case "CreateCellIndexTable":
-                    IGPFunction gpFunction31 = new CreateCellIndexFunction();
-                    return gpFunction31;
+                    return new CreateCellIndexFunction();
                 case "DeleteMODFLOWTables":
-                    IGPFunction gpFunction32 = new DeleteModflowTablesFunction();
-                    return gpFunction32;
+                    return new DeleteModflowTablesFunction();
                 case "CreateMODFLOWNode3D":
-                    IGPFunction gpFunction33 = new CreateModflowNode3DFunction();
-                    return gpFunction33;
+                    return new CreateModflowNode3DFunction();
                 case "RastersToGeoVolumes":
-                    IGPFunction gpFunction34 = new RastersToGeoVolumes();
-                    return gpFunction34;
+                    return new RastersToGeoVolumes();
                 case "DummyCommand":
-                    IGPFunction gpFunction35 = new DummyCommand();
-                    return gpFunction35;
+                    return new DummyCommand();
                 case "AddAbsoluteTime":
-                    IGPFunction gpFunction36 = new AddAbsoluteTimeFunction();
-                    return gpFunction36;
+                    return new AddAbsoluteTimeFunction();
                 case "LinesToMODFLOW":
-                    IGPFunction gpFunction37 = new LinesToMODFLOW();
-                    return gpFunction37;
+                    return new LinesToMODFLOW();
                 case "PointsToMODFLOW":
-                    IGPFunction gpFunction38 = new PointsToMODFLOW();
-                    return gpFunction38;
+                    return new PointsToMODFLOW();
                 case "PolygonsToMODFLOW":
-                    IGPFunction gpFunction39 = new PolygonsToMODFLOW();
-                    return gpFunction39;
+                    return new PolygonsToMODFLOW();
                 case "MODFLOWArrayFromPolygons":
-                    IGPFunction gpFunction40 = new MODFLOWArrayFromPolygons();
-                    return gpFunction40;
+                    return new MODFLOWArrayFromPolygons();
                 case "MODFLOWArrayFromRaster":
-                    IGPFunction gpFunction41 = new MODFLOWArrayFromRaster();
-                    return gpFunction41;
+                    return new MODFLOWArrayFromRaster();
                 case "CreateMODFLOWFeatures":
-                    IGPFunction gpFunction42 = new CreateMODFLOWFeatures();
-                    return gpFunction42;
+                    return new CreateMODFLOWFeatures();
                 case "ExportDISFile":
-                    IGPFunction gpFunction43 = new ExportDisFileFunction();
-                    return gpFunction43;
+                    return new ExportDisFileFunction();
                 case "ExportPackageBasic":
-                    IGPFunction gpFunction44 = new ExportPackageBasicFunction();
-                    return gpFunction44;
+                    return new ExportPackageBasicFunction();
                 case "ExportPackageBCF":
-                    IGPFunction gpFunction45 = new ExportPackageBCF();
-                    return gpFunction45;
+                    return new ExportPackageBCF();
                 case "ExportPackageLPF":
-                    IGPFunction gpFunction46 = new ExportPackageLpfFunction();
-                    return gpFunction46;
+                    return new ExportPackageLpfFunction();
                 case "ExportPackageEVT":
-                    IGPFunction gpFunction47 = new ExportPackageEVT();
-                    return gpFunction47;
+                    return new ExportPackageEVT();
                 case "ExportPackageRecharge":
-                    IGPFunction gpFunction48 = new ExportPackageRechargeFunction();
-                    return gpFunction48;
+                    return new ExportPackageRechargeFunction();
                 case "ExportNameFile":
-                    IGPFunction gpFunction49 = new ExportNameFile();
-                    return gpFunction49;
+                    return new ExportNameFile();
                 case "ExportOutputControl":
-                    IGPFunction gpFunction50 = new ExportOutputControl();
-                    return gpFunction50;
+                    return new ExportOutputControl();
                 case "ExportMLTFile":
-                    IGPFunction gpFunction51 = new ExportMLTFile();
-                    return gpFunction51;
+                    return new ExportMLTFile();
                 case "ExportZONFile":
-                    IGPFunction gpFunction52 = new ExportZONFile();
-                    return gpFunction52;
+                    return new ExportZONFile();
                 case "ExportPackagePES":
-                    IGPFunction gpFunction53 = new ExportPackagePES();
-                    return gpFunction53;
+                    return new ExportPackagePES();
                 case "ExportPackageLPFParameters":
-                    IGPFunction gpFunction54 = new ExportPackageLPFParameters();
-                    return gpFunction54;
+                    return new ExportPackageLPFParameters();
                 case "ExportPackageEVTParameters":
-                    IGPFunction gpFunction55 = new ExportPackageEVTParameters();
-                    return gpFunction55;
+                    return new ExportPackageEVTParameters();
                 case "ExportPackageRCHParameters":
-                    IGPFunction gpFunction56 = new ExportPackageRCHParameters();
-                    return gpFunction56;
+                    return new ExportPackageRCHParameters();
                 case "ExportPackageHFB":
-                    IGPFunction gpFunction57 = new ExportPackageHFB();
-                    return gpFunction57;
+                    return new ExportPackageHFB();
                 case "ExportPackageCHOB":
-                    IGPFunction gpFunction58 = new ExportPackageCHOB();
-                    return gpFunction58;
+                    return new ExportPackageCHOB();
                 case "ExportPackageDROB":
-                    IGPFunction gpFunction59 = new ExportPackageDROB();
-                    return gpFunction59;
+                    return new ExportPackageDROB();
                 case "ExportPackageRVOB":
-                    IGPFunction gpFunction60 = new ExportPackageRVOB();
-                    return gpFunction60;
+                    return new ExportPackageRVOB();
                 case "ExportPackageRiver":
-                    IGPFunction gpFunction61 = new ExportPackageRiver();
-                    return gpFunction61;
+                    return new ExportPackageRiver();
                 case "ExportPackageDrain":
-                    IGPFunction gpFunction62 = new ExportPackageDrain();
-                    return gpFunction62;
+                    return new ExportPackageDrain();
                 case "ExportPackageGHB":
-                    IGPFunction gpFunction63 = new ExportPackageGHB();
-                    return gpFunction63;
+                    return new ExportPackageGHB();
                 case "ExportPackageWell":
-                    IGPFunction gpFunction64 = new ExportPackageWell();
-                    return gpFunction64;
+                    return new ExportPackageWell();
                 case "ExportPackageCHD":
-                    IGPFunction gpFunction65 = new ExportPackageCHD();
-                    return gpFunction65;
+                    return new ExportPackageCHD();
                 case "ExportSolverDE4":
-                    IGPFunction gpFunction66 = new ExportSolverDE4();
-                    return gpFunction66;
+                    return new ExportSolverDE4();
                 case "ExportSolverGMG":
-                    IGPFunction gpFunction67 = new ExportSolverGMG();
-                    return gpFunction67;
+                    return new ExportSolverGMG();
                 case "ExportSolverLMG":
-                    IGPFunction gpFunction68 = new ExportSolverLMG();
-                    return gpFunction68;
+                    return new ExportSolverLMG();
                 case "ExportSolverPCG":
-                    IGPFunction gpFunction69 = new ExportSolverPCG();
-                    return gpFunction69;
+                    return new ExportSolverPCG();
                 case "ExportSolverSIP":
-                    IGPFunction gpFunction70 = new ExportSolverSIP();
-                    return gpFunction70;
+                    return new ExportSolverSIP();
                 case "ExportSolverSOR":
-                    IGPFunction gpFunction71 = new ExportSolverSOR();
-                    return gpFunction71;
+                    return new ExportSolverSOR();
                 default:
                     return null;
             }
@@ -877,7 +814,6 @@ namespace ArcHydroGW.GPFactory
         {
             try
             {
-                ESRI.ArcGIS.Geoprocessing.IEnumGPEnvironment enumEnv;
                 //create a new array for the enumerated list of geoprocessing environment
                 ESRI.ArcGIS.esriSystem.IArray array = new ESRI.ArcGIS.Geoprocessing.EnumGPEnvironmentClass();
 
@@ -948,8 +884,7 @@ namespace ArcHydroGW.GPFactory
 
                 // EnumGPEnvironmentClass serves as both the array being filled and the enumeration
                 // that is returned.
-                enumEnv = (ESRI.ArcGIS.Geoprocessing.IEnumGPEnvironment)array;
-                return enumEnv;
+                return (ESRI.ArcGIS.Geoprocessing.IEnumGPEnvironment)array;
             }
             catch (Exception ex)
             {
