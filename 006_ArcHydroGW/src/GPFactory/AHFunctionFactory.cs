@@ -899,7 +899,6 @@ namespace ArcHydroGW.GPFactory
         /// </summary>
         public ESRI.ArcGIS.Geodatabase.IGPName GetFunctionName(string Name)
         {
-            IGPFunctionName gpFunctionName = new GPFunctionNameClass();
             switch (Name)
             {
                 case "MakeTimeSeriesStatistics":
