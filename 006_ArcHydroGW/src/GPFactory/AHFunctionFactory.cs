@@ -864,7 +864,7 @@ namespace ArcHydroGW.GPFactory
                 ah_environment.DataType = (IGPDataType)new ESRI.ArcGIS.DataSourcesFile.DEFileTypeClass();
                 // The default value is the temp copy made above. It is the same path on every
                 // call, so all sessions share one untitled document.
-                ah_environment.Value = ah_environment.DataType.CreateValue(sTemp + "UntitledGW.ahd" ); ;
+                ah_environment.Value = ah_environment.DataType.CreateValue(sTemp + "UntitledGW.ahd" );
                 // DisplayOrder places the document setting before the project name (1, then 2).
                 ah_environment.DisplayOrder = 1;
                 ah_environment.Domain = (IGPDomain)FileDomain;
