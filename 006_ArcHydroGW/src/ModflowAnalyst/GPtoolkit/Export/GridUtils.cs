@@ -70,7 +70,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 
 				// Sized with the same empty filter the sort uses, so each sorted row has a slot.
 				a_ids = new Int32[a_cell2D.FeatureCount(t_queryFilter)];
-				ICursor t_myCursor = t_sortFilter.Rows; ;
+				ICursor t_myCursor = t_sortFilter.Rows;
 				IRow t_feature = t_myCursor.NextRow();
 				int t_counter = 0;
 				while (t_feature != null)

@@ -317,7 +317,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
         }
 
         // Basic Table
-        int basic_idx_ijk = -1, basic_idx_ibound = -1, basic_idx_strt = -1; ;
+        int basic_idx_ijk = -1, basic_idx_ibound = -1, basic_idx_strt = -1;
         SharedFeatures.GetBasicFieldIdx(pLayers, pBasicTable, out basic_idx_ijk, out basic_idx_ibound, out basic_idx_strt);
 
         // STRT is looked up but not required; only IJK and IBOUND are checked here.
