@@ -460,8 +460,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 					// Environment settings choose the document and project. An empty document
 					// falls back to the default GW XML file, and an empty project name is kept as
 					// "".
-					m_ahdName   = (string)(object)m_gp.GetEnvironmentValue("ahgwdocument");
-					m_ahProjName    = (string)(object)m_gp.GetEnvironmentValue("ahgwprojectname");
+					m_ahdName   = (string)m_gp.GetEnvironmentValue("ahgwdocument");
+					m_ahProjName    = (string)m_gp.GetEnvironmentValue("ahgwprojectname");
 					if (m_ahdName == null || (m_ahdName.Length==0)) {m_ahdName = GWConfig.GWConfig.GWXMlFile();}
 					if (m_ahProjName == null || (m_ahProjName.Length==0)) {m_ahProjName = "";}
 
