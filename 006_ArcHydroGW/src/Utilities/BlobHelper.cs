@@ -37,7 +37,7 @@ namespace ArcHydroGW.Utilities
             memBlob.LoadFromFile(a_filename);
             if (memBlob == null) return missing;
 
-            return (object)memBlob;
+            return memBlob;
         }
 
         // Loads the BLOB from a file into a MemoryBlobStream object

@@ -747,7 +747,7 @@ namespace ArcHydroGW.ArcHydro.TimeSeries
                     }
 
                     pSer.Name = ValueText;
-                    pSer.SourceData = (object)pTSTable;
+                    pSer.SourceData = pTSTable;
                     pSer.SetField(0, pDateTimeField);
                     pSer.SetField(1, pValueDisplayField);
 
@@ -773,7 +773,7 @@ namespace ArcHydroGW.ArcHydro.TimeSeries
                     {
                         pWindow = new DataGraphWindowClass();
                         pWindow.DataGraphBase = pGraph;
-                        pWindow.Application = (object)m_application;
+                        pWindow.Application = m_application;
                         pWindow.Show(true);
                         pDataGraphCollection.AddDataGraph(pGraph);
                     }

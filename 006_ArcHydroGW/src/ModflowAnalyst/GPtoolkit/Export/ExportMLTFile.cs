@@ -431,7 +431,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                     outpath.DisplayName = "Output MLT file";
                     outpath.Name = "out_mlt_file";
                     outpath.ParameterType = esriGPParameterType.esriGPParameterTypeRequired;
-                    parameters.Add((object)outpath);
+                    parameters.Add(outpath);
                     #endregion
 
                     #region Exposed Parameters
@@ -454,7 +454,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                     CommentsParam.Name = "comments";
                     CommentsParam.ParameterType = esriGPParameterType.esriGPParameterTypeOptional;
                     CommentsParam.Category = "Comments";
-                    parameters.Add((object)CommentsParam);
+                    parameters.Add(CommentsParam);
                     #endregion
 
                     return parameters;

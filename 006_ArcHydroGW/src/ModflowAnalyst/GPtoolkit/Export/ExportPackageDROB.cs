@@ -122,7 +122,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				if (aMessage.IsError())
 					{
 						gpParam         = (IGPParameter)paramvalues.get_Element(0);
-						gpParamV        = m_GPUtilities.UnpackGPValue((object)gpParam);
+						gpParamV        = m_GPUtilities.UnpackGPValue(gpParam);
 						apLayer			= ApConfigGP.GetApLayer(ref m_apProgMgr,m_configNodeName,m_ahProjName,"OBSVARS",ref tableTagName);
 						layerGPValue = ApConfigGP.GPValueFromApLayer(tableTagName,apLayer,esriGPParameterDirection.esriGPParameterDirectionInput);
 						m_GPUtilities.PackGPValue(layerGPValue,(object)gpParam);						
@@ -134,7 +134,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				if (aMessage.IsError())
 				{
 					gpParam = (IGPParameter)paramvalues.get_Element(1);
-					gpParamV = m_GPUtilities.UnpackGPValue((object)gpParam);
+					gpParamV = m_GPUtilities.UnpackGPValue(gpParam);
 					apLayer			= ApConfigGP.GetApLayer(ref m_apProgMgr,m_configNodeName,m_ahProjName,"FLOB",ref tableTagName);
 					layerGPValue = ApConfigGP.GPValueFromApLayer(tableTagName,apLayer,esriGPParameterDirection.esriGPParameterDirectionInput);
 					m_GPUtilities.PackGPValue(layerGPValue,(object)gpParam);						
@@ -147,7 +147,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				if (aMessage.IsError())
 				{
 					gpParam = (IGPParameter)paramvalues.get_Element(2);
-					gpParamV = m_GPUtilities.UnpackGPValue((object)gpParam);
+					gpParamV = m_GPUtilities.UnpackGPValue(gpParam);
 					apLayer			= ApConfigGP.GetApLayer(ref m_apProgMgr,m_configNodeName,m_ahProjName,"FLOBFACTORS",ref tableTagName);
 					layerGPValue = ApConfigGP.GPValueFromApLayer(tableTagName,apLayer,esriGPParameterDirection.esriGPParameterDirectionInput);
 					m_GPUtilities.PackGPValue(layerGPValue,(object)gpParam);						
@@ -159,7 +159,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				if (aMessage.IsError())
 				{
 					gpParam = (IGPParameter)paramvalues.get_Element(3);
-					gpParamV = m_GPUtilities.UnpackGPValue((object)gpParam);
+					gpParamV = m_GPUtilities.UnpackGPValue(gpParam);
 					apLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "DISVARS", ref tableTagName);
 					layerGPValue = ApConfigGP.GPValueFromApLayer(tableTagName, apLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 					m_GPUtilities.PackGPValue(layerGPValue, (object)gpParam);
@@ -197,7 +197,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				// Parameter 4 is unpacked because it may hold a variable rather than a direct
 				// value; parameter 5 is read straight from its Value as text.
 				gpParam = (IGPParameter)paramvalues.get_Element(4);
-				gpParamV = m_GPUtilities.UnpackGPValue((object)gpParam);
+				gpParamV = m_GPUtilities.UnpackGPValue(gpParam);
 				string strDROBFile = gpParamV.GetAsText();
 
 				gpParam = (IGPParameter)paramvalues.get_Element(5);
@@ -572,7 +572,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				if (aMessage.IsError())
 				{
 					gpParam = (IGPParameter)paramvalues.get_Element(0);
-					gpParamV = m_GPUtilities.UnpackGPValue((object)gpParam);
+					gpParamV = m_GPUtilities.UnpackGPValue(gpParam);
 					apLayer     = ApConfigGP.GetApLayer(ref m_apProgMgr,m_configNodeName,m_ahProjName,"OBSVARS",ref tableTagName);
 					layerGPValue = ApConfigGP.GPValueFromApLayer(tableTagName,apLayer,esriGPParameterDirection.esriGPParameterDirectionInput);
 					m_GPUtilities.PackGPValue(layerGPValue,(object)gpParam);
@@ -584,7 +584,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				if (aMessage.IsError())
 				{
 					gpParam = (IGPParameter)paramvalues.get_Element(1);
-					gpParamV = m_GPUtilities.UnpackGPValue((object)gpParam);
+					gpParamV = m_GPUtilities.UnpackGPValue(gpParam);
 					apLayer = ApConfigGP.GetApLayer(ref m_apProgMgr,m_configNodeName,m_ahProjName,"FLOB",ref tableTagName);
 					layerGPValue = ApConfigGP.GPValueFromApLayer(tableTagName,apLayer,esriGPParameterDirection.esriGPParameterDirectionInput);
 					m_GPUtilities.PackGPValue(layerGPValue,(object)gpParam);
@@ -597,7 +597,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				if (aMessage.IsError())
 				{
 					gpParam = (IGPParameter)paramvalues.get_Element(2);
-					gpParamV = m_GPUtilities.UnpackGPValue((object)gpParam);
+					gpParamV = m_GPUtilities.UnpackGPValue(gpParam);
 					apLayer = ApConfigGP.GetApLayer(ref m_apProgMgr,m_configNodeName,m_ahProjName,"FLOBFACTORS",ref tableTagName);
 					layerGPValue = ApConfigGP.GPValueFromApLayer(tableTagName,apLayer,esriGPParameterDirection.esriGPParameterDirectionInput);
 					m_GPUtilities.PackGPValue(layerGPValue,(object)gpParam);
@@ -608,7 +608,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 				if (aMessage.IsError())
 				{
 					gpParam = (IGPParameter)paramvalues.get_Element(3);
-					gpParamV = m_GPUtilities.UnpackGPValue((object)gpParam);
+					gpParamV = m_GPUtilities.UnpackGPValue(gpParam);
 					apLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "DISVARS", ref tableTagName);
 					layerGPValue = ApConfigGP.GPValueFromApLayer(tableTagName, apLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
 					m_GPUtilities.PackGPValue(layerGPValue, (object)gpParam);

@@ -245,7 +245,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
 
                 // The hashtable keys must match the layer tag names so that
                 // GetApLayersByGPValueCollection can pair each layer with its input value.
-                htGPValues.Add((object) apLayer.TagName, (object) inGpValue );
+                htGPValues.Add(apLayer.TagName, inGpValue );
 
                 //-------------------------------------------------------
                 apLayer = new ApLayerClass();
@@ -292,7 +292,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 errString = apLayer.TagName;
                 apLayers.Add( ref apLayer, ref errString );
 
-                htGPValues.Add((object) apLayer.TagName, (object) inGpValue1 );
+                htGPValues.Add(apLayer.TagName, inGpValue1 );
                 //-------------------------------------------------------
                 apLayer = new ApLayerClass();
                 apLayer.TagName = "DISVARS";
@@ -314,7 +314,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export
                 errString = apLayer.TagName;
                 apLayers.Add( ref apLayer, ref errString );
 
-                htGPValues.Add((object) apLayer.TagName, (object) inGpValue2 );
+                htGPValues.Add(apLayer.TagName, inGpValue2 );
                 #endregion
 
                 string xmlTable = "";

@@ -82,7 +82,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
         if (gpMessage.IsError())
         {
           gpParam = (IGPParameter)paramvalues.get_Element(7);
-          gpValue = m_GPUtilities.UnpackGPValue((object)gpParam);
+          gpValue = m_GPUtilities.UnpackGPValue(gpParam);
           // Name receives the configured dataset name, which is used to build the value packed
           // into the parameter.
           pLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "CELL2D", ref Name);
@@ -95,7 +95,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
         if (gpMessage.IsError())
         {
           gpParam = (IGPParameter)paramvalues.get_Element(8);
-          gpValue = m_GPUtilities.UnpackGPValue((object)gpParam);
+          gpValue = m_GPUtilities.UnpackGPValue(gpParam);
           pLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "BASIC", ref Name);
           pGPValue = ApConfigGP.GPValueFromApLayer(Name, pLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
           m_GPUtilities.PackGPValue(pGPValue, (object)gpParam);
@@ -106,7 +106,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
         if (gpMessage.IsError())
         {
           gpParam = (IGPParameter)paramvalues.get_Element(9);
-          gpValue = m_GPUtilities.UnpackGPValue((object)gpParam);
+          gpValue = m_GPUtilities.UnpackGPValue(gpParam);
           pLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "CELLINDEX", ref Name);
           pGPValue = ApConfigGP.GPValueFromApLayer(Name, pLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
           m_GPUtilities.PackGPValue(pGPValue, (object)gpParam);
@@ -143,7 +143,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
           return;
 
         gpParam = (IGPParameter)paramvalues.get_Element(0);
-        gpValue = m_GPUtilities.UnpackGPValue((object)gpParam);
+        gpValue = m_GPUtilities.UnpackGPValue(gpParam);
         IFeatureClass m_FClass;
         IQueryFilter m_QFilter = new QueryFilterClass();
         // This yields the feature class and the layer's query filter. The filter is handed to the
@@ -168,7 +168,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
         IGPValue pCellIndexGPValue = null;
         ITable pCellIndexTable = GPUtils.GetParamTableAndGPValue(paramvalues, 9, out pCellIndexGPValue);
 
-        m_GPUtilities.UnpackGPValue((object)paramvalues.get_Element(10));
+        m_GPUtilities.UnpackGPValue(paramvalues.get_Element(10));
 
         //Check to make sure input line layer and cell2d layer have the same spatial reference
         IGeoDataset lineGeodataset = (IGeoDataset)m_FClass;
@@ -683,7 +683,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
       if (gpMessage.IsError())
       {
         gpParam = (IGPParameter)paramvalues.get_Element(7);
-        gpValue = m_GPUtilities.UnpackGPValue((object)gpParam);
+        gpValue = m_GPUtilities.UnpackGPValue(gpParam);
         ApLayer pLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "CELL2D", ref status);
         IGPValue pGPValue = ApConfigGP.GPValueFromApLayer(status, pLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
         m_GPUtilities.PackGPValue(pGPValue, (object)gpParam);
@@ -694,7 +694,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
       if (gpMessage.IsError())
       {
         gpParam = (IGPParameter)paramvalues.get_Element(8);
-        gpValue = m_GPUtilities.UnpackGPValue((object)gpParam);
+        gpValue = m_GPUtilities.UnpackGPValue(gpParam);
         ApLayer pLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "BASIC", ref status);
         IGPValue pGPValue = ApConfigGP.GPValueFromApLayer(status, pLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
         m_GPUtilities.PackGPValue(pGPValue, (object)gpParam);
@@ -705,7 +705,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
       if (gpMessage.IsError())
       {
         gpParam = (IGPParameter)paramvalues.get_Element(9);
-        gpValue = m_GPUtilities.UnpackGPValue((object)gpParam);
+        gpValue = m_GPUtilities.UnpackGPValue(gpParam);
         ApLayer pLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "CELLINDEX", ref status);
         IGPValue pGPValue = ApConfigGP.GPValueFromApLayer(status, pLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
         m_GPUtilities.PackGPValue(pGPValue, (object)gpParam);
@@ -717,7 +717,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
 
       //Clone target table - the output is the input
       gpParam = (IGPParameter)paramvalues.get_Element(2);
-      gpValue = m_GPUtilities.UnpackGPValue((object)gpParam);
+      gpValue = m_GPUtilities.UnpackGPValue(gpParam);
       var pClone = (IClone)gpValue;
       var pNewGPValue = (IGPValue)pClone.Clone();
       gpParam = (IGPParameter)paramvalues.get_Element(10);

@@ -158,7 +158,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(0);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     // When a table parameter fails validation, its value is replaced with the
                     // dataset named for the same tag in the project configuration. This lets a run
@@ -179,7 +179,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(1);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "RCHARRAYS", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -194,7 +194,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(2);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "RCHARRAYMULT", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -210,7 +210,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(3);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "CBFlags", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -225,7 +225,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(4);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "STRESSPERIODS", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -241,7 +241,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(5);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "DISVARS", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -256,7 +256,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(6);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "PARAMS", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -271,7 +271,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(7);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "PARINSTANCES", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -287,7 +287,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(8);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "CLUSTERS", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -302,7 +302,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(9);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "IZ", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -318,7 +318,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(10);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "ZONENAMES", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -333,7 +333,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(11);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "MULTNAMES", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -486,7 +486,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 // Element 12 is the output file parameter. Its text is used as the path of the
                 // file to be written.
                 gpParameter = (IGPParameter)paramvalues.get_Element(12);
-                gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
                 string filename = gpValue.GetAsText();
                 gpParameter = (IGPParameter)paramvalues.get_Element(13);
                 // Element 13 is the optional comments value table. Its text form is handed to the
@@ -1481,7 +1481,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(0);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "RCHVARS", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -1497,7 +1497,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(1);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "RCHARRAYS", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -1513,7 +1513,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(2);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "RCHARRAYMULT", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -1529,7 +1529,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(3);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "CBFlags", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -1544,7 +1544,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(4);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "STRESSPERIODS", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -1560,7 +1560,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(5);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "DISVARS", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -1575,7 +1575,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(6);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "PARAMS", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -1590,7 +1590,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(7);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "PARINSTANCES", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -1606,7 +1606,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(8);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "CLUSTERS", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -1621,7 +1621,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(9);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "IZ", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -1637,7 +1637,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(10);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "ZONENAMES", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
@@ -1652,7 +1652,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Export.Parameters
                 if (gpMessage.IsError())
                 {
                     gpParameter = (ESRI.ArcGIS.Geoprocessing.IGPParameter)paramvalues.get_Element(11);
-                    gpValue = m_GPUtilities.UnpackGPValue((object)gpParameter);
+                    gpValue = m_GPUtilities.UnpackGPValue(gpParameter);
 
                     apLayerRCH = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "MULTNAMES", ref dsName);
                     outGpValueTable = ApConfigGP.GPValueFromApLayer(dsName, apLayerRCH, esriGPParameterDirection.esriGPParameterDirectionInput);
