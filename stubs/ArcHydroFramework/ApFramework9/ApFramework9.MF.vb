@@ -1,27 +1,6 @@
 ' Stand-in for ApFramework9 as the MODFLOW tools call it besides the common members: the
-' spellings of "how a field must exist", the library's default interfaces, and the calls the C#
-' tools make without ByRef.
+' library's default interfaces and the calls the C# tools make without ByRef.
 Namespace ApFramework9
-
-    ''' <summary>A configured field must exist (1) or should exist (3): the MODFLOW tools' spellings.</summary>
-    Public Enum ApFieldMustExistEnum
-        AP_FIELD_SHOULD_EXIST = 3
-    End Enum
-
-    Public Enum esriApConfigFinderItemType
-        apFItemRequired = 1
-        apFItemOptional = 3
-    End Enum
-
-    Public Enum enumMustExist
-        Required = 1
-        ' the identifier fields (HydroID, HYDROCODE, FTYPE ...), which the tools fill when present
-        RequiredId = 3
-    End Enum
-
-    Public Enum ApFieldExistanceRules
-        apFldShouldExist = 3
-    End Enum
 
     ''' <summary>The program manager's default interface.</summary>
     Partial Public Interface _ApProgWorkMgr

@@ -4,12 +4,6 @@ Imports MSXML2
 
 Namespace ApFramework9
 
-    ''' <summary>How a configured field must exist (one spelling per caller).</summary>
-    Public Enum fieldExistsType
-        mayExist = 0
-        mustExist = 1
-    End Enum
-
     Partial Public Class ApXmlMgr
         Public ReadOnly Property DOMDoc As IXMLDOMDocument
             Get

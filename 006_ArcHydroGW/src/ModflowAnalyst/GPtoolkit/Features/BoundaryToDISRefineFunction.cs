@@ -258,25 +258,25 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
 	            inputField.TagName = fieldName;
 	            // Fields marked "should exist" are optional, unlike the MustExist = 1 fields
 	            // above.
-	            inputField.MustExist = (short)ApFieldMustExistEnum.AP_FIELD_SHOULD_EXIST; ;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional; ;
 	            inputFields.Add(ref inputField ,ref fieldName);
 
 	            fieldName = "HydroID";
 	            inputField = new ApFieldClass();
 	            inputField.TagName = fieldName;
-	            inputField.MustExist = (short)ApFieldMustExistEnum.AP_FIELD_SHOULD_EXIST;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional;
 	            inputFields.Add(ref inputField ,ref fieldName);
 
 	            fieldName = "HYDROCODE";
 	            inputField = new ApFieldClass();
 	            inputField.TagName = fieldName;
-	            inputField.MustExist = (short)ApFieldMustExistEnum.AP_FIELD_SHOULD_EXIST;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional;
 	            inputFields.Add(ref inputField ,ref fieldName);
         	
 	            fieldName = "MODELID";
 	            inputField = new ApFieldClass();
 	            inputField.TagName = fieldName;
-	            inputField.MustExist = (short)ApFieldMustExistEnum.AP_FIELD_SHOULD_EXIST;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional;
 	            inputFields.Add(ref inputField ,ref fieldName);
 
 	            fieldName = inputLayer.TagName;
@@ -297,38 +297,38 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
 	            inputField = new ApFieldClass();
 	            inputField.TagName = fieldName;
 
-	            inputField.MustExist = (short)ApFieldMustExistEnum.AP_FIELD_SHOULD_EXIST;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional;
 	            inputFields.Add(ref inputField ,ref fieldName);
 
 	            fieldName = "NROW";
 	            inputField = new ApFieldClass();
 	            inputField.TagName = fieldName;
             	
-	            inputField.MustExist = (short)ApFieldMustExistEnum.AP_FIELD_SHOULD_EXIST;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional;
 	            inputFields.Add(ref inputField ,ref fieldName);
 
 	            fieldName = "NCOL";
 	            inputField = new ApFieldClass();
 	            inputField.TagName = fieldName;
-	            inputField.MustExist = (short)ApFieldMustExistEnum.AP_FIELD_SHOULD_EXIST;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional;
 	            inputFields.Add(ref inputField ,ref fieldName);
 
 	            fieldName = "ITMUNI";
 	            inputField = new ApFieldClass();
 	            inputField.TagName = fieldName;
-	            inputField.MustExist = (short)ApFieldMustExistEnum.AP_FIELD_SHOULD_EXIST;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional;
 	            inputFields.Add(ref inputField ,ref fieldName);
         	
 	            fieldName = "LENUNI";
 	            inputField = new ApFieldClass();
 	            inputField.TagName = fieldName;
-	            inputField.MustExist = (short)ApFieldMustExistEnum.AP_FIELD_SHOULD_EXIST;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional;
 	            inputFields.Add(ref inputField ,ref fieldName);
 
 	            fieldName = "REFTIME";
 	            inputField = new ApFieldClass();
 	            inputField.TagName = fieldName;
-	            inputField.MustExist = (short)ApFieldMustExistEnum.AP_FIELD_SHOULD_EXIST;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional;
 	            inputFields.Add(ref inputField ,ref fieldName);
 
 	            fieldName = inputLayer.TagName;
@@ -348,20 +348,20 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
 	            inputField = new ApFieldClass();
 	            inputField.TagName = fieldName;
 
-	            inputField.MustExist = (short)ApFieldMustExistEnum.AP_FIELD_SHOULD_EXIST;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional;
 	            inputFields.Add(ref inputField ,ref fieldName);
 
 	            fieldName = "NUM";
 	            inputField = new ApFieldClass();
 	            inputField.TagName = fieldName;
             	
-	            inputField.MustExist = (short)ApFieldMustExistEnum.AP_FIELD_SHOULD_EXIST;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional;
 	            inputFields.Add(ref inputField ,ref fieldName);
 
 	            fieldName = "WIDTH";
 	            inputField = new ApFieldClass();
 	            inputField.TagName = fieldName;
-	            inputField.MustExist = (short)ApFieldMustExistEnum.AP_FIELD_SHOULD_EXIST;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional;
 	            inputFields.Add(ref inputField ,ref fieldName);
 
 	            fieldName = inputLayer.TagName;

@@ -303,31 +303,31 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
                 sXMLfldTag = "I";
                 pFieldToAdd = new ApFieldClass();
                 pFieldToAdd.TagName = "I";
-                pFieldToAdd.MustExist = (short)ApFieldExistanceRules.apFldShouldExist;
+                pFieldToAdd.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 pFields.Add(ref pFieldToAdd, ref sXMLfldTag);
 
                 sXMLfldTag = "J";
                 pFieldToAdd = new ApFieldClass();
                 pFieldToAdd.TagName = "J";
-                pFieldToAdd.MustExist = (short)ApFieldExistanceRules.apFldShouldExist;
+                pFieldToAdd.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 pFields.Add(ref pFieldToAdd, ref sXMLfldTag);
 
                 sXMLfldTag = "K";
                 pFieldToAdd = new ApFieldClass();
                 pFieldToAdd.TagName = "K";
-                pFieldToAdd.MustExist = (short)ApFieldExistanceRules.apFldShouldExist;
+                pFieldToAdd.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 pFields.Add(ref pFieldToAdd, ref sXMLfldTag);
 
                 sXMLfldTag = "IJ";
                 pFieldToAdd = new ApFieldClass();
                 pFieldToAdd.TagName = "IJ";
-                pFieldToAdd.MustExist = (short)ApFieldExistanceRules.apFldShouldExist;
+                pFieldToAdd.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 pFields.Add(ref pFieldToAdd, ref sXMLfldTag);
 
                 sXMLfldTag = "IJK";
                 pFieldToAdd = new ApFieldClass();
                 pFieldToAdd.TagName = "IJK";
-                pFieldToAdd.MustExist = (short)ApFieldExistanceRules.apFldShouldExist;
+                pFieldToAdd.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 pFields.Add(ref pFieldToAdd, ref sXMLfldTag);
 
                 sXMLfldTag = pLayerToAdd.TagName;
@@ -346,19 +346,19 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
                 sXMLfldTag = "IJ";
                 pFieldToAdd = new ApFieldClass();
                 pFieldToAdd.TagName = "IJ";
-                pFieldToAdd.MustExist = (short)ApFieldExistanceRules.apFldShouldExist;
+                pFieldToAdd.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 pFields.Add(ref pFieldToAdd, ref sXMLfldTag);
 
                 sXMLfldTag = "HydroID";
                 pFieldToAdd = new ApFieldClass();
                 pFieldToAdd.TagName = "HydroID";
-                pFieldToAdd.MustExist = (short)ApFieldExistanceRules.apFldShouldExist;
+                pFieldToAdd.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 pFields.Add(ref pFieldToAdd, ref sXMLfldTag);
 
                 sXMLfldTag = "HYDROCODE";
                 pFieldToAdd = new ApFieldClass();
                 pFieldToAdd.TagName = "HYDROCODE";
-                pFieldToAdd.MustExist = (short)ApFieldExistanceRules.apFldShouldExist;
+                pFieldToAdd.MustExist = (short)ApFieldMustExist.apFMEOptional;
                 pFields.Add(ref pFieldToAdd, ref sXMLfldTag);
 
                 sXMLfldTag = pLayerToAdd.TagName;
