@@ -297,7 +297,7 @@ namespace ArcHydroGW.ArcHydro.Forms
 							pMxDoc.UpdateContents();
 							pMxDoc.ActiveView.Refresh();
 
-							Marshal.ReleaseComObject ((object) pMxDoc);
+							Marshal.ReleaseComObject(pMxDoc);
 						}
 						else if (m_application.Document is ISxDocument)
 						{
@@ -309,7 +309,7 @@ namespace ArcHydroGW.ArcHydro.Forms
 							activeView.PartialRefresh(esriViewDrawPhase.esriViewGeography, 
 								pFeatureLayer, null);
 
-							Marshal.ReleaseComObject((object) pSxDoc);
+							Marshal.ReleaseComObject(pSxDoc);
 						}
 					}
 				}
@@ -630,7 +630,7 @@ namespace ArcHydroGW.ArcHydro.Forms
 					layers.Add(pLayer);
 				}
 
-				Marshal.ReleaseComObject ((object)pMxDoc);
+				Marshal.ReleaseComObject(pMxDoc);
 			}
 			else if (m_application.Document is ISxDocument)
 			{
@@ -696,7 +696,7 @@ namespace ArcHydroGW.ArcHydro.Forms
 					}
 				}
 
-				Marshal.ReleaseComObject ((object) pMxDoc);
+				Marshal.ReleaseComObject(pMxDoc);
 			}
 			else if (m_application.Document is ISxDocument)
 			{

@@ -287,7 +287,7 @@ namespace ArcHydroGW.ArcHydro.Import
                         {
                             float data = (float)temp.m_scalar[k];
                             ArrayList p = (ArrayList)a_scalar[k];
-                            p.Add((object)data);
+                            p.Add(data);
                             a_scalar[k] = p;
 
                         }

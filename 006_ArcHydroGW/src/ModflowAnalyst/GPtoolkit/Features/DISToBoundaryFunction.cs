@@ -103,7 +103,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 if (pMsg.IsError())
                 {
                     pGPParam = (IGPParameter)paramvalues.get_Element(0);
-                    m_GPUtilities.UnpackGPValue((object)pGPParam);
+                    m_GPUtilities.UnpackGPValue(pGPParam);
                     pApLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "DISVARS", ref lPath);
                     pGPValue = ApConfigGP.GPValueFromApLayer(lPath, pApLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
                     m_GPUtilities.PackGPValue(pGPValue, (object)pGPParam);
@@ -113,7 +113,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 if (pMsg.IsError())
                 {
                     pGPParam = (IGPParameter)paramvalues.get_Element(1);
-                    m_GPUtilities.UnpackGPValue((object)pGPParam);
+                    m_GPUtilities.UnpackGPValue(pGPParam);
                     pApLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "DELRC", ref lPath);
                     pGPValue = ApConfigGP.GPValueFromApLayer(lPath, pApLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
                     m_GPUtilities.PackGPValue(pGPValue, (object)pGPParam);
@@ -123,7 +123,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 if (pMsg.IsError())
                 {
                     pGPParam = (IGPParameter)paramvalues.get_Element(5);
-                    m_GPUtilities.UnpackGPValue((object)pGPParam);
+                    m_GPUtilities.UnpackGPValue(pGPParam);
                     pApLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "BOUNDARY", ref lPath);
                     pGPValue = ApConfigGP.GPValueFromApLayer(lPath, pApLayer, esriGPParameterDirection.esriGPParameterDirectionOutput);
                     m_GPUtilities.PackGPValue(pGPValue, (object)pGPParam);
@@ -169,7 +169,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 // in_disvars, 1 in_delrc, 2 origin_x, 3 origin_y, 4 angle, 5 out_boundary.
                 // Reordering ParameterInfo means changing every index here and in Validate.
                 pGPParam = (IGPParameter)paramvalues.get_Element(0);
-                IGPValue pInDISVarsValue = m_GPUtilities.UnpackGPValue((object)pGPParam);
+                IGPValue pInDISVarsValue = m_GPUtilities.UnpackGPValue(pGPParam);
 
                 IDataset pDataset = m_GPUtilities.OpenDataset(pInDISVarsValue);
                 ITable ipDISVarsTable = (ITable)pDataset;
@@ -182,7 +182,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 }
 
                 pGPParam = (IGPParameter)paramvalues.get_Element(1);
-                IGPValue pInDELRCValue = m_GPUtilities.UnpackGPValue((object)pGPParam);
+                IGPValue pInDELRCValue = m_GPUtilities.UnpackGPValue(pGPParam);
 
                 IDataset pDataset2 = m_GPUtilities.OpenDataset(pInDELRCValue);
                 ITable ipDELRCTable = (ITable)pDataset2;
@@ -194,7 +194,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 // The output parameter object is kept so it can be repacked with the resolved
                 // layer after the run.
                 IGPParameter pOutBoundaryParam = (IGPParameter)paramvalues.get_Element(5);
-                IGPValue pOutBoundaryValue = m_GPUtilities.UnpackGPValue((object)pOutBoundaryParam);
+                IGPValue pOutBoundaryValue = m_GPUtilities.UnpackGPValue(pOutBoundaryParam);
 
                 IFeatureClass ipBoundaryFC = null;
                 string strBoundaryFC = pOutBoundaryValue.GetAsText();
@@ -528,7 +528,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                         // from the BOUNDARY lookup as its location.
                         pGPParam = ApConfigGP.GetGPParameterFromApLayer("", pApLayer, "in_disvars", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired);
                         pGPParam.DisplayName = "Input DISVars Table";
-                        paramArray.Add((object)pGPParam);
+                        paramArray.Add(pGPParam);
                     }
                     pApLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "DELRC", ref lPath);
                     if (pApLayer == null)
@@ -539,7 +539,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                     {
                         pGPParam = ApConfigGP.GetGPParameterFromApLayer("", pApLayer, "in_delrc", esriGPParameterDirection.esriGPParameterDirectionInput, esriGPParameterType.esriGPParameterTypeRequired);
                         pGPParam.DisplayName = "Input DELRC Table";
-                        paramArray.Add((object)pGPParam);
+                        paramArray.Add(pGPParam);
                     }
 
                     pGPParam = new GPParameterClass();
@@ -550,7 +550,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                     pGPParam.Name = "origin_x";
                     pGPParam.ParameterType = (esriGPParameterType)esriGPParameterType.esriGPParameterTypeRequired;
 
-                    paramArray.Add((object)pGPParam);
+                    paramArray.Add(pGPParam);
 
                     pGPParam = new GPParameterClass();
                     pGPParam.DataType = (IGPDataType)new GPDoubleTypeClass();
@@ -560,7 +560,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                     pGPParam.Name = "origin_y";
                     pGPParam.ParameterType = (esriGPParameterType)esriGPParameterType.esriGPParameterTypeRequired;
 
-                    paramArray.Add((object)pGPParam);
+                    paramArray.Add(pGPParam);
 
                     pGPParam = new GPParameterClass();
                     pGPParam.DataType = (IGPDataType)new GPDoubleTypeClass();
@@ -579,7 +579,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                     pGPParam.ParameterType = (esriGPParameterType)esriGPParameterType.esriGPParameterTypeRequired;
                     pGPParam.Domain = (IGPDomain)pGPNumDomain;
 
-                    paramArray.Add((object)pGPParam);
+                    paramArray.Add(pGPParam);
 
                     pApLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "BOUNDARY", ref lPath);
                     if (pApLayer == null)
@@ -589,7 +589,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
 
                     pGPParam = ApConfigGP.GetGPParameterFromApLayer(lPath, pApLayer, "out_boundary", esriGPParameterDirection.esriGPParameterDirectionOutput, esriGPParameterType.esriGPParameterTypeRequired);
                     pGPParam.DisplayName = "Output Boundary Features";
-                    paramArray.Add((object)pGPParam);
+                    paramArray.Add(pGPParam);
 
                     return paramArray;
                 }
@@ -628,7 +628,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 if (pMsg.IsError())
                 {
                     pGPParam = (IGPParameter)paramvalues.get_Element(0);
-                    m_GPUtilities.UnpackGPValue((object)pGPParam);
+                    m_GPUtilities.UnpackGPValue(pGPParam);
                     pApLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "DISVARS", ref lPath);
                     pGPValue = ApConfigGP.GPValueFromApLayer(lPath, pApLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
                     m_GPUtilities.PackGPValue(pGPValue, (object)pGPParam);
@@ -638,7 +638,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 if (pMsg.IsError())
                 {
                     pGPParam = (IGPParameter)paramvalues.get_Element(1);
-                    m_GPUtilities.UnpackGPValue((object)pGPParam);
+                    m_GPUtilities.UnpackGPValue(pGPParam);
                     pApLayer = ApConfigGP.GetApLayer(ref m_apProgMgr, m_configNodeName, m_ahProjName, "DELRC", ref lPath);
                     pGPValue = ApConfigGP.GPValueFromApLayer(lPath, pApLayer, esriGPParameterDirection.esriGPParameterDirectionInput);
                     m_GPUtilities.PackGPValue(pGPValue, (object)pGPParam);

@@ -288,8 +288,8 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Views
 
                         //Dissolve temp IBOUND features by K
                         Dissolve gpDissolve = new Dissolve();
-                        gpDissolve.in_features = (object)pOutputFC.GetAsText();
-                        gpDissolve.out_feature_class = (object)strOutputFC;
+                        gpDissolve.in_features = pOutputFC.GetAsText();
+                        gpDissolve.out_feature_class = strOutputFC;
                         var strFldName = StringHelper.StripPathFromFilename(strOutputFCName);
                         // K has to be one of the fields copied over from the query table, since
                         // Dissolve groups cells on it to give one polygon per model layer.
