@@ -164,7 +164,7 @@ namespace ArcHydroGW.ArcHydro.TimeSeries
 											if (m_SourceLayer!= null)
 												return m_SourceLayer.Name;
 											else
-												return ""; ;
+												return "";
 										} }
 		public string SourceUniqueIDFldText { get { return m_SourceLayerUniqueIDFld; } }
 

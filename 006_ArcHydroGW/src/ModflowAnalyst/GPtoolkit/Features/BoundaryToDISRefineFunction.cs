@@ -81,7 +81,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
 
                 // Any validation error forces a second validation pass below, even when message 0
                 // is not an error.
-                bool hasError = false; ;
+                bool hasError = false;
                 if (validateMsgs.MaxSeverity == esriGPMessageSeverity.esriGPMessageSeverityError)
                 {
                     hasError = true;
@@ -258,7 +258,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
 	            inputField.TagName = fieldName;
 	            // Fields marked "should exist" are optional, unlike the MustExist = 1 fields
 	            // above.
-	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional; ;
+	            inputField.MustExist = (short)ApFieldMustExist.apFMEOptional;
 	            inputFields.Add(ref inputField ,ref fieldName);
 
 	            fieldName = "HydroID";

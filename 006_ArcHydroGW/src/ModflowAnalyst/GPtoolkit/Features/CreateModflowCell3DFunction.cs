@@ -542,21 +542,21 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add NUM
                 tagName = "NUM";
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add WIDTH
                 tagName = "WIDTH";
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 tagName = apLayer.TagName;
                 apLayers.Add(ref apLayer, ref tagName);
@@ -574,14 +574,14 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add TOPELEV
                 tagName = "TOPELEV";
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 tagName = apLayer.TagName;
                 apLayers.Add(ref apLayer, ref tagName);
@@ -600,21 +600,21 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add BOTMELEV
                 tagName = "BOTMELEV";
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add BOTMELEVCBD
                 tagName = "BOTMELEVCBD";
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 tagName = apLayer.TagName;
                 apLayers.Add(ref apLayer, ref tagName);
@@ -632,21 +632,21 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add LAYCBD
                 tagName = "LAYCBD";
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add AM_TOPELEV
                 tagName = "AM_TOPELEV";
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add AM_BOTMELEV
                 tagName = "AM_BOTMELEV";
@@ -678,21 +678,21 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add IBOUND
                 tagName = "IBOUND";
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add STRT
                 tagName = "STRT";
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 3;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 tagName = apLayer.TagName;
                 apLayers.Add(ref apLayer, ref tagName);
@@ -710,21 +710,21 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add AM_IBOUND
                 tagName = "AM_IBOUND";
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 1;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add AM_STRT
                 tagName = "AM_STRT";
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 3;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 tagName = apLayer.TagName;
                 apLayers.Add(ref apLayer, ref tagName);
@@ -747,21 +747,21 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Features
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 3;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add HYDROCODE
                 tagName = "HYDROCODE";
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 3;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 //add IJK
                 tagName = "IJK";
                 apField = new ApFieldClass();
                 apField.TagName = tagName;
                 apField.MustExist = 3;
-                apFields.Add(ref apField, ref tagName);;
+                apFields.Add(ref apField, ref tagName);
 
                 tagName = apLayer.TagName;
                 apLayers.Add(ref apLayer, ref tagName);
