@@ -1,5 +1,5 @@
 ' Stand-in for the ApUniqueIDMgr library (outside library of the same family): the members the
-' drainage parts call beside those 004 uses.
+' drainage parts call beside those ApUniqueIDMgrExt uses.
 Imports ESRI.ArcGIS.Geodatabase
 
 Namespace ApUniqueIDMgr
