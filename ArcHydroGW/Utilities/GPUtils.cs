@@ -593,11 +593,10 @@ namespace ArcHydroGW.Utilities
         }
 
         /// <summary>
-        /// Every argument is passed by value, so the clone and decoded table are lost when the
-        /// method returns and the caller's variables stay unchanged.
+        /// Gets the input parameter, clones its value and decodes the clone as a table.
         /// </summary>
-        public static void CloneInputParam(int a_paramIdx, IArray a_paramvalues, IGPParameter a_parameter,
-                                            IGPValue a_outputValue, IDETable a_inputTable)
+        public static void CloneInputParam(int a_paramIdx, IArray a_paramvalues, out IGPParameter a_parameter,
+                                            out IGPValue a_outputValue, out IDETable a_inputTable)
         {
             a_parameter = (IGPParameter)a_paramvalues.get_Element(a_paramIdx);
             IGPValue inputValue = m_GPUtilities.UnpackGPValue(a_parameter);

@@ -29,16 +29,6 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
             m_GPUtilities = new GPUtilitiesClass();
         }
         /// <summary>
-        /// Gets the input parameter, clones its value and decodes the clone as a table
-        /// </summary>
-        private void CloneInputParam(int paramIdxIn, IArray paramvalues, out IGPParameter pGPParameter, out IGPValue pGPValNew, out IDETable table)
-        {
-            pGPParameter = (IGPParameter)paramvalues.get_Element(paramIdxIn);
-            IClone pClone = m_GPUtilities.UnpackGPValue(pGPParameter) as IClone;
-            pGPValNew = (null != pClone) ? (IGPValue)pClone.Clone() : null;
-            table = (null != pGPValNew) ? m_GPUtilities.DecodeDETable(pGPValNew) : null;
-        }
-        /// <summary>
         /// This method validates the output files table 
         /// </summary>
         public void ValidateOutputFilesTable(IArray paramvalues, int paramIdxIn, int paramIdxOut)
@@ -50,7 +40,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
 
             // The clone is what gets validated and packed, so the input parameter's own value is
             // not changed by the field checks.
-            CloneInputParam(paramIdxIn, paramvalues, out pGPParameter, out pGPValNew, out table);
+            GPUtils.CloneInputParam(paramIdxIn, paramvalues, out pGPParameter, out pGPValNew, out table);
 
             // With no table, nothing is validated and the output parameter is left as it was.
             if (null != table)
@@ -87,7 +77,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
             IGPValue pGPValNew = null;
             IDETable table = null;
 
-            CloneInputParam(paramIdxIn, paramvalues, out pGPParameter, out pGPValNew, out table);
+            GPUtils.CloneInputParam(paramIdxIn, paramvalues, out pGPParameter, out pGPValNew, out table);
             if (null != table)
             {
                 //TimeID
@@ -115,7 +105,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
             IGPValue pGPValNew = null;
             IDETable table = null;
 
-            CloneInputParam(paramIdxIn, paramvalues, out pGPParameter, out pGPValNew, out table);
+            GPUtils.CloneInputParam(paramIdxIn, paramvalues, out pGPParameter, out pGPValNew, out table);
             if (null != table)
             {
                 //TimeID
@@ -139,7 +129,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
             IGPValue pGPValNew = null;
             IDETable table = null;
 
-            CloneInputParam(paramIdxIn, paramvalues, out pGPParameter, out pGPValNew, out table);
+            GPUtils.CloneInputParam(paramIdxIn, paramvalues, out pGPParameter, out pGPValNew, out table);
             if (null != table)
             {
                 //TimeID
@@ -163,7 +153,7 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Import
             IGPValue pGPValNew = null;
             IDETable table = null;
 
-            CloneInputParam(paramIdxIn, paramvalues, out pGPParameter, out pGPValNew, out table);
+            GPUtils.CloneInputParam(paramIdxIn, paramvalues, out pGPParameter, out pGPValNew, out table);
             if (null != table)
             {
                
