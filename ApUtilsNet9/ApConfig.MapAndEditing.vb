@@ -99,7 +99,7 @@ Partial Public Class ApConfig
                         End If
 
                     Else ' rasterlayer
-                        pGeoLF.Renderer = pGeoLF.Renderer
+                        CType(pLayerIn, IRasterLayer).Renderer = CType(layerFile.Layer, IRasterLayer).Renderer
 
                     End If
                 Catch ex As Exception
@@ -433,23 +433,23 @@ Partial Public Class ApConfig
                     zFactor = pLinearUnit.ConversionFactor / Math.Abs(dMapUnit2OutUnit)
                 End If
             End If
+        End If
 
 
-            If dMapUnit2OutUnit = -1 Then
-                If sMsg = "" Then
-                    sMsg = "XY coordinate unit is not set "
-                Else
-                    sMsg &= vbCrLf & "XY coordinate unit is not set "
-                End If
-                ' The scale is reset to 1 so a caller that uses it anyway gets no scaling. The
-                ' jump to L1 skips the output-unit conversion and returns False.
-                dMapUnit2OutUnit = 1
-
-
-                bOK = False
-                GoTo L1
-
+        If dMapUnit2OutUnit = -1 Then
+            If sMsg = "" Then
+                sMsg = "XY coordinate unit is not set "
+            Else
+                sMsg &= vbCrLf & "XY coordinate unit is not set "
             End If
+            ' The scale is reset to 1 so a caller that uses it anyway gets no scaling. The
+            ' jump to L1 skips the output-unit conversion and returns False.
+            dMapUnit2OutUnit = 1
+
+
+            bOK = False
+            GoTo L1
+
         End If
         ' Meters per map unit times Meter2OtherUnit(eOutUnit) gives output units per map unit.
         dMapUnit2OutUnit = dMapUnit2OutUnit * Meter2OtherUnit(eOutUnit)
@@ -571,6 +571,7 @@ CleanUp:
 
         Dim dX, dY, dMapUnit As Double
         Dim pOldSpRef As ISpatialReference
+        Dim bCoarse As Boolean = False
 
         Try
 
@@ -594,6 +595,7 @@ CleanUp:
                 'assume the dMapUnit is in Meter . . now setFalse new dMapUnit
                 'ie. 250 map unit in 1 meter
                 pOldSpRef.SetFalseOriginAndUnits(dX, dY, dMapUnit / nFactor)
+                bCoarse = True
             End If
 
             pTopoOp2 = inGeom
@@ -607,6 +609,7 @@ CleanUp:
             'Reset back the Spatial Reference ...
             If nFactor <> 0 Then
                 pOldSpRef.SetFalseOriginAndUnits(dX, dY, dMapUnit)
+                bCoarse = False
             End If
 
             pTopoOp2.IsKnownSimple = False
@@ -625,6 +628,7 @@ CleanUp:
 
         Catch ex As Exception
             ' Any failure returns Nothing rather than the input geometry.
+            If bCoarse Then pOldSpRef.SetFalseOriginAndUnits(dX, dY, dMapUnit)
             SimplifyGeometry = Nothing
         End Try
 
@@ -634,10 +638,10 @@ CleanUp:
 
         '(20)polygonCleanUp
 
-        Dim lLongestLength As Long
+        Dim dLongestLength As Double
         Dim pGeomColl As IGeometryCollection
         Dim pRing As IRing, i As Integer, pLongestRing As IRing
-        Dim lLength As Long
+        Dim dLength As Double
         Dim pPolygon As IPolygon
         Dim pCleanOp As ITopologicalOperator
 
@@ -657,11 +661,11 @@ CleanUp:
                     pRing = pGeomColl.Geometry(i)
                     If i = 0 Then
                         pLongestRing = pRing
-                        lLongestLength = pRing.Length
-                    ElseIf pRing.Length > lLongestLength Then
+                        dLongestLength = pRing.Length
+                    ElseIf pRing.Length > dLongestLength Then
 
                         pLongestRing = pRing
-                        lLongestLength = pRing.Length
+                        dLongestLength = pRing.Length
 
                     End If
 
@@ -672,11 +676,10 @@ CleanUp:
                 For i = pGeomColl.GeometryCount - 1 To 0 Step -1
 
                     pRing = pGeomColl.Geometry(i)
-                    lLength = pRing.Length
+                    dLength = pRing.Length
 
-                    ' Lengths are held in Long, so they are compared after rounding to whole
-                    ' units. Every ring whose rounded perimeter ties the longest is kept.
-                    If lLength <> lLongestLength Then 'this ring is shorter than the longest ring
+                    ' Every ring whose perimeter ties the longest is kept.
+                    If dLength <> dLongestLength Then 'this ring is shorter than the longest ring
                         pGeomColl.RemoveGeometries(i, 1)
                     End If
 
@@ -725,12 +728,10 @@ CleanUp:
                         Optional ByVal pField As IField = Nothing _
                         ) As Boolean
         Try
-            Dim pFieldsEdit As IFieldsEdit
             Dim pFields As IFields, nFld As Integer = -1
 
 
             pFields = pFC.Fields
-            pFieldsEdit = pFields
 
             ' A supplied pField takes precedence over sFieldName.
             If pField Is Nothing Then
@@ -740,7 +741,7 @@ CleanUp:
             End If
 
             If Not pField Is Nothing Then
-                pFieldsEdit.DeleteField(pField)
+                pFC.DeleteField(pField)
                 Return True
             Else
                 Return False

@@ -171,6 +171,8 @@ Namespace ESRI.ArcGIS.Carto
             m_raster = raster
         End Sub
 
+        Public Property Renderer As IRasterRenderer Implements IRasterLayer.Renderer
+
         Public ReadOnly Property LegendGroup(ByVal index As Integer) As ILegendGroup Implements ILegendInfo.LegendGroup
             Get
                 Return m_legend

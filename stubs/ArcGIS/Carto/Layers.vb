@@ -55,6 +55,10 @@ Namespace ESRI.ArcGIS.Carto
         ReadOnly Property Raster As IRaster
         Sub CreateFromDataset(ByVal rasterDataset As IRasterDataset)
         Sub CreateFromRaster(ByVal raster As IRaster)
+        Property Renderer As IRasterRenderer
+    End Interface
+
+    Partial Public Interface IRasterRenderer
     End Interface
 
     Partial Public Interface ICompositeLayer
