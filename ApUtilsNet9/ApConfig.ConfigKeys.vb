@@ -165,60 +165,61 @@ Partial Public Class ApConfig
                 pMouseCursor.SetCursor(2)
                 ' The database file name is built from the folder's last segment, not from a HUC
                 ' number typed into the prompt.
-                pAccessWorkspace = apProgMgr.pUtils.OpenAccessWorkSpace(sFolder & sName & ".mdb", m_App.hWnd)
+                pAccessWorkspace = apProgMgr.pUtils.OpenAccessWorkSpace(GetPathNameWithBackSlash(sFolder) & sName & ".mdb", m_App.hWnd)
                 pAIWorkspace = openAIWorkspace(sFolder)
-                ' Each layer is looked up again by alias, and the result replaces any match found
-                ' earlier by dataset name. A layer found only by dataset name is therefore Nothing
-                ' again and is loaded from the folder below.
-                For Each pApLayer In pApLayers
-                    pApLayer.pLayer = apProgMgr.pUtils.GetpLayerByName(pMap, pApLayer.Alias, False)
-                Next
-                ' Every missing layer is tried as a raster first, whatever its LayerType. A raster
-                ' layer is named by Name, not Alias.
-                For Each pApLayer In pApLayers
-                    If pApLayer.pLayer Is Nothing Then
-                        pRasterDataset = apProgMgr.pUtils.OpenRasterDataset(pApLayer.Name, "", pRasterWorkspace)
-                        If Not pRasterDataset Is Nothing Then
-                            pRasterLayer = New RasterLayerClass
-                            pRasterLayer.CreateFromDataset(pRasterDataset)
-                            pRasterLayer.Name = pApLayer.Name
-                            pApLayer.pLayer = pRasterLayer
-                            pMap.AddLayer(pRasterLayer)
-                            nLoaded = nLoaded + 1
-                        End If
-                    End If
-                Next
-                ' Vector layers are searched in this order: vector workspace, Access database,
-                ' then coverage. A non-vector layer not found as a raster stays unloaded. Layers
-                ' loaded as rasters in the loop above get the "already exists" message here.
-                For Each pApLayer In pApLayers
-                    If pApLayer.pLayer Is Nothing Then
-                        apProgMgr.SetMsg("Loading " & pApLayer.Name)
-                        If pApLayer.LayerType = ApLayerType.apVector Then
-                            pFeatureClass = apProgMgr.pUtils.OpenFeatureClass(pVectorWorkspace, pApLayer.Name)
-                            If pFeatureClass Is Nothing Then
-                                pFeatureClass = apProgMgr.pUtils.OpenFeatureClass(pAccessWorkspace, pApLayer.Name)
-                                If pFeatureClass Is Nothing Then
-                                    sTypeName = getTypeName(pApLayer.ShapeType)
-                                    pFeatureClass = openAICoverage(pApLayer.Name, sFolder, sTypeName, pApLayer.Desc, pAIWorkspace)
-                                End If
-                            End If
-                            If Not pFeatureClass Is Nothing Then
-                                pFeatureLayer = New FeatureLayerClass
-                                pFeatureLayer.FeatureClass = pFeatureClass
-                                pMap.AddLayer(pFeatureLayer)
-                                pApLayer.pLayer = pFeatureLayer
-                                sName = pApLayer.Alias
-                                ' An empty alias falls back to the tag name.
-                                sName = IIf(sName = "", pApLayer.TagName, sName)
-                                pFeatureLayer.Name = sName
+                ' Each layer not found earlier by dataset name is looked up again by alias. A layer
+                ' found by neither is loaded from the folder below.
+                If Not pApLayers Is Nothing Then
+                    For Each pApLayer In pApLayers
+                        If pApLayer.pLayer Is Nothing Then pApLayer.pLayer = apProgMgr.pUtils.GetpLayerByName(pMap, pApLayer.Alias, False)
+                    Next
+                    ' Every missing layer is tried as a raster first, whatever its LayerType. A raster
+                    ' layer is named by Name, not Alias.
+                    For Each pApLayer In pApLayers
+                        If pApLayer.pLayer Is Nothing Then
+                            pRasterDataset = apProgMgr.pUtils.OpenRasterDataset(pApLayer.Name, "", pRasterWorkspace)
+                            If Not pRasterDataset Is Nothing Then
+                                pRasterLayer = New RasterLayerClass
+                                pRasterLayer.CreateFromDataset(pRasterDataset)
+                                pRasterLayer.Name = pApLayer.Name
+                                pApLayer.pLayer = pRasterLayer
+                                pMap.AddLayer(pRasterLayer)
                                 nLoaded = nLoaded + 1
                             End If
                         End If
-                    Else
-                        apProgMgr.SetMsg("Layer " & pApLayer.Name & " already exists.")
-                    End If
-                Next
+                    Next
+                    ' Vector layers are searched in this order: vector workspace, Access database,
+                    ' then coverage. A non-vector layer not found as a raster stays unloaded. Layers
+                    ' loaded as rasters in the loop above get the "already exists" message here.
+                    For Each pApLayer In pApLayers
+                        If pApLayer.pLayer Is Nothing Then
+                            apProgMgr.SetMsg("Loading " & pApLayer.Name)
+                            If pApLayer.LayerType = ApLayerType.apVector Then
+                                pFeatureClass = apProgMgr.pUtils.OpenFeatureClass(pVectorWorkspace, pApLayer.Name)
+                                If pFeatureClass Is Nothing Then
+                                    pFeatureClass = apProgMgr.pUtils.OpenFeatureClass(pAccessWorkspace, pApLayer.Name)
+                                    If pFeatureClass Is Nothing Then
+                                        sTypeName = getTypeName(pApLayer.ShapeType)
+                                        pFeatureClass = openAICoverage(pApLayer.Name, sFolder, sTypeName, pApLayer.Desc, pAIWorkspace)
+                                    End If
+                                End If
+                                If Not pFeatureClass Is Nothing Then
+                                    pFeatureLayer = New FeatureLayerClass
+                                    pFeatureLayer.FeatureClass = pFeatureClass
+                                    pMap.AddLayer(pFeatureLayer)
+                                    pApLayer.pLayer = pFeatureLayer
+                                    sName = pApLayer.Alias
+                                    ' An empty alias falls back to the tag name.
+                                    sName = IIf(sName = "", pApLayer.TagName, sName)
+                                    pFeatureLayer.Name = sName
+                                    nLoaded = nLoaded + 1
+                                End If
+                            End If
+                        Else
+                            apProgMgr.SetMsg("Layer " & pApLayer.Name & " already exists.")
+                        End If
+                    Next
+                End If
                 ' The HUC number is stored, not the folder path. If no location parameter can be
                 ' set, a new location element is created under the function node.
                 bResult = apProgMgr.SetFunctionParam(sConfigNodeNameIn, apFunctionName, sLocationNodeName, sHucNumber, "")
@@ -231,7 +232,7 @@ Partial Public Class ApConfig
                 End If
                 ' Layer files are looked up under "lyrfiles\" next to the map document and next to
                 ' the application.
-                setApLayerRenders(pApLayers, apProgMgr.pUtils.GetMxdPath(apProgMgr.pApp) & lyrFilePathWBS, getAppPath() & lyrFilePathWBS)
+                If Not pApLayers Is Nothing Then setApLayerRenders(pApLayers, apProgMgr.pUtils.GetMxdPath(apProgMgr.pApp) & lyrFilePathWBS, getAppPath() & lyrFilePathWBS)
                 If bRefreshMap Then refreshMap(True, True)
                 ' Example: "3 layer(s) loaded from C:\data\12345678".
                 sMsg = nLoaded & " layer(s) loaded" & IIf(sFolder = "", ".", " from " & sFolder)
