@@ -102,6 +102,7 @@ Partial Public Class ApConfig
                 End If
                 pFeature = pFeatCursor.NextFeature
             Loop
+            If Not pClosestfeature Is Nothing Then dAway = dAway1
             Return pClosestfeature
         Catch ex As Exception
             write2Log("GetClosestFeature: " & ex.ToString, True)
@@ -246,8 +247,8 @@ Partial Public Class ApConfig
             ' Reconciles against the version's own name. Conflicts do not abort, and childWins is
             ' False. Any exception returns False, which StopEditing counts as one more failed
             ' attempt.
-            ReconcileWithSelf = pVersionEdit.Reconcile3(pVersion.VersionName, False, False)
-            ' The refresh runs only when Reconcile3 returns True.
+            ReconcileWithSelf = Not pVersionEdit.Reconcile3(pVersion.VersionName, False, False)
+            ' The refresh runs only when Reconcile3 reports no conflicts.
             If ReconcileWithSelf Then pVersion.RefreshVersion()
         Catch ex As Exception
             write2Log("ReconcileWithSelf: " & ex.ToString)
@@ -455,7 +456,7 @@ Partial Public Class ApConfig
                 If Not cTrnFields Is Nothing Then
                     For Each rfield As TrnField In cTrnFields
                         nIndex = pNewFields.FindField(rfield.FromField)
-                        If nIndex > 0 Then
+                        If nIndex >= 0 Then
                             pFClassField = pNewFields.Field(CInt(nIndex))
                             ' Both the alias and the name take the ToField value.
                             If Not rfield.FromField = rfield.ToField Then
@@ -545,9 +546,9 @@ Partial Public Class ApConfig
 
             End If
         Catch ex As Exception
-
+            write2Log("CopyFeatureClass: " & ex.ToString)
         End Try
-        ' Any exception above is swallowed without logging, and then pNewFC is whatever was set
+        ' Any exception above is logged, and then pNewFC is whatever was set
         ' before the failure, often Nothing.
         Return pNewFC
     End Function
