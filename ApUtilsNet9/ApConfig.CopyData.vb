@@ -91,7 +91,7 @@ Partial Public Class ApConfig
                         'out what field was mapped to it
 
                         findex = pOutFields.FindField(pLayerField.FromField)
-                        If findex > 0 Then
+                        If findex >= 0 Then
                             pOrigFld = pOutFields.Field(findex)
                             If pLayerField.FromField <> pLayerField.ToField Then
                                 ' Casting to IFieldEdit edits the cloned field in place.
@@ -146,7 +146,7 @@ Partial Public Class ApConfig
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
         End Try
 
         Return pOutFClass
@@ -509,7 +509,7 @@ Partial Public Class ApConfig
             If nSleepIntervel > 5000 Then nSleepIntervel = 5000
 
             For ixTry = 1 To nTry
-                If stopEditor(pWorkspace, bSave, IIf(bSave, "Editing Saved.", "Editing Aborted.")) Then Exit For
+                If stopEditor(pWorkspace, bSave, IIf(sMsg <> "", sMsg, IIf(bSave, "Editing Saved.", "Editing Aborted."))) Then Exit For
                 System.Threading.Thread.Sleep(nSleepIntervel)
             Next
         Catch ex As Exception
