@@ -623,6 +623,7 @@ L0:
             ' Raising SelectionChanged on the map makes views and listeners pick up the reassigned
             ' set.
             pSelectionEvents.SelectionChanged()
+            ReAssignSelectionSet = True
         Catch ex As Exception
             ReAssignSelectionSet = False
         End Try
