@@ -191,7 +191,7 @@ Partial Public Class ApConfig
                             If Not pFtrClass Is Nothing Then
                                 ' Only the part after the last dot is compared, so "OWNER.Parcels"
                                 ' matches "Parcels", case-insensitively.
-                                sNames = pFtrClass.AliasName.Split(".")
+                                sNames = CType(pFtrClass, IDataset).Name.Split(".")
                                 nLayers = sNames.GetLength(0) - 1
                                 If StrComp(sNames(nLayers), sLayerDatabaseName, vbTextCompare) = 0 Then
                                     ReturnFeatureLayerByDatabaseName = pFtrLayer
@@ -205,7 +205,7 @@ Partial Public Class ApConfig
                     pFtrLayer = pLayer
                     pFtrClass = pFtrLayer.FeatureClass
                     If Not pFtrClass Is Nothing Then
-                        sNames = pFtrClass.AliasName.Split(".")
+                        sNames = CType(pFtrClass, IDataset).Name.Split(".")
                         nLayers = sNames.GetLength(0) - 1
                         If StrComp(sNames(nLayers), sLayerDatabaseName, vbTextCompare) = 0 Then
                             ReturnFeatureLayerByDatabaseName = pFtrLayer
