@@ -28,7 +28,7 @@ Public Class ApConfigG
                     ShowMessage = MessageBox.Show(sMsg, sTitle, buttons, icon, defaultButton, options)
                 Else
                     sTitle = System.Reflection.Assembly.GetExecutingAssembly.Location & ", " & System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString
-                    ShowMessage = MessageBox.Show(sMsg, sTitle)
+                    ShowMessage = MessageBox.Show(sMsg, sTitle, buttons, icon, defaultButton, options)
                 End If
             Else
                 write2Log(sMsg, True, True)
@@ -55,7 +55,10 @@ Public Class ApConfigG
             If nCount = 0 Then
                 If bAdd Then
                     cboBox.Items.Add(sText)
+                    cboBox.SelectedIndex = cboBox.Items.Count - 1
                     cboSetText = -1
+                Else
+                    cboSetText = -2
                 End If
             Else
                 For i = 0 To nCount - 1
