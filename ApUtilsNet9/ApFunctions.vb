@@ -348,6 +348,7 @@ Public Class ApFunctions
 
                     If (i > nMaxPoints) Then
                         ApConfigBasic.write2Log("removePoints: limitation of " & nMaxPoints & " point reached.", True, aTimer, True)
+                        Exit Do
                     End If
                 Loop
             End If
@@ -379,10 +380,10 @@ Public Class ApFunctions
         Dim pGeomColl As IGeometryCollection
         Dim pPolygon As IPolygon
         Dim pRing As IRing
-        Dim L As Long
+        Dim L As Double
         Dim index As Integer
         Dim pRingMaxl As IRing
-        Dim pLength As Long
+        Dim pLength As Double
 
         Try
             ' If pGeom is not a polygon the cast throws, the exception is swallowed and Nothing is
@@ -768,7 +769,7 @@ Public Class ApFunctions
     ' Returns   : true if successful
     '========================================================================================
     Public Shared Function GetDatasetZFactor(ByVal pDataset As IGeoDataset, ByRef zFactor As Double, _
-                                             Optional ByVal sZUnitMsg As String = "") As Boolean
+                                             Optional ByRef sZUnitMsg As String = "") As Boolean
 
         Dim pSpRef As ISpatialReference
         Dim pZunit As ILinearUnit
