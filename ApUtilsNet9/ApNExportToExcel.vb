@@ -136,7 +136,7 @@ Public Class ApNExportToExcel
                     ' The target node has no entry yet, so a deep copy (cloneNode(True)) of
                     ' the main entry goes into its ApFunctionConfigs, letting the
                     ' GetFunctionParam calls below find every setting.
-                    If xNode Is Nothing Then
+                    If xNode Is Nothing AndAlso Not functionNode Is Nothing Then
                         'Next add new config node to the main config node
                         '-------------------------------------------------------------------
                         xNode = .GetProgramParamNode(m_ConfigNodeName, .GetResString(ApKeyConstants.APFUNCTIONS), "")
@@ -267,6 +267,7 @@ Public Class ApNExportToExcel
             ApNFunctions.ExportApLayers2Excel(pApLayers, Param)
 
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, MyBase.m_caption)
         End Try
 
         Exit Sub    ' All done
