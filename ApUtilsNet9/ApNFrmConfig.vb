@@ -182,10 +182,9 @@ Public Class ApNFrmConfig
                         Next nCount
                         If cboFunctions.Items.Count > 0 Then
                             bLoading = False
-                            ' The test is on the name passed to init, not on sActiveNode, so
-                            ' without that name the first function is selected even when
-                            ' ActiveNode is set.
-                            If sFunctionName <> "" Then
+                            ' The test is on sActiveNode, which falls back to the name passed to
+                            ' init; with neither, the first function is selected.
+                            If sActiveNode <> "" Then
                                 ' Selecting an item here raises cboFunctions_SelectedIndexChanged,
                                 ' which fills cboConfigs.
                                 ApFunctions.cboSetText(cboFunctions, sActiveNode, False, False, False)
@@ -196,6 +195,12 @@ Public Class ApNFrmConfig
                         ' The tooltip shows the path that was searched.
                         pToolTip.SetToolTip(cboFunctions, sSearchString)
                         cboFunctions.Enabled = True
+                    Else
+                        cboFunctions.Text = "No function configurations exist."
+                        cboFunctions.Enabled = False
+                        cboConfigs.Items.Clear()
+                        cboConfigs.Text = "No dataset configurations exist."
+                        cboConfigs.Enabled = False
                     End If
                 Else
                     cboFunctions.Items.Clear()
