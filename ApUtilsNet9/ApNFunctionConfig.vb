@@ -77,6 +77,7 @@ Public Class ApNFunctionConfig
             ' ex.ToString adds the stack trace, and the prefix names where the error came from.
             ApConfigBasic.ShowMsg("ApNFunctionConfig.Click: " & ex.ToString, MsgBoxStyle.OkOnly, "", False, -1L)
         Finally
+            If Not frmConf Is Nothing Then frmConf.Dispose()
             frmConf = Nothing
         End Try
     End Sub
