@@ -65,7 +65,7 @@ Public Class ApNFunctions
             K_FunctionConfig = K_FunctionConfig & "/ApFunctionDatasets/ApFunctionDataset" & ApNConfig.K_AttrStart & pProgMgr.GetResString(ApFramework9.ApKeyConstants.NAME) & "='" & FunctionConfigName & ApNConfig.K_AttrEnd
 
             Dim pNodeC As MSXML2.IXMLDOMNode = pProgMgr.pXMLMgr.GetNodeByName(K_FunctionConfig, Nothing)
-            Dim pNodeP As MSXML2.IXMLDOMNode = pNodeC.parentNode
+            Dim pNodeP As MSXML2.IXMLDOMNode = If(pNodeC Is Nothing, Nothing, pNodeC.parentNode)
             Dim pNodeT As MSXML2.IXMLDOMNode
             Dim pApplicationNodeS As MSXML2.IXMLDOMNodeList
 
@@ -765,7 +765,7 @@ Public Class ApNFunctions
         Dim pMap As IMap
         Dim val As String, sDefaultLocation As String
         ' An empty name falls back to "HydroConfig". "All Applications" loops over arAppNodes
-        ' instead, and with arAppNodes Nothing nothing is reset and no message is shown.
+        ' instead; with arAppNodes Nothing nothing is reset and the error is logged.
         If sConfigName = "" Then sConfigName = "HydroConfig"
         Try
             If Not pApProgMgr Is Nothing Then
@@ -802,7 +802,7 @@ Public Class ApNFunctions
                 ApConfigBasic.ShowMsg("apframework9 is not loaded.", MsgBoxStyle.OkOnly, "Reset Target Locations", False, -1)
             End If
         Catch ex As Exception
-
+            ApConfigBasic.write2Log("ApNFunctions.ResetDefaultLocation, " & ex.ToString, False, -1, True)
         End Try
     End Sub
 End Class
