@@ -38,8 +38,8 @@ Public Class ApNResetTargets : Inherits BaseCommand
 
             Dim lstConfig As ArrayList = ApConfig.GetApplicationNames()
 
-            ' With two or fewer application names the command does nothing and shows no prompt.
-            If lstConfig.Count > 2 Then
+            ' With no application names the command does nothing and shows no prompt.
+            If lstConfig.Count > 0 Then
 
                 ' Added after the count check, so the extra entry never counts toward that limit.
                 lstConfig.Add("All Applications")

@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Reset Target Locations: with more than two applications the list dialog asks which;
+''' <summary>Reset Target Locations: the list dialog asks which application;
 ''' the chosen application's (or every one's) locations and those of each map become the default
 ''' location.</summary>
 Public Class ResetTargetsTests
@@ -24,6 +24,18 @@ Public Class ResetTargetsTests
         Assert.Equal({"DefaultLocation", "DefaultLocation", "DefaultLocation"}, Locations("ROOT/StreamRouting/ApSettings"))
         Assert.Equal({"DefaultLocation", "DefaultLocation", "DefaultLocation"}, Locations("ROOT/StreamRouting/MapViews/Basin/ApSettings"))
         Assert.Equal({"HydroData\Vector", "HydroData\Raster", "HydroData\TimeSeries"}, Locations("ROOT/HydroConfig/ApSettings"))
+    End Sub
+
+    <Fact>
+    Public Sub TheOnlyApplicationIsReset()
+        For Each app As String In {"StreamRouting", "FloodForecast"}
+            Dim node As MSXML2.IXMLDOMNode = ConfigDocument.Node("ROOT/" & app)
+            node.parentNode.removeChild(node)
+        Next
+        Dim seen As List(Of String) = Run("ApUtilsNet9.ApNResetTargets", {"OK", "OK"}, "lstChoices=HydroConfig")
+
+        Assert.Contains(seen, Function(d) d.Contains("Target Locations for HydroConfig have been reset."))
+        Assert.Equal({"DefaultLocation", "DefaultLocation", "DefaultLocation"}, Locations("ROOT/HydroConfig/ApSettings"))
     End Sub
 
     <Fact>
