@@ -67,7 +67,6 @@ Public Class frmEditAttributes
     Private m_currRowIndex As Long
 
     Private m_subtypeRowNumber As Long
-    Private m_pointtypeRowNumber As Long
 
 
     Private Sub dgrdFeatures_CellMouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellMouseEventArgs) Handles dgrdFeatures.CellMouseClick
@@ -101,9 +100,9 @@ Public Class frmEditAttributes
                 Dim subtypeCode As Long
                 Dim subtypeName As String
                 subtypeCode = GDBHelper.ReturnSubTypeCode(pSubtypes, CType(m_attributesTable.Rows.Item(m_subtypeRowNumber)("ATTRIBUTE VALUE"), String), subtypeName)
-                ' For a feature class, the list always comes from the point-type row's field under
-                ' the subtype currently shown in the subtype row, whichever combo row was clicked.
-                pCodedValueDomain = CType(pSubtypes.Domain(subtypeCode, CType(m_attributesTable.Rows.Item(m_pointtypeRowNumber)("ATTRIBUTE NAME"), String)), ESRI.ArcGIS.Geodatabase.ICodedValueDomain)
+                ' For a feature class, the list comes from the clicked row's field under the
+                ' subtype currently shown in the subtype row.
+                pCodedValueDomain = CType(pSubtypes.Domain(subtypeCode, CType(dgrdRow.Cells(0).Value, String)), ESRI.ArcGIS.Geodatabase.ICodedValueDomain)
 
             Else
                 Dim fieldIndex As Long = m_objectClass.Fields.FindField(CType(dgrdRow.Cells(0).Value, String))
@@ -228,7 +227,6 @@ Public Class frmEditAttributes
                         ' for the point type. Those three get a fixed value and are forced
                         ' read-only.
                         m_comboHash.Add(rowIndex, rowIndex)
-                        m_pointtypeRowNumber = rowIndex
                         If StrComp(ApConfigLANVANEX.FRM_HELPLIST.cboHEP.Text, "GENERAL POINTS", vbTextCompare) = 0 Then
                             dataRow("ATTRIBUTE VALUE") = "Top of Road"
                         ElseIf TypeOf m_objectClass Is ESRI.ArcGIS.Geodatabase.IFeatureClass Then
@@ -271,7 +269,7 @@ Public Class frmEditAttributes
                             Dim pQueryFilter As ESRI.ArcGIS.Geodatabase.IQueryFilter = New ESRI.ArcGIS.Geodatabase.QueryFilterClass
                             ' Single quotes in the hydro code are doubled so they stay inside the
                             ' SQL string literal.
-                            pQueryFilter.WhereClause = pHydroCodeApField.Name & " = '" & CStr(pValue).Replace("'", "''") & " '"
+                            pQueryFilter.WhereClause = pHydroCodeApField.Name & " = '" & CStr(pValue).Replace("'", "''") & "'"
                             pTableSort.QueryFilter = pQueryFilter
 
                             With pTableSort
@@ -321,26 +319,26 @@ Public Class frmEditAttributes
                     m_comboHash.Add(rowIndex, rowIndex)
 
                 ElseIf tagType = "USHEP" Or tagType = "HEP" Then
-                    Dim intFieldIndex As Long = m_usFeature.Fields.FindField(tagName)
-                    If Not intFieldIndex = -1 Then
-                        If Not m_usFeature Is Nothing Then
+                    If Not m_usFeature Is Nothing Then
+                        Dim intFieldIndex As Long = m_usFeature.Fields.FindField(tagName)
+                        If Not intFieldIndex = -1 Then
                             dataRow("ATTRIBUTE VALUE") = m_usFeature.Value(intFieldIndex)
                         End If
                     End If
 
                 ElseIf tagType = "DSHEP" Then
 
-                    Dim intFieldIndex As Long = m_dsFeature.Fields.FindField(tagName)
-                    If Not intFieldIndex = -1 Then
-                        If Not m_dsFeature Is Nothing Then
+                    If Not m_dsFeature Is Nothing Then
+                        Dim intFieldIndex As Long = m_dsFeature.Fields.FindField(tagName)
+                        If Not intFieldIndex = -1 Then
                             dataRow("ATTRIBUTE VALUE") = m_dsFeature.Value(intFieldIndex)
                         End If
                     End If
 
                 ElseIf tagType = "HEPLine" Then
-                    Dim intFieldIndex As Long = m_hepLineFeature.Fields.FindField(tagName)
-                    If Not intFieldIndex = -1 Then
-                        If Not m_hepLineFeature Is Nothing Then
+                    If Not m_hepLineFeature Is Nothing Then
+                        Dim intFieldIndex As Long = m_hepLineFeature.Fields.FindField(tagName)
+                        If Not intFieldIndex = -1 Then
                             dataRow("ATTRIBUTE VALUE") = m_hepLineFeature.Value(intFieldIndex)
                         End If
                     End If
