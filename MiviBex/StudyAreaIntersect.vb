@@ -382,33 +382,24 @@ Public Class StudyAreaIntersect
                     areaValue = 1
                     cell_num = pFeat.Value(fieldKey1.index)
                     Dim intCount As Long = 0
-                    Try
-                        ' Placeholders in the stored SQL templates are replaced as literal text,
-                        ' so each template must contain the tokens CellID and AreaID, and the
-                        ' insert template must also contain AreaFraction.
-                        sqlString1 = SQLCheckIntersectQuery.Replace("CellID", cell_num)
-                        sqlString1 = sqlString1.Replace("AreaID", areaId)
-                        newCmd = New System.Data.OleDb.OleDbCommand(sqlString1, m_connection)
-                        newCmd.CommandTimeout = 0
-                        intCount = newCmd.ExecuteScalar
-                    Catch ex As Exception
-                        msg1 = ex.ToString
-                    End Try
+                    ' Placeholders in the stored SQL templates are replaced as literal text,
+                    ' so each template must contain the tokens CellID and AreaID, and the
+                    ' insert template must also contain AreaFraction.
+                    sqlString1 = SQLCheckIntersectQuery.Replace("CellID", cell_num)
+                    sqlString1 = sqlString1.Replace("AreaID", areaId)
+                    newCmd = New System.Data.OleDb.OleDbCommand(sqlString1, m_connection)
+                    newCmd.CommandTimeout = 0
+                    intCount = newCmd.ExecuteScalar
 
                     ' A row is inserted only when no row with this cell and area pair was counted.
-                    ' If the check query throws, intCount stays 0 and the insert is still
-                    ' attempted.
+                    ' A query that throws ends the run, with its error as the returned message.
                     If intCount = 0 Then
-                        Try
-                            SQLText = SQLInsertQuery.Replace("CellID", cell_num)
-                            SQLText = SQLText.Replace("AreaID", areaId)
-                            SQLText = SQLText.Replace("AreaFraction", areaValue)
-                            newCmd = New System.Data.OleDb.OleDbCommand(SQLText, m_connection)
-                            newCmd.CommandTimeout = 0
-                            rowcount = newCmd.ExecuteNonQuery
-                        Catch ex As Exception
-                            msg1 = ex.ToString
-                        End Try
+                        SQLText = SQLInsertQuery.Replace("CellID", cell_num)
+                        SQLText = SQLText.Replace("AreaID", areaId)
+                        SQLText = SQLText.Replace("AreaFraction", areaValue)
+                        newCmd = New System.Data.OleDb.OleDbCommand(SQLText, m_connection)
+                        newCmd.CommandTimeout = 0
+                        rowcount = newCmd.ExecuteNonQuery
                     End If
                 Else
                     ' ShapeCopy is used so the topological operations work on copies and never
@@ -450,27 +441,19 @@ Public Class StudyAreaIntersect
                             areaValue = iarea1.Area / iarea.Area
                         End If
                         Dim intCount As Long = 0
-                        Try
-                            sqlString1 = SQLCheckIntersectQuery.Replace("CellID", cell_num)
-                            sqlString1 = sqlString1.Replace("AreaID", areaId)
-                            newCmd = New System.Data.OleDb.OleDbCommand(sqlString1, m_connection)
-                            newCmd.CommandTimeout = 0
-                            intCount = newCmd.ExecuteScalar
-                        Catch ex As Exception
-                            msg1 = ex.ToString
-                        End Try
+                        sqlString1 = SQLCheckIntersectQuery.Replace("CellID", cell_num)
+                        sqlString1 = sqlString1.Replace("AreaID", areaId)
+                        newCmd = New System.Data.OleDb.OleDbCommand(sqlString1, m_connection)
+                        newCmd.CommandTimeout = 0
+                        intCount = newCmd.ExecuteScalar
 
                         If intCount = 0 Then
-                            Try
-                                SQLText = SQLInsertQuery.Replace("CellID", cell_num)
-                                SQLText = SQLText.Replace("AreaID", areaId)
-                                SQLText = SQLText.Replace("AreaFraction", areaValue)
-                                newCmd = New System.Data.OleDb.OleDbCommand(SQLText, m_connection)
-                                newCmd.CommandTimeout = 0
-                                rowcount = newCmd.ExecuteNonQuery
-                            Catch ex As Exception
-                                msg1 = ex.ToString
-                            End Try
+                            SQLText = SQLInsertQuery.Replace("CellID", cell_num)
+                            SQLText = SQLText.Replace("AreaID", areaId)
+                            SQLText = SQLText.Replace("AreaFraction", areaValue)
+                            newCmd = New System.Data.OleDb.OleDbCommand(SQLText, m_connection)
+                            newCmd.CommandTimeout = 0
+                            rowcount = newCmd.ExecuteNonQuery
                         End If
                         pFeat1 = pFeatureCursor1.NextFeature
                     End While
