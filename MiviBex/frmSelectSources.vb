@@ -782,7 +782,8 @@ Public Class frmSelectSources
                                 sBndValue = Me.m_bndDescList.Item(lBndCount)
                                 ' The background goes back to "None" only when it is the one this
                                 ' group set, so a background chosen some other way is kept.
-                                If Me.cboBndSource.SelectedIndex = Me.cboBndSource.Items.IndexOf(sBndValue) Then
+                                If "" & ApConfigG.HashtableGetValue(Me.m_htBoundaryFromGroup, lSourceCount, Nothing, True) <> "" _
+                                        And Me.cboBndSource.SelectedIndex = Me.cboBndSource.Items.IndexOf(sBndValue) Then
                                     Me.cboBndSource.SelectedIndex = Me.cboBndSource.Items.IndexOf("None")
                                     'clear the remanence
                                     Call Me.m_htBoundaryFromGroup.Remove(lSourceCount)
