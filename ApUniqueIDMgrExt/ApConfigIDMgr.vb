@@ -158,7 +158,7 @@ Public Class ApConfigG
         Catch ex As Exception
             saveToSoap = False
         Finally
-
+            If fs IsNot Nothing Then fs.Close()
         End Try
     End Function
 
@@ -167,7 +167,7 @@ Public Class ApConfigG
     ''' must check before casting.
     ''' </summary>
     Shared Function loadFromSoap(ByVal sPath As String) As Object
-        Dim fs As FileStream
+        Dim fs As FileStream = Nothing
         Dim o As Object
         Dim formatter As SoapFormatter
         Try
@@ -179,6 +179,8 @@ Public Class ApConfigG
             loadFromSoap = o
         Catch ex As Exception
             loadFromSoap = Nothing
+        Finally
+            If fs IsNot Nothing Then fs.Close()
         End Try
     End Function
 
