@@ -245,7 +245,7 @@ Partial Public Class UniqueIDMgr
                             sKeyName = uc.IDName
                             Dim sDBConn As String, sDBFact As String
                             Dim bHasExt As Boolean = False
-                            If nFldIdx > 0 Then
+                            If nFldIdx >= 0 Then
                                 sDBConn = uc.DBConn
                                 sDBFact = uc.DBFactory
                                 ' A per-ID connection and factory override the global ones; empty
