@@ -243,6 +243,7 @@ Public Class AgreeSlopeBurn
         Dim lNoOfFcalc As Long
         Dim lI, lJ As Long
         Dim GdbH As New ESRI.APWR.ApHydro.GDBHelper
+        Dim startedEdit As Boolean = False
         Try
             Dim pDemLayer As ApFramework9.ApLayer
             Dim pRasterLayer As IRasterLayer
@@ -326,11 +327,13 @@ Public Class AgreeSlopeBurn
             ' point workspace.
             m_utilsGen.Try2RegisterAsVersioned(pDataset, True)
             ApConfig.Editor.StartEditing(pWorkspace)
+            startedEdit = True
             ApConfig.Editor.StartOperation()
             m_mousecursor.SetCursor(2)
 
             Dim pointhash As New Hashtable
             Dim pointidhash As New Hashtable
+            Dim pointfidhash As New Hashtable
 
             pFeatureCursor = pStreamFeaturelayer.FeatureClass.Search(Nothing, False)
             Dim pFeature As IFeature = pFeatureCursor.NextFeature
@@ -365,6 +368,9 @@ Public Class AgreeSlopeBurn
                 Dim ptid As String = Format(pcurrentPoint.X, "0.00") & Format(pcurrentPoint.Y, "0.00")
                 If Not pointhash.ContainsKey(ptid) Then
                     Dim feat As IFeature = pElevPointFeatureClass.CreateFeature
+                    Dim pEditPoint As IPoint = New ESRI.ArcGIS.Geometry.Point
+                    pEditPoint.PutCoords(pcurrentPoint.X, pcurrentPoint.Y)
+                    feat.Shape = pEditPoint
                     ' ElevOld holds the DEM value before burning. It stays unset when identify
                     ' returns a non-numeric map tip.
                     Dim propertyset As IArray = pIdentify.Identify(pcurrentPoint)
@@ -372,9 +378,6 @@ Public Class AgreeSlopeBurn
                         pRasterIdObj = propertyset.Element(0)
                         Dim streamvalue As String = pRasterIdObj.MapTip
                         If IsNumeric(streamvalue) Then
-                            Dim pEditPoint As IPoint = New ESRI.ArcGIS.Geometry.Point
-                            pEditPoint.PutCoords(pcurrentPoint.X, pcurrentPoint.Y)
-                            feat.Shape = pEditPoint
                             feat.Value(elevOldFieldIndex) = CDbl(streamvalue)
                         End If
                     End If
@@ -428,13 +431,17 @@ Public Class AgreeSlopeBurn
                         Dim etmp As Double = ave / divider
                         sMsg = m_apConfigHydro.ReturnIJofPixelBlock(ExtentXMin, ExtentYMax, pSubCurve.ToPoint, gCurStream, lI, lJ)
                         ' Cell key built from the row and column indices, shared by all streams.
-                        Dim etmpId As String = lI & lJ
+                        Dim etmpId As String = lI & "_" & lJ
                         If pointidhash.ContainsKey(etmpId) Then
                             Dim oldstream_e As Double = pointidhash.Item(etmpId)
                             pointidhash.Remove(etmpId)
                             ' When streams cross the same cell, the lower elevation is kept.
                             If oldstream_e < etmp Then
                                 etmp = oldstream_e
+                            ElseIf pointfidhash.ContainsKey(etmpId) Then
+                                Dim oldFeat As IFeature = pElevPointFeatureClass.GetFeature(CInt(pointfidhash.Item(etmpId)))
+                                oldFeat.Value(elevNewFieldIndex) = etmp
+                                oldFeat.Store()
                             End If
                         End If
                         pointidhash.Add(etmpId, etmp)
@@ -442,9 +449,9 @@ Public Class AgreeSlopeBurn
                         Dim pNewPoint As IPoint = New ESRI.ArcGIS.Geometry.Point
                         pNewPoint.PutCoords(CType(pSubCurve.ToPoint, IPoint).X, CType(pSubCurve.ToPoint, IPoint).Y)
                         ptid = Format(pNewPoint.X, "0.00") & Format(pNewPoint.Y, "0.00")
-                        ' An edit point that already exists at these rounded coordinates is left
-                        ' unchanged.
-                        If Not pointhash.ContainsKey(ptid) Then
+                        ' No new edit point is made at rounded coordinates, or in a cell, that
+                        ' already has one.
+                        If Not pointhash.ContainsKey(ptid) AndAlso Not pointfidhash.ContainsKey(etmpId) Then
                             Dim feat As IFeature = pElevPointFeatureClass.CreateFeature
                             feat.Shape = pNewPoint
                             Dim propertyset As IArray = pIdentify.Identify(CType(pSubCurve.ToPoint, IPoint))
@@ -458,6 +465,7 @@ Public Class AgreeSlopeBurn
                             feat.Value(elevNewFieldIndex) = etmp
                             feat.Store()
                             pointhash.Add(ptid, ptid)
+                            pointfidhash.Add(etmpId, feat.OID)
                         End If
 
                         ave = 0
@@ -568,14 +576,14 @@ Public Class AgreeSlopeBurn
             AgreeWithSlopeWk = sMsg
 
         Catch ex As Exception
-            ' On failure, unsaved edits are dropped. Batches already saved every 5000 streams are
-            ' kept.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            AgreeWithSlopeWk = ex.ToString
+        Finally
+            ' On failure or an early exit, unsaved edits of the session this run started are
+            ' dropped. Batches already saved every 5000 streams are kept.
+            If startedEdit AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
-            AgreeWithSlopeWk = ex.ToString
-        Finally
             If Not pStepProgressor Is Nothing Then pStepProgressor.Hide()
             m_activeview.Refresh()
             If Not pFeatureCursor Is Nothing Then

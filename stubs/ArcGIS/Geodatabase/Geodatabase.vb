@@ -99,6 +99,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property FeatureType As esriFeatureType
         ReadOnly Property FeatureDataset As IFeatureDataset
         Function CreateFeature() As IFeature
+        Function GetFeature(ByVal ID As Integer) As IFeature
         Function Search(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor
         Function Insert(ByVal useBuffering As Boolean) As IFeatureCursor
         Function CreateFeatureBuffer() As IFeatureBuffer

@@ -824,6 +824,10 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return CType(CreateRow(), IFeature)
         End Function
 
+        Public Function GetFeature(ByVal ID As Integer) As IFeature Implements IFeatureClass.GetFeature
+            Return CType(GetRow(ID), IFeature)
+        End Function
+
         Public Function CreateFeatureBuffer() As IFeatureBuffer Implements IFeatureClass.CreateFeatureBuffer
             Return CType(CreateRowBuffer(), IFeatureBuffer)
         End Function
