@@ -389,11 +389,13 @@ Public Class ApConfigHydro : Inherits ApConfig
     ''' maximum.
     ''' </summary>
     Public Sub GetNumericFieldMinMax(ByVal featureClass As IFeatureClass, ByVal fieldName As String, ByRef fieldMin As Double, ByRef fieldMax As Double)
+        Dim pCursor As IFeatureCursor = Nothing
         Try
             Dim pDatasta As IDataStatistics
 
             pDatasta = New DataStatistics
-            pDatasta.Cursor = featureClass.Search(Nothing, True)
+            pCursor = featureClass.Search(Nothing, True)
+            pDatasta.Cursor = pCursor
             pDatasta.Field = fieldName
             pDatasta.SimpleStats = True
 
@@ -406,6 +408,8 @@ Public Class ApConfigHydro : Inherits ApConfig
             fieldMin = pStatres.Minimum
             fieldMax = pStatres.Maximum
         Catch ex As Exception
+        Finally
+            If Not pCursor Is Nothing Then Marshal.ReleaseComObject(pCursor)
         End Try
 
     End Sub
@@ -461,7 +465,7 @@ Public Class ApConfigHydro : Inherits ApConfig
     ''' Runs the Dissolve tool. Both the input and the output names are resolved inside pWSTemp, so
     ''' the input must already be stored there.
     ''' </summary>
-    Public Function DissolveFeaturesGP(ByVal pApp As IApplication, ByVal sInputName As String, ByVal sdissolveName As String, ByVal pWSTemp As IWorkspace, ByVal dissolveField As String, ByVal sMsg As String) As IFeatureLayer
+    Public Function DissolveFeaturesGP(ByVal pApp As IApplication, ByVal sInputName As String, ByVal sdissolveName As String, ByVal pWSTemp As IWorkspace, ByVal dissolveField As String, ByRef sMsg As String) As IFeatureLayer
         ' Every failure, including a validation or execution message, jumps to ErrHandler and
         ' falls through to the end, so the function returns Nothing.
         On Error GoTo ErrHandler
@@ -507,8 +511,7 @@ Public Class ApConfigHydro : Inherits ApConfig
         pParam = pParameters.Element(2)
         pParamEdit = pParam
         pGpDataType = pParam.DataType
-        Dim dissolveFieldName As String = "GRIDCODE"
-        pParamEdit.Value = pGpDataType.CreateValue(dissolveFieldName)
+        pParamEdit.Value = pGpDataType.CreateValue(dissolveField)
 
         lEvent = 5
         pGPMessages = pGpTool.Validate(pParameters, True, Nothing)                'validate parameters
@@ -667,7 +670,7 @@ ErrHandler:
                                 ByVal sValueRasterName As String, _
                                 ByVal sOutputRasterName As String, _
                                 ByVal pWSTemp As IWorkspace, _
-                                ByVal sMsg As String) As IGeoDataset
+                                ByRef sMsg As String) As IGeoDataset
 
         Try
             Dim lEvent As Long
@@ -835,7 +838,7 @@ ErrHandler:
                                 ByVal sTargetFCName As String, _
                                 ByVal sTargetBaseName As String, _
                                 ByVal pWS As IWorkspace, _
-                                ByVal sMsg As String) As IFeatureLayer
+                                ByRef sMsg As String) As IFeatureLayer
 
         Try
             Dim lEvent As Long
@@ -982,6 +985,7 @@ ErrHandler:
             If Not pGpMessage Is Nothing Then
                 If Not (pGpMessage.ErrorCode = 0) Then
                     msg = "Could not execute the selection: " & pGpMessage.Description & "."
+                    Return False
                 End If
             End If
 
@@ -1248,7 +1252,7 @@ ErrHandler:
                     ' of true distances. For example, (3,4) apart gives 25.
                     curValue = (curvePoint.X - curPoint.X) * (curvePoint.X - curPoint.X) + (curvePoint.Y - curPoint.Y) * (curvePoint.Y - curPoint.Y)
                     ' The running minimum starts at 0 and is taken from the first point.
-                    If value = 0 Then
+                    If j2 = 0 Then
                         value = curValue
                         snapPoint = curPoint
                     ElseIf curValue < value Then
