@@ -315,6 +315,7 @@ Public Class MultiPointsDelineation
         Dim pOutletGeoDs As IGeoDataset
         Dim outlineGeo As IGeometry
         Dim outLcPoly As IGeometry
+        Dim startedEdit As Boolean = False
         Try
             pApLayer = apLayers.GetApLayerByTagName("FlowDirGrid")
             pStreamApLayer = apLayers.GetApLayerByTagName("StreamGrid")
@@ -389,6 +390,7 @@ Public Class MultiPointsDelineation
             ' This lets a failure discard every point and the polygon together.
             m_utilsGen.Try2RegisterAsVersioned(pWorkspaceDs, True)
             ApConfig.Editor.StartEditing(pWorkspace)
+            startedEdit = True
             ApConfig.Editor.StartOperation()
             tmpCellSize = CType(pRasterDs, IRasterProps)
             ' Tolerance uses the larger cell side of the flow direction grid. For example, 30 x 25
@@ -414,7 +416,7 @@ Public Class MultiPointsDelineation
 
                 ' Only points that are off the stream and have SnapOn = 1 are snapped, searching
                 ' within snapTolInUnits.
-                If outlets = 0 And pFeature.Value(nInlSnapOnField) = 1 Then
+                If outlets = 0 AndAlso Not IsDBNull(pFeature.Value(nInlSnapOnField)) AndAlso pFeature.Value(nInlSnapOnField) = 1 Then
                     tmpPtGeo = ApFunctions.SnapToGrid(pInPoint, pWatershedRasterDs, snapTolInUnits, outlets)
                 End If
                 ' Every point is moved to a cell center of the stream grid, whether or not it was
@@ -508,6 +510,7 @@ Public Class MultiPointsDelineation
 
             ApConfig.Editor.StopOperation("")
             ApConfig.Editor.StopEditing(True)
+            startedEdit = False
             ' The selection is put back only when the user had one. In the process-all case it is
             ' left as is.
             If noSelection = False Then Call m_apConfigHydro.ReAssignSelectionSet(m_map, pFlowlineFLayer, InPointsSelection)
@@ -520,10 +523,10 @@ Public Class MultiPointsDelineation
             m_activeview.Refresh()
             Exit Function
         Catch ex As Exception
-            ' On any error the open edit operation is stopped and the session is ended without
-            ' saving. The points and polygon written in this run are discarded, and the exception
-            ' goes to the caller, which shows its message.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            ' On any error, if this command started the edit session, the open edit operation is
+            ' stopped and the session is ended without saving. The points and polygon written in
+            ' this run are discarded, and the exception goes to the caller, which shows its message.
+            If startedEdit AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
