@@ -334,6 +334,7 @@ Public Class DSSExport
         Dim aFile As String
         Dim pDataset As IDataset
         Dim pFeatureWorkspace As IWorkspace
+        Dim startedEdit As Boolean = False
 
 
         Try
@@ -500,6 +501,7 @@ Public Class DSSExport
             ' All catalog rows go into a single edit operation. On any exception the catch stops
             ' editing without saving, so the table gets either every row of this run or none.
             ApConfig.Editor.StartEditing(pFeatureWorkspace)
+            startedEdit = True
             ApConfig.Editor.StartOperation()
 
             rowCount = 0 'reset the counter
@@ -613,7 +615,7 @@ Public Class DSSExport
         Catch ex As Exception
             ' clean up & prep for error handling
             If Not ApConfig.Editor Is Nothing Then
-                If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+                If startedEdit AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                     ApConfig.Editor.StopOperation("")
                     ApConfig.Editor.StopEditing(False)
                 End If

@@ -215,6 +215,7 @@ Public Class PopulateDrainAreaforDL
     ''' </summary>
     Public Function PopulateDrainAreaforDLWk(ByVal apLayers As ApFramework9.ApLayers, ByVal title As String, ByRef msgReturn As String) As Long
         Dim success As Boolean = False
+        Dim startedEdit As Boolean = False
         Dim catchmentFeatureCursor As IFeatureCursor
         Dim pProgressBar As IStepProgressor
         Dim workFeatureSet As IFeatureCursor
@@ -302,6 +303,7 @@ Public Class PopulateDrainAreaforDL
             ' workspace.
             m_utilsGen.Try2RegisterAsVersioned(pDataset, True)
             ApConfig.Editor.StartEditing(workSpace)
+            startedEdit = True
             ApConfig.Editor.StartOperation()
             '-----
             Dim drainValue As Object
@@ -434,9 +436,9 @@ Public Class PopulateDrainAreaforDL
             msgReturn = err.ToString
         Finally
             ' This is reached after an early Exit Function or an exception while the session
-            ' is still open. In that case success is False, so only the edits since the last
-            ' 2,500 batch are discarded.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            ' this run started is still open. In that case success is False, so only the edits
+            ' since the last 2,500 batch are discarded.
+            If startedEdit AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(success)
             End If
