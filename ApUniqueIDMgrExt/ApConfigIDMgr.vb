@@ -33,10 +33,9 @@ Public Class ApConfigG
                 If sTitle <> "" Then
                     ShowMessage = MessageBox.Show(sMsg, sTitle, buttons, icon, defaultButton, options)
                 Else
-                    ' With no title, the assembly path and version become the title, and the
-                    ' buttons, icon, default button and options arguments are not passed.
+                    ' With no title, the assembly path and version become the title.
                     sTitle = Reflection.Assembly.GetExecutingAssembly.Location + ", " + Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString
-                    ShowMessage = MessageBox.Show(sMsg, sTitle)
+                    ShowMessage = MessageBox.Show(sMsg, sTitle, buttons, icon, defaultButton, options)
                 End If
             Else
                 write2Log(sMsg, True, -1, True)
