@@ -433,12 +433,12 @@ Public Class ApFunctions
         Dim pPolygonFromRing As IPolygon
         Dim pRing As IRing
         Dim pRingMaxl As IRing
-        Dim L As Long
+        Dim L As Double
         Dim index As Integer
         Dim n As Integer
         Dim i As Integer
         Dim polys As Collection
-        Dim pLength As Long
+        Dim pLength As Double
         Dim indexOfMax As Integer
         Dim pPoint As IPoint
 
