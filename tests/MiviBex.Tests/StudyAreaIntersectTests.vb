@@ -47,7 +47,7 @@ Public Class StudyAreaIntersectTests
     ''' <summary>A 3 x 3 grid of 10 m cells (Cell_ID 1 to 9 row by row from the lower left), study
     ''' areas A (5..25, over all nine cells), B (22..28, inside cell 9) and C (inside cell 7), the
     ''' schema database with the SQL templates, and the document. The table is dropped first.</summary>
-    Private Shared Function WriteData() As String
+    Private Shared Function WriteData(Optional ByVal insertSql As String = "INSERT INTO TableName (Cell_Num, Area_Num, Fraction) VALUES (CellID, AreaID, AreaFraction)") As String
         Dim folder As String = NewFolder("mivibex")
         Dim grid As New List(Of String) From {"!features polygon", "OBJECTID:oid|Shape:geometry|Cell_ID:integer"}
         For j As Integer = 0 To 2
@@ -68,7 +68,7 @@ Public Class StudyAreaIntersectTests
                   "OBJECTID:oid|QueryName:string(50)|SQLString:string(255)",
                   "1|CreateAreaIntersect|CREATE TABLE IntTable (Cell_Num integer, Area_Num integer, Fraction double precision)",
                   "2|CheckCellIDAreaID|SELECT COUNT(*) FROM TableName WHERE Cell_Num = CellID AND Area_Num = AreaID",
-                  "3|InsertAreaInt|INSERT INTO TableName (Cell_Num, Area_Num, Fraction) VALUES (CellID, AreaID, AreaFraction)")
+                  "3|InsertAreaInt|" & insertSql)
         WriteFile(folder, "study.mxd", "layer Model.gdb/StudyArea", "layer Model.gdb/ModelGrid")
         Using c As New NpgsqlConnection(ServerConnection())
             c.Open()
@@ -107,6 +107,16 @@ Public Class StudyAreaIntersectTests
             Assert.Contains("Intersect Study Area operation successfully completed.", result.Output)
             Assert.Equal(expected, IntersectRows().ToArray())
         Next
+    End Sub
+
+    <PostgresFact>
+    Public Sub AnInsertThatFailsEndsTheRunWithItsError()
+        Dim folder As String = WriteData("INSERT INTO TableName (Cell_Num, Area_Num, Share) VALUES (CellID, AreaID, AreaFraction)")
+        Dim result = Run(folder, "--doc", "study.mxd", "--select", "StudyArea", "Name = 'B'", "--answer", "OK", "run", "MiviBex.StudyAreaIntersect")
+        Assert.True(result.Code = 0, result.Output)
+        Assert.DoesNotContain("successfully completed", result.Output)
+        Assert.Contains("share", result.Output)
+        Assert.Empty(IntersectRows())
     End Sub
 
     <PostgresFact>
