@@ -956,8 +956,7 @@ ErrHandler:
             pParam = pParameters.Element(0)
             pParamEdit = pParam
             pGpDataType = pParam.DataType
-            Dim inputFeatureLayer As String = sInputName
-            pParamEdit.Value = pGpDataType.CreateValue(inputFeatureLayer)
+            pParamEdit.Value = pGpDataType.CreateValue(sInputName)
             pParam = pParameters.Element(1)
             pParamEdit = pParam
             pGpDataType = pParam.DataType
@@ -967,8 +966,7 @@ ErrHandler:
             pParam = pParameters.Element(2)
             pParamEdit = pParam
             pGpDataType = pParam.DataType
-            Dim selectLayer As String = sSelectLayerName
-            pParamEdit.Value = pGpDataType.CreateValue(selectLayer)
+            pParamEdit.Value = pGpDataType.CreateValue(sSelectLayerName)
 
             pGPMessages = pGPTool.Validate(pParameters, True, Nothing)                'validate parameters
 

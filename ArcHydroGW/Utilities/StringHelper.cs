@@ -32,8 +32,7 @@ namespace ArcHydroGW.Utilities
         /// </summary>
         public static string[] SmarterSplit(string a_str, char a_delimiter)
         {
-            string str = a_str;
-            string[] str_array = str.Split(a_delimiter);
+            string[] str_array = a_str.Split(a_delimiter);
             // Sized for the worst case, then trimmed to the number of kept pieces.
             string[] new_array = new string[str_array.Length]; int newsize = 0;
             int i = 0;

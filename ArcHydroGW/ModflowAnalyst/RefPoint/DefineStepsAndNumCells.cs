@@ -367,8 +367,7 @@ namespace ArcHydroGW
 
                         foreach (double oldValue in pOldArray)
                         {
-                            double value = oldValue;
-                            newArray[k] = value;
+                            newArray[k] = oldValue;
                             k++;
                         }
                     }

@@ -84,8 +84,7 @@ namespace ArcHydroGW.ModflowAnalyst.Toolbar
 		/// </summary>
 		public void GetItemInfo(int pos, ESRI.ArcGIS.SystemUI.IItemDef itemDef)
 		{
-			int i = pos;
-			switch (i)
+			switch (pos)
 			{
 				case 0:
 					itemDef.ID = "ArcHydroGW.ModflowAnalyst.Toolbar.ModflowAnalystMenu";
