@@ -339,7 +339,7 @@ Partial Public Class ApConfig
             apProgMgr.ShowMsgBox(apLayers.toString(""), apLayers.Count & " returned.")
 
         Catch ex As Exception
-            findLayers = ex
+            findLayers = If(TryCast(ex, ApplicationException), New ApplicationException(ex.Message, ex))
             If iDebug <> 0 Then ApConfigBasic.ShowMsg(ex.ToString & ", " & ex.Source, MsgBoxStyle.OkOnly, "WBDConfig.findLayers", False, -1)
         End Try
     End Function
