@@ -626,8 +626,8 @@ Public Class ApFunctions
                             pTopoOp = pPolygon1
                             pBuffer = pTopoOp.Buffer(dMaxLength)
                             pRasterExtractedBuff = pExtractOp.Polygon(pRaster, pBuffer, True)
-                            pRasterExtracted = pConditionalOp.Con(pLogicalOp.IsNull(pRasterExtracted), pRasterExtractedBuff)
-                            pRasterAll = pConditionalOp.Con(pLogicalOp.IsNull(pRasterExtracted), pRasterExtractedBuff)
+                            pRasterExtracted = pConditionalOp.Con(pLogicalOp.IsNull(pRasterExtracted), pRasterExtractedBuff, pRasterExtracted)
+                            pRasterAll = pConditionalOp.Con(pLogicalOp.IsNull(pRasterExtracted), pRasterExtractedBuff, pRasterExtracted)
                         Else
                             ' Later outer rings fill only the cells that are still NoData in
                             ' pRasterAll, so where rings overlap the ring extracted first wins.
