@@ -884,7 +884,7 @@ N0_Menu:
                                 ' Apostrophes in the hydrocode are doubled so the value stays a
                                 ' single SQL string literal. Every matching HEP point gets this
                                 ' row's HydroID in its SUBELEMENTID field.
-                                pQueryFilter.WhereClause = pHydrocodeFld.Name + " = '" & Replace(hydroCodeValue & "", "'", "''") & " ' AND " & _
+                                pQueryFilter.WhereClause = pHydrocodeFld.Name + " = '" & Replace(hydroCodeValue & "", "'", "''") & "' AND " & _
                                 pSubIndexFld.Name & " = " & elemIndexCntVal
                                 pFeatCur = pHepPointFeatureClass.Search(pQueryFilter, False)
                                 Dim HEPPoint As IFeature
