@@ -414,14 +414,13 @@ Public Class DSSExport
 
             If DSSFileName <> "" Then
                 DSSFileName = ParseFileName(DSSFileName)
-                ' The match is case-sensitive, so only a name ending in lower-case ".dss" is
-                ' trimmed. aFile is set only here; otherwise the DSSFile column and m_dSSFileName
-                ' receive no name.
-                If DSSFileName.EndsWith(".dss") Then
+                ' The ".dss" extension, in any case, is trimmed from the A part; the DSSFile
+                ' column gets the file's name as given.
+                If DSSFileName.EndsWith(".dss", StringComparison.OrdinalIgnoreCase) Then
                     DSSFileName = DSSFileName.Substring(0, DSSFileName.Length - 4)
-                    tFile = New FileInfo(FrmDSSDialog.txtDSSFile.Text)
-                    aFile = tFile.Name
                 End If
+                tFile = New FileInfo(FrmDSSDialog.txtDSSFile.Text)
+                aFile = tFile.Name
             End If
 
 

@@ -76,6 +76,16 @@ Public Class ArcHydroNetTests
     End Sub
 
     <Fact>
+    Public Sub ExportToDSSTrimsAnUpperCaseExtensionFromTheAPartAndKeepsTheFileName()
+        Dim folder As String = WriteTimeSeries()
+        Dim result = Run(folder, "--doc", "Basin.mxd", "--select", "TSLAYER", "HydroID = 11", "--fill", "cboTSType=2: Precipitation",
+                         "--fill", "txtDSSFile=" & Path.Combine(folder, "Flow.DSS"), "--answer", "OK", "--answer", "OK", "run", "ArcHydroNet.DSSExport")
+        Assert.True(result.Code = 0, result.Output)
+        Dim row = ReadRows(Path.Combine(folder, "TimeSeries.gdb", "DSSTSCATALOG.tab")).Single()
+        Assert.Equal({"Flow", "Flow.DSS", "/FLOW/J1/PRECIPITATION/05MAR2020/1HOUR/RECORDED/"}, {row("A_Part"), row("DSSFile"), row("PathName")})
+    End Sub
+
+    <Fact>
     Public Sub ExportToDSSWithoutAFileAsksForOneAndWritesNothing()
         Dim folder As String = WriteTimeSeries()
         ' OK with the file emptied, the message, then Cancel
