@@ -243,6 +243,11 @@ namespace ArcHydroGW.Tests
             double[] z = GridModel.Recharge;
             Assert.Equal((400 - z[0]) * (z[3] - z[2]), zones.Sum(r => Dbl(r["Area"])), 6);
             Assert.Equal(new[] { 2, 3, 4, 6, 7, 8, 10, 11, 12 }, zones.Select(r => Int(r["IJ"])).OrderBy(x => x));
+
+            // An overwrite that a later check refuses (layer 2 on an IJ table) keeps the target's rows.
+            Assert.Contains("parameter must be 1", Gp(m, false, "LinesToMODFLOW", m.F("Rivers"), "RiverID", m.T("RchZones"), "Area", "2", "true", "true", m.F("Cell2D"), m.T("Basic"), m.T("CellIndex")));
+            Assert.Contains("parameter must be 1", Gp(m, false, "PolygonsToMODFLOW", m.F("Recharge"), "ZoneID", m.T("RchZones"), "Area", "2", "true", "true", m.F("Cell2D"), m.T("Basic"), m.T("CellIndex")));
+            Assert.Equal(9, Rows(m.T("RchZones")).Count);
         }
 
         [Fact]
@@ -354,6 +359,8 @@ namespace ArcHydroGW.Tests
             Assert.Empty(Rows(m.T("WELIJ")));
             Gp(m, true, "PointsToMODFLOW", Points(m, "WELIJ", 1, false, false));
             Assert.Equal(new[] { 1, 7 }, Rows(m.T("WELIJ")).Select(r => Int(r["IJ"])).OrderBy(x => x));
+            Gp(m, false, "PointsToMODFLOW", Points(m, "WELIJ", 2, false, true));
+            Assert.Equal(2, Rows(m.T("WELIJ")).Count);
         }
 
         [Fact]

@@ -295,14 +295,6 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
           return;
         }
 
-        // The table is cleared before the field checks below. Any early return after this point
-        // therefore leaves the target table empty.
-        if (overwrite)
-        {
-          GPUtils.ClearTable(target_table);
-          message.AddMessage("Clearing target table");
-        }
-
         // Cell2D feature
         int cell2d_field_cnt = 0;
         int cell2d_idx_ij = -1;
@@ -378,6 +370,13 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
         {
           message.AddError(2, "Target MODFLOW Table has IJ index. MODFLOW Layer ID(K) parameter must be 1");
           return;
+        }
+
+        // The table is cleared once every check has passed, so a refused run keeps its rows.
+        if (overwrite)
+        {
+          GPUtils.ClearTable(target_table);
+          message.AddMessage("Clearing target table");
         }
 
         // The native side takes ints, so each boolean is mapped to 0 or 1.

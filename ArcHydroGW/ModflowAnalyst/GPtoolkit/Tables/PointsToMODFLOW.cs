@@ -355,18 +355,6 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
                     return;
                 }
 
-                // Parameter 5 is the "overwrite" choice, and true means OVERWRITE. In that case
-                // the target table is emptied here, before the field checks below. A later check
-                // failure therefore still leaves the table empty. With APPEND, existing rows are
-                // kept.
-                if (pAppend == true)
-                {
-                    // This runs before the SourceID field is added. Clearing never removes that
-                    // field; it only deletes rows.
-                    GPUtils.ClearTable(outputTable);
-                    message.AddMessage("Clearing target table");
-                }
-
                 //check cell2d fields
                 int cell2d_idx_ij, cell2d_idx_ijk;
                 SharedFeatures.GetCell2DFieldIdx(pls, cell2dFc, out cell2d_idx_ijk, out cell2d_idx_ij);
@@ -439,6 +427,16 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
                 {
                     message.AddError(2, "Target MODFLOW Table has IJ index. MODFLOW Layer ID(K) parameter must be 1");
                     return;
+                }
+
+                // Parameter 5 is the "overwrite" choice, and true means OVERWRITE. In that case
+                // the target table is emptied here, once every check has passed, so a refused
+                // run keeps its rows. With APPEND, existing rows are kept.
+                if (pAppend == true)
+                {
+                    // Clearing only deletes rows; the SourceID field added above stays.
+                    GPUtils.ClearTable(outputTable);
+                    message.AddMessage("Clearing target table");
                 }
 
                 // The native entry point takes flags as ints: 1 means true and 0 means false.

@@ -317,16 +317,6 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
                     return;
                 }
 
-                // The target table is cleared before the index fields are checked, so a run that
-                // fails one of the later checks has already emptied the table when overwrite is
-                // chosen.
-                if (overwrite)
-                {
-                    // clear the data from the target table
-                    GPUtils.ClearTable(pOutputTable);
-                    message.AddMessage("Clearing target table");
-                }
-
                 int cell2d_idx_ij, cell2d_idx_objid;
 
                 // Only the IJ index is required from Cell2D; the object id index is read but not
@@ -412,6 +402,15 @@ namespace ArcHydroGW.ModflowAnalyst.GPtoolkit.Tables
                         message.AddError(2, "Target MODFLOW Table has IJ index. MODFLOW Layer ID(K) parameter must be 1");
                         return;
                     }
+                }
+
+                // The target table is cleared once every check has passed, so a run that
+                // fails one of them keeps its rows.
+                if (overwrite)
+                {
+                    // clear the data from the target table
+                    GPUtils.ClearTable(pOutputTable);
+                    message.AddMessage("Clearing target table");
                 }
 
                 // The worker takes integer flags, 1 for true and 0 for false.
