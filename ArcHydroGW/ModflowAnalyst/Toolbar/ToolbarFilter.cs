@@ -239,9 +239,7 @@ namespace ArcHydroGW.ModflowAnalyst.Toolbar
         private ILayer CurrentLayer(out int numselected)
         {
             numselected = 0;
-            // Asking for size 0 hands back the same array, so this does not empty it, and entries
-            // from earlier calls stay.
-            m_CurLayers = GrowArray(m_CurLayers, 0);
+            m_CurLayers = new ILayer[] { };
 
             // Also fills m_CurLayers with every layer in a multiple selection; the layer returned
             // is the last one found.
@@ -381,9 +379,9 @@ namespace ArcHydroGW.ModflowAnalyst.Toolbar
                 string existingdef = "";
                 // The definition expression is taken off while the statistics run, so the maxima
                 // and time values cover every feature and not only the filtered subset. The
-                // expression is put back just below.
+                // expression is put back just below, even when a step between throws.
                 existingdef = ClearDefinitionExpression(fLayer);
-                
+                try{
                 IFeatureCursor KCursor;
                 IQueryFilter KFilter;
                 if (isqryfield != -1)
@@ -425,8 +423,9 @@ namespace ArcHydroGW.ModflowAnalyst.Toolbar
                     timeset = true;
                 }
                 m_formQF.SetCbxItems(timelist, timeset);
-
+                } finally {
                 SetDefinitionExpression(fLayer, existingdef);
+                }
 
                 //find the existing values of kstep num and spid num from definition
                 int kvalue = 0;
