@@ -650,8 +650,8 @@ namespace ArcHydroGW.SubsurfaceAnalyst.Forms
                         colBrsh = GetDummySolidBrush(i);
                     }
 
-                    e.Graphics.FillRectangle(colBrsh, 0, (float)(height * toprel), (float)(width), (float)(height * botrel));
-                    e.Graphics.DrawRectangle(blkPen, 0, (float)(height * toprel), (float)(width) - 1, (float)(height * botrel));                    
+                    e.Graphics.FillRectangle(colBrsh, 0, (float)(height * toprel), (float)(width), (float)(height * (botrel - toprel)));
+                    e.Graphics.DrawRectangle(blkPen, 0, (float)(height * toprel), (float)(width) - 1, (float)(height * (botrel - toprel)));                    
                 }
             }
 
