@@ -360,15 +360,18 @@ namespace ArcHydroGW.ArcHydro.Forms
 			while (file.Peek() >= 0 && err == false)
 			{
 				tmp = file.ReadLine();
+				string rest = tmp;
 				for (int i = 0; i < nocol; i++)
 				{
 					Ewizoutarray arr = (Ewizoutarray)a_output.Array[i];
+					string col = "";
+					a_output.TextOpts.ReadColumn(tmp, ref rest, ref col, i);
 
 					if (arr.Mapped == "X")
 					{
 						try
 						{
-							val = double.Parse(tmp, System.Globalization.NumberStyles.Float);
+							val = double.Parse(col, System.Globalization.NumberStyles.Float);
 							Pt3d ptx = (Pt3d)pts[j-1];
 							ptx.X = val;
 							pts[j-1] = ptx;
@@ -382,7 +385,7 @@ namespace ArcHydroGW.ArcHydro.Forms
 					{
 						try
 						{
-							val = double.Parse(tmp, System.Globalization.NumberStyles.Float);
+							val = double.Parse(col, System.Globalization.NumberStyles.Float);
 							Pt3d pty = (Pt3d)pts[j-1];
 							pty.Y = val;
 							pts[j-1] = pty;
@@ -395,7 +398,7 @@ namespace ArcHydroGW.ArcHydro.Forms
 					else
 						try
 						{
-							val = double.Parse(tmp, System.Globalization.NumberStyles.Float);
+							val = double.Parse(col, System.Globalization.NumberStyles.Float);
 						}
 						catch
 						{
