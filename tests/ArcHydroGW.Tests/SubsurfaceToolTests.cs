@@ -142,15 +142,16 @@ namespace ArcHydroGW.Tests
             var data = new GwData();
             Directory.CreateDirectory(Path.Combine(data.Gdb, "Model"));
             string ahd = Path.Combine(data.Folder, "project.ahd");
-            Run(true, "CreateGroundwaterConfig", data.Folder, Path.Combine(data.Gdb, "Model"), "Proj1", ahd);
+            // A project name with a space has its element named with an underscore.
+            Run(true, "CreateGroundwaterConfig", data.Folder, Path.Combine(data.Gdb, "Model"), "Proj 1", ahd);
             var doc = new System.Xml.XmlDocument();
             doc.Load(ahd);
-            var settings = doc.SelectSingleNode("/ROOT/ArcHydroGW/MapViews/Proj1/ApSettings");
+            var settings = doc.SelectSingleNode("/ROOT/ArcHydroGW/MapViews/Proj_1/ApSettings");
             Assert.Equal(data.Folder, settings.SelectSingleNode("RasterLocation").InnerText);
             Assert.Equal(Path.Combine(data.Gdb, "Model"), settings.SelectSingleNode("VectorLocation").InnerText);
             var gp = new ESRI.ArcGIS.Geoprocessor.Geoprocessor();
             Assert.Equal(ahd, gp.GetEnvironmentValue("ahgwdocument").ToString());
-            Assert.Equal("Proj1", gp.GetEnvironmentValue("ahgwprojectname").ToString());
+            Assert.Equal("Proj 1", gp.GetEnvironmentValue("ahgwprojectname").ToString());
             Run(true, "OpenGroundwaterConfig", ahd, "Proj2", "#");
             Assert.Equal("Proj2", gp.GetEnvironmentValue("ahgwprojectname").ToString());
         }

@@ -135,6 +135,8 @@ namespace ArcHydroGW.ArcHydro.GPtoolkit.Setup
                     // reused; result is the root element name used in every XPath below.
                     ahWorkspace = new ApProgWorkMgrClass();              
                     result = ahWorkspace.LoadXml(ref ahdfile);
+                    // The project's element under MapViews has the XML form of its name.
+                    string projElement = ahWorkspace.pUtils.GetMapElementName(null, curProjName, null);
     
                     // The template layers are cloned so the template's own node stays where it is
                     // when the copy is placed under the map view.
@@ -147,14 +149,14 @@ namespace ArcHydroGW.ArcHydro.GPtoolkit.Setup
                     // project, and the layers go first inside it.
                     if (xmlMapViews == null)
                     {
-                        mapNode = ApConfigGP.CreateAndInsertNode(ApConfigGP.CreateAndInsertNode(xmlMain, "MapViews"), curProjName);
+                        mapNode = ApConfigGP.CreateAndInsertNode(ApConfigGP.CreateAndInsertNode(xmlMain, "MapViews"), projElement);
                         mapNode.insertBefore(xmlNode, mapNode.firstChild);
                     }
                     else
                     {
                         // With MapViews present, a view is added only when no child is named after
                         // the project, so running twice with the same name adds no second view.
-                        if (ahWorkspace.pXMLMgr.DOMDoc.selectSingleNode("//" + result + "/MapViews/" + curProjName) == null)
+                        if (ahWorkspace.pXMLMgr.DOMDoc.selectSingleNode("//" + result + "/MapViews/" + projElement) == null)
                         {
                             mapNode = ApConfigGP.CreateAndInsertNode(xmlMapViews, "MapView");
                             mapNode.insertBefore(xmlNode, mapNode.firstChild);
@@ -163,8 +165,8 @@ namespace ArcHydroGW.ArcHydro.GPtoolkit.Setup
 
                     // Locations are set after the map view exists, keyed by the same root name and
                     // project name.
-                    ahWorkspace.SetRasterLocation(result, rasterworkspace, curProjName);
-                    ahWorkspace.SetVectorLocation(result, vectorworkspace, curProjName);
+                    ahWorkspace.SetRasterLocation(result, rasterworkspace, projElement);
+                    ahWorkspace.SetVectorLocation(result, vectorworkspace, projElement);
                     ahWorkspace.pXMLMgr.SaveNode2File(ref ahdfile, ref result);
 
                     Geoprocessor geoprocessor;
