@@ -879,7 +879,7 @@ N0_Menu:
 
                             'search for the HEP points with the same hydroCode and index count as newFeature and assign its HydroID to them
                             gp.SetupEditSession(pHepPointFeatureClass)
-                            If Not IsDBNull(hydroCodeValue) Or Not IsDBNull(elemIndexCntVal) Then
+                            If Not IsDBNull(hydroCodeValue) And Not IsDBNull(elemIndexCntVal) Then
                                 Dim pQueryFilter As IQueryFilter = New QueryFilter
                                 ' Apostrophes in the hydrocode are doubled so the value stays a
                                 ' single SQL string literal. Every matching HEP point gets this

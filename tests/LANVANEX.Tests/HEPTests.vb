@@ -11,8 +11,8 @@ Public Class HEPTests
     Private Const ExistingPoint As String = "1|POINT (1300 2300)|J200|4|WC|1|99|"
 
     ''' <summary>A junction J100 to select, the HEP point class with its subtypes and domains
-    ''' (one weir point already there), the bridge deck sub-element table and a 2 x 2 DEM.</summary>
-    Private Shared Function WriteData() As String
+    ''' (one point already there, a weir unless given), the bridge deck sub-element table and a 2 x 2 DEM.</summary>
+    Private Shared Function WriteData(Optional ByVal existing As String = ExistingPoint) As String
         Dim folder As String = NewFolder("hep")
         WriteFile(folder, "Hydro.gdb/HydroJunction.tab",
                   "!features point",
@@ -27,7 +27,7 @@ Public Class HEPTests
                   "!fielddomain POINT_TYPE_DESC BridgeDeckPoints 1",
                   "!fielddomain POINT_TYPE_DESC WeirPoints 4",
                   "OBJECTID:oid|Shape:geometry|HYDROCODE:string(20)|SUBELEMENT_TYPE:integer|POINT_TYPE_DESC:string(20)|SUBELEMENT_INDEX_CNT:integer|ELEMENTZ:double|SUBELEMENTID:integer",
-                  ExistingPoint)
+                  existing)
         WriteFile(folder, "Hydro.gdb/BRIDGE_DECK.tab",
                   "!table",
                   "!domain DeckTypes coded string CON=Concrete;STL=Steel",
@@ -82,6 +82,20 @@ Public Class HEPTests
             Assert.Equal("1", p("SUBELEMENT_INDEX_CNT"))
             Assert.Equal(hydroID, p("SUBELEMENTID"))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub BridgeDeckAfterADeckPointWithoutIndexCountIsFinishedWithoutAQueryError()
+        ' The junction's highest index count is null, so the new points and their sub-element have none.
+        Dim folder As String = WriteData("1|POINT (1300 2300)|J100|1|TD||99|")
+        Dim result = RunBridgeDeck(folder, "Finish")
+        Assert.True(result.Code = 0, result.Output)
+        Assert.DoesNotContain("invalid SQL", result.Output)
+
+        Dim deck = ReadRows(Path.Combine(folder, "Hydro.gdb", "BRIDGE_DECK.tab"))
+        Assert.True(deck.Count = 1, result.Output)
+        Assert.Equal("", deck(0)("SUBELEMENT_INDEX_CNT"))
+        Assert.Equal(3, Points(folder).Count)
     End Sub
 
     <Fact>
