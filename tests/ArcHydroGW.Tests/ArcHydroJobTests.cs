@@ -403,10 +403,10 @@ namespace ArcHydroGW.Tests
         }
 
         [Fact]
-        public void HostGoesOnAfterAHandlersErrorAndClosesTheMessageThatAFillOpens()
+        public void BoreholeInsertWithoutALogTableDoesNothingAndAFieldWithoutALayerWarns()
         {
             var data = new GwData();
-            // Without a log table Insert throws; the error is written down and Cancel closes the editor.
+            // Without a log table Insert adds no row and throws nothing; Cancel closes the editor.
             File.WriteAllText(Path.Combine(data.Folder, "wells.mxd"), "layer gw.gdb/Well.tab\n");
             Host.OpenDocument(Path.Combine(data.Folder, "wells.mxd"));
             var console = new StringWriter();
@@ -423,7 +423,7 @@ namespace ArcHydroGW.Tests
                 Host.WaitForWindows();
             }
             finally { Console.SetOut(stdout); }
-            Assert.Contains("error: NullReferenceException", console.ToString());
+            Assert.DoesNotContain("error:", console.ToString());
             Assert.Contains("dialog: [Warning] No layer selected", console.ToString());
         }
 

@@ -1023,6 +1023,8 @@ namespace ArcHydroGW.SubsurfaceAnalyst.Forms
             IRow pRow;
             StartEditingCurrentWorkspace();
             pTable = LT_tables.GetTableFromName(cbxBorelines.Text, m_application);
+            if (pTable == null)
+                return;
             // The new row is tied to the current well through WellID. With no well selected,
             // GetHydroIDFromWell returns -1. Elevations and HGUID start at 0. Field assignment
             // failures are ignored, and the row is stored anyway.
